@@ -1,0 +1,50 @@
+Partial Class ObdeRo
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents StatusBatchPages As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tsConfigureDataExtraction As System.Windows.Forms.ToolStrip
+    Friend WithEvents btnConfigureDataExtraction As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnConfigureDataExtractionDown As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnConfigureDataExtractionRefresh As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnConfigureDataExtractionUp As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnConfigureDataExtractionSave As System.Windows.Forms.ToolStripButton
+    Friend WithEvents StatusUserID As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tsWorkSetConfig As System.Windows.Forms.ToolStrip
+    Friend WithEvents btnWorkSetNew As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnWorkSetSave As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnWorkSetDelete As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnWorksetClone As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnWorkSetImportXML As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents cmbWorksetConfigTabs As System.Windows.Forms.ToolStripComboBox
+    Friend WithEvents PanelDocumentSearch As System.Windows.Forms.Panel
+    Friend WithEvents txtDocSearchCriteria As System.Windows.Forms.TextBox
+    Friend WithEvents lblSearchCriteria As System.Windows.Forms.Label
+    Friend WithEvents lblDocSearchResult As System.Windows.Forms.Label
+    Friend WithEvents lvDocSearchResult As System.Windows.Forms.ListView
+    Friend WithEvents lvDocumentSearchMatch As System.Windows.Forms.ColumnHeader
+    Friend WithEvents btnDocSearchHide As System.Windows.Forms.Button
+    Friend WithEvents btnBatchInputFilesystemCancel As System.Windows.Forms.Button
+    Friend WithEvents rb_SaveAsPDFTextLayer As System.Windows.Forms.RadioButton
+    Friend WithEvents PanelThubanWorkflow As System.Windows.Forms.Panel
+    Friend WithEvents lblThubanWorkflow As System.Windows.Forms.Label
+    Friend WithEvents txtThubanInputWorkflowTray As System.Windows.Forms.ComboBox
+    Friend WithEvents btnBatchQA As System.Windows.Forms.ToolStripButton
+    Friend WithEvents PanelQA As System.Windows.Forms.Panel
+    Friend WithEvents Label147 As System.Windows.Forms.Label
+    Friend WithEvents cmbValidateQAShowFieldNameFilter As System.Windows.Forms.ComboBox
+    Friend WithEvents Label146 As Label
+    Friend WithEvents Label144 As Label
+    Friend WithEvents btnValidateQAShowConsecutiveBlank As Button
+    Friend WithEvents btnValidateQAShowBlankPages As Button
+    Friend WithEvents btnValidateQAShowByFields As Button
+    Friend WithEvents cmbValidateQAShowFieldValueFilter As ComboBox
+    Friend WithEvents btnValidateQAShowAllPages As Button
+    Friend WithEvents btnValidateQAShowByDocs As Button
+    Friend WithEvents Label151 As Label
+    Friend WithEvents Label148 As Label
+    Friend WithEvents btnValidateQActionRotatePages As Button
+    Friend WithEvents btnValidateQActionDeletePages As Button
+    Friend WithEvents btnValidateQActionKeepPages As Button
+    Friend WithEvents Label152 As Label
+End Class

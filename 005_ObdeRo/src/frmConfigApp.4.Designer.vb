@@ -1,0 +1,50 @@
+Partial Class frmConfigApp
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents btnVisualCustomizationButtonExample As System.Windows.Forms.Button
+    Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents btnVisualCustomizationToolbarForeColor As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationToolbarBackColor As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationButtonForeColor As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationButtonBackColor As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationButtonFont As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationToolbarBackImage As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationButtonBackImage As System.Windows.Forms.Button
+    Friend WithEvents tsVisualCustomizationToolbarExampleDocs As System.Windows.Forms.ToolStrip
+    Friend WithEvents tsVisualCustomizationToolbarExampleThumbs As System.Windows.Forms.ToolStrip
+    Friend WithEvents btnVisualCustomizationThumbsButtonsFont As System.Windows.Forms.ToolStripButton
+    Friend WithEvents tsVisualCustomizationToolbarExampleMain As System.Windows.Forms.ToolStrip
+    Friend WithEvents tsVisualCustomizationToolbarExample As System.Windows.Forms.ToolStrip
+    Friend WithEvents ToolStripLabel1 As System.Windows.Forms.ToolStripLabel
+    Friend WithEvents btnVisualCustomizationMainButtonsFont As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnVisualCustomizationDocumentButtonsFont As System.Windows.Forms.ToolStripButton
+    Friend WithEvents lblVisualCustomizationTitleExample As System.Windows.Forms.Label
+    Friend WithEvents btnVisualCustomizationTitleFont As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationTitleForeColor As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationButtonTitleBackColor As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationTitleBackImage As System.Windows.Forms.Button
+    Friend WithEvents lblVisualCustomizationTextExample As System.Windows.Forms.Label
+    Friend WithEvents cmbVisualCustomizationLogoClear As System.Windows.Forms.Button
+    Friend WithEvents cmbVisualCustomizationLoginScreenClear As System.Windows.Forms.Button
+    Friend WithEvents lblVisualCustomizationFieldExample As System.Windows.Forms.Label
+    Friend WithEvents btnVisualCustomizationToolbarBackImageClear As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationButtonBackImageClear As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationFieldFont As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationTextFont As System.Windows.Forms.Button
+    Friend WithEvents btnVisualCustomizationTitleBackImageClear As System.Windows.Forms.Button
+    Friend WithEvents gbVisualCustomizationTemplate As System.Windows.Forms.GroupBox
+    Friend WithEvents chkVisualCustomizationMainToolbarMainLogoShowStats As System.Windows.Forms.CheckBox
+    Friend WithEvents Label35 As System.Windows.Forms.Label
+    Friend WithEvents txtConfigEngineThubanTruPreviousPage As System.Windows.Forms.TextBox
+    Friend WithEvents btnWorkbenchConfig As System.Windows.Forms.Button
+    Friend WithEvents Label36 As System.Windows.Forms.Label
+    Friend WithEvents txtAuthenticateThubanProxyServer As System.Windows.Forms.TextBox
+    Friend WithEvents Label37 As System.Windows.Forms.Label
+    Friend WithEvents txtConfigEngineThubanProxy As System.Windows.Forms.TextBox
+    Friend WithEvents TabGeneral As System.Windows.Forms.TabPage
+    Friend WithEvents Label39 As System.Windows.Forms.Label
+    Friend WithEvents btnGeneralRootPath As System.Windows.Forms.Button
+    Friend WithEvents lblGeneralRootPath As System.Windows.Forms.Label
+    Friend WithEvents rbConfigEngineSharepoint As System.Windows.Forms.RadioButton
+    Friend WithEvents PanelConfigEngineSharepoint As System.Windows.Forms.Panel
+End Class

@@ -1,0 +1,67 @@
+Partial Class frmConfigApp
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents txtWebScanAPisCertifName As TextBox
+    Friend WithEvents nupWebScanAPiPortHttps As NumericUpDown
+    Friend WithEvents nupWebScanAPiPortHttp As NumericUpDown
+    Friend WithEvents lblWebScanAPisCertifName As Label
+    Friend WithEvents lblWebScanAPiPortHttps As Label
+    Friend WithEvents lblWebScanAPiPortHttp As Label
+    Friend WithEvents lblWebScanAPisCertifPass As Label
+    Friend WithEvents Label54 As Label
+    Friend WithEvents Label58 As Label
+    Friend WithEvents Label55 As Label
+    Friend WithEvents nupTimeOutPDFExtractImages As NumericUpDown
+    Friend WithEvents nupTimeOutPDFExtractPages As NumericUpDown
+    Friend WithEvents lblServiceCPULimit As Label
+    Friend WithEvents nupServiceCPULimit As NumericUpDown
+    Friend WithEvents txtAPiTokenSigningKey As TextBox
+    Friend WithEvents Label68 As Label
+    Friend WithEvents Label69 As Label
+    Friend WithEvents txtAPITokenValidIssuer As TextBox
+    Friend WithEvents txtAPITokenValidAudience As TextBox
+    Friend WithEvents Label70 As Label
+    Friend WithEvents chkAPITokenValidateLifetime As CheckBox
+    Friend WithEvents chkAPITokenValidateAudience As CheckBox
+    Friend WithEvents chkAPITokenValidateIssuer As CheckBox
+    Friend WithEvents nupAPITokenLifetime As NumericUpDown
+    Friend WithEvents Label72 As Label
+    Friend WithEvents gbWebScanAPI As GroupBox
+    Friend WithEvents gbAPILimits As GroupBox
+    Friend WithEvents lblAPILoginRateLimitPerMinute As Label
+    Friend WithEvents nupAPILoginRateLimitPerMinute As NumericUpDown
+    Friend WithEvents lblAPIMaxRequestBodyMB As Label
+    Friend WithEvents nupAPIMaxRequestBodyMB As NumericUpDown
+    Friend WithEvents lblAPISyncMaxWaitSeconds As Label
+    Friend WithEvents nupAPISyncMaxWaitSeconds As NumericUpDown
+    Friend WithEvents lblAPIDocsMode As Label
+    Friend WithEvents cmbAPIDocsMode As ComboBox
+    Friend WithEvents TabAPIClients As TabPage
+    Friend WithEvents lvAPIClientsList As ListView
+    Friend WithEvents gbAPIClientDetail As GroupBox
+    Friend WithEvents gbAPIClientWorksets As GroupBox
+    Friend WithEvents gbAPIClientSecret As GroupBox
+    Friend WithEvents btnAPIClientNew As Button
+    Friend WithEvents btnAPIClientGenerate As Button
+    Friend WithEvents btnAPIClientSave As Button
+    Friend WithEvents btnAPIClientRevoke As Button
+    Friend WithEvents btnAPIClientDelete As Button
+    Friend WithEvents lblAPIClientId As Label
+    Friend WithEvents txtAPIClientId As TextBox
+    Friend WithEvents lblAPIClientDescription As Label
+    Friend WithEvents txtAPIClientDescription As TextBox
+    Friend WithEvents lblAPIClientExpires As Label
+    Friend WithEvents chkAPIClientNoExpiry As CheckBox
+    Friend WithEvents dtpAPIClientExpires As DateTimePicker
+    Friend WithEvents chkAPIClientEnabled As CheckBox
+    Friend WithEvents chkAPIClientAllWorksets As CheckBox
+    Friend WithEvents clbAPIClientWorksets As CheckedListBox
+    Friend WithEvents lblAPIClientSecretWarning As Label
+    Friend WithEvents txtAPIClientSecret As TextBox
+    Friend WithEvents btnAPIClientCopySecret As Button
+    Friend WithEvents ColumnHeaderAPICli1 As ColumnHeader
+    Friend WithEvents ColumnHeaderAPICli2 As ColumnHeader
+    Friend WithEvents ColumnHeaderAPICli3 As ColumnHeader
+    Friend WithEvents ColumnHeaderAPICli4 As ColumnHeader
+
+End Class

@@ -1,0 +1,55 @@
+Partial Class frmImageRecongnition
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents oPictureBoxTestFinger As PictureBox
+    Friend WithEvents oPictureBoxTemplateFinger As PictureBox
+    Friend WithEvents OpenFileDialog1 As OpenFileDialog
+    Friend WithEvents ContextMenuStrip1 As ContextMenuStrip
+    Friend WithEvents ToolStripMenuItem_Evaluate As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem_Ignore As ToolStripMenuItem
+    Friend WithEvents oTabConfig As TabControl
+    Friend WithEvents TabPageSet As TabPage
+    Friend WithEvents ColorDialog1 As ColorDialog
+    Friend WithEvents btn_ColorPick As Button
+    Friend WithEvents chkColorImage As CheckBox
+    Friend WithEvents chkAlertIfNotFirstPage As CheckBox
+    Friend WithEvents TabPageTemplate As TabPage
+    Friend WithEvents Label9 As Label
+    Friend WithEvents btnTemplateDelete2 As Button
+    Friend WithEvents tsTemplate As ToolStrip
+    Friend WithEvents btnTemplateShowMatching As ToolStripButton
+    Friend WithEvents tsTestPage As ToolStrip
+    Friend WithEvents btnTestImageLoad As ToolStripButton
+    Friend WithEvents lblTemplatesCount As ToolStripLabel
+    Friend WithEvents cmbTemplatesList As ToolStripComboBox
+    Friend WithEvents btnTemplateDelete As ToolStripButton
+    Friend WithEvents ToolStripSeparator1 As ToolStripSeparator
+    Friend WithEvents spTestImageSeparator1 As ToolStripSeparator
+    Friend WithEvents btnTestImageCompare As ToolStripButton
+    Friend WithEvents btnTestImageCompareDatabase As ToolStripButton
+    Friend WithEvents ToolStripSeparator3 As ToolStripSeparator
+    Friend WithEvents btnTestImageShowImage As ToolStripButton
+    Friend WithEvents ToolStripLabel1 As ToolStripLabel
+    Friend WithEvents tsConfig As ToolStrip
+    Friend WithEvents lblConfigName As ToolStripLabel
+    Friend WithEvents ToolStripSeparator4 As ToolStripSeparator
+    Friend WithEvents cmbConfigurationList As ToolStripComboBox
+    Friend WithEvents btnConfigNew As ToolStripButton
+    Friend WithEvents btnConfigSave As ToolStripButton
+    Friend WithEvents oTabTemplate As TabControl
+    Friend WithEvents TabPageRecognition As TabPage
+    Friend WithEvents txtTemplateWidth As TextBox
+    Friend WithEvents txtTemplateHeight As TextBox
+    Friend WithEvents txtTemplateKB As TextBox
+    Friend WithEvents Label10 As Label
+    Friend WithEvents Label8 As Label
+    Friend WithEvents Label7 As Label
+    Friend WithEvents n_ColorDistributionToleranceLevel As NumericUpDown
+    Friend WithEvents Label4 As Label
+    Friend WithEvents chkRecognizePerSize As CheckBox
+    Friend WithEvents chkRecognizePerBytes As CheckBox
+    Friend WithEvents chk_RecognizePerForms As CheckBox
+    Friend WithEvents n_GlobalSizeMatchingLvl As NumericUpDown
+    Friend WithEvents n_GlobalBytesMatchingLvl As NumericUpDown
+    Friend WithEvents Label3 As Label
+End Class

@@ -1,0 +1,51 @@
+Partial Class frmImageRecongnition
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents Label2 As Label
+    Friend WithEvents Label1 As Label
+    Friend WithEvents n_GlobalZonalMatchingLvl As NumericUpDown
+    Friend WithEvents n_2ndZonalMatchingLvl As NumericUpDown
+    Friend WithEvents n_1stZonalMatchingLvl As NumericUpDown
+    Friend WithEvents TabPageExtraction As TabPage
+    Friend WithEvents cmbFieldList As ComboBox
+    Friend WithEvents txtFieldFixValue As TextBox
+    Friend WithEvents btnConfigDelete As ToolStripButton
+    Friend WithEvents gbProcessing As GroupBox
+    Friend WithEvents pbProcessing As ProgressBar
+    Friend WithEvents lblProcesing As Label
+    Friend WithEvents picProcessingClock As PictureBox
+    Friend WithEvents tabOCR As TabControl
+    Friend WithEvents tabOCRGeneral As TabPage
+    Friend WithEvents tabOCRConfigs As TabPage
+    Friend WithEvents tabOCRCleanUp As TabPage
+    Friend WithEvents lvFieldOCRCleanUp As ListView
+    Friend WithEvents lblOCRConfigFiles As Label
+    Friend WithEvents lvTesseractConfigFiles As ListView
+    Friend WithEvents cmbTesseractPageMode As ComboBox
+    Friend WithEvents cmbTesseractLanguage As ComboBox
+    Friend WithEvents ColumnHeader3 As ColumnHeader
+    Friend WithEvents cmbOCRZoneImgFilters As ComboBox
+    Friend WithEvents ThPageViewer_OCRPreview As ThPageViewer
+    Friend WithEvents TabOCRImageEnhance As TabPage
+    Friend WithEvents lvOCREnhanceImageList As ListView
+    Friend WithEvents FilterList As ColumnHeader
+    Friend WithEvents BackgroundWorker1 As System.ComponentModel.BackgroundWorker
+    Friend WithEvents ToolStripSeparator5 As ToolStripSeparator
+    Friend WithEvents btnTemplateImageZoomIn As ToolStripButton
+    Friend WithEvents btnImageZoomOut As ToolStripButton
+    Friend WithEvents btnTemplateImageZoomBestFit As ToolStripButton
+    Friend WithEvents Label12 As Label
+    Friend WithEvents chkRecognizePerOCR As CheckBox
+    Friend WithEvents txtRecognitionRulesOCR_FieldValue As TextBox
+    Friend WithEvents n_GlobalOCRMatchingLvl As NumericUpDown
+    Friend WithEvents Label15 As Label
+    Friend WithEvents nRecognitionRulesOCR_Incidence As NumericUpDown
+    Friend WithEvents cmbRecognitionRulesOCR_Operator As ComboBox
+    Friend WithEvents Label13 As Label
+    Friend WithEvents chkFieldZonalOCR_UseInPageRecognition As CheckBox
+    Friend WithEvents bgOCRFieldRecognition As GroupBox
+    Friend WithEvents cmbMatchingBarcodeName As ComboBox
+    Friend WithEvents Label14 As Label
+    Friend WithEvents txtPageNo As NumericUpDown
+    Friend WithEvents chkRecognizePerBarcode As CheckBox
+End Class

@@ -1,0 +1,52 @@
+Partial Class frmImageRecongnition
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents chkRecognizePerPageNo As System.Windows.Forms.CheckBox
+    Friend WithEvents Label17 As System.Windows.Forms.Label
+    Friend WithEvents Label16 As System.Windows.Forms.Label
+    Friend WithEvents gbOCR As System.Windows.Forms.GroupBox
+    Friend WithEvents tb1OCRZoneImgFilters As System.Windows.Forms.TrackBar
+    Friend WithEvents tb2OCRZoneImgFilters As System.Windows.Forms.TrackBar
+    Friend WithEvents btnFieldOCREnhanceImgAddRule As System.Windows.Forms.Button
+    Friend WithEvents btnTemplateClone As System.Windows.Forms.ToolStripButton
+    Friend WithEvents chkPreviewZone As System.Windows.Forms.CheckBox
+    Friend WithEvents rtbRuleScripting As System.Windows.Forms.RichTextBox
+    Friend WithEvents TabPageRecognizePatterns As System.Windows.Forms.TabPage
+    Friend WithEvents btnRecognizePatternsDetectFaces As System.Windows.Forms.Button
+    Friend WithEvents chkRecognizePatternsCheckFaces As System.Windows.Forms.CheckBox
+    Friend WithEvents chkRecognizePerPatterns As System.Windows.Forms.CheckBox
+    Friend WithEvents btnFingerPrintsBoldBlocks As System.Windows.Forms.Button
+    Friend WithEvents chkHiddenDoc As System.Windows.Forms.CheckBox
+    Friend WithEvents chkUseAlternativeStream As System.Windows.Forms.CheckBox
+    Friend WithEvents cmbMatchingFieldName As System.Windows.Forms.ComboBox
+    Friend WithEvents Label20 As System.Windows.Forms.Label
+    Friend WithEvents Label21 As System.Windows.Forms.Label
+    Friend WithEvents chkRecognizePerField As System.Windows.Forms.CheckBox
+    Friend WithEvents TabPageRecognizeScript As System.Windows.Forms.TabPage
+    Friend WithEvents chkRecognizePerScripting As System.Windows.Forms.CheckBox
+    Friend WithEvents lvFingerPrintBoldBlocks As System.Windows.Forms.ListView
+    Friend WithEvents FingerPrintBoldBlockName As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ImageFingerPrintBoldBlockCoordinates As System.Windows.Forms.ColumnHeader
+    Friend WithEvents Label19 As System.Windows.Forms.Label
+    Friend WithEvents Label18 As System.Windows.Forms.Label
+    Friend WithEvents nupFingerPrintsBoldBlocksCount As System.Windows.Forms.NumericUpDown
+    Friend WithEvents nupFingerPrintsBoldBlocksGrow As System.Windows.Forms.NumericUpDown
+    Friend WithEvents TemplateFingerPrintBoldBlockCoordinates As System.Windows.Forms.ColumnHeader
+    Friend WithEvents lblRecognitionTime As System.Windows.Forms.Label
+    Friend WithEvents cmbRecognitionTime As System.Windows.Forms.ComboBox
+    Friend WithEvents ThPageViewerOMRPreview As ThPageViewer
+    Friend WithEvents TableLayoutPanel_OCR As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents rtFieldOCRCleanUpRuleSearchCleaned As System.Windows.Forms.RichTextBox
+    Friend WithEvents tsFieldOCRCleanUpRuleCleaned As System.Windows.Forms.ToolStrip
+    Friend WithEvents ToolStripLabel4 As System.Windows.Forms.ToolStripLabel
+    Friend WithEvents ToolStripLabel5 As System.Windows.Forms.ToolStripLabel
+    Friend WithEvents txtFieldOCRCleanUpRuleSearchCleaned As System.Windows.Forms.ToolStripTextBox
+    Friend WithEvents tsFieldOCRCleanUpRuleRaw As System.Windows.Forms.ToolStrip
+    Friend WithEvents ToolStripLabel2 As System.Windows.Forms.ToolStripLabel
+    Friend WithEvents ToolStripLabel3 As System.Windows.Forms.ToolStripLabel
+    Friend WithEvents txtFieldOCRCleanUpRuleSearchRaw As System.Windows.Forms.ToolStripTextBox
+    Friend WithEvents btnFieldOCRCleanUpRuleSearchRawMatches As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnFieldOCRCleanUpRuleSearchCleanedMatches As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator6 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents btnTestImageZoomBestFit As System.Windows.Forms.ToolStripButton
+End Class

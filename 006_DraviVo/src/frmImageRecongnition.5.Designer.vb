@@ -1,0 +1,47 @@
+Partial Class frmImageRecongnition
+    Inherits System.Windows.Forms.Form
+    Friend WithEvents btnTestImageZoomIn As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnTestImageZoomOut As System.Windows.Forms.ToolStripButton
+    Friend WithEvents FieldOCRCleanUpRuleMaximize As System.Windows.Forms.ToolStripButton
+    Friend WithEvents FieldOCRCleanUpRuleMidView As System.Windows.Forms.ToolStripButton
+    Friend WithEvents lblAction As System.Windows.Forms.Label
+    Friend WithEvents ToolStripSeparator7 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents btnConfigOnOFF As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnConfigSet As System.Windows.Forms.Button
+    Friend WithEvents btnConfigTemplate As System.Windows.Forms.Button
+    Friend WithEvents rtFieldOCRCleanUpRuleSearchRaw As System.Windows.Forms.RichTextBox
+    Friend WithEvents tsFieldOCRCleanUp As System.Windows.Forms.ToolStrip
+    Friend WithEvents ToolStripSeparator9 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents btnFieldOCRTestToHere As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnFieldOCRTestAll As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnFieldOCRCleanUpCopy As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnFieldOCRCleanUpPaste As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnFieldOCRCleanUpRuleDelete As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStrip2 As System.Windows.Forms.ToolStrip
+    Friend WithEvents ToolStripLabel6 As System.Windows.Forms.ToolStripLabel
+    Friend WithEvents btnFieldOCREnhanceImgRuleUp As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnFieldOCREnhanceImgRuleDown As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator10 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents btnFieldOCREnhanceImgRuleDelete As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ColumnHeader1 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents PnlAutoTemplate As System.Windows.Forms.Panel
+    Friend WithEvents lv_AutoTemplateFields As System.Windows.Forms.ListView
+    Friend WithEvents ColumnHeader2 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents lblAutoTemplate As System.Windows.Forms.Label
+    Friend WithEvents chkAutogenarateTemplates As System.Windows.Forms.CheckBox
+    Friend WithEvents lblFieldCapture As System.Windows.Forms.Button
+    Friend WithEvents n_GlobalSimilarityMatchingLvl As System.Windows.Forms.NumericUpDown
+    Friend WithEvents chkRecognizePerSimilarity As System.Windows.Forms.CheckBox
+    Friend WithEvents TabPageRecognizeTextSimilarity As System.Windows.Forms.TabPage
+    Friend WithEvents ToolStripTextSimilarity As System.Windows.Forms.ToolStrip
+    Friend WithEvents btnTextSimilarityClear As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnTextSimilarityGetFromTemplate As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnTextSimilarityGetFromTest As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator11 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents btnTestSimilarityTestTemplate As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnTestSimilarityTestTest As System.Windows.Forms.ToolStripButton
+    Friend WithEvents n_GlobalBagsOfWordsMatchingLvl As System.Windows.Forms.NumericUpDown
+    Friend WithEvents chkRecognizePerBagsOfWords As System.Windows.Forms.CheckBox
+    Friend WithEvents TabPageRecognizeBagsOfWords As System.Windows.Forms.TabPage
+    Friend WithEvents nupBagsOfWordsValue2 As System.Windows.Forms.NumericUpDown
+End Class

@@ -1,0 +1,52 @@
+Partial Class frmImageRecongnition
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents nupBagsOfWordsValue1 As System.Windows.Forms.NumericUpDown
+    Friend WithEvents rtBagsOfWords3 As System.Windows.Forms.RichTextBox
+    Friend WithEvents TextBox3 As System.Windows.Forms.TextBox
+    Friend WithEvents rtBagsOfWords2 As System.Windows.Forms.RichTextBox
+    Friend WithEvents TextBox2 As System.Windows.Forms.TextBox
+    Friend WithEvents rtBagsOfWords1 As System.Windows.Forms.RichTextBox
+    Friend WithEvents TextBox1 As System.Windows.Forms.TextBox
+    Friend WithEvents nupBagsOfWordsErr3 As System.Windows.Forms.NumericUpDown
+    Friend WithEvents nupBagsOfWordsErr2 As System.Windows.Forms.NumericUpDown
+    Friend WithEvents nupBagsOfWordsErr1 As System.Windows.Forms.NumericUpDown
+    Friend WithEvents nupBagsOfWordsValue3 As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents Label28 As System.Windows.Forms.Label
+    Friend WithEvents Label27 As System.Windows.Forms.Label
+    Friend WithEvents Label31 As System.Windows.Forms.Label
+    Friend WithEvents Label30 As System.Windows.Forms.Label
+    Friend WithEvents Label29 As System.Windows.Forms.Label
+    Friend WithEvents ToolStripSeparator12 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents btnFieldOCRTestTarget As System.Windows.Forms.ToolStripLabel
+    Friend WithEvents nupBagsOfWordsCriteriaParam1 As System.Windows.Forms.NumericUpDown
+    Friend WithEvents cmbBagsOfWordsCriteria1 As System.Windows.Forms.ComboBox
+    Friend WithEvents Label32 As System.Windows.Forms.Label
+    Friend WithEvents cmbBagsOfWordsExtractionLanguage As System.Windows.Forms.ComboBox
+    Friend WithEvents cmbBagsOfWordsExtractionConfig As System.Windows.Forms.ComboBox
+    Friend WithEvents ToolStrip1 As System.Windows.Forms.ToolStrip
+    Friend WithEvents btnBagsOfWordsClear As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator13 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents btnBagsOfWordsTestOnTemplate As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnBagsOfWordsTestOnTestImage As System.Windows.Forms.ToolStripButton
+    Friend WithEvents nupBagsOfWordsCriteriaParam3 As System.Windows.Forms.NumericUpDown
+    Friend WithEvents nupBagsOfWordsCriteriaParam2 As System.Windows.Forms.NumericUpDown
+    Friend WithEvents cmbBagsOfWordsCriteria3 As System.Windows.Forms.ComboBox
+    Friend WithEvents cmbBagsOfWordsCriteria2 As System.Windows.Forms.ComboBox
+    Friend WithEvents ToolStrip3 As System.Windows.Forms.ToolStrip
+    Friend WithEvents btnRecognizePerScriptingBase As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator14 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents btnRecognizePerScriptingTestTemplate As System.Windows.Forms.ToolStripButton
+    Friend WithEvents btnRecognizePerScriptingTestImage As System.Windows.Forms.ToolStripButton
+    Friend WithEvents PanelScript As System.Windows.Forms.Panel
+    Friend WithEvents rtRecognizePerScripting As System.Windows.Forms.RichTextBox
+    Friend WithEvents PanelFieldExtractPick As System.Windows.Forms.Panel
+    Friend WithEvents PanelCleanUpRuleEdit As System.Windows.Forms.Panel
+    Friend WithEvents PanelFieldExtractConfig As System.Windows.Forms.Panel
+    Friend WithEvents ToolStrip5 As System.Windows.Forms.ToolStrip
+    Friend WithEvents btn_ConfigOCRZone As ToolStripButton
+    Friend WithEvents txtFieldZonalOCR As ToolStripComboBox
+    Friend WithEvents ToolStripSeparator15 As ToolStripSeparator
+    Friend WithEvents btnConfigOCRZoneAdv As ToolStripButton
+End Class

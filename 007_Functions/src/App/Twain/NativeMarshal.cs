@@ -1,0 +1,58 @@
+using System;
+using System.Runtime.InteropServices;
+using System.Buffers;
+using System.Runtime.CompilerServices;
+using System.Runtime.ExceptionServices;
+
+namespace App.Twain
+{
+    internal static class NativeMarshal
+    {
+        /// <summary>
+        /// Packs one 16-bit value with its type tag into locked global memory, shaped as a
+        /// single-value capability container.
+        /// </summary>
+        public static IntPtr AllocStructPtr(global::App.ConcurrencyDemo.ValueType i, short j)
+        {
+            IntPtr k = GlobalMemory.Allocate(Marshal.SizeOf<global::App.ConcurrencyDemo.OneValueInt16>());
+            IntPtr l = GlobalMemory.Lock(k);
+            try
+            {
+                // Passing false for the last argument skips freeing any old contents at the
+                // target, since the block has only just been allocated.
+                Marshal.StructureToPtr(new global::App.ConcurrencyDemo.OneValueInt16
+                {
+                    ItemType = (ushort)i,
+                    Item = j
+                }, l, false);
+                return k;
+            }
+            finally
+            {
+                GlobalMemory.Free(k);
+            }
+        }
+
+        /// <summary>
+        /// Same layout as the 16-bit overload, but the item is a 32-bit fixed-point value.
+        /// </summary>
+        public static IntPtr AllocStructPtr(global::App.ConcurrencyDemo.ValueType i, global::App.ConcurrencyDemo.FixedPoint32 j)
+        {
+            IntPtr k = GlobalMemory.Allocate(Marshal.SizeOf<global::App.ConcurrencyDemo.OneValueFix32>());
+            IntPtr l = GlobalMemory.Lock(k);
+            try
+            {
+                Marshal.StructureToPtr(new global::App.ConcurrencyDemo.OneValueFix32
+                {
+                    ItemType = (ushort)i,
+                    Item = j
+                }, l, false);
+                return k;
+            }
+            finally
+            {
+                GlobalMemory.Free(k);
+            }
+        }
+    }
+}

@@ -1,0 +1,70 @@
+using System;
+using System.Diagnostics;
+using App.ConcurrencyDemo;
+
+namespace Functions.Scanning.Native
+{
+	public static class NativeLibraryLoader
+	{
+		/// <summary>
+		/// Returns IntPtr.Zero instead of throwing when the library cannot be loaded.
+		/// </summary>
+		public static IntPtr LoadOptional(string fileName)
+		{
+			try
+			{
+				return LoadLibrary(fileName);
+			}
+			catch (Exception ex)
+			{
+				LogBridge.Warn("LoadOptional('" + fileName + "') failed: " + ex.Message);
+				return IntPtr.Zero;
+			}
+		}
+
+		/// <summary>
+		/// Loads then frees immediately; only proves loadability and keeps no handle.
+		/// </summary>
+		public static bool CanLoadLibrary(string fileName)
+		{
+			IntPtr h = LoadOptional(fileName);
+			if (h == IntPtr.Zero) return false;
+			FreeLibrary(h);
+			return true;
+		}
+
+		/// <summary>
+		/// Throws DllNotFoundException on failure; the caller owns the handle and must free it.
+		/// </summary>
+		public static IntPtr LoadLibrary(string fileName)
+		{
+			IntPtr handle = NativeMethods.LoadLibrary(fileName);
+			if (handle == IntPtr.Zero)
+			{
+				LogBridge.Trace("LoadLibrary failed for '" + fileName + "'.");
+				throw new DllNotFoundException("Could not load library '" + fileName + "'.");
+			}
+			return handle;
+		}
+
+		public static void FreeLibrary(IntPtr handle)
+		{
+			if (handle != IntPtr.Zero)
+				NativeMethods.FreeLibrary(handle);
+		}
+
+		public static IntPtr GetProcAddress(IntPtr handle, string procName)
+		{
+			// A zero handle is rejected before the native call.
+			if (handle == IntPtr.Zero) throw new ArgumentNullException(nameof(handle));
+
+			IntPtr proc = NativeMethods.GetProcAddress(handle, procName);
+			if (proc == IntPtr.Zero)
+			{
+				LogBridge.Trace("GetProcAddress failed for '" + procName + "'.");
+				throw new EntryPointNotFoundException("Procedure '" + procName + "' was not found.");
+			}
+			return proc;
+		}
+	}
+}
