@@ -1,24 +1,32 @@
 #!/usr/bin/env bash
 # The one command that builds every part, in order (README.md). Outputs: out/bin (net48 programs and libraries,
-# run with mono), out/PrilaBex (net10.0 web API). Usage: bash build.sh [step ...]   (no step: all of them)
+# run with mono), out/PrilaBex (net10.0 web API), out/tests (test assemblies).
+# Usage: bash build.sh [step ...]   (no step: every step of ALL, in order)
 set -euo pipefail
 cd "$(dirname "$0")"
 B="dotnet build -c Release -nologo -v:q -clp:ErrorsOnly"
 step() {
   case "$1" in
-    stubs)    $B stubs/Stubs.csproj ;;
+    stubs)     $B stubs/Stubs.csproj ;;
     # The DraviVo <-> Functions cycle (../shared/BUILD.md), four steps:
-    skeleton) python3 build/gen_skeleton.py 006_DraviVo/src out/skeleton-src/DraviVo.Skeleton.vb   # 1. types-only skeleton
-              $B build/Skeleton/DraviVo.Skeleton.vbproj ;;
-    fref)     $B 007_Functions/src/Functions.csproj -p:BootstrapStage=ref ;;                     # 2. Functions reference assembly
-    dravivo)  $B 006_DraviVo/src/DraviVo.vbproj ;;                                               # 3. DraviVo in full
+    skeleton)  python3 build/gen_skeleton.py 006_DraviVo/src out/skeleton-src/DraviVo.Skeleton.vb   # 1. types-only skeleton
+               $B build/Skeleton/DraviVo.Skeleton.vbproj ;;
+    fref)      $B 007_Functions/src/Functions.csproj -p:BootstrapStage=ref ;;                     # 2. Functions reference assembly
+    dravivo)   $B 006_DraviVo/src/DraviVo.vbproj ;;                                               # 3. DraviVo in full
     functions) $B 007_Functions/src/Functions.csproj ;;                                           # 4. Functions in full
-    zalratec) $B 008_ZalraTec/src/ZalraTec.vbproj ;;
+    zalratec)  $B 008_ZalraTec/src/ZalraTec.vbproj ;;
+    scanworker) $B 004_ScanWorker/src/ScanWorker.csproj ;;
+    obdero)    $B 005_ObdeRo/src/ObdeRo.vbproj ;;
+    templates) $B 001_ckScriptingVBCaptikaScripting/src/ckScriptingVBCaptikaScripting.vbproj
+               $B 002_CaptikaScripting/src/CaptikaScripting.csproj ;;
+    prilabex)  $B 003_PrilaBex/src/PrilaBex.csproj ;;
+    tests)     for p in tests/*/*.*proj; do $B "$p"; done ;;
     *) echo "unknown step $1"; exit 2 ;;
   esac
 }
-ALL="stubs skeleton fref dravivo functions zalratec"
+# Parts in the build so far (README.md, "Pending" names what is not in yet).
+ALL="zalratec tests"
 for s in ${@:-$ALL}; do
   # one build at a time on this machine (several shells may build at once)
-  flock /tmp/dralanex-build.lock bash -c "$(declare -f step); B='$B'; step $s"
+  flock /tmp/dralanex-build.lock bash -c "set -euo pipefail; $(declare -f step); B='$B'; step $s"
 done
