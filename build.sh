@@ -20,12 +20,14 @@ step() {
     templates) $B 001_ckScriptingVBCaptikaScripting/src/ckScriptingVBCaptikaScripting.vbproj
                $B 002_CaptikaScripting/src/CaptikaScripting.csproj ;;
     prilabex)  $B 003_PrilaBex/src/PrilaBex.csproj ;;
-    tests)     for p in tests/*/*.*proj; do $B "$p"; done ;;
+    tests)     for t in $TESTS; do $B tests/$t/$t.*proj; done ;;                                    # TESTS below
     *) echo "unknown step $1"; exit 2 ;;
   esac
 }
 # Parts in the build so far (README.md, "Pending" names what is not in yet).
 ALL="zalratec tests"
+# Test projects in the build (tests/<name>/): net48 ones run by .ci/run with the xunit console on mono, *PrilaBex* with dotnet test.
+export TESTS="ZalraTec.Tests"
 for s in ${@:-$ALL}; do
   # one build at a time on this machine (several shells may build at once)
   flock /tmp/dralanex-build.lock bash -c "set -euo pipefail; $(declare -f step); B='$B'; step $s"

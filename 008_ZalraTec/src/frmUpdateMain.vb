@@ -28,7 +28,7 @@ Public Class frmUpdateMain
             Application.DoEvents()
 
             lblUpdateData.Text = "Esperando cerrar Dralanex..."
-            While Process.GetProcessesByName("Dralanex").Count > 0
+            While ProcessRunning("Dralanex")
                 pid += 1
                 System.Threading.Thread.Sleep(1000)
                 Application.DoEvents()
@@ -39,7 +39,7 @@ Public Class frmUpdateMain
             End While
 
             lblUpdateData.Text = "Esperando cerrar Dralanex Service..."
-            While Process.GetProcessesByName("PrilaBex").Count > 0
+            While ProcessRunning("PrilaBex")
                 ' The counter carries over from the first wait, so both waits together give up
                 ' after about 11 one-second checks.
                 pid += 1
@@ -131,6 +131,22 @@ Public Class frmUpdateMain
         End Try
         Return
     End Sub
+
+    ''' <summary>
+    ''' A process named name; under Mono or dotnet the process carries the runtime's name, so also a process
+    ''' whose command line (/proc/PID/cmdline) runs name.exe or name.dll.
+    ''' </summary>
+    Private Shared Function ProcessRunning(name As String) As Boolean
+        If Process.GetProcessesByName(name).Count > 0 Then Return True
+        If Not Directory.Exists("/proc") Then Return False
+        For Each d In Directory.GetDirectories("/proc")
+            Try
+                If File.ReadAllText(d & "/cmdline").Split(ChrW(0)).Any(Function(a) {name & ".exe", name & ".dll"}.Contains(Path.GetFileName(a), StringComparer.OrdinalIgnoreCase)) Then Return True
+            Catch
+            End Try
+        Next
+        Return False
+    End Function
 
     Public Shared Function DralanexConfigFilePathGet() As String
         ' The config next to the executable wins. Otherwise the path under CommonApplicationData
