@@ -1,6 +1,6 @@
 Option Compare Text
 Imports System.Drawing
-Imports DraviVo.Functions
+Imports Functions
 Imports DraviVo.ThImgOps
 
 
@@ -248,7 +248,7 @@ Public Class CkRecoPage
 
         For Each pageLine As CkRecoLine In Me.PageLines
             Dim newPageLine As New CkRecoLine
-            Dim bBox(4) As Int128
+            Dim bBox(4) As Long
             bBox(0) = pageLine.Left
             bBox(1) = pageLine.Top
             bBox(2) = pageLine.Width
@@ -357,7 +357,7 @@ Public Class CkRecoPage
 
     Public Function LinesOrderTop2Bottom() As Boolean
         Try
-            Dim ckPdfium As New DraviVo.Functions.ckPdfium
+            Dim ckPdfium As New Functions.ckPdfium
             ckPdfium.PageGetTxtCkMergeLines(Me)
             Return True
         Catch ex As Exception
@@ -430,7 +430,7 @@ Public Class CkRecoPage
     ''' returnObjType "Line" searches lines, and any other value searches words. GetClosestIsWithin
     ''' also accepts "H" and "V", and an unknown direction passes every object.
     ''' </summary>
-    Function ObjGetClosest(fromObj, ByRef direction As String, ByRef returnObjType As String, ByRef resultClosestObj As Object) As Boolean
+    Function ObjGetClosest(fromObj As Object, ByRef direction As String, ByRef returnObjType As String, ByRef resultClosestObj As Object) As Boolean
         'direction : L: LeftIN, R: Right IN U: Up, D:Down A: Anywhere
         Try
             Dim alreadyFoundDistance As Integer
@@ -475,7 +475,7 @@ Public Class CkRecoPage
             Return False
         End Try
     End Function
-    Function GetClosestIsWithin(ByVal direction As String, ByVal fromObj, ByVal toObj) As Boolean
+    Function GetClosestIsWithin(ByVal direction As String, ByVal fromObj As Object, ByVal toObj As Object) As Boolean
         Select Case direction
             Case "H"
                 If Math.Abs(fromObj.top - toObj.Top) > fromObj.Height Then

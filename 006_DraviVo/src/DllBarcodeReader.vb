@@ -34,7 +34,7 @@ Public Class DllBarcodeReader
         Try
             Try
                 If System.IO.File.Exists(Functions.ckConfig.DralanexPathExeGet + "\SoftekBarcodeNet.dll") Then
-                    oBarcode = Sk6.CreateBarcodeObj
+                    oBarcode = DllBarcodeReader821.CreateBarcodeObj
                     If oBarcode IsNot Nothing Then CreateBarcodeObj = True : Exit Function
                 End If
             Catch ex As Exception

@@ -1,6 +1,6 @@
 Option Compare Text
 
-Imports DraviVo.Functions
+Imports Functions
 Imports Microsoft.SharePoint.Client
 Imports Microsoft.SharePoint.Client.Taxonomy
 Imports DraviVo.ThImgOps
@@ -26,7 +26,7 @@ Public Class DllLibSharepoint
         Catch ex As Exception
 
             errMsg = "SharepointConnect: " & ex.Message & $" Url: {siteUrl}"
-            DralanexTrackLog("DRALANEX", "SharpointConnect:", 3, 3, $"{errMsg}")
+            ThGdip.DralanexTrackLog("DRALANEX", "SharpointConnect:", 3, 3, $"{errMsg}")
             Return False
 
         End Try
@@ -66,7 +66,7 @@ Public Class DllLibSharepoint
         Catch ex As Exception
 
             errMsg = "SharepointConnectAndUpload: " & ex.Message
-            DralanexTrackLog("DRALANEX", "Sharepoint.ConnectAndUploadFile", 3, 3, $"{ex.Message}")
+            ThGdip.DralanexTrackLog("DRALANEX", "Sharepoint.ConnectAndUploadFile", 3, 3, $"{ex.Message}")
             Return False
 
         End Try
@@ -105,7 +105,7 @@ Public Class DllLibSharepoint
         Catch ex As Exception
 
             errMsg = "SharepointConnectAndUpload: " & ex.Message
-            DralanexTrackLog("DRALANEX", "Sharepoint.ConnectAndUploadFile", 3, 3, $"{ex.Message}")
+            ThGdip.DralanexTrackLog("DRALANEX", "Sharepoint.ConnectAndUploadFile", 3, 3, $"{ex.Message}")
             Return False
 
         End Try
@@ -295,7 +295,7 @@ Public Class DllLibSharepoint
                     GoTo UploadMetadata
 
                 Catch ex As Exception
-                    DralanexTrackLog("DRALANEX", "SharepointUploadDoc.DocumentUploadFromThDocument", 3, 3, $"{ex.Message}")
+                    ThGdip.DralanexTrackLog("DRALANEX", "SharepointUploadDoc.DocumentUploadFromThDocument", 3, 3, $"{ex.Message}")
 
                 End Try
 
@@ -342,7 +342,7 @@ UploadMetadata:
 
         Catch ex As Exception
             errMsg = "SharepointUploadDoc: " & ex.Message
-            DralanexTrackLog("DRALANEX", "SharepointUploadDoc.DocumentUploadFromThDocument.Err", 3, 3, $"{errMsg}")
+            ThGdip.DralanexTrackLog("DRALANEX", "SharepointUploadDoc.DocumentUploadFromThDocument.Err", 3, 3, $"{errMsg}")
 
         End Try
 
@@ -447,7 +447,7 @@ UploadMetadata:
         Catch ex As Exception
 
             ErrMsg = "DocumentUploadFromThDocumentToRecordCenter: " & ex.Message
-            DralanexTrackLog("DRALANEX", "SharepointUploadDoc.DocumentUploadFromThDocumentToRecordCenter.Err", 1, 1, $"{ErrMsg}")
+            ThGdip.DralanexTrackLog("DRALANEX", "SharepointUploadDoc.DocumentUploadFromThDocumentToRecordCenter.Err", 1, 1, $"{ErrMsg}")
 
         End Try
 
@@ -528,7 +528,7 @@ UploadMetadata:
 
         Catch ex As Exception
             ErrMsg = "SharepointUploadDoc: " & ex.Message
-            DralanexTrackLog("DRALANEX", "SharepointUploadDoc.SharepointUploadDoc.Err", 3, 3, $"{ErrMsg}")
+            ThGdip.DralanexTrackLog("DRALANEX", "SharepointUploadDoc.SharepointUploadDoc.Err", 3, 3, $"{ErrMsg}")
 
         End Try
 

@@ -361,7 +361,7 @@ ExistsGoto_BatchCleaning:
                                         DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", methodId, 1, 1, "EmailId: " & LastCapturedMailID & " Err:" & errMsg)
                                         Return False
                                     Else
-                                        oThBatch.BatchState = BatchStage.CAPTURING.ToString
+                                        oThBatch.BatchState = "CAPTURING"
                                     End If
                                 End If
 ExistsGoto_CleanTempFiles:

@@ -12,7 +12,6 @@ Imports MelnoRo
 ''' disk files into itself. Document indexes are 1-based, as DocumentGet(1) and
 ''' DocumentGet(DocumentsCount) show.
 ''' </summary>
-<Serializable()>
 Public Class ThBatch
     Inherits talvaTia.ckBatch
 
@@ -30,7 +29,7 @@ Public Class ThBatch
             Dim idu As String = ""
             Dim oData As DataSet = Nothing
             'Get DataSet from WS
-            If Not ThImgOps.oUserCredential.WorksetProcessAsyncThubanGetList(oCaptureInstructions, Me.WorksetName, oData, iNoItems, errMsg) Then
+            If Not ThImgOps.ThGdip.oUserCredential.WorksetProcessAsyncElvenixGetList(oCaptureInstructions, Me.WorksetName, oData, iNoItems, errMsg) Then
                 Return False
             End If
 
@@ -55,7 +54,7 @@ Public Class ThBatch
             ' batch holds exactly the one new document. An empty ID field is a failure even when
             ' the capture succeeded.
             If iNoItems = 1 AndAlso sU.FieldIDU <> "" AndAlso Me.DocumentsCount = 1 Then
-                capturedID = Me.DocumentGet(1).FieldGetValue(sU.FieldIDU)
+                capturedID = Me.DocumentGet(1).FieldGetValue(sU.FieldIDU, 0)
                 If capturedID = "" Then
                     errMsg = "CkBatch.CaptureFromThuban : No Th IDU retrived correctly!"
                     Return False
@@ -72,7 +71,7 @@ Public Class ThBatch
 
         Catch ex As Exception
             errMsg = "CkBatch.CaptureFromThuban : " & ex.Message
-            Functions.TrackEx(ex)
+            Functions.ckConfig.TrackEx(ex)
             Return False
         Finally
             Me.bCaptureHalt = False
@@ -186,7 +185,7 @@ Public Class ThBatch
             Return True
         Catch ex As Exception
             errMsg = "CkBatch.AddDocumentFromThubanByDataSet: " & ex.Message
-            Functions.TrackEx(ex)
+            Functions.ckConfig.TrackEx(ex)
             Return False
         End Try
     End Function
@@ -203,7 +202,7 @@ Public Class ThBatch
                                           , maxItems As Integer _
                                           , iInsertIntoDocNumber As Integer _
                                           , ByRef errMsg As String) As Boolean
-        If ThubanHttpWebItemsGetListToBatch(thubanInputProxy _
+        If ElvenixHttpWebItemsGetListToBatch(thubanInputProxy _
                                  , thubanInputWebSealEndPoint _
                                  , thubanInputWebserviceEndpoint _
                                  , thubanInputUser _
@@ -236,7 +235,7 @@ Public Class ThBatch
                                           , insertIntoDocOrder As Integer _
                                           , maxItems As Integer _
                                           , ByRef errMsg As String) As Boolean
-        If ThubanHttpWebItemsGetIDUToBatch(thubanInputProxy _
+        If ElvenixHttpWebItemsGetIDUToBatch(thubanInputProxy _
                          , thubanInputWebSealEndPoint _
                          , thubanInputWebserviceEndpoint _
                          , thubanInputUser _
@@ -268,7 +267,7 @@ Public Class ThBatch
             Return True
         Catch ex As Exception
             errMsg = ex.Message
-            Functions.TrackEx(ex)
+            Functions.ckConfig.TrackEx(ex)
             Return False
         End Try
     End Function
@@ -424,7 +423,7 @@ Public Class ThBatch
     ''' <summary>
     ''' Uses the file-system capture settings from the release instructions.
     ''' </summary>
-    Public Function AddFile(filePath As String _
+    Public Overloads Function AddFile(filePath As String _
                             , Optional ByRef errMsg As String = "") As Boolean
         Try
             Return AddFile(filePath _
@@ -436,7 +435,7 @@ Public Class ThBatch
         End Try
     End Function
 
-    Public Function AddFile(filePath As String _
+    Public Overloads Function AddFile(filePath As String _
                             , oConfig As CaptureFileSystemSettings _
                             , Optional ByRef errMsg As String = "") As Boolean
         Try

@@ -7,7 +7,7 @@ Imports System.Drawing.Drawing2D
 Imports System.Drawing
 Imports Functions
 
-<Serializable()> Partial Public Class ThBatch
+Partial Public Class ThBatch
     Inherits talvaTia.ckBatch
 
     ''' <summary>

@@ -6,7 +6,7 @@ Imports ckDefinitions
 Imports MelnoRo
 Imports Functions
 
-<Serializable()> Partial Public Class ThBatch
+Partial Public Class ThBatch
     Inherits talvaTia.ckBatch
 
     ''' <summary>

@@ -4,7 +4,6 @@ Imports System.Threading
 Imports DraviVo.ThImgOps
 Imports MelnoRo.Localizations
 
-<Serializable()>
 Partial Public Class ThBatch
     Inherits talvaTia.ckBatch
 

@@ -13,7 +13,6 @@ Imports System.Drawing.Text
 Imports DralanexOCR
 Imports MelnoRo.Localizations
 
-<Serializable()>
 Partial Public Class ThBatch
     Inherits ckBatch
 
@@ -134,7 +133,7 @@ Partial Public Class ThBatch
                                                    ' parallel pages pass "" and report failures only
                                                    ' through the halt flags that RecoStateGet reads
                                                    ' afterwards.
-                                                   oPage.RecognizePageWithLibrary(Me.oImageRecognitionLibrary, recognitionStage, currentLibrary, currentTemplate, , True, , "")
+                                                   oPage.RecognizePageWithLibrary(Me.oImageRecognitionLibrary, recognitionStage, currentLibrary, currentTemplate, "", True, , "")
                                                End Sub, cancelToken.Token)
                     tasks.Add(newTask)
                 Next
@@ -149,7 +148,7 @@ Partial Public Class ThBatch
                         TrackLog("DRALANEX", "BatchDocumentsRecognizeAndExtractData", 1, 1, "Recognition cancelled by user!")
                         Return False
                     End If
-                    oPage.RecognizePageWithLibrary(Me.oImageRecognitionLibrary, recognitionStage, currentLibrary, currentTemplate, , True, , errMsg)
+                    oPage.RecognizePageWithLibrary(Me.oImageRecognitionLibrary, recognitionStage, currentLibrary, currentTemplate, "", True, , errMsg)
                 Next
             End If
 
@@ -337,7 +336,7 @@ Partial Public Class ThBatch
                                     Dim discrepancy = False
                                     For Each oField In page.Fields
                                         Dim oFieldDef As ThField = Nothing
-                                        If Me.FieldGetDefinition(oField.FieldName, oFieldDef) AndAlso oFieldDef.FieldScope <> "Page Temp" AndAlso oFieldDef.FieldScope <> "Batch" AndAlso oField.FieldValue <> doc.FieldGetValue(oField.FieldName) Then
+                                        If Me.FieldGetDefinition(oField.FieldName, oFieldDef) AndAlso oFieldDef.FieldScope <> "Page Temp" AndAlso oFieldDef.FieldScope <> "Batch" AndAlso oField.FieldValue <> doc.FieldGetValue(oField.FieldName, 0) Then
                                             discrepancy = True
                                         End If
                                     Next
@@ -385,7 +384,7 @@ Partial Public Class ThBatch
                             For Each oField In oPage.Fields
                                 Dim oFieldDef As ThField = Nothing
                                 If Me.FieldGetDefinition(oField.FieldName, oFieldDef) Then
-                                    If oFieldDef.FieldScope <> "Page Temp" AndAlso oField.FieldValue <> theDoc.FieldGetValue(oField.FieldName) Then
+                                    If oFieldDef.FieldScope <> "Page Temp" AndAlso oField.FieldValue <> theDoc.FieldGetValue(oField.FieldName, 0) Then
                                         discrepancy = True
                                     End If
                                 Else
@@ -438,7 +437,7 @@ Partial Public Class ThBatch
                                 Dim oFieldDef As ThField = Nothing
                                 If Me.FieldGetDefinition(oField.FieldName, oFieldDef) Then
                                     If oFieldDef.FieldScope <> "Page Temp" AndAlso page > 1 AndAlso oDoc.FieldGetValue(oField.FieldName, page) <> oDoc.FieldGetValue(oField.FieldName, page - 1) Then
-                                        Me.TrackLog("DRALANEX", "ckBatch.SizeCtrl", 1, , "DocAnterior[Pag" & page - 1 & "]: " & oDoc.FieldGetValue(oField.FieldName, page - 1) & "   DocNuevo[Pag" & page & "]: " & oDoc.FieldGetValue(oField.FieldName, page) & " FieldName: " & oField.FieldName)
+                                        Me.TrackLog("DRALANEX", "ckBatch.SizeCtrl", 1, 1, "DocAnterior[Pag" & page - 1 & "]: " & oDoc.FieldGetValue(oField.FieldName, page - 1) & "   DocNuevo[Pag" & page & "]: " & oDoc.FieldGetValue(oField.FieldName, page) & " FieldName: " & oField.FieldName)
                                         discrepancy = True
                                     End If
                                 Else
@@ -535,12 +534,12 @@ Partial Public Class ThBatch
                 For i = 1 To Me.DocumentsCount
                     Dim doc = Me.DocumentGet(i)
                     If Not doc.DocumentProtected Then
-                        Dim OrderValue = doc.FieldDecipherString(reorderCriteria)
+                        Dim OrderValue = doc.FieldDecipherString(reorderCriteria, 0)
 
 
                         For j = i + 1 To Me.DocumentsCount
                             'Check order value renewing every time as each fusion changes the order
-                            If Not Me.DocumentGet(j).DocumentProtected AndAlso OrderValue = Me.DocumentGet(j).FieldDecipherString(reorderCriteria) Then 'Fusion documents prior to first others
+                            If Not Me.DocumentGet(j).DocumentProtected AndAlso OrderValue = Me.DocumentGet(j).FieldDecipherString(reorderCriteria, 0) Then 'Fusion documents prior to first others
                                 If Not Me.DocumentMerge(j, i, errMsg) Then
                                     Return False
                                 Else
@@ -581,7 +580,7 @@ Partial Public Class ThBatch
             Return Pagina
         Catch ex As Exception
             TrackEx(ex)
-            TrackLog("DRALANEX", "ckBatch.GetOrder", 1, , ex.Message)
+            TrackLog("DRALANEX", "ckBatch.GetOrder", 1, 1, ex.Message)
         End Try
     End Function
 

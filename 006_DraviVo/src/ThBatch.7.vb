@@ -14,7 +14,6 @@ Imports OpenPop.Common.Logging
 Imports System.Data.SqlClient
 Imports DraviVo.ThImgOps.ThGdip
 
-<Serializable>
 Partial Public Class ThBatch
     Inherits talvaTia.ckBatch
 
@@ -493,7 +492,7 @@ Partial Public Class ThBatch
             End If
         Next
     End Function
-    Public Function SqlExecuteQuery(ByVal queryCommand As String, ByRef oResultData As Object, ByRef errMsg As String) As Boolean
+    Public Overloads Function SqlExecuteQuery(ByVal queryCommand As String, ByRef oResultData As Object, ByRef errMsg As String) As Boolean
         Try
             ' An empty query is rejected before any connection is made.
             If queryCommand = "" Then

@@ -6,7 +6,6 @@ Imports talvaTia
 Imports MelnoRo.Localizations
 Imports ckScripting
 Imports MelnoRo.Functions
-<Serializable>
 Partial Public Class ThBatch
     Inherits ckBatch
 
@@ -49,7 +48,7 @@ Partial Public Class ThBatch
             Return False
         End Try
     End Function
-    Public Overloads Function ScriptingFire(functionName As String, ByRef oThDocument As ThDocument, ByRef oThDocumentPage As ThDocumentPage, ByRef bHalt As Boolean, ByRef sHaltMsg As String, ByRef iHaltOnDocument As Integer, ByRef iHaltOnPage As Integer, ByRef sHaltOnField As String) As Boolean
+    Public Overloads Function ScriptingFire(functionName As String, Optional ByRef oThDocument As ThDocument = Nothing, Optional ByRef oThDocumentPage As ThDocumentPage = Nothing, Optional ByRef bHalt As Boolean = False, Optional ByRef sHaltMsg As String = "", Optional ByRef iHaltOnDocument As Integer = 0, Optional ByRef iHaltOnPage As Integer = 0, Optional ByRef sHaltOnField As String = "") As Boolean
         Try
 
             Dim errMsg As String = ""

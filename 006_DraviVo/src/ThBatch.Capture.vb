@@ -8,7 +8,6 @@ Imports DralanexOCR
 Imports System.IO.Compression
 Imports Functions
 
-<Serializable>
 Partial Public Class ThBatch
 	Inherits talvaTia.ckBatch
 
@@ -295,7 +294,7 @@ Partial Public Class ThBatch
 						Return False
 					End If
 					Dim sQuestion As String = ckLocalizations.ThThumbs_ErrorImportingImage & vbNewLine & vbNewLine & "File: " & imagePath & vbNewLine & errMsg
-					If Me.MessageShow(sQuestion, MessageBoxButtons.YesNoCancel, "Dralanex Software", 0) <> Windows.Forms.DialogResult.Yes Then
+					If Me.ShowMessageModal(sQuestion, MessageBoxButtons.YesNoCancel, "Dralanex Software", 0) <> Windows.Forms.DialogResult.Yes Then
 						Return False
 					End If
 				End If
@@ -406,7 +405,7 @@ Partial Public Class ThBatch
 			Directory.CreateDirectory(tempDir)
 
 			Dim resultInfo As PDFExtractionResult = Nothing
-			If PdfExtractImages(imagePath, tempDir, sPdfRenderizationFormat, resultInfo, errMsg) = False Then
+			If DllLibPDFBox.ExtractAllPagesAndThumbsFromPDF(imagePath, tempDir, sPdfRenderizationFormat, resultInfo, errMsg) = False Then
 				Return False
 			End If
 

@@ -15,10 +15,10 @@ Partial Public Class ThBatch
     Inherits ckBatch
 
 
-    Public Event DocumentCloned(original As ThDocument, cloned As ThDocument)
-    Public Event PageAdded(ByVal batchObject As ckBatch, ByVal newPage As ckDocumentPage)
-    Public Event FieldChanged(target As Object, field As IField, value As String)
-    Public Event ScriptingError(msg As String)
+    Public Event DocumentCloned(docOrder As Integer)
+    Public Event PageAdded(oImage As Bitmap, docOrder As Integer, pageOrder As Integer, newPage As ThDocumentPage)
+    Public Event FieldChanged(fieldName As String, fieldValue As String)
+    Public Event ScriptingError(docNumber As Integer, msg As String)
 
     Public Sub New()
         BatchDateCreation = Now
@@ -315,12 +315,12 @@ Partial Public Class ThBatch
                         errMsg = "ckBatch.CaptureBatch Err " & ex.Message
 
                         Try
-                            ThImgOps.ThGdip.CaptikaTrackLog("CAPTIKA", "ckBatch.ImportDir.Err1: ", 1, 1, errMsg)
+                            ThImgOps.ThGdip.DralanexTrackLog("CAPTIKA", "ckBatch.ImportDir.Err1: ", 1, 1, errMsg)
                             ' Only the partial copy is removed. The source keeps its @LOCKED@
                             ' name, so later scans skip it.
                             If Directory.Exists(Path.Combine(targetDirectory, batchName)) Then Directory.Delete(Path.Combine(targetDirectory, batchName), True)
                         Catch ex2 As Exception
-                            ThImgOps.ThGdip.CaptikaTrackLog("CAPTIKA", "ckBatch.ImportDir.Err2: ", 1, 1, errMsg)
+                            ThImgOps.ThGdip.DralanexTrackLog("CAPTIKA", "ckBatch.ImportDir.Err2: ", 1, 1, errMsg)
                         End Try
 
                         Return False
@@ -526,7 +526,7 @@ Partial Public Class ThBatch
             bCaptureHalt = False
 
             ' bCaptureHalt is cleared before and after, so a halt request affects only this run.
-            Return CaptureFromElvenix(oThBatchReleaseInstructions.CaptureElvenix, errMsg, bInteractiveMode, iNoItems, capturedID)
+            Return CaptureFromThuban(oThBatchReleaseInstructions.CaptureThuban, errMsg, bInteractiveMode, iNoItems, capturedID)
 
         Catch ex As Exception
             errMsg = "CkBatch.CaptureFromElvenix : " & ex.Message

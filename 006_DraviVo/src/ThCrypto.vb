@@ -13,10 +13,10 @@ Imports CaptikaOCR
 
 Public Class ThCrypto
     Public Shared sKeyFile As String =
-        IO.Path.Combine(Functions.ckConfig.CaptikaPathConfigGet, "Captika.key")
+        IO.Path.Combine(Functions.ckConfig.DralanexPathConfigGet, "Captika.key")
 
     Public Shared sKeyFileActivationPending As String =
-        IO.Path.Combine(Functions.ckConfig.CaptikaPathConfigGet, "Captika.akey")
+        IO.Path.Combine(Functions.ckConfig.DralanexPathConfigGet, "Captika.akey")
 
     ' Semilla estática para cifrar el código de compra dentro del archivo de llave.
     ' No es la llave de ese valor, sino cómo se almacena esa llave.
@@ -57,7 +57,7 @@ Public Class ThCrypto
     'Si el archivo tiene la misma llave actual, simplemente lo borra.
     Public Shared Function IaiaAuto(ByRef errMsg As String) As Boolean
         Try
-            Dim AutoCaptikaKey = Functions.ckConfig.CaptikaPathConfigGet() & "\AutoCaptika.key"
+            Dim AutoCaptikaKey = Functions.ckConfig.DralanexPathConfigGet() & "\AutoCaptika.key"
 
 
             If Not IO.File.Exists(AutoCaptikaKey) Then
@@ -188,7 +188,7 @@ Public Class ThCrypto
             Dim ElvenixParmAddress = New ThFieldValueDefinition("@CK_CLIENT_ADDRESS", sClientAddress, "string")
             Dim ElvenixParmPurchaseCode = New ThFieldValueDefinition("@CK_PURCHASE_CODE", sPC, "string")
             Dim ElvenixParmNodeId = New ThFieldValueDefinition("@CK_LICENSE_NODE", LNodeId, "string")
-            Dim ElvenixParmVersion = New ThFieldValueDefinition("@CK_LICENSE_VERSION", Functions.ckConfig.CaptikaGetVersion(), "string")
+            Dim ElvenixParmVersion = New ThFieldValueDefinition("@CK_LICENSE_VERSION", Functions.ckConfig.DralanexGetVersion(), "string")
             Dim ElvenixParmType = New ThFieldValueDefinition("@CK_LICENSE_TYPE", LType, "string")
             colElvenixParms.Add(ElvenixParmCountry)
             colElvenixParms.Add(ElvenixParmName)
@@ -205,7 +205,7 @@ Public Class ThCrypto
                 Dim ElvenixResponse As XmlDocument
 
 
-                If ThImgOps.ThGdip.ElvenixHttpWebExecuteSP(ElvenixProxy, "",
+                If ThImgOps.ThGdip.ThubanHttpWebExecuteSP(ElvenixProxy, "",
                                                           CurrentEndPoint, ElvenixUserName, ElvenixUserPass,
                                                           "ELVENIX_SP_CAPTIKA_ADDSEAT_14x", colElvenixParms,
                                                           ElvenixResponse, 3, ErrMsg) Then
@@ -310,7 +310,7 @@ Public Class ThCrypto
 
     Private Shared Sub IaiaFlushLToFilesysCommunity(LicenseKey As String, ActivationCode As String)
         Try
-            Dim secProtector = New DraviVo.Functions.Security.SecretProtector(
+            Dim secProtector = New Functions.Security.SecretProtector(
                 System.Security.Cryptography.DataProtectionScope.CurrentUser)
             Dim protectedKey = secProtector.Protect(LicenseKey, ActivationCode)
             System.IO.File.WriteAllText(sKeyFileActivationPending, protectedKey)
@@ -411,7 +411,7 @@ Public Class ThCrypto
         Return True
         Catch ex As Exception
             ErrMsg = MelnoRo.Localizations.ckLocalizations.LSeatCheckFailed + vbCrLf & ex.Message
-            ThImgOps.ThGdip.CaptikaTrackLog("CAPTIKA", "CkCrypto.Check", MelnoRo.Functions.TrackTypes.ErrorLog, 1, ErrMsg)
+            ThImgOps.ThGdip.DralanexTrackLog("CAPTIKA", "CkCrypto.Check", MelnoRo.Functions.TrackTypes.ErrorLog, 1, ErrMsg)
         End Try
     End Function
 

@@ -411,7 +411,7 @@ Public Class ThDocument
             If iFieldPage = Nothing Then iFieldPage = 1
             XML = FieldDecipherString(XML, iFieldPage)
 
-            If ElvenixJSonEngine(sProxyServer, sPrevAuthentication, ElvenixURL, ElvenixUser, ElvenixPassword, Service, XML, Method, Response, NoOfRetries, ErrMsg) = False Then
+            If ThubanJsonServices.ThubanJSonEngine(sProxyServer, sPrevAuthentication, ElvenixURL, ElvenixUser, ElvenixPassword, Service, XML, Method, Response, NoOfRetries, ErrMsg) = False Then
                 Return False
             End If
             If SoapWebServiceExecuteScripting(Me, Response, sValidateVBScripting, ErrMsg, ErrorScriptingLine) = False Then
@@ -443,7 +443,7 @@ Public Class ThDocument
             If iFieldPage = Nothing Then iFieldPage = 1
             If ReplaceJsonBodyWithFields = True Then JsonBody = FieldDecipherString(JsonBody, iFieldPage)
 
-            If ElvenixJSonEngine(ElvenixSecFile, ElvenixURL, JsonBody, Method, Response, NoOfRetries, ErrMsg) = False Then
+            If ThubanJsonServices.ThubanJSonEngine(ElvenixSecFile, ElvenixURL, JsonBody, Method, Response, NoOfRetries, ErrMsg) = False Then
                 Return False
             End If
 
@@ -697,7 +697,7 @@ Public Class ThDocument
             End If
 
             With oReleaseInstructions
-                Dim sElvenixID As String = FieldDecipherString(.ExportToElvenix_ItemName, 1)
+                Dim sElvenixID As String = FieldDecipherString(.ExportToThuban_ItemName, 1)
                 Dim FieldsInfoResult As String = ""
                 Dim UpdateCriteriaResult As String = ""
                 Dim sDateFormat As String = "yyyyMMdd HH:mm:ss"
@@ -707,11 +707,11 @@ Public Class ThDocument
                 If FieldDecipherStringWithDateFormating(.ExportTothuban_UpdateCriteria, 1, sDateFormat, UpdateCriteriaResult, ErrMsg) = False Then
                     Exit Function
                 End If
-                Dim ElvenixClass As String = Trim(FieldDecipherString(.ExportToElvenix_Class, 1))
+                Dim ElvenixClass As String = Trim(FieldDecipherString(.ExportToThuban_Class, 1))
 
                 If UpdateCriteriaResult <> "" Then
-                    If ElvenixHttpWebItemUpdateOrCreate("", "", _
-                                If(.ExportToElvenix_SecFile = "[Integrated]", "[Integrated]", "[SecFile]:" & .ExportToElvenix_SecFile), _
+                    If ThubanHttpWebItemUpdateOrCreate("", "", _
+                                If(.ExportToThuban_SecFile = "[Integrated]", "[Integrated]", "[SecFile]:" & .ExportToThuban_SecFile), _
                                 "", "", ElvenixClass, UpdateCriteriaResult, False, sElvenixID, FieldsInfoResult, .ExportTothuban_UpdateCriteriaChangeFieldsOfPrevious, _
                                 If(oReleaseInstructions.ExportTothuban_OnlyFields = True, "", Me.DocumentFilePath), _
                                 If(oReleaseInstructions.ExportTothuban_OnlyFields = True, "", Replace(Path.GetExtension(Me.DocumentFilePath), ".", "")), _
@@ -719,8 +719,8 @@ Public Class ThDocument
                         Return False
                     End If
                 Else
-                    If ElvenixHttpWebItemCreate("", "", _
-                            If(.ExportToElvenix_SecFile = "[Integrated]", "[Integrated]", "[SecFile]:" & .ExportToElvenix_SecFile), _
+                    If ThubanHttpWebItemCreate("", "", _
+                            If(.ExportToThuban_SecFile = "[Integrated]", "[Integrated]", "[SecFile]:" & .ExportToThuban_SecFile), _
                             "", "", ElvenixClass, sElvenixID, FieldsInfoResult, _
                             If(oReleaseInstructions.ExportTothuban_OnlyFields = True, "", Me.DocumentFilePath), _
                             If(oReleaseInstructions.ExportTothuban_OnlyFields = True, "", Replace(Path.GetExtension(Me.DocumentFilePath), ".", "")), _
@@ -1060,7 +1060,7 @@ Public Class ThDocument
                         End If
                     End If
 
-                    If .ExportToElvenix = True AndAlso Not InStr(Me.DocumentStateStageCompleted, "|Elvenix|", CompareMethod.Text) > 0 Then
+                    If .ExportToThuban = True AndAlso Not InStr(Me.DocumentStateStageCompleted, "|Elvenix|", CompareMethod.Text) > 0 Then
                         If DocumentPublish2Elvenix(oReleaseInstruction, errMsg) = False Then
                             Return False
                         Else
@@ -1395,7 +1395,7 @@ Public Class ThDocument
                     End If
 
 
-                    If PDFMetaDataAddAndCreate(metaDataList, pageRegions, exportFilePath, exportFileName & ".PDF", errMsg) = False Then
+                    If A.CkLibPDFSharp.CreatePdfFromPages(metaDataList, pageRegions, exportFilePath, exportFileName & ".PDF", errMsg) = False Then
                         TrackLog("DRALANEX", "ckDoc.ExportPages", 1, 1, Localizations.ckLocalizations.ThDocumentText3 & "(" & Me.DocumentClass & ")")
                         Return False
                     End If

@@ -6,7 +6,6 @@ Imports System.Windows.Forms
 Imports MelnoRo
 Imports Functions.ckConfig
 Imports DraviVo.ThImgOps.ThGdip
-<Serializable()>
 Public Class ThDocumentPage
     Inherits talvaTia.ckPage
     'v 12
@@ -175,7 +174,7 @@ Public Class ThDocumentPage
             sPercentage = sX & "," & sY & "," & sW & "," & sH
             Return sPercentage
         Catch ex As Exception
-            TrackLog("DRALANEX", "ckPage.ImgZoneCipher", Functions.ckConfig.enumTrackLevel.Medium, Functions.ckConfig.eTrackingEventType.ErrorNormal, ex.Message)
+            TrackLog("DRALANEX", "ckPage.ImgZoneCipher", Functions.ckConfig.LogWarn, Functions.ckConfig.LogError, ex.Message)
             Return ""
         End Try
 

@@ -7,7 +7,6 @@ Imports System.Math
 
 Imports ckConfig = Functions.ckConfig
 
-<Serializable()>
 Partial Public Class ThDocumentPage
     Inherits talvaTia.ckPage
 
@@ -853,7 +852,7 @@ Partial Public Class ThDocumentPage
 
         ' addImage decides whether the page image is embedded or only the text lines are
         ' written.
-        Return DllLibPdfSharp.PDFCreateFromImage(imageOriginalPath,
+        Return A.CkLibPDFSharp.CreatePdfPage(imageOriginalPath,
                                 pdfOutputPath,
                                   oPageObj.PageLines,
                                   addImage,
@@ -893,7 +892,7 @@ Partial Public Class ThDocumentPage
 
             ' The return value is not used. The result is judged by whether the output file
             ' exists.
-            DllLibPdfSharp.PDFCreateFromPdf(sPdfOriginal,
+            A.CkLibPDFSharp.StampInvisibleLines(sPdfOriginal,
                                     sPdfFileOutput,
                                       oPageObj.PageLines,
                              "Times New Roman", 10, 1, errMsg)

@@ -8,7 +8,6 @@ Imports System.Drawing
 Imports System.IO
 
 
-<Serializable()>
 Partial Public Class ThDocumentPage
     Inherits ckPage
 
@@ -83,7 +82,7 @@ Partial Public Class ThDocumentPage
                 fontFamily = "Times New Roman"
             End If
 
-            If Not FullOCR.StampConcatenedCode(PagePDFPath, dictStampingText, fontFamily, fontSize, fontSytle, errMsg) Then
+            If Not A.CkLibPDFSharp.StampText(PagePDFPath, dictStampingText, fontFamily, fontSize, fontSytle, errMsg) Then
                 Return False
             End If
 
@@ -165,7 +164,7 @@ Partial Public Class ThDocumentPage
                 currentImageFile = Me.PagePath
             End If
 
-            If Not FullOCR.ImageToPdf(currentImageFile, newOutputFile, errMsg) Then
+            If Not A.CkLibPDFSharp.CreatePdfPage(currentImageFile, newOutputFile, errMsg) Then
                 Return False
             Else
                 ' PagePDFPath changes only when the conversion succeeds.

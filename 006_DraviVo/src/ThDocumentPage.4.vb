@@ -1,6 +1,5 @@
 Option Compare Text
 
-<Serializable()> _
 Partial Public Class ThDocumentPage
     Inherits talvaTia.ckPage
     'OBSOLETE Recognition Library Function

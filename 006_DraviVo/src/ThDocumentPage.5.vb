@@ -3,7 +3,6 @@ Option Compare Text
 Imports alreTra
 Imports Functions
 
-<Serializable()>
 Partial Public Class ThDocumentPage
     Inherits talvaTia.ckPage
 

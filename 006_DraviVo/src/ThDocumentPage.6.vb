@@ -17,7 +17,6 @@ Imports DraviVo.ThField.FieldAutoFillOnFromDataSeedDataTypes
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement
 
 
-<Serializable>
 Partial Public Class ThDocumentPage
     Inherits ckPage
 
@@ -93,7 +92,7 @@ Partial Public Class ThDocumentPage
 
             If DocumentParentGet() IsNot Nothing AndAlso DocumentParentGet.BatchParentGet IsNot Nothing Then   'Only checking to continue if a valid document
                 For Each field In casillero
-                    For Each fieldBaseDef In DocumentParentGet.BatchParentGet.GetThubanFieldsDefinitions
+                    For Each fieldBaseDef In DocumentParentGet.BatchParentGet.GetElvenixFieldsDefinitions
                         If field.Key = fieldBaseDef.FieldName Then
                             'Check the field action type
                             Select Case fieldBaseDef.FieldAction
@@ -160,9 +159,9 @@ Partial Public Class ThDocumentPage
                 errMsg = "ExtractDataWithTemplate. No parent document or batch available to retrive fields definition"
                 Return False
             End If
-            Dim oFieldsDefinitions As List(Of ThField) = DocumentParentGet.BatchParentGet.GetThubanFieldsDefinitions
+            Dim oFieldsDefinitions As List(Of ThField) = DocumentParentGet.BatchParentGet.GetElvenixFieldsDefinitions
             Dim batchFieldsNames As New List(Of String)
-            For Each field In DocumentParentGet.BatchParentGet.GetThubanFieldsDefinitions
+            For Each field In DocumentParentGet.BatchParentGet.GetElvenixFieldsDefinitions
                 batchFieldsNames.Add(field.FieldName)
             Next
 
@@ -258,7 +257,7 @@ Partial Public Class ThDocumentPage
     ''' </summary>
     Public Function ExtractDataFromBarcodes(ByVal fieldDefinitions As List(Of ThField), errMsg As String, Optional oUseThisImage As Bitmap = Nothing) As Boolean
         Dim oBarcode As New ckBarcode
-        Dim oBarcodeConfig As New ckBarcodeConfig
+        Dim oBarcodeConfig As New MelnoRo.ckBarcodeConfig
         Dim imgDispose As Boolean
         Dim imageToUse As Bitmap
         Dim fieldIsMultiValue As Boolean

@@ -5,7 +5,6 @@ Imports MelnoRo.Extraction
 Imports ckUpload
 Imports Functions
 
-<Serializable>
 Partial Public Class ThDocumentPage
     Inherits talvaTia.ckPage
 
@@ -378,7 +377,7 @@ Partial Public Class ThDocumentPage
                 'determine position
                 Dim ocrPdfZone As Rectangle = ImageZoneDecipherCoordinatesPer(pdfExtractionZone)
                 'do the OCR
-                If PDFSmartLayerGet(PagePDFPath, pdfExtractionMode, ocrPdfZone, sFieldOCRRawValue, "") Then
+                If DllLibPDFBox.TextLayerGet(PagePDFPath, pdfExtractionMode, ocrPdfZone, sFieldOCRRawValue, "") Then
                     ' Only the cache file is written here. Later calls find this result through
                     ' the file cache, not the in-memory list.
                     Dim ocrPdfResult As New ThOCRResults

@@ -4,7 +4,6 @@ Imports talvaTia
 Imports alreTra
 Imports Functions.ckConfig
 
-<Serializable>
 Partial Public Class ThDocumentPage
     Inherits talvaTia.ckPage
 

@@ -19,7 +19,7 @@ Imports MelnoRo.Localizations
 ''' In the other hand a document page. A document page can be represented by multiple physic pages. 
 ''' Think in PDF documents. They may have multiple "phisical" pages. But this document may be a contract. With pages two and three represents same contract. So this physic page are in same document page
 ''' </summary>
-<Serializable()> Partial Public Class ThDocumentPage
+Partial Public Class ThDocumentPage
     Inherits ckPage
 
 

@@ -20,11 +20,11 @@ Imports Functions
 Partial Public Class ThDocumentPage
     Inherits ckPage
 
-    Public Event PageFieldChanged(sender As Object, e As ckFieldChangedEventArgs)
+    Public Event PageFieldChanged(pageOrder As Integer, fieldName As String, fieldValue As String)
 
     Public Event PageChanged(PageNumber As Integer)
 
-    Public Event PageRecognized(sender As Object, e As ckRecognitionEventArgs)
+    Public Event PageRecognized(pageOrder As Integer, templateName As String)
 
     Public Sub New()
         PageRecognizedConfig = ""

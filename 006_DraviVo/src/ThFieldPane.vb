@@ -5,7 +5,7 @@ Imports DraviVo.ThImgOps
 Imports System.Data
 Imports System.Runtime.InteropServices
 Imports MelnoRo.Localizations
-Imports DraviVo.Functions
+Imports Functions
 
 Public Class ThFieldPane
 
@@ -237,7 +237,7 @@ Public Class ThFieldPane
                 Try
                     currentValue = oCurrentDocument.FieldGetValue(oField.FieldName, lPageOrder)
                     If currentValue = "" AndAlso oField.FieldDefault <> "" Then
-                        DralanexTrackLog("DRALANEX", "CkFieldPane.FieldRefresValues", 1, 1, "The field " & oField.FieldName & " is not converted from default value " & oField.FieldDefault)
+                        ThGdip.DralanexTrackLog("DRALANEX", "CkFieldPane.FieldRefresValues", 1, 1, "The field " & oField.FieldName & " is not converted from default value " & oField.FieldDefault)
                         currentValue = oField.FieldDefault
                     End If
                     If oField.FieldType = "Date" Then
@@ -248,7 +248,7 @@ Public Class ThFieldPane
                 Catch ex As Exception
                     errMsg = "ThFieldPane.RefreshValues: Error setting field " & oField.FieldName & " to " & currentValue & " Error: " & ex.Message
                     ShowMsg(errMsg)
-                    DralanexTrackLog("DRALANEX", "ckFieldPane.FieldRefresh", 1, 1, errMsg)
+                    ThGdip.DralanexTrackLog("DRALANEX", "ckFieldPane.FieldRefresh", 1, 1, errMsg)
 
                 End Try
 
@@ -261,7 +261,7 @@ Public Class ThFieldPane
         Catch ex As Exception
             errMsg = "ThFieldPane.RefreshValues: " & ex.Message
             ShowMsg(errMsg)
-            DralanexTrackLog("DRALANEX", "ckFieldPane.FieldRefresh", 1, 1, errMsg)
+            ThGdip.DralanexTrackLog("DRALANEX", "ckFieldPane.FieldRefresh", 1, 1, errMsg)
             Return False
         Finally
             bIgnoreValueChanges = False
@@ -678,7 +678,7 @@ Public Class ThFieldPane
                                     .CustomFormat = DecipherDateMask(oField.FieldMask)
                                     Return True
                                 Catch ex As Exception
-                                    DralanexTrackLog("DRALANEX", "CkFieldPane.FieldSetValue(Dates)", 1, 1, ex.Message)
+                                    ThGdip.DralanexTrackLog("DRALANEX", "CkFieldPane.FieldSetValue(Dates)", 1, 1, ex.Message)
                                 End Try
                             End If
                             If oCurrentDocument.FieldGetValue(fieldName, oCurrentPage.PageOrder) = "" AndAlso
@@ -1121,7 +1121,7 @@ Public Class ThFieldPane
         End Try
     End Sub
 
-    Private Sub FieldBatchChangedEvent(sVariableName As String, sNewValue As String) Handles oCurrentDocument.FieldChanged
+    Private Sub FieldBatchChangedEvent(sVariableName As String, sNewValue As String) Handles oCurrentBatch.FieldChanged
         Try
             Dim sValue As String = ""
             Dim errMsg As String = ""
@@ -1133,11 +1133,11 @@ Public Class ThFieldPane
                 End If
             End If
         Catch ex As Exception
-            DralanexTrackLog("DRALANEX", "CKFieldPane.FieldBatchChangedEvent", 1, 1, ex.Message)
+            ThGdip.DralanexTrackLog("DRALANEX", "CKFieldPane.FieldBatchChangedEvent", 1, 1, ex.Message)
         End Try
     End Sub
 
-    Private Sub CurrentDocument_FieldChanged(sVariableName As String, sNewValue As String) Handles oCurrentBatch.FieldChanged
+    Private Sub CurrentDocument_FieldChanged(sVariableName As String, sNewValue As String) Handles oCurrentDocument.FieldChanged
 
 
         Try
@@ -1189,11 +1189,11 @@ Public Class ThFieldPane
     End Function
 
     Public Function ShowMsg(ByVal msg As String, Optional ByVal button As MsgBoxStyle = MsgBoxStyle.OkCancel Or MsgBoxStyle.DefaultButton1, Optional ByVal title As String = "Dralanex Software", Optional logLvl As Integer = 0) As MsgBoxResult
-        Return DraviVo.Functions.ckConfig.UiShowMsg(Me.ParentForm, "ckFieldPane", msg, button, title, logLvl)
+        Return Functions.ckConfig.UiShowMsg(Me.ParentForm, "ckFieldPane", msg, button, title, logLvl)
     End Function
 
     Public Function TrackLog(msg As String, logLvl As Integer)
-        DralanexTrackLog("DRALANEX", "ckFieldPane", logLvl, logLvl, msg)
+        ThGdip.DralanexTrackLog("DRALANEX", "ckFieldPane", logLvl, logLvl, msg)
     End Function
 
 

@@ -89,7 +89,7 @@ Public Class ThFieldValueDefinition
         End Set
     End Property
 
-    Public Sub New(ByVal sFieldName As String, ByVal sFieldValue As String, ByVal sFieldDefinition As String)
+    Public Sub New(ByVal sFieldName As String, ByVal sFieldValue As String, Optional ByVal sFieldDefinition As String = "")
         FieldName = sFieldName
         FieldValue = sFieldValue
         FieldDefinition = sFieldDefinition

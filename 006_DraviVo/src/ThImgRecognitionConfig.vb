@@ -427,7 +427,7 @@ Public Class ThImgRecognitionConfig
 
             Using objBMP = ThGdip.ImgOpsGetReadOnlyBitmapFromFile(filePath)
                 ' Construct template fingers and identification zones
-                ThGdip.ImgOpsFingerPrintSet(objBMP, Me.FingerDimensionX, Me.FingerDimensionY, 2, oTemplate2)
+                ThGdip.ImgOpsFingerPrintSet(objBMP, Me.FingerDimensionX, Me.FingerDimensionY, 2, oTemplate2, Nothing)
 
                 Dim objGraph = ThGdip.ImgOpsStringToArray(oTemplate2.TemplateFingerprints)
 

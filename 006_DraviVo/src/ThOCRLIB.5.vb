@@ -187,7 +187,7 @@ Partial Public Class ThOCRLib
                 Dim oMatches As MatchCollection = Regex.Matches(textStream, oMatch.Value, System.Text.RegularExpressions.RegexOptions.None, TimeSpan.FromSeconds(5))
                 For Each oItem In oMatches
                     ultResult = UCase(Trim(oItem.Value))
-                    If A(sCulture, oMatch.Key, convResult, ultResult) Then
+                    If DateConvertFormat(sCulture, oMatch.Key, convResult, ultResult) Then
                         Dim oExt As New alreTra.ExtractionResult With {
                         .TextOriginal = oItem.value,
                         .TextSolved = ultResult,

@@ -2,7 +2,7 @@ Option Compare Text
 
 Imports System.IO
 Imports System.Text.RegularExpressions
-Imports DraviVo.alreTra
+Imports alreTra
 
 Partial Public Class ThOCRLib
     ''' <summary>
@@ -144,7 +144,7 @@ Partial Public Class ThOCRLib
                             parms(parmsWalker) = ruleContext.ckPage.DocumentParentGet.FieldDecipherStringSecure(parms(parmsWalker), ruleContext.ckPage.PageOrder, "%%[", "]%%", "")
                             If parms(parmsWalker) = Nothing Then parms(parmsWalker) = ""
                         End If
-                        aValue = parms(parmsWalker) : AdjustArg(aValue) : parms(parmsWalker) = aValue
+                        aValue = parms(parmsWalker) : MaskSpecialCharacters(aValue) : parms(parmsWalker) = aValue
                     Next
 
                     ' With exactly one parameter, txtParms takes its resolved value, so rules that
@@ -368,7 +368,7 @@ Partial Public Class ThOCRLib
                         ' RegexMatchTimeoutException, which ends the whole run through the outer
                         ' Catch.
                         For Each itemRegex As Match In Regex.Matches(textStream, mStrm, RegexOptions.None, TimeSpan.FromSeconds(5))
-                            If itemRegex.Success AndAlso itemRegex.Value <> "" Then StringAdd(ruleContext.candidates, itemRegex.Value)
+                            If itemRegex.Success AndAlso itemRegex.Value <> "" Then IncrementFieldCounter(ruleContext.candidates, itemRegex.Value)
                         Next
                     Case "CandidatosListar", "CandidateGetList"
                         ' Any non-empty parameter switches the separator from "," to "|".
@@ -383,7 +383,7 @@ Partial Public Class ThOCRLib
                     Case "CandidatosLimpiar", "CandidateClear"
                         ruleContext.candidates.Clear()
                     Case "CandidatoProponer", "CandidatePropose"
-                        StringAdd(ruleContext.candidates, textStream)
+                        IncrementFieldCounter(ruleContext.candidates, textStream)
                     Case "CandidatoPromover", "CandidateElect"
                         Dim pos As Integer
                         ' The parameter is 1-based and is turned into the 0-based index
@@ -391,7 +391,7 @@ Partial Public Class ThOCRLib
                         ' give 0.
                         If txtParms = "" Then pos = 0 Else pos = CInt(Val(txtParms) - 1)
                         If pos < 0 Then pos = 0
-                        StringElect(ruleContext.candidates, pos, textStream)
+                        GetMostFrequentField(ruleContext.candidates, pos, textStream)
                     Case "CapturarFecha", "CaptureDate"
                         ' The first parameter is required. With no parameters parms(0) throws and
                         ' the outer Catch ends the run.
@@ -615,7 +615,7 @@ Partial Public Class ThOCRLib
 
                                             ' Up to three tokens are collected, starting one
                                             ' character past the end of the number.
-                                            Call NumberOrLetteredNumber(textStream, result.Start + Len(result.TextOriginal) + 1, 3, alternatives, tokenFound)
+                                            Call WordsAfter(textStream, result.Start + Len(result.TextOriginal) + 1, 3, alternatives, tokenFound)
 
                                             If alternatives.Count > 0 Then
                                                 Dim posible As String = ""
@@ -712,13 +712,13 @@ Partial Public Class ThOCRLib
                         If Not StringRuleErrorProcess(errorTrackingField, ruleContext, notActiveScriptError, cleanupRuleNo, txtFunction, errMsg, scriptError, cleanupRuleExecResult, saveInField) Then Exit Select
                         Return False
                     Case "Conservar", "Keep"
-                        Call StringKeepPattern(textStream, txtParms)
+                        Call KeepCharacters(textStream, txtParms)
                     Case "ConservarAlfanumericos", "KeepAlphanumeric"
-                        Call StringKeepPattern(textStream, "qwertyuiopasdfghjklñzxcvbnmáéíóúÁÉÍÓÚQWERTYUIOPASDFGHJKLÑZXCVBNM 0123456789.,")
+                        Call KeepCharacters(textStream, "qwertyuiopasdfghjklñzxcvbnmáéíóúÁÉÍÓÚQWERTYUIOPASDFGHJKLÑZXCVBNM 0123456789.,")
                     Case "ConservarNumeros", "KeepNumbers"
-                        Call StringKeepPattern(textStream, "0123456789.,")
+                        Call KeepCharacters(textStream, "0123456789.,")
                     Case "ConservarTexto", "KeepText"
-                        Call StringKeepPattern(textStream, "qwertyuiopasdfghjklñzxcvbnmáéíóúÁÉÍÓÚQWERTYUIOPASDFGHJKLÑZXCVBNM ")
+                        Call KeepCharacters(textStream, "qwertyuiopasdfghjklñzxcvbnmáéíóúÁÉÍÓÚQWERTYUIOPASDFGHJKLÑZXCVBNM ")
                     Case "ConservarTextoEntre", "KeepTextBetween"
                         Dim startTxt As String = parms(0)
                         Dim endTxt As String = parms(1)
@@ -756,8 +756,8 @@ Partial Public Class ThOCRLib
                                 ' line break, so on one line the match runs to the last end
                                 ' delimiter.
                                 If select1 = "Standard" Then
-                                    AdjustArg(startTxt, textStream, ruleContext.ckPage)
-                                    AdjustArg(endTxt, textStream, ruleContext.ckPage)
+                                    ReplacePageFieldReferences(startTxt, textStream, ruleContext.ckPage)
+                                    ReplacePageFieldReferences(endTxt, textStream, ruleContext.ckPage)
 
                                     Dim reg As String = "(?<=" & startTxt & ")(.*)(?=" & endTxt & ")"
                                     Select Case omitBitWise
@@ -780,7 +780,7 @@ Partial Public Class ThOCRLib
                                     Next
 
                                 Else
-                                    Call StringStringIsolateString(startTxt, endTxt, omitBitWise, textStream, ruleContext.ckPage, results)
+                                    Call ExtractBetween(startTxt, endTxt, omitBitWise, textStream, ruleContext.ckPage, results)
                                 End If
 
                                 textStream = ExtractionEngine.SelectData(results, textStream, select1, select2, select3, errMsg)
@@ -842,11 +842,11 @@ Partial Public Class ThOCRLib
                         ' Mid is 1-based, so "2,3" on "abcdef" gives "bcd".
                         textStream = Mid(textStream, CInt(parms(0)), CInt(parms(1)))
                     Case "ConservarDesdePrimerNumero", "KeepFromFirstNumber"
-                        KeepFrom(textStream, "0123456789.,")
+                        KeepFromCharacters(textStream, "0123456789.,")
                     Case "ConservarDesdePrimerTexto", "KeepFromFirstText"
-                        Call KeepFrom(textStream, "qwertyuiopasdfghjklñzxcvbnmQWERTYUIOPASDFGHJKLÑZXCVBNM ")
+                        Call KeepFromCharacters(textStream, "qwertyuiopasdfghjklñzxcvbnmQWERTYUIOPASDFGHJKLÑZXCVBNM ")
                     Case "ConservarDesdePrimerCaracteresDeLista", "KeepFromFirstCharacterFromList"
-                        KeepFrom(textStream, txtParms)
+                        KeepFromCharacters(textStream, txtParms)
                     Case "ConservarHasta", "KeepUntil"
                         If InStr(textStream, txtParms, vbTextCompare) > 0 Then
                             ' Keeps through the end of the marker. Unlike KeepFrom, a missing
@@ -861,7 +861,7 @@ Partial Public Class ThOCRLib
                         End If
 
                     Case "ConservarHastaSaltoDeLinea", "KeepUntilNewline", "KeepTillNewline"
-                        KeepUntil(textStream, vbLf & vbTab)
+                        KeepUntilCharacters(textStream, vbLf & vbTab)
                         Try
                             ' Drops a trailing CR left behind when lines end in CR LF.
                             If textStream <> "" AndAlso Asc(Right(textStream, 1)) = 13 Then
@@ -883,18 +883,18 @@ Partial Public Class ThOCRLib
                             textStream = res
                         End If
                     Case "ConservarHastaUltimoNumero", "KeepUntilLastNumber"
-                        KeepUntilLast(textStream, "0123456789.,")
+                        KeepLeadingAllowedChars(textStream, "0123456789.,")
                     Case "ConservarHastaUltimoTexto", "KeepUntilLastText"
-                        KeepUntilLast(textStream, "qwertyuiopasdfghjklñzxcvbnmQWERTYUIOPASDFGHJKLÑZXCVBNM ")
+                        KeepLeadingAllowedChars(textStream, "qwertyuiopasdfghjklñzxcvbnmQWERTYUIOPASDFGHJKLÑZXCVBNM ")
                     Case "ConservarHastaUltimoCaracteresDeLista", "KeepUntilLastCharacterInList"
-                        KeepUntilLast(textStream, txtParms)
+                        KeepLeadingAllowedChars(textStream, txtParms)
                     Case "ConservarLineaLike", "KeepLineLike"
-                        If Not StringKeepLineLike(textStream, txtParms, True, errMsg) Then
+                        If Not FilterLinesLike(textStream, txtParms, True, errMsg) Then
                             If StringRuleErrorProcess(errorTrackingField, ruleContext, notActiveScriptError, cleanupRuleNo, txtFunction, errMsg, scriptError, cleanupRuleExecResult, saveInField) Then Exit Select
                             Return False
                         End If
                     Case "ConservarLineasLike", "KeepLinesLike"
-                        StringKeepLineLike(textStream, txtParms, False, "")
+                        FilterLinesLike(textStream, txtParms, False, "")
                     Case "ConservarLineasPrimerasN", "KeepLinesFirstN"
                         StringKeepLinesN(textStream, CInt(txtParms))
                     Case "ConservarPalabrasPrimerasN", "KeepPalabrasFirstN"
@@ -953,9 +953,9 @@ Partial Public Class ThOCRLib
                             CultureDateOutput = parms(2)
                         End If
 
-                        Call StringConvert2Date(language, strFormatOut, CultureDateOutput, textStream)
+                        Call DateConvertFormat(language, strFormatOut, CultureDateOutput, textStream)
                     Case "Eliminar", "Discard"
-                        RemoveChars(textStream, txtParms)
+                        RemoveCharacters(textStream, txtParms)
                     Case "EliminarCortesDeLinea", "DiscardLineBreaks"
                         Try
                             ' CR LF, a lone CR and LF each become one space. A regex timeout
@@ -979,7 +979,7 @@ Partial Public Class ThOCRLib
                         ' Only runs of plain spaces shrink, and tabs stay.
                         textStream = Regex.Replace(textStream, " {2,}", " ", RegexOptions.None, TimeSpan.FromSeconds(5))
                     Case "EliminarNumeros", "DiscardNumbers"
-                        RemoveChars(textStream, "0123456789.,")
+                        RemoveCharacters(textStream, "0123456789.,")
                     Case "EliminarLineasVacias", "DiscardBlankLines"
                         Try
                             Dim lines() As String
@@ -1006,7 +1006,7 @@ Partial Public Class ThOCRLib
                             If Len(Trim(item)) > CDbl(txtParms) Then textStream = textStream & IIf(textStream = "", "", vbCrLf) & item.Trim
                         Next
                     Case "EliminarTexto", "DiscardText"
-                        RemoveChars(textStream, "qwertyuiopasdfghjklñzxcvbnmQWERTYUIOPASDFGHJKLÑZXCVBNM ")
+                        RemoveCharacters(textStream, "qwertyuiopasdfghjklñzxcvbnmQWERTYUIOPASDFGHJKLÑZXCVBNM ")
                     Case "EliminarDesde", "DiscardFrom"
                         If InStr(textStream, txtParms, vbTextCompare) > 0 Then
                             ' Cuts from the marker on, marker included, and a missing marker
@@ -1020,12 +1020,12 @@ Partial Public Class ThOCRLib
                         End If
 
                     Case "ForzarANumeros", "ForceToNumbers"
-                        ForceToNumbers(textStream)
+                        LettersToDigits(textStream)
                     Case "ForzarATexto", "ForceToText"
-                        If textStream <> "" Then ForceToText(textStream)
+                        If textStream <> "" Then DigitsToLetters(textStream)
                     Case "ForzarA", "ForceTo"
                         ' The second parameter is a percentage, so "80" is passed as 0.8.
-                        If textStream <> "" Then ForceTo(textStream, parms(0), CDec(CDbl(parms(1)) / 100))
+                        If textStream <> "" Then FuzzyReplace(textStream, parms(0), CDec(CDbl(parms(1)) / 100))
                     Case "CampoExtraerDatosConTemplate", "FieldExtractDataWithTemplate"
                         ' FieldExtractDataWithTemplate("DocumentClassName", "FieldName", "TemplateFieldName")
                         Dim documentClass As String = parms(0)
@@ -1081,8 +1081,8 @@ Partial Public Class ThOCRLib
                             ' ErrorHandling set. If that does not abort, the comparison below
                             ' still runs on whatever the operands hold.
                             If Not alreTra.boxOfRules.RuleConditionaStrip(txtParms, IfCondictionParmLeft, IfCondictionParmOpr, IfCondictionParmRight, errMsg) OrElse
-                                (Not ConditionArgResolve(IfCondictionParmLeft, textStream, ruleContext.ckPage, IfCondictionParmLeft, errMsg)) OrElse
-                                (Not ConditionArgResolve(IfCondictionParmRight, textStream, ruleContext.ckPage, IfCondictionParmRight, errMsg)) Then
+                                (Not CalculateExpression(IfCondictionParmLeft, textStream, ruleContext.ckPage, IfCondictionParmLeft, errMsg)) OrElse
+                                (Not CalculateExpression(IfCondictionParmRight, textStream, ruleContext.ckPage, IfCondictionParmRight, errMsg)) Then
                                 If StringRuleErrorProcess(errorTrackingField, ruleContext, notActiveScriptError, cleanupRuleNo, txtFunction, errMsg, scriptError, cleanupRuleExecResult, True) Then Return False
                             End If
 

@@ -6,8 +6,8 @@ Imports System.IO
 
 Imports DraviVo.ThImgOps
 Imports DraviVo.ThImgOps.ThGdip
-Imports DraviVo.Functions
-Imports DraviVo.Functions.ckConfig
+Imports Functions
+Imports Functions.ckConfig
 Imports MelnoRo
 Imports DralanexOCR
 
@@ -222,7 +222,7 @@ Partial Public Class ThOCRLib
                     Return True
                 End If
 
-                DralanexTrackLog("DRALANEX", "ThOCRLib.TesseractDll", 1, 1, errMsg)
+                ThGdip.DralanexTrackLog("DRALANEX", "ThOCRLib.TesseractDll", 1, 1, errMsg)
                 ' Nothing makes the Finally skip cleanup.
                 OcrResults = Nothing
                 Return False
@@ -277,7 +277,7 @@ Partial Public Class ThOCRLib
                     Return True
                 Else
                     errMsg = "Read OCR: result file not found: " & outputfilePath & ocrExtension & " ExecutedCommand: " & executeString
-                    DralanexTrackLog("DRALANEX", "ThOCRLib.ReadOCR", 3, 3, errMsg)
+                    ThGdip.DralanexTrackLog("DRALANEX", "ThOCRLib.ReadOCR", 3, 3, errMsg)
                 End If
 
             Else
@@ -290,9 +290,9 @@ Partial Public Class ThOCRLib
         Catch ex As Exception
             errMsg = "Read OCR: " & ex.Message & " ExecutedCommand: " & executeString
             Try
-                DralanexTrackLog("DRALANEX", "ThOCRLib.ReadOCR", 3, 3, errMsg)
+                ThGdip.DralanexTrackLog("DRALANEX", "ThOCRLib.ReadOCR", 3, 3, errMsg)
             Catch ex2 As Exception
-                DralanexTrackLog("DRALANEX", "ThOCRLib.ReadOCR", 3, 3, errMsg)
+                ThGdip.DralanexTrackLog("DRALANEX", "ThOCRLib.ReadOCR", 3, 3, errMsg)
             End Try
         Finally
 
@@ -404,7 +404,7 @@ Partial Public Class ThOCRLib
                     Return True
                 End If
 
-                DralanexTrackLog("DRALANEX", "ReadOcrToPdfTextLayer.TesseractDll", 1, 1, errMsg)
+                ThGdip.DralanexTrackLog("DRALANEX", "ReadOcrToPdfTextLayer.TesseractDll", 1, 1, errMsg)
                 Return False
             End If
 

@@ -26,7 +26,7 @@ Partial Public Class ThThumbs
     Public WithEvents oThBatch As New ThBatch
     Public WithEvents oThBatchReleaser As New ThBatchReleaser
     Public WithEvents oThDocumentViewer As New ThDocumentViewer
-    Public WithEvents oThSimpleViewer As New Dralanex.Common.ThPageViewer
+    Public WithEvents oThSimpleViewer As New ThPageViewer
     Public WithEvents oThSimpleViewerButton As New Windows.Forms.Button
 
     Public _CurrentDocument As Integer = 0
@@ -83,15 +83,6 @@ Partial Public Class ThThumbs
 
     End Sub
 
-    Private Sub btnRotateRight_click(sender As Object, e As EventArgs) Handles btnRotateRight.Click
-        For Each Pg As ThDocumentPage In Selection
-            Pg.RotateRight()
-        Next
-        ' Redraw once after every selected page is rotated, keeping the last selected page in
-        ' view; Selection must not be empty.
-        ShowDoc(oThCurrentDocument.DocumentOrder, True, Selection.Last.PageIdOnBatch)
-    End Sub
-
     'Se agrego la verificacion aqui para evitar errores del Cintillo
     Private Sub oThCurrentDocument_PageAdded(iPagePos As Integer) Handles oThCurrentDocument.PageAdded
         Try
@@ -146,7 +137,7 @@ Partial Public Class ThThumbs
             'Reinicio el visor singleton para evitar problemas de desbordamiento de memoria
             'y pérdida de los eventos en el runtime
             oThSimpleViewer.Dispose()
-            oThSimpleViewer = New Dralanex.Common.ThPageViewer
+            oThSimpleViewer = New ThPageViewer
             ' A new instance is never in Controls yet, so this add always runs; the button is
             ' added only on the first show.
             If Controls.Contains(oThSimpleViewer) = False Then Controls.Add(oThSimpleViewer)
@@ -212,7 +203,7 @@ Partial Public Class ThThumbs
     Private WriteOnly Property FieldPaneView As ThDocumentViewerFieldPaneView
         Set(value As ThDocumentViewerFieldPaneView)
             ' CStr on an enum gives its underlying number as text, not the member name.
-            Me.SetFieldPaneView(CStr(value))
+            Me.DocumentViewer_FieldPaneViewChanged(CStr(value))
         End Set
     End Property
 End Class

@@ -337,7 +337,7 @@ Partial Public Class ThThumbs
             End If
             UserPrefSplitter = True
         Catch ex As Exception
-            DralanexTrackLog("DRALANEX", "ckThumbs.UserPrefSplitter", 6, 6, "Problems setting splitter distance")
+            ThGdip.DralanexTrackLog("DRALANEX", "ckThumbs.UserPrefSplitter", 6, 6, "Problems setting splitter distance")
             UserPrefSplitter = False
         End Try
 
@@ -412,7 +412,7 @@ Partial Public Class ThThumbs
             iFrameY = CInt((scThumbsContainer.Panel1.Height - iMenuHeight) / _NoFramesY)
 
             ' 6) Process each Frame.
-            Me.sizeFrames()
+            Me.FramesReflow()
 
         Catch ex As Exception
             TrackEx(ex, 1, "")

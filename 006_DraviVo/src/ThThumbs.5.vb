@@ -142,7 +142,7 @@ Partial Public Class ThThumbs
                     'is not enough memory for the image I want to dispose.
                 End Try
                 'Refresh frame image
-                Dim thisImage As Image = UiThumbLoadThumbnail(MyFrames(FrameNumber).Tag.PagePath, iRotationDegree)
+                Dim thisImage As Image = ThumbnailGetFromFile(MyFrames(FrameNumber).Tag.PagePath, iRotationDegree)
 
                 If thisImage Is Nothing Then
                     'Verify image is not corrupt or null
@@ -195,9 +195,9 @@ Partial Public Class ThThumbs
                                     ' Pages can outlive the frames showing them. Unhooking here
                                     ' stops FrameRefreshOnItemChanged from firing for a frame that
                                     ' is being disposed.
-                                    RemoveHandler thCurrentPage.PageChanged, AddressOf FrameRefreshOnItemChanged
-                                    RemoveHandler thCurrentPage.PageFieldChanged, AddressOf FrameRefreshOnItemChanged
-                                    RemoveHandler thCurrentPage.PageRecognized, AddressOf FrameRefreshOnItemChanged
+                                    RemoveHandler thCurrentPage.PageChanged, AddressOf FramePageImageChanged
+                                    RemoveHandler thCurrentPage.PageFieldChanged, AddressOf FramePageFieldChanged
+                                    RemoveHandler thCurrentPage.PageRecognized, AddressOf FramePageRecognized
                                 End If
                             Catch ex As Exception
                                 ckConfig.TrackEx(ex, 4)
@@ -266,9 +266,9 @@ Partial Public Class ThThumbs
                         Try
                             Dim thCurrentPage As ThDocumentPage = TryCast(MyFrames(IndexFrame).Tag, ThDocumentPage)
                             If thCurrentPage Is Nothing = False Then
-                                RemoveHandler thCurrentPage.PageChanged, AddressOf FrameRefreshOnItemChanged
-                                RemoveHandler thCurrentPage.PageFieldChanged, AddressOf FrameRefreshOnItemChanged
-                                RemoveHandler thCurrentPage.PageRecognized, AddressOf FrameRefreshOnItemChanged
+                                RemoveHandler thCurrentPage.PageChanged, AddressOf FramePageImageChanged
+                                RemoveHandler thCurrentPage.PageFieldChanged, AddressOf FramePageFieldChanged
+                                RemoveHandler thCurrentPage.PageRecognized, AddressOf FramePageRecognized
                             End If
                         Catch ex As Exception
                             ckConfig.TrackEx(ex, 4)

@@ -4,7 +4,7 @@ Imports System.Drawing.Imaging
 Imports System.IO
 Imports MelnoRo
 Imports MelnoRo.Localizations
-Imports DraviVo.Functions
+Imports Functions
 Imports DralanexOCR
 
 #Disable Warning BC42105 ' Function 'ControlIsValid' no devuelve un valor en todas las vías del código. ¿Faltan instrucciones Return?
@@ -67,9 +67,9 @@ Partial Public Class ThThumbs
 
                             Try
                                 If oThPage IsNot Nothing Then
-                                    RemoveHandler oThPage.PageChanged, AddressOf oMyFramePage_PageChanged
-                                    RemoveHandler oThPage.PageFieldChanged, AddressOf oMyFramePage_PageFieldChanged
-                                    RemoveHandler oThPage.PageRecognized, AddressOf oMyFramePage_PageRecognized
+                                    RemoveHandler oThPage.PageChanged, AddressOf FramePageImageChanged
+                                    RemoveHandler oThPage.PageFieldChanged, AddressOf FramePageFieldChanged
+                                    RemoveHandler oThPage.PageRecognized, AddressOf FramePageRecognized
                                 End If
                             Catch ex As Exception
 
@@ -238,9 +238,9 @@ Partial Public Class ThThumbs
 
             ' These handlers must be removed when the frame is cleared, as the preprocessing does,
             ' or the page gets them twice once it is shown again.
-            AddHandler oThPage.PageChanged, AddressOf oMyFramePage_PageChanged
-            AddHandler oThPage.PageFieldChanged, AddressOf oMyFramePage_PageFieldChanged
-            AddHandler oThPage.PageRecognized, AddressOf oMyFramePage_PageRecognized
+            AddHandler oThPage.PageChanged, AddressOf FramePageImageChanged
+            AddHandler oThPage.PageFieldChanged, AddressOf FramePageFieldChanged
+            AddHandler oThPage.PageRecognized, AddressOf FramePageRecognized
 
             FrameRefreshUI(_LastFrame - 1, -1)
 
@@ -450,16 +450,16 @@ Partial Public Class ThThumbs
                     ' Removing before adding keeps a page shown again from getting its handlers
                     ' twice; removing a handler that isn't attached does nothing.
                     Try
-                        RemoveHandler sListOfImages(i).PageChanged, AddressOf oMyFramePage_PageChanged
-                        RemoveHandler sListOfImages(i).PageFieldChanged, AddressOf oMyFramePage_PageFieldChanged
-                        RemoveHandler sListOfImages(i).PageRecognized, AddressOf oMyFramePage_PageRecognized
+                        RemoveHandler sListOfImages(i).PageChanged, AddressOf FramePageImageChanged
+                        RemoveHandler sListOfImages(i).PageFieldChanged, AddressOf FramePageFieldChanged
+                        RemoveHandler sListOfImages(i).PageRecognized, AddressOf FramePageRecognized
                     Catch ex As Exception
 
                     End Try
 
-                    AddHandler sListOfImages(i).PageChanged, AddressOf oMyFramePage_PageChanged
-                    AddHandler sListOfImages(i).PageFieldChanged, AddressOf oMyFramePage_PageFieldChanged
-                    AddHandler sListOfImages(i).PageRecognized, AddressOf oMyFramePage_PageRecognized
+                    AddHandler sListOfImages(i).PageChanged, AddressOf FramePageImageChanged
+                    AddHandler sListOfImages(i).PageFieldChanged, AddressOf FramePageFieldChanged
+                    AddHandler sListOfImages(i).PageRecognized, AddressOf FramePageRecognized
 
                     _LastFrame += 1
                     _LastCurrentPage = sListOfImages(i).PageOrder
@@ -555,7 +555,7 @@ Partial Public Class ThThumbs
         End Using
 
         ' Atomic replace
-        File.Move(tempPath, path, True) ' overwrite = true
+        My.Computer.FileSystem.MoveFile(tempPath, path, True) ' overwrite = true
     End Sub
 
     Private Shared Function ThumbnailGetJpegEncoder() As ImageCodecInfo

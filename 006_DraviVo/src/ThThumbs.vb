@@ -107,7 +107,7 @@ Partial Public Class ThThumbs
     Private Shared _jpegCodecCached As ImageCodecInfo = Nothing
 
     <System.Diagnostics.DebuggerStepThrough()>
-    Private Sub InitializeComponent() Handles oVScrollBar.ValueChanged, oVScrollBar.Scroll, scThumbsContainer.SplitterMoved, oThBatch.DocumentCloned, oThDocumentViewer.DocumentViewerSplitterDistanceChanged, oThDocumentViewer.PageLoad, oThDocumentViewer.Document_Load, oThDocumentViewer.DocumentLoaded, oThDocumentViewer.FieldValueChanged, oThDocumentViewer.FieldKeyUp
+    Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(ThThumbs))
         Me.scThumbsContainer = New SplitContainer()

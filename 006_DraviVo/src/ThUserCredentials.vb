@@ -6,7 +6,7 @@ Imports System.Text
 Imports System.Threading
 Imports System.Xml
 Imports MelnoRo
-Imports DraviVo.Functions
+Imports Functions
 Imports DraviVo.ThImgOps.ThGdip
 
 
@@ -77,9 +77,9 @@ Public Class ThUserCredentials
                 _ElvenixHTTPPassword = String.Empty
                 Return
             End If
-            _ElvenixHTTPPassword = Functions.Security.Secrets.Protect(value, "ThUserCredentials.ElvenixHTTPPassword", Functions.Security.SecFileKeyClass.ThUserCredentials)
+            _ElvenixHTTPPassword = Functions.Security.Secrets.Protect(value, "ThUserCredentials.ElvenixHTTPPassword", Functions.Security.SecFileKeyClass.Machine)
 
-            Dim roundTrip As String = Functions.Security.Secrets.Decrypt(_ElvenixHTTPPassword, Functions.Security.SecretOrigin.ThUserCredentials, "ThUserCredentials.ElvenixHTTPPassword")
+            Dim roundTrip As String = Functions.Security.Secrets.Decrypt(_ElvenixHTTPPassword, Functions.Security.SecretOrigin.ThubanEcb, "ThUserCredentials.ElvenixHTTPPassword")
             If roundTrip <> value Then
                 Dim errMsg As String = MelnoRo.Localizations.ckLocalizations.ThEncryptionCheckFailed
                 ckConfig.TrackLog("ThUserCredentials", 1, "EncryptionFail: " & errMsg)
@@ -93,7 +93,7 @@ Public Class ThUserCredentials
         Get
             Dim val As String = ElvenixHTTPPassword
             If val = "%{DralanexRequestUser}%" Then Return val
-            Return Functions.Security.Secrets.Decrypt(val, Functions.Security.SecretOrigin.ThUserCredentials, "ThUserCredentials.ElvenixHTTPPassword")
+            Return Functions.Security.Secrets.Decrypt(val, Functions.Security.SecretOrigin.ThubanEcb, "ThUserCredentials.ElvenixHTTPPassword")
         End Get
     End Property
     Public ElvenixHttpProxyServer As String
@@ -305,7 +305,7 @@ Public Class ThUserCredentials
             For Each sElvenixGetItems As String In aThQueries
                 Dim bSentOk As Boolean = False
                 For iRetries As Integer = 1 To 3
-                    If ElvenixHttpWebExecuteSP(thProxy, thPreviousUrl, sElvenixGetItems, thUser, thPass, "dbo.ELVENIX_SP_DRALANEX_ADDEVENT", sFields, XMLDocument, 3, errMsg) Then
+                    If ThubanHttpWebExecuteSP(thProxy, thPreviousUrl, sElvenixGetItems, thUser, thPass, "dbo.ELVENIX_SP_DRALANEX_ADDEVENT", sFields, XMLDocument, 3, errMsg) Then
                         bSentOk = True
                         Exit For
                     Else
@@ -458,7 +458,7 @@ Public Class ThUserCredentials
 
                 Dim Duration As TimeSpan = GetMaximumCacheDuration(_sAppLicType)
                 Dim MaxCacheMs As Long = CLng(Duration.TotalMilliseconds)
-                Dim elapsedMs As Long = Environment.TickCount64 - _licLastLicenseCheckTicks
+                Dim elapsedMs As Long = (Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)) - _licLastLicenseCheckTicks
 
                 If MaxCacheMs > 0 AndAlso elapsedMs >= 0 AndAlso elapsedMs < MaxCacheMs Then
                     If Not _licAllowWork Then
@@ -584,12 +584,12 @@ Public Class ThUserCredentials
 
     Private Sub RegisterLicenseCheckSuccess()
         _licLastLicenseCheckOk = True
-        _licLastLicenseCheckTicks = Environment.TickCount64
+        _licLastLicenseCheckTicks = (Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000))
     End Sub
 
     Private Sub RegisterLicenseCheckFailure()
         _licLastLicenseCheckOk = False
-        _licLastLicenseCheckTicks = Environment.TickCount64
+        _licLastLicenseCheckTicks = (Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000))
     End Sub
 
     ''' <summary>
@@ -774,10 +774,10 @@ Public Class ThUserCredentials
             Dim oDataSet As DataSet = Nothing
             Dim criteriaTh As New List(Of ThFieldValueDefinition)
             criteriaTh.Add(New ThFieldValueDefinition("IDUSER", UserName))
-            If Not ElvenixHttpWebExecuteSpToDataset(sCapConfig.AuthenticationElvenixProxy, sCapConfig.AuthenticationElvenixPreviousURL, sCapConfig.AuthenticationElvenixEndPoint, UserName, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), "ISP_CK_GETUSERPROFILE", criteriaTh, oDataSet, 1, errMsg) Then
+            If Not ThubanHttpWebExecuteSpToDataset(sCapConfig.AuthenticationElvenixProxy, sCapConfig.AuthenticationElvenixPreviousURL, sCapConfig.AuthenticationElvenixEndPoint, UserName, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), "ISP_CK_GETUSERPROFILE", criteriaTh, oDataSet, 1, errMsg) Then
                 ' Try PL/SQL (ORACLE integrated services for Elvenix - ISP_CK_GETUSERPROFILE v3 integrated with ElvenixAPI through oracle DB links)
                 criteriaTh.Add(New ThFieldValueDefinition("ResultSet", "", "ResultSet"))
-                If Not ElvenixHttpWebExecuteSpToDataset(sCapConfig.AuthenticationElvenixProxy, sCapConfig.AuthenticationElvenixPreviousURL, sCapConfig.AuthenticationElvenixEndPoint, UserName, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), "ISP_CK_GETUSERPROFILE", criteriaTh, oDataSet, 1, errMsg) Then
+                If Not ThubanHttpWebExecuteSpToDataset(sCapConfig.AuthenticationElvenixProxy, sCapConfig.AuthenticationElvenixPreviousURL, sCapConfig.AuthenticationElvenixEndPoint, UserName, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), "ISP_CK_GETUSERPROFILE", criteriaTh, oDataSet, 1, errMsg) Then
                     Return False
                 End If
                 ElvenixHTTPSPUseOracleNotation = True
@@ -802,7 +802,7 @@ Public Class ThUserCredentials
                             If sFieldValue = "Y" AndAlso Not UserWorksetRights.Contains(sFieldName) Then UserWorksetRights.Add(sFieldName)
                             If Not onlyRights Then
                                 If Not DralanexConfigSyncronizeDralanexCloud("ElvenixIntegrated", sFieldName, "", False, errMsg) Then
-                                    errMsg = MelnoRo.Localizations.ckLocalizations.DralanexConfigSyncCloudFailed & CStr(oRow.ItemArray(0)) & vbCrLf & vbCrLf & "Err: " & errMsg
+                                    errMsg = MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncCloudFailed & CStr(oRow.ItemArray(0)) & vbCrLf & vbCrLf & "Err: " & errMsg
                                     Return False
                                 End If
                             End If
@@ -853,7 +853,7 @@ Public Class ThUserCredentials
     End Function
     Public Function ElvenixTestIntegratedConnection(ByRef errMsg As String) As Boolean
         Dim lClass As New List(Of String)
-        If Not ElvenixJsonServices.ElvenixUserGetClasses(ElvenixHttpProxyServer, ElvenixHttpPreviousURL, ElvenixHttpEndPoint, ElvenixHttpUser, ElvenixHTTPPasswordDecrypted, "search", lClass, 1, errMsg) Then
+        If Not ThubanJsonServices.ThubanUserGetClasses(ElvenixHttpProxyServer, ElvenixHttpPreviousURL, ElvenixHttpEndPoint, ElvenixHttpUser, ElvenixHTTPPasswordDecrypted, "search", lClass, 1, errMsg) Then
             Return False
         End If
         Return True
@@ -862,7 +862,7 @@ Public Class ThUserCredentials
     Public Function ElvenixExecSP(storedProcedure As String, inputParams As List(Of ThFieldValueDefinition), outputFields As List(Of ThFieldValue), errMsg As String) As Boolean
         Try
             Dim XMLDocument As XmlDocument = Nothing
-            If Not ElvenixHttpWebExecuteSP(ElvenixHttpProxyServer, ElvenixHttpPreviousURL, ElvenixHttpEndPoint, ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), storedProcedure, inputParams, XMLDocument, 3, errMsg) Then
+            If Not ThubanHttpWebExecuteSP(ElvenixHttpProxyServer, ElvenixHttpPreviousURL, ElvenixHttpEndPoint, ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), storedProcedure, inputParams, XMLDocument, 3, errMsg) Then
                 Return False
             End If
             For Each oNode As XmlNode In XMLDocument.ChildNodes
@@ -906,7 +906,7 @@ Public Class ThUserCredentials
                 End If
             Next
 
-            If ElvenixHttpWebExecuteSP(ElvenixHttpProxyServer, ElvenixHttpPreviousURL, ElvenixHttpEndPoint, ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), storedProcedure, oFields, xmlDoc, 3, errMsg) Then
+            If ThubanHttpWebExecuteSP(ElvenixHttpProxyServer, ElvenixHttpPreviousURL, ElvenixHttpEndPoint, ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), storedProcedure, oFields, xmlDoc, 3, errMsg) Then
                 Return True
             Else
                 Return False
@@ -931,13 +931,13 @@ Public Class ThUserCredentials
                 Next
             Next
             If DralanexCompressFiles(path, zipFn, aFiles2Zip, errMsg) Then
-                If ElvenixHttpWebItemUpdateOrCreate(ElvenixHttpProxyServer, ElvenixHttpPreviousURL, ElvenixHttpEndPoint, ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), elvenixItemClass, elvenixItemFields, failIfMultipleMatches, elvenixItemName, elvenixItemFields, elvenixItemFieldsUpdatePrevious, path & zipFn, uploadType, 1, errMsg) Then
+                If ThubanHttpWebItemUpdateOrCreate(ElvenixHttpProxyServer, ElvenixHttpPreviousURL, ElvenixHttpEndPoint, ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), elvenixItemClass, elvenixItemFields, failIfMultipleMatches, elvenixItemName, elvenixItemFields, elvenixItemFieldsUpdatePrevious, path & zipFn, uploadType, 1, errMsg) Then
                     Return True
                 Else
-                    errMsg = MelnoRo.Localizations.ckLocalizations.Elvenix_CheckConectionFailed & errMsg
+                    errMsg = MelnoRo.Localizations.ckLocalizations.Thuban_CheckConectionFailed & errMsg
                 End If
             Else
-                errMsg = MelnoRo.Localizations.ckLocalizations.ThDralanexConfigElvenixConfigZipFailed & vbCrLf & errMsg
+                errMsg = MelnoRo.Localizations.ckLocalizations.ThCaptikaConfigThubanConfigZipFailed & vbCrLf & errMsg
             End If
             Return False
         Catch ex As Exception
@@ -2019,7 +2019,7 @@ CheckThreads:
 #Region "Processing Worksets with Elvenix Trigger"
     Public Function WorksetProcessAsyncElvenixGetList(workset As String, ByRef oDataSet As DataSet, processWorkitems As Integer, ByRef errMsg As String) As Boolean
         Try
-            Dim oCapSettings As New CaptureElvenixSettings
+            Dim oCapSettings As New Dralanex.Capture.CaptureThubanSettings
             If oCapSettings.GetInstructions(workset) Then
                 Return WorksetProcessAsyncElvenixGetList(oCapSettings, workset, oDataSet, processWorkitems, errMsg)
             Else
@@ -2032,7 +2032,7 @@ CheckThreads:
         End Try
     End Function
 
-    Public Function WorksetProcessAsyncElvenixGetList(oCaptureInstructions As CaptureElvenixSettings, workset As String, ByRef oDataSet As DataSet, processWorkitems As Integer, ByRef errMsg As String) As Boolean
+    Public Function WorksetProcessAsyncElvenixGetList(oCaptureInstructions As Dralanex.Capture.CaptureThubanSettings, workset As String, ByRef oDataSet As DataSet, processWorkitems As Integer, ByRef errMsg As String) As Boolean
         'FASE 1 - Get List
         Try
 
@@ -2042,7 +2042,7 @@ CheckThreads:
 
             With oCaptureInstructions
                 If .bWorkflowTray Then
-                    ThToDataSet = ElvenixJsonServices.ElvenixTrayGet("",
+                    ThToDataSet = ThubanJsonServices.ThubanTrayGet("",
                                            "",
                                            "[SecFile]:" & .SecFile,
                                            "",
@@ -2058,7 +2058,7 @@ CheckThreads:
                                                             "[%UserName%]", UserName),
                                                             "[%PCName%]", System.Net.Dns.GetHostName),
                                                      storedProcedure, oFields, errMsg) Then
-                        ThToDataSet = ElvenixHttpWebExecuteSpToDataset("", "", "[SecFile]:" & .SecFile, "", "", storedProcedure, oFields, oDataSet, 3, errMsg)
+                        ThToDataSet = ThubanHttpWebExecuteSpToDataset("", "", "[SecFile]:" & .SecFile, "", "", storedProcedure, oFields, oDataSet, 3, errMsg)
                     Else
                         Return False
                     End If
@@ -2070,7 +2070,7 @@ CheckThreads:
                     thSearchStr = .FieldsCriteria
 
                     If Not ServerMode Then UiCommonDecipherStringInteract(thSearchStr)
-                    ThToDataSet = ElvenixJsonServices.ElvenixSearchToDataset("",
+                    ThToDataSet = ThubanJsonServices.ThubanSearchToDataset("",
                                                   "",
                                                   "[SecFile]:" & .SecFile,
                                                   "",
@@ -2230,7 +2230,7 @@ ReSearch:
                         If SubprocessWorksetInSeparetedThreads Then
                             Task.WaitAll(activeElvenixTask.ToArray)
                         Else
-                            Do While ThreadPool.PendingWorkItemCount <> 0
+                            Do While ThreadPoolCompat.PendingWorkItemCount() <> 0
                                 Thread.Sleep(500)
                             Loop
                         End If
@@ -2355,7 +2355,7 @@ CheckWorkingArray:
                 Return False
             End If
 
-            Dim oCapSettings As New CaptureElvenixSettings
+            Dim oCapSettings As New Dralanex.Capture.CaptureThubanSettings
             If Not oCapSettings.GetInstructions(worksetName) Then
                 Return False
             End If
@@ -2514,7 +2514,7 @@ CheckWorkingArray:
     Public Function WorksetProcessThError(ByRef oThBatch As ThBatch, worksetName As String, batchName As String, elvenixIdu As String,
                                             sTrackErrmMsg As String, forceUpdate As Boolean, Optional ByRef errMsg As String = "") As Boolean
         Try
-            Dim oCapSettings As New CaptureElvenixSettings
+            Dim oCapSettings As New Dralanex.Capture.CaptureThubanSettings
             If Not oCapSettings.GetInstructions(worksetName) Then
                 Return False
             End If
@@ -2525,7 +2525,7 @@ CheckWorkingArray:
                                                     Left(sTrackErrmMsg, 150).Replace("|", " ").Replace("=", " ")).Replace("vbCrLf", " ").Replace(System.Environment.NewLine, " ")
                     errMsg2 = Replace(errMsg2, Chr(34), "")
                     'note may not contain special chars \ / : * ? " < > |
-                    If Not ElvenixHttpWebItemUpdate("", "", "[SecFile]:" & .SecFile, "", "", elvenixIdu, errMsg2, "", "", 3, errMsg1) Then
+                    If Not ThubanHttpWebItemUpdate("", "", "[SecFile]:" & .SecFile, "", "", elvenixIdu, errMsg2, "", "", 3, errMsg1) Then
                         errMsg = errMsg & " ERROR UPDATING STATE1: " & errMsg1
                         If forceUpdate Then
                             Dim bDef2Aut As Boolean = False
@@ -2536,7 +2536,7 @@ CheckWorkingArray:
                                 ' Non policy failure - Elvenix could have truncated the error field (255 char max length on some Elvenix instances)
                                 If errMsg2.Contains("|") Then
                                     errMsg2 = errMsg2.Substring(0, InStr(errMsg2, "|") - 1)
-                                    If ElvenixHttpWebItemUpdate("", "", "[SecFile]:" & .SecFile, "", "", elvenixIdu, errMsg2, "", "", 3, errMsg1) Then
+                                    If ThubanHttpWebItemUpdate("", "", "[SecFile]:" & .SecFile, "", "", elvenixIdu, errMsg2, "", "", 3, errMsg1) Then
                                         Return True
                                     End If
                                 End If
@@ -2607,7 +2607,7 @@ CheckWorkingArray:
                         End If
                     Loop
 
-                    File.Move(filePath, err2, True)
+                    My.Computer.FileSystem.MoveFile(filePath, err2, True)
                     Dim errFile As String = sErrPath & Path.GetFileNameWithoutExtension(err2) & ".err"
                     If errMsg <> "" Then File.WriteAllText(errFile, "FilePath:" & filePath & " Error:" & errMsg)
                     Return True

@@ -20,13 +20,13 @@ Public Class ThubanJsonServices
     ''' it for the live token on each attempt. The second ThubanJSonEngine fetches a token only when
     ''' a body contains this text, so the login body, which lacks it, never triggers a nested login.
     ''' </summary>
-    Public Shared tokenAuthentication As String = "[{*ThubanToken*}]"
+    Public Shared tokenAuthentication As String = "[{*ElvenixToken*}]"
 
     ''' <summary>
     ''' Process-wide token cache, one entry per URL and user pair. All shared methods read and
     ''' change it, and nothing here locks it.
     ''' </summary>
-    Private Shared TokenList As New List(Of ThubanToken)
+    Private Shared TokenList As New List(Of ElvenixToken)
 
     Public Shared gettingToken As Boolean = True
     Public Shared gettingTokenWithUI As Boolean = True
@@ -39,7 +39,7 @@ Public Class ThubanJsonServices
     Public Shared Function ThubanTokenRemove(tokenUrl As String, tokenUser As String, tokenPass As String,
                                              tokenKey As String, ByRef errMsg As String) As Boolean
         Try
-            Dim oThubanToken As ThubanToken = Nothing
+            Dim oThubanToken As ElvenixToken = Nothing
             Do While ThubanGetToken(tokenUrl, tokenUser, tokenPass, tokenKey, oThubanToken, errMsg)
                 TokenList.Remove(oThubanToken)
             Loop
@@ -56,13 +56,13 @@ Public Class ThubanJsonServices
     ''' nothing matches. tokenURL must not be empty, because Last on an empty string throws.
     ''' </summary>
     Public Shared Function ThubanGetToken(tokenURL As String, tokenUser As String, tokenPass As String,
-                                          tokenKey As String, ByRef oThubanToken As ThubanToken,
+                                          tokenKey As String, ByRef oThubanToken As ElvenixToken,
                                           ByRef errMsg As String) As Boolean
         If tokenURL.Last <> "/" Then
             tokenURL = tokenURL & "/"
         End If
 
-        For Each oToken As ThubanToken In TokenList
+        For Each oToken As ElvenixToken In TokenList
             If oToken.URL.Last <> "/" Then
                 oToken.URL &= "/"
             End If
@@ -88,7 +88,7 @@ Public Class ThubanJsonServices
                 Loop
             End If
             gettingToken = True
-            Dim oToken As ThubanToken = Nothing
+            Dim oToken As ElvenixToken = Nothing
             If ThubanGetToken(thubanURL, thubanUser, thubanPassword, "", oToken, errMsg) Then
                 thubanToken = oToken.Token
                 gettingToken = False
@@ -123,7 +123,7 @@ Public Class ThubanJsonServices
             Dim thubanUser As String = ""
             Dim thubanPassword As String = ""
 
-            If Not ThImgOps.ThGdip.ThubanDetectSecFiles(sProxyServer, sPrevAuthentication, thubanURL, thubanUser, thubanPassword, errMsg) Then
+            If Not ThImgOps.ThGdip.ElvenixDetectSecFiles(sProxyServer, sPrevAuthentication, thubanURL, thubanUser, thubanPassword, errMsg) Then
                 Return False
             End If
 
@@ -138,7 +138,7 @@ Public Class ThubanJsonServices
 
     ''' <summary>
     ''' Resolves the connection data either from the logged-in user's stored credentials
-    ''' ("[Integrated]", with the password decoded by DecodeConfig) or through ThubanDetectSecFiles.
+    ''' ("[Integrated]", with the password decoded by DecodeConfig) or through ElvenixDetectSecFiles.
     ''' It then posts json to the service under that URL.
     ''' </summary>
     Public Shared Function ThubanJSonEngine(thubanProxy As String, thubanPrevAuth As String, thubanURL As String, thubanUser As String, thubanPassword As String, service As String, json As String, method As String, ByRef response As String,
@@ -147,12 +147,12 @@ Public Class ThubanJsonServices
 
         Try
             If thubanURL = "[Integrated]" Then
-                thubanProxy = ThGdip.oUserCredential.ThubanHttpProxyServer
-                thubanPrevAuth = ThGdip.oUserCredential.ThubanHttpPreviousURL
-                thubanURL = ThGdip.oUserCredential.ThubanHttpEndPoint
-                thubanUser = ThGdip.oUserCredential.ThubanHttpUser
-                thubanPassword = ThGdip.oUserCredential.oAddressBook.DecodeConfig(ThGdip.oUserCredential.ThubanHTTPPassword)
-            ElseIf ThGdip.ThubanDetectSecFiles(thubanProxy, thubanPrevAuth, thubanURL, thubanUser, thubanPassword, errMsg) = False Then
+                thubanProxy = ThGdip.oUserCredential.ElvenixHttpProxyServer
+                thubanPrevAuth = ThGdip.oUserCredential.ElvenixHttpPreviousURL
+                thubanURL = ThGdip.oUserCredential.ElvenixHttpEndPoint
+                thubanUser = ThGdip.oUserCredential.ElvenixHttpUser
+                thubanPassword = ThGdip.oUserCredential.oAddressBook.DecodeConfig(ThGdip.oUserCredential.ElvenixHTTPPassword)
+            ElseIf ThGdip.ElvenixDetectSecFiles(thubanProxy, thubanPrevAuth, thubanURL, thubanUser, thubanPassword, errMsg) = False Then
                 Return False
             End If
 
@@ -308,13 +308,13 @@ Public Class ThubanJsonServices
                 Using oLogin As New frmLogin
                     Try
                         gettingTokenWithUI = True
-                        Dim oToken As New ThubanToken
+                        Dim oToken As New ElvenixToken
                         If ThubanGetToken(thubanURL, thubanUser, thubanPassword, tokenID, oToken, errMsg) = False Then
                             oLogin.sProxyServer = sProxyServer
                             oLogin.sProxyServer = sProxyServer
                             oLogin.sPrevAuthetication = sPrevAuthentication
-                            oLogin.sThubanURL = thubanURL
-                            oLogin.sThubanUsr = thubanUser
+                            oLogin.sElvenixURL = thubanURL
+                            oLogin.sElvenixUsr = thubanUser
                             oLogin.ShowDialog()
                             If oLogin.bLoginOk = False Then
                                 errMsg = MelnoRo.Localizations.ckLocalizations.ThJson_UserLoginFailed
@@ -335,7 +335,7 @@ Public Class ThubanJsonServices
                 End Using
             End If
 
-            If ThGdip.ThubanDetectSecFiles(sProxyServer, sPrevAuthentication, thubanURL, thubanUser, thubanPassword, errMsg) = False Then
+            If ThGdip.ElvenixDetectSecFiles(sProxyServer, sPrevAuthentication, thubanURL, thubanUser, thubanPassword, errMsg) = False Then
                 Return False
             End If
             ' The password travels as Base64 of its UTF-8 bytes, so "abc" becomes "YWJj". The body
@@ -372,13 +372,13 @@ Public Class ThubanJsonServices
             Loop
 
 
-            Dim oThubanToken As New ThubanToken
+            Dim oThubanToken As New ElvenixToken
             oThubanToken.UserID = thubanUser
             oThubanToken.URL = thubanURL
             oThubanToken.Token = tokenID
 
             ' Checked again right before Add so that one URL and user pair never gets two entries.
-            For Each oToken As ThubanToken In TokenList
+            For Each oToken As ElvenixToken In TokenList
                 If oToken.URL = oThubanToken.URL AndAlso oToken.UserID = oThubanToken.UserID Then
                     Return True
                 End If
@@ -437,7 +437,7 @@ Public Class ThubanJsonServices
                                                     Optional noOfRetries As Integer = 3, Optional ByRef errMsg As String = "") As Boolean
 
         'Function getDocumentClassFields
-        '{"tokenAuthentication": "[{*ThubanToken*}]","documentClass": "String","forUser": "String"}
+        '{"tokenAuthentication": "[{*ElvenixToken*}]","documentClass": "String","forUser": "String"}
         Try
             Dim thubanEndPoint As String = "getDocumentClassFields"
             Dim thPostMethod = "POST"
@@ -476,7 +476,7 @@ Public Class ThubanJsonServices
                                                     Optional NoOfRetries As Integer = 3, Optional ByRef ErrMsg As String = "") As Boolean
 
         'Function getDocumentClassFields
-        '{"tokenAuthentication": "[{*ThubanToken*}]","documentClass": "String","forUser": "String"}
+        '{"tokenAuthentication": "[{*ElvenixToken*}]","documentClass": "String","forUser": "String"}
         Try
             Dim thubanEndPoint As String = "getDocumentClassFields"
             Dim thPostMethod = "POST"
@@ -567,7 +567,7 @@ Public Class ThubanJsonServices
                                                     Optional ByRef sValueList As List(Of String) = Nothing, Optional NoOfRetries As Integer = 3, Optional ByRef ErrMsg As String = "") As Boolean
 
         ' Function getMultivaluedFieldValues
-        '{"tokenAuthentication": "[{*ThubanToken*}]","documentID": "String","documentClass": "String","fieldID": "String","auxFields": "field:value|field:value","isSearch": "[true|false]"}
+        '{"tokenAuthentication": "[{*ElvenixToken*}]","documentID": "String","documentClass": "String","fieldID": "String","auxFields": "field:value|field:value","isSearch": "[true|false]"}
 
         Try
             Dim thubanEndPoint As String = "getMultivaluedFieldValues"
@@ -953,7 +953,7 @@ Public Class ThubanJsonServices
                                                  ByRef ThubanData As String,
                                                  Optional NoOfRetries As Integer = 3, Optional ByRef ErrMsg As String = "") As Boolean
         'JSON Input format
-        '{"tokenAuthentication": "[{*ThubanToken*}]","documentID": "String","allFields": "[true|false]""includeNotes": "[true|false]",includeHistory": "[true|false]"}
+        '{"tokenAuthentication": "[{*ElvenixToken*}]","documentID": "String","allFields": "[true|false]""includeNotes": "[true|false]",includeHistory": "[true|false]"}
         Try
             Dim thubanEndPoint As String = "getDocument"
             Dim thPostMethod = "POST"
@@ -1332,7 +1332,7 @@ Public Class ThubanJsonServices
                                              ByRef trayList As List(Of String),
                                              Optional noOfRetries As Integer = 3,
                                              Optional ByRef errMsg As String = "") As Boolean
-        '{"tokenAuthentication": "[{*ThubanToken*}]","includeWFTrays": "[true|false]"}
+        '{"tokenAuthentication": "[{*ElvenixToken*}]","includeWFTrays": "[true|false]"}
         Try
             If Strings.Right(thubanURL, Len("/http-services")) = "/http-services" Then
                 thubanURL = Strings.Replace(thubanURL, "/http-services", "/jsonServices")
@@ -1429,7 +1429,7 @@ Public Class ThubanJsonServices
                                                  Optional ByRef oQueryResult As Object = Nothing,
                                                  Optional ByRef errMsg As String = "") As Boolean
         Try
-            '{"tokenAuthentication": "[{*ThubanToken*}]","queryClass": "String","orCriteria": "[true|false]","queryFields": ["String"],"searchCriterias": ["String"]}
+            '{"tokenAuthentication": "[{*ElvenixToken*}]","queryClass": "String","orCriteria": "[true|false]","queryFields": ["String"],"searchCriterias": ["String"]}
             Dim thubanEndPoint As String = "searchDocuments"
             Dim thPostMethod = "POST"
             Dim sJsonQueryFields As String = ""

@@ -8,6 +8,7 @@ Imports MelnoRo
 ''' </summary>
 Public Class frmCoordinatesConfig
     Public oCoordinateField As Object
+    Public oThDocumentPage As ThDocumentPage
     Public oImage As Bitmap
 
 

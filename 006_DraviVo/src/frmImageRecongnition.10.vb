@@ -61,8 +61,8 @@ Partial Public Class frmImageRecongnition
     ''' </summary>
     Private Sub lvFieldOCRCleanUp_TextChanged(sender As Object, e As EventArgs) Handles lvFieldOCRCleanUp.TextChanged
         FieldExtractionUpdate()
-        FieldCleanUpRulesUpdate()
-        ThReportFieldCleanUpRules()
+        CleanUpRulesSwitchRules2Text()
+        FieldOCRCleanUpAutoResizeColumns()
     End Sub
 
     Private Sub btnConfigTemplate_Click(sender As Object, e As EventArgs) Handles btnConfigTemplate.Click
@@ -96,7 +96,7 @@ Partial Public Class frmImageRecongnition
     End Sub
 
     Private Sub rtRecognizePerScripting_TextChanged(sender As Object, e As EventArgs) Handles rtRecognizePerScripting.TextChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub btnRecognizePerScriptingBase_Click(sender As Object, e As EventArgs) Handles btnRecognizePerScriptingBase.Click
@@ -153,23 +153,23 @@ Partial Public Class frmImageRecongnition
     End Sub
 
     Private Sub n_GlobalSimilarityMatchingLvl_ValueChanged(sender As Object, e As EventArgs) Handles n_GlobalSimilarityMatchingLvl.ValueChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub n_GlobalOCRMatchingLvl_ValueChanged(sender As Object, e As EventArgs) Handles n_GlobalOCRMatchingLvl.ValueChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub chkRecognizePerSimilarity_CheckedChanged(sender As Object, e As EventArgs) Handles chkRecognizePerSimilarity.CheckedChanged
         ' The level box is enabled or disabled before the rules update, so the update sees the new
         ' check state.
         n_GlobalSimilarityMatchingLvl.Enabled = chkRecognizePerSimilarity.Checked
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub btnTextSimilarityClear_Click(sender As Object, e As EventArgs) Handles btnTextSimilarityClear.Click
         rtTextSimilarityBase.Clear()
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub btnTextSimilarityGetFromTemplate_Click(sender As Object, e As EventArgs) Handles btnTextSimilarityGetFromTemplate.Click
@@ -193,7 +193,7 @@ Partial Public Class frmImageRecongnition
                 If ThImgOps.ThGdip.EscapeXmlCharacters(OCRText) Then
                     rtTextSimilarityBase.Text = OCRText
                 End If
-                ThConfigRecognizeUpdateRules()
+                TemplatesUpdate()
             End If
         Catch ex As Exception
         Finally
@@ -217,7 +217,7 @@ Partial Public Class frmImageRecongnition
                 If ThImgOps.ThGdip.EscapeXmlCharacters(OCRText) Then
                     rtTextSimilarityBase.Text = OCRText_XY
                 End If
-                ThConfigRecognizeUpdateRules()
+                TemplatesUpdate()
             End If
         Catch ex As Exception
         Finally
@@ -278,11 +278,11 @@ Partial Public Class frmImageRecongnition
     End Sub
 
     Private Sub rtTextSimilarityBase_TextChanged(sender As Object, e As EventArgs) Handles rtTextSimilarityBase.TextChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub cmbTestSimilarityExtractMode_TextChanged(sender As Object, e As EventArgs) Handles cmbTestSimilarityExtractMode.TextChanged, cmbTestSimilarityExtractLang.TextChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub btnBagsOfWordsTestOnTemplate_Click(sender As Object, e As EventArgs) Handles btnBagsOfWordsTestOnTemplate.Click
@@ -296,7 +296,7 @@ Partial Public Class frmImageRecongnition
 
                 ' TempTemplate starts as Nothing, and this call must set it before Clone runs.
                 ' Otherwise Clone throws, and the exception ends the test with no message shown.
-                ThConfigRecognizeUpdateRules(TempTemplate)
+                TemplatesUpdate(TempTemplate)
                 ' The template-image test runs on the clone, not on TempTemplate itself.
                 Dim TempTemplateClone As ThImgRecognitionTemplate = TempTemplate.Clone
                 oPictureBoxTemplateImageTh.ThPage.RecognizePageWithBagsOfWords(TempTemplateClone, Similarity, ErrorMessage, True, Nothing, OcrText)
@@ -319,7 +319,7 @@ Partial Public Class frmImageRecongnition
                 Dim ErrorMessage As String = ""
                 ProcessingShow(Me, "Please wait", ckLocalizations.ThBatchManager_StateRecognizing, 0, 0)
 
-                ThConfigRecognizeUpdateRules(TempTemplate)
+                TemplatesUpdate(TempTemplate)
                 ' Only the test-image run overrides the matching level. It also passes
                 ' TempTemplate directly rather than a clone.
                 TempTemplate.BagsOfWordsMatchingLvl = 100000
@@ -334,28 +334,28 @@ Partial Public Class frmImageRecongnition
     End Sub
 
     Private Sub cmbBagsOfWordsExtractionLanguage_TextChanged(sender As Object, e As EventArgs) Handles cmbBagsOfWordsExtractionLanguage.TextChanged, cmbBagsOfWordsExtractionConfig.TextChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub chkRecognizePerBagsOfWords_CheckedChanged(sender As Object, e As EventArgs) Handles chkRecognizePerBagsOfWords.CheckedChanged
         n_GlobalBagsOfWordsMatchingLvl.Enabled = chkRecognizePerBagsOfWords.Checked
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub n_GlobalBagsOfWordsMatchingLvl_ValueChanged(sender As Object, e As EventArgs) Handles n_GlobalBagsOfWordsMatchingLvl.ValueChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub rtBagsOfWords1_TextChanged(sender As Object, e As EventArgs) Handles rtBagsOfWords1.TextChanged, rtBagsOfWords2.TextChanged, rtBagsOfWords3.TextChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub nupBagsOfWordsErr1_ValueChanged(sender As Object, e As EventArgs) Handles nupBagsOfWordsErr1.ValueChanged, nupBagsOfWordsErr2.ValueChanged, nupBagsOfWordsErr3.ValueChanged, nupBagsOfWordsValue1.ValueChanged, nupBagsOfWordsValue2.ValueChanged, nupBagsOfWordsValue3.ValueChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
     End Sub
 
     Private Sub cmbBagsOfWordsCriteria1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbBagsOfWordsCriteria1.SelectedIndexChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
         ' These handlers only ever show the parameter box. Switching back to AllText or to an
         ' empty choice leaves its visibility unchanged. The comparison with "AllText" ignores case
         ' under Option Compare Text.
@@ -365,14 +365,14 @@ Partial Public Class frmImageRecongnition
     End Sub
 
     Private Sub cmbBagsOfWordsCriteria2_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbBagsOfWordsCriteria2.SelectedIndexChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
         If sender.text <> "" And sender.text <> "AllText" Then
             nupBagsOfWordsCriteriaParam2.Visible = True
         End If
     End Sub
 
     Private Sub cmbBagsOfWordsCriteria3_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbBagsOfWordsCriteria3.SelectedIndexChanged
-        ThConfigRecognizeUpdateRules()
+        TemplatesUpdate()
         If sender.text <> "" And sender.text <> "AllText" Then
             nupBagsOfWordsCriteriaParam3.Visible = True
         End If
@@ -405,7 +405,7 @@ Partial Public Class frmImageRecongnition
         If Not oPictureBoxTemplateImageTh.ThPage Is Nothing Then
             ' The coordinates dialog opens only when a template page is loaded and Startup returns
             ' True.
-            If oCoordinateSelect.Startup(txtFieldZonalOCR, oPictureBoxTemplateImageTh.ThPage, oElvenixFields) = True Then
+            If oCoordinateSelect.Startup(txtFieldZonalOCR, oPictureBoxTemplateImageTh.ThPage, oThubanFields) = True Then
                 oCoordinateSelect.ShowDialog()
             End If
 
@@ -417,13 +417,13 @@ Partial Public Class frmImageRecongnition
         ThImgOps.ThGdip.UiScriptingLoad(rtbRuleScripting, "DralanexScriptBaseCleanUpRules", "vb")
         ' The rule definition is applied right after the base script loads. The DLL loader below
         ' does not do this.
-        RuleDefinitionApply(Nothing, Nothing)
+        rtbRuleScripting_TextChanged(Nothing, Nothing)
 
     End Sub
 
     Private Sub btnFieldOCRCleanUpScriptingC_Click(sender As Object, e As EventArgs) Handles btnFieldOCRCleanUpScriptingC.Click
         ThImgOps.ThGdip.UiScriptingLoad(rtbRuleScripting, "DralanexScriptBaseCleanUpRules", "c#")
-        RuleDefinitionApply(Nothing, Nothing)
+        rtbRuleScripting_TextChanged(Nothing, Nothing)
     End Sub
 
     Private Sub btnFieldOCRCleanUpScriptingDll_Click(sender As Object, e As EventArgs) Handles btnFieldOCRCleanUpScriptingDll.Click

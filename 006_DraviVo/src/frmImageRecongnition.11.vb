@@ -1,7 +1,7 @@
 Option Compare Text
 Imports System.Windows.Forms
 Imports DraviVo.ThOCRLib
-Imports DraviVo.Functions
+Imports Functions
 Imports Dralanex.RuleEditor
 Imports MelnoRo.Localizations
 Imports Microsoft.SharePoint.Client
@@ -20,7 +20,7 @@ Partial Public Class frmImageRecongnition
     Private Sub btnTemplateNewFromTemplate_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnTemplateNewFromTemplate.Click
         Dim oPagex As ThDocumentPage
         oPagex = Me.oPictureBoxTemplateImageTh.ThPage
-        TemplateCreateFromViewer(oPagex)
+        TemplateCreateFromViewer(oPagex, False)
         ' Assigned back so the viewer shows the page as TemplateCreateFromViewer left it.
         Me.oPictureBoxTemplateImageTh.ThPage = oPagex
     End Sub
@@ -39,7 +39,7 @@ Partial Public Class frmImageRecongnition
             ProcessingShow(Me, ckLocalizations.ThBatchManager_StateRecognizing, ckLocalizations.ThBatchManager_StateRecognizing)
             ' ProcessingEnd runs in Finally so the processing display closes even when recognition
             ' throws. Errors here are not reported.
-            oPictureBoxTemplateImageTh.ThPage.UiCommonRecognizeDoc(WorkingPath, oThubanFields)
+            ThImgOps.ThGdip.UiCommonRecognizeDoc(oPictureBoxTemplateImageTh.ThPage, WorkingPath, oThubanFields)
         Catch ex As Exception
         Finally
             ProcessingEnd(Me)
@@ -156,7 +156,7 @@ Partial Public Class frmImageRecongnition
                 Next
                 lvFieldOCRCleanUp.Columns(0).AutoResize(ColumnHeaderAutoResizeStyle.ColumnContent)
                 FieldExtractionUpdate()
-                SetLastCleanupRules()
+                CleanUpRulesSwitchRules2Text()
             End If
             Return True
         Catch ex As Exception
@@ -450,14 +450,14 @@ Partial Public Class frmImageRecongnition
 
             lvFieldOCRCleanUp.Columns(0).AutoResize(ColumnHeaderAutoResizeStyle.ColumnContent)
             FieldExtractionUpdate()
-            SetLastCleanupRules()
+            CleanUpRulesSwitchRules2Text()
 
             For Each item As ListViewItem In lvFieldOCRCleanUp.Items
                 item.Selected = False
             Next
 
             prop.Selected = True
-            btnFieldOCRCleanUpEdit_Click(Nothing, Nothing)
+            lvFieldOCRCleanUp_DoubleClick(Nothing, Nothing)
 
         Else
             Dim prop = New Windows.Forms.ListViewItem

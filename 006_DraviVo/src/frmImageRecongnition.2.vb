@@ -141,7 +141,7 @@ Partial Public Class frmImageRecongnition
         End Get
         Set(value As Integer)
             _FieldOCRSplit = value
-            Resize_Form(Nothing, Nothing)
+            frmImageRecongnition_ParentResize(Nothing, Nothing)
         End Set
     End Property
 
@@ -317,7 +317,7 @@ Partial Public Class frmImageRecongnition
                 End If
             Next
 
-            UpdateFieldMetadataValuesForTemplate(Nothing)
+            FieldExtractionUpdate()
 
             ' The auto-field list is rebuilt from the checked items on every save, and stays empty
             ' when auto generation is off.
@@ -415,7 +415,7 @@ Partial Public Class frmImageRecongnition
 
                     cmbTemplatesList.Items.Clear()
                     TemplateRefreshList(False)
-                    TemplateClear()
+                    Image_ClearForm()
                     ShowMsg(sMsg, MsgBoxStyle.OkCancel, "Dralanex Software", 0)
 
                 End If

@@ -231,7 +231,7 @@ Partial Public Class frmImageRecongnition
                 ' shortcut at the top matches only a fully loaded template; if loading throws, the
                 ' previous template stays current. FieldGet runs after the assignment.
                 CurrentTemplate = CurrentTemplate_
-                FieldGet()
+                FieldExtractionLoad()
                 Return True
             Else
                 oPictureBoxTemplateFinger.Tag = ""
@@ -244,8 +244,8 @@ Partial Public Class frmImageRecongnition
                 ' CurrentTemplate.TemplateName, such as FieldExtractionUpdate, still has an
                 ' object.
                 CurrentTemplate = New ThImgRecognitionTemplate
-                FieldGet()
-                cmbTemplatesList_SelectedIndexChanged_1(Nothing, Nothing)
+                FieldExtractionLoad()
+                cmbTemplatesList_SelectedIndexChanged(Nothing, Nothing)
                 Me.Refresh()
                 Return True
             End If
@@ -334,7 +334,7 @@ Partial Public Class frmImageRecongnition
                     cmbTemplatesList.Text = cmbTemplatesList.Items(0).ToString
                 ElseIf cmbTemplatesList.Items.Count = 0 Then
                     cmbTemplatesList.Text = ""
-                    cmbFieldList_SelectedIndexChanged_1(Nothing, Nothing)
+                    cmbFieldList_SelectedIndexChanged(Nothing, Nothing)
                     cmbTemplatesList.Enabled = False
                 End If
                 TemplateGet()

@@ -185,7 +185,7 @@ Partial Public Class frmImageRecongnition
                             Next
                         End If
 
-                        Me.UpdateCheckedOcrConfigs()
+                        Me.OcrGetTesseractSelectedConfigs()
                         ' Incidence 0 means the zone is not used in page recognition.
                         If nRecognitionRulesOCR_Incidence = 0 Then
                             Me.chkFieldZonalOCR_UseInPageRecognition.Checked = False
@@ -523,7 +523,7 @@ Partial Public Class frmImageRecongnition
 
                 Dim ckPageFromPdf As ThDocumentPage
                 If Not batch _
-                        .AddImagesFromPDF(Me.OpenFileDialog1.FileName, 1, "PNG200", True, ckPageFromPdf, errMsg:=errMsg) Then
+                        .AddImagesFromPDF(Me.OpenFileDialog1.FileName, 1, "PNG200", True, ckPageFromPdf, 0, False, 0, False, False, errMsg) Then
                     ShowMsg("ImageRecogntion.Image_LoadTestImage: " & errMsg)
                     Return False
                 End If

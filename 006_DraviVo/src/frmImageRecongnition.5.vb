@@ -273,8 +273,8 @@ Partial Public Class frmImageRecongnition
 
                         ' Only template labels get handlers; test labels do not react to the
                         ' mouse.
-                        AddHandler FingerprintTxt(FingerprintTxt.Count - 1).MouseUp, AddressOf DiffZoneMiniOCR
-                        AddHandler FingerprintTxt(FingerprintTxt.Count - 1).DoubleClick, AddressOf DiffZoneZoomIn
+                        AddHandler FingerprintTxt(FingerprintTxt.Count - 1).MouseUp, AddressOf ThImageZone_MouseClick
+                        AddHandler FingerprintTxt(FingerprintTxt.Count - 1).DoubleClick, AddressOf ThImageZone_DoubleClick
 
                         If TestFingerPrint IsNot Nothing Then
                             FingerprintTxt.Add(New Windows.Forms.Label())

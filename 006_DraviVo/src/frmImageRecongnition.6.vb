@@ -183,7 +183,7 @@ Partial Public Class frmImageRecongnition
 
             ' A False result or any error text shows the error block. The cleaned text is still
             ' appended below its header.
-            If targetViewer.ThPage.ExtractData(ocrZone, ocrLang, ocrPageMode, ocrConfigFiles, ocrEnhanceFilters, ocrCleanUpRules, ocrScripting, ocrCleanedResult, OcrResult, errMsg:=errMsg, oExecutionResultList:=oExecutionResult) = False OrElse errMsg <> "" Then
+            If targetViewer.ThPage.ExtractData(ocrZone, ocrLang, ocrPageMode, ocrConfigFiles, ocrEnhanceFilters, ocrCleanUpRules, ocrScripting, ocrCleanedResult, OcrResult, errMsg:=errMsg, CleanUpRuleExecResults:=oExecutionResult) = False OrElse errMsg <> "" Then
                 rtFieldOCRCleanUpRuleSearchRaw.Text = ""
                 rtFieldOCRCleanUpRuleSearchCleaned.Text = "ERRORS ==================" & Environment.NewLine & errMsg
                 rtFieldOCRCleanUpRuleSearchCleaned.BackColor = Color.LightSalmon
@@ -202,7 +202,7 @@ Partial Public Class frmImageRecongnition
                 If OcrResult IsNot Nothing AndAlso OcrResult <> "" Then
                     Dim linesTXT As String = ""
                     Dim oRecoPageAre As New CkRecoPage
-                    oRecoPageAre.LoadFromTextPer(OcrResult, targetViewer.ThPage.PageWidth, targetViewer.ThPage.PageHeight)
+                    oRecoPageAre.LoadFromTextPer(OcrResult, targetViewer.ThPage.PageWidth, targetViewer.ThPage.PageHeight, errMsg)
                     ' PostRotation 3, 2 and 1 rotate the page 90, 180 and 270 degrees. Any other
                     ' value leaves it unrotated.
                     Select Case targetViewer.ThPage.PostRotation
@@ -420,7 +420,7 @@ salir:
             btnRecognizePatternsDetectFaces.Visible = False
             ConfigurationRefreshList(True)
             ' Called directly so the initial layout is applied once loading ends.
-            frmRecognition_Resize(Nothing, Nothing)
+            frmImageRecongnition_ParentResize(Nothing, Nothing)
         Catch ex As Exception
             ShowMsg("Problems loading RecognitionForm", MsgBoxStyle.Information, "Dralanex Software")
             Exit Sub

@@ -320,7 +320,7 @@ Partial Public Class frmImageRecongnition
         ' Each option change writes the template data back at once, passing an empty template
         ' reference.
         Dim oTemplate As ThImgRecognitionTemplate = Nothing
-        UpdateTemplateData(oTemplate)
+        TemplatesUpdate(oTemplate)
     End Sub
 
     Private Sub chk_RecognizePerForms_CheckedChanged(sender As Object, e As EventArgs) Handles chk_RecognizePerForms.CheckedChanged
@@ -339,12 +339,12 @@ Partial Public Class frmImageRecongnition
         End If
 
         Dim oTemplate As ThImgRecognitionTemplate = Nothing
-        UpdateTemplateData(oTemplate)
+        TemplatesUpdate(oTemplate)
     End Sub
 
     Private Sub txtPageNo_ValueChanged(sender As Object, e As EventArgs) Handles txtPageNo.ValueChanged
         Dim oTemplate As ThImgRecognitionTemplate = Nothing
-        UpdateTemplateData(oTemplate)
+        TemplatesUpdate(oTemplate)
     End Sub
 
     Private Sub chkRecognizePerBytes_CheckedChanged(sender As Object, e As EventArgs) Handles chkRecognizePerBytes.CheckedChanged
@@ -359,7 +359,7 @@ Partial Public Class frmImageRecongnition
         End If
 
         Dim oTemplate As ThImgRecognitionTemplate = Nothing
-        UpdateTemplateData(oTemplate)
+        TemplatesUpdate(oTemplate)
     End Sub
 
 End Class

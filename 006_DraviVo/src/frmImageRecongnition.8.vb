@@ -21,7 +21,7 @@ Partial Public Class frmImageRecongnition
             txtTemplateHeight.Enabled = False
             txtTemplateWidth.Enabled = False
         End If
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub chkRecognizePerOCR_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles chkRecognizePerOCR.CheckedChanged
@@ -30,7 +30,7 @@ Partial Public Class frmImageRecongnition
         Else
             n_GlobalOCRMatchingLvl.Enabled = False
         End If
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub chkRecognizePerBarcode_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles chkRecognizePerBarcode.CheckedChanged
@@ -41,7 +41,7 @@ Partial Public Class frmImageRecongnition
             cmbMatchingBarcodeName.Enabled = False
             txtMatchingBarcodeValues.Enabled = False
         End If
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub chkRecognizePerPageNo_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles chkRecognizePerPageNo.CheckedChanged
@@ -50,7 +50,7 @@ Partial Public Class frmImageRecongnition
         Else
             txtPageNo.Enabled = False
         End If
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub btn_ColorPick_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btn_ColorPick.Click
@@ -87,59 +87,59 @@ Partial Public Class frmImageRecongnition
     Private Sub btnTemplateDelete_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnTemplateDelete.Click
         TemplateDelete()
         ' After deletion, the form is reset through the new-template wizard handler.
-        btnNewTemplateWizard_Click(sender, e)
+        btnTemplateNew_Click(sender, e)
     End Sub
 
     Private Sub btnTemplateClone_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnTemplateClone.Click
-        TemplateClone()
+        TemplateClone("")
     End Sub
 
     Private Sub txtTemplateWidth_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtTemplateWidth.TextChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub txtTemplateHeight_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtTemplateHeight.TextChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub n_GlobalSizeMatchingLvl_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles n_GlobalSizeMatchingLvl.ValueChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub n_GlobalBytesMatchingLvl_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles n_GlobalBytesMatchingLvl.ValueChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub txtTemplateKB_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtTemplateKB.TextChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub n_ColorDistributionToleranceLevel_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles n_ColorDistributionToleranceLevel.ValueChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub n_GlobalZonalMatchingLvl_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles n_GlobalZonalMatchingLvl.ValueChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub n_2ndZonalMatchingLvl_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles n_2ndZonalMatchingLvl.ValueChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub n_1stZonalMatchingLvl_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles n_1stZonalMatchingLvl.ValueChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub txtMatchingBarcodeValues_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtMatchingBarcodeValues.TextChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub cmbMatchingBarcodeName_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cmbMatchingBarcodeName.SelectedIndexChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub txtMatchingBarcodeValues_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtMatchingBarcodeValues.SelectedIndexChanged
-        RecognitionUpdate()
+        TemplatesUpdate()
     End Sub
 
     Private Sub btnTemplateShowMatching_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnTemplateShowMatching.Click
@@ -169,7 +169,7 @@ Partial Public Class frmImageRecongnition
     Private Sub btnTestImageCompareDatabase_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnTestImageCompareDatabase.Click
         Try
             ProcessingShow(Me, ckLocalizations.ThBatchManager_StateRecognizing, ckLocalizations.ThBatchManager_StateRecognizing, 0, 0)
-            DraviVo.ThImgOps.ThGdip.UiCommonRecognizeDoc(oTestPage, WorkingPath, oElvenixFields, Nothing, False)
+            DraviVo.ThImgOps.ThGdip.UiCommonRecognizeDoc(oTestPage, WorkingPath, oThubanFields, Nothing, False)
         Catch ex As Exception
 
         Finally
@@ -187,7 +187,7 @@ Partial Public Class frmImageRecongnition
             rtFieldOCRCleanUpRuleSearchRaw.Text = ""
             rtFieldOCRCleanUpRuleSearchCleaned.Text = ""
             If FieldOcrConfigured() Then
-                FieldOCRCleanUpCleanupTestExpressions()
+                FieldExtractionRuleTestToSelected()
             End If
         Catch ex As Exception
 
@@ -200,16 +200,6 @@ Partial Public Class frmImageRecongnition
 
     Private Sub txtFieldFixValue_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtFieldFixValue.TextChanged
         FieldExtractionUpdate()
-    End Sub
-
-    Private Sub btn_ConfigOCRZone_Click(ByVal sender As Object, ByVal e As EventArgs)
-        FieldExtractionUpdate()
-        oPictureBoxTemplateImageTh.SelectingArea = False
-        ' Leaves area-selection mode on both viewers and draws the zone stored in
-        ' txtFieldZonalOCR. The alpha of 40 out of 255 lets the page show through.
-        oPictureBoxTemplateImageTh.SelectionSetFromString(txtFieldZonalOCR.Text, Color.FromArgb(40, 251, 23, 255))
-        oPictureBoxTestImageTh.SelectingArea = False
-        oPictureBoxTestImageTh.SelectionSetFromString(txtFieldZonalOCR.Text, Color.FromArgb(40, 251, 23, 255))
     End Sub
 
     Private Sub btnFieldOCRCleanUpRuleDelete_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnFieldOCRCleanUpRuleDelete.Click
@@ -228,7 +218,7 @@ Partial Public Class frmImageRecongnition
             End If
             ' This runs after any deletion, including when nothing was selected.
             FieldExtractionUpdate()
-            FieldOCRCleanUpCleanupTestExpressions()
+            FieldExtractionRuleTestToSelected()
         Catch ex As Exception
 
         End Try
@@ -302,7 +292,7 @@ Partial Public Class frmImageRecongnition
                 Next
                 lvFieldOCRCleanUp.Columns.Item(0).AutoResize(ColumnHeaderAutoResizeStyle.ColumnContent)
                 FieldExtractionUpdate()
-                FieldOCRCleanUpCleanupTestExpressions()
+                FieldExtractionRuleTestToSelected()
 
                 ' A single inserted rule is opened for editing. Several rules leave the rule
                 ' editor closed.
@@ -326,7 +316,7 @@ Partial Public Class frmImageRecongnition
         If e.Label <> "" Then
             lvFieldOCRCleanUp.SelectedItems.Item(0).Text = e.Label
             FieldExtractionUpdate()
-            FieldOCRCleanUpCleanupTestExpressions()
+            FieldExtractionRuleTestToSelected()
             FieldOCRCleanUpAutoResizeColumns()
         End If
     End Sub

@@ -109,7 +109,7 @@ Partial Public Class frmImageRecongnition
                 ThPageViewer_OCRPreview.ImageClose()
 
                 Dim oBitmap As Bitmap
-                oBitmap = oPictureBoxTemplateImageTh.SelectionCopyImage(cError:="")
+                oBitmap = oPictureBoxTemplateImageTh.SelectionCopyImage(errMsg:="")
 
                 ' An empty selection clears the preview and counts as success.
                 If oBitmap Is Nothing Then
@@ -201,12 +201,12 @@ Partial Public Class frmImageRecongnition
 
     Private Sub chkRecognizePatternsCheckFaces_CheckedChanged(sender As Object, e As EventArgs) Handles chkRecognizePatternsCheckFaces.CheckedChanged
         Dim Template As ThImgRecognitionTemplate = Nothing
-        RecogizeTemplateGetFromScreen(Template)
+        TemplatesUpdate(Template)
     End Sub
 
     Private Sub txtRecognizePatternsFacesMinNeighbors_TextChanged(sender As Object, e As EventArgs)
         Dim Template As ThImgRecognitionTemplate = Nothing
-        RecogizeTemplateGetFromScreen(Template)
+        TemplatesUpdate(Template)
     End Sub
 
     Private Sub hiddendoctmp(sender As Object, e As EventArgs) Handles chkHiddenDoc.CheckedChanged
@@ -253,19 +253,19 @@ Partial Public Class frmImageRecongnition
         End If
 
         Dim Template As ThImgRecognitionTemplate = Nothing
-        RecogizeTemplateGetFromScreen(Template)
+        TemplatesUpdate(Template)
 
     End Sub
 
     Private Sub cmbMatchingFieldName_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbMatchingFieldName.SelectedIndexChanged
         Dim Template As ThImgRecognitionTemplate = Nothing
-        RecogizeTemplateGetFromScreen(Template)
+        TemplatesUpdate(Template)
     End Sub
 
     Private Sub txtMatchingFieldValues_TextChanged(sender As Object, e As EventArgs) Handles txtMatchingFieldValues.TextChanged
 
         Dim Template As ThImgRecognitionTemplate = Nothing
-        RecogizeTemplateGetFromScreen(Template)
+        TemplatesUpdate(Template)
 
     End Sub
 
@@ -275,7 +275,7 @@ Partial Public Class frmImageRecongnition
             If rtRecognizePerScripting.Text = "" Then
                 ' The VisibleChanged handler gets Nothing for sender and e, so it has to work
                 ' without them. It is called only while the script box is empty.
-                rtRecognizePerScripting_VisibleChanged(Nothing, Nothing)
+                btnRecognizePerScriptingBase_Click(Nothing, Nothing)
             End If
             Me.rtRecognizePerScripting.Enabled = True
         Else
@@ -284,7 +284,7 @@ Partial Public Class frmImageRecongnition
 
 
         Dim Template As ThImgRecognitionTemplate = Nothing
-        RecogizeTemplateGetFromScreen(Template)
+        TemplatesUpdate(Template)
 
     End Sub
 
@@ -354,7 +354,7 @@ Partial Public Class frmImageRecongnition
             ' test page's barcodes find their template row by text.
             Dim errString As String
             With oPictureBoxTemplateImageTh.ThPage
-                .ExtractDataFromBarcodes(oElvenixFields, errString, Nothing)
+                .ExtractDataFromBarcodes(oThubanFields, errString, Nothing)
                 For Each oFV As ThFieldValue In .Fields
                     If oFV.FieldSource = "Barcode" Then
                         oListViewItem = Me.lvFingerPrintBoldBlocks.Items.Add("Barcode:" & oFV.FieldName)
@@ -365,7 +365,7 @@ Partial Public Class frmImageRecongnition
 
             Dim Notfound As Boolean = True
             With oPictureBoxTestImageTh.ThPage
-                .ExtractDataFromBarcodes(oElvenixFields, errString, Nothing)
+                .ExtractDataFromBarcodes(oThubanFields, errString, Nothing)
                 For Each oFV As ThFieldValue In .Fields
                     Notfound = True
                     If oFV.FieldSource = "Barcode" Then

@@ -1,7 +1,7 @@
 Option Compare Text
 
 Imports MelnoRo
-Imports DraviVo.Functions.ckConfig
+Imports Functions.ckConfig
 Imports System.Diagnostics.Process
 
 Public Class FrmLicenseUpdate

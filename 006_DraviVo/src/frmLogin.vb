@@ -23,7 +23,7 @@ Public Class frmLogin
         End If
 
 
-        If ElvenixJsonServices.ElvenixLogin(sProxyServer, sPrevAuthetication, sElvenixURL, cmbUserName.Text, cmbUserPass.Text, sToken, 1, sErr) Then
+        If ThubanJsonServices.ThubanLogin(sProxyServer, sPrevAuthetication, sElvenixURL, cmbUserName.Text, cmbUserPass.Text, sToken, 1, sErr) Then
             bLoginOk = True
             ' Hiding keeps the form alive so the caller can still read bLoginOk and sToken.
             Me.Hide()

@@ -3,6 +3,7 @@
 using System;
 using System.Drawing;
 using Functions;
+using MelnoRo;
 using System.IO;
 
 public class ckBarcode

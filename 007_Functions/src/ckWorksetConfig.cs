@@ -2,6 +2,8 @@
 using App.ConcurrencyDemo;
 using DraviVo;
 using Functions;
+using Dralanex.Capture;
+using MelnoRo;
 using System;
 using System.Collections.Generic;
 using System.IO;

@@ -30,7 +30,7 @@ Module CkLibPDFSharp
         Try
             Using PdfDocument As New PdfSharp.Pdf.PdfDocument()
                 For Each ThisDocPage As ThDocumentPage In DocPages
-                    If ThisDocPage.PagePDFPath = "" OrElse IO.File.Exists(ThisDocPage.PagePDFPath) = False Then
+                    If ThisDocPage.PagePDFPath = "" OrElse System.IO.File.Exists(ThisDocPage.PagePDFPath) = False Then
                         ErrString = "CreatePdfFromPages: Layered Page not found " & ThisDocPage.PagePDFPath
                         Return False
                     End If
@@ -85,7 +85,7 @@ Module CkLibPDFSharp
                                 For i As Integer = 1 To 3
                                     Dim newPath As String = Path.Combine(System.IO.Path.GetDirectoryName(NewImagePath), $"{Path.GetFileNameWithoutExtension(NewImagePath)}_{i}.PDF")
                                     If Not File.Exists(newPath) Then
-                                        File.Move(NewImagePath, newPath, False)
+                                        File.Move(NewImagePath, newPath)
                                         ErrString = ErrString & $" - Corrupted PdfLayer file renamed to {Path.GetFileNameWithoutExtension(NewImagePath)}_{i}.PDF"
                                         ThGdip.DralanexTrackLog("DRALANEX", "PDFSharp", 1, 1, ErrString)
                                         Return False
@@ -218,7 +218,7 @@ Module CkLibPDFSharp
     ''' <param name="RecoLines"></param>
     ''' <param name="ErrString"></param>
     ''' <returns></returns>
-    Public Function CreatePdfPage(ImagePath As String, ByVal PdfPath As String, ByVal RecoLines As List(Of CkRecoLine), ByVal PutImage As Boolean, Optional ByVal FontName As String = "Times New Roman", Optional ByVal FontSize As Integer = 10, Optional ByVal FontStyle As Integer = XFontStyle.Bold, Optional ByRef ErrString As String = "") As Boolean
+    Public Function CreatePdfPage(ImagePath As String, ByVal PdfPath As String, ByVal RecoLines As List(Of CkRecoLine), ByVal PutImage As Boolean, Optional ByVal FontName As String = "Times New Roman", Optional ByVal FontSize As Integer = 10, Optional ByVal FontStyle As Integer = XFontStyleEx.Bold, Optional ByRef ErrString As String = "") As Boolean
         Try
             'withclauses for disposing used heavy resources (file in this case)
             System.Text.Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
@@ -272,7 +272,7 @@ Module CkLibPDFSharp
     ''' <param name="FontStyle"></param>
     ''' <param name="ErrString"></param>
     ''' <returns></returns>
-    Public Function StampText(ByVal PdfFileName As String, FieldValues As Dictionary(Of String, String), Optional ByVal FontName As String = "Times New Roman", Optional ByVal FontSize As Integer = 10, Optional ByVal FontStyle As Integer = XFontStyle.Bold, Optional ByRef ErrString As String = "") As Boolean
+    Public Function StampText(ByVal PdfFileName As String, FieldValues As Dictionary(Of String, String), Optional ByVal FontName As String = "Times New Roman", Optional ByVal FontSize As Integer = 10, Optional ByVal FontStyle As Integer = XFontStyleEx.Bold, Optional ByRef ErrString As String = "") As Boolean
         Try
             ' Modify mode is required to draw on the pages of an existing file.
             Dim ThisDocument As PdfDocument = PdfReader.Open(PdfFileName, PdfDocumentOpenMode.Modify)
@@ -314,7 +314,7 @@ Module CkLibPDFSharp
         End Try
     End Function
 
-    Public Function StampInvisibleLines(ByVal PdfFileName As String, ByVal LayeredPdfPAth As String, ByVal RecoLines As List(Of CkRecoLine), Optional ByVal FontName As String = "Times New Roman", Optional ByVal FontSize As Integer = 10, Optional ByVal FontStyle As Integer = XFontStyle.Bold, Optional ByRef ErrString As String = "") As Boolean
+    Public Function StampInvisibleLines(ByVal PdfFileName As String, ByVal LayeredPdfPAth As String, ByVal RecoLines As List(Of CkRecoLine), Optional ByVal FontName As String = "Times New Roman", Optional ByVal FontSize As Integer = 10, Optional ByVal FontStyle As Integer = XFontStyleEx.Bold, Optional ByRef ErrString As String = "") As Boolean
         Try
             Using ThisDocument As PdfDocument = PdfReader.Open(PdfFileName, PdfDocumentOpenMode.Modify)
                 ' Version 14 is PDF 1.4, the first version with transparency. The near-invisible
@@ -343,7 +343,7 @@ Module CkLibPDFSharp
     ''' <summary>
     ''' Page width and height arrive as whole points, and all word boxes scale from them.
     ''' </summary>
-    Public Function AddInvisibleLines(ByVal ThisPDFPage As PdfPage, ByVal xGraph As XGraphics, ByVal ThisPDFPageWidth As Integer, ByVal ThisPDFPageHeight As Integer, ByVal RecoLines As List(Of CkRecoLine), Optional ByVal FontName As String = "Times New Roman", Optional ByVal FontSize As Integer = 10, Optional ByVal FontStyle As Integer = XFontStyle.Bold, Optional ByRef ErrString As String = "") As Boolean
+    Public Function AddInvisibleLines(ByVal ThisPDFPage As PdfPage, ByVal xGraph As XGraphics, ByVal ThisPDFPageWidth As Integer, ByVal ThisPDFPageHeight As Integer, ByVal RecoLines As List(Of CkRecoLine), Optional ByVal FontName As String = "Times New Roman", Optional ByVal FontSize As Integer = 10, Optional ByVal FontStyle As Integer = XFontStyleEx.Bold, Optional ByRef ErrString As String = "") As Boolean
         Try
             For Each ThisLine As CkRecoLine In RecoLines
                 Dim oldState As XGraphicsState

@@ -102,7 +102,7 @@ Module PDFGeneric
                     Case "ADC"
                     Case "PDFSharp"
                         iProcessed = True
-                        If j.A(iPDFPagesList, iPages, iOutput, iPDFEnginePriorizeList, oMessage) Then
+                        If CkLibPDFSharp.CreatePdfFromPages(iPDFPagesList, iPages, iOutput, "", oMessage) Then
                             Return True
                         Else
                             DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "CreatePDFFromPages." & iPDFEngine, 1, 1, oMessage)

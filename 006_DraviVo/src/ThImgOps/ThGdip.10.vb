@@ -189,7 +189,7 @@ Partial Public Class ThGdip
             End Select
 
         Catch ex As Exception
-            CaptikaTrackLog("CAPTIKA", "ThGdip.HttpSetProxy", MelnoRo.CaptikaLog.eTipo.PROCESO, MelnoRo.CaptikaLog.eNivel.ADVERTENCIA, ex.Message)
+            DralanexTrackLog("CAPTIKA", "ThGdip.HttpSetProxy", MelnoRo.CaptikaLog.eTipo.PROCESO, MelnoRo.CaptikaLog.eNivel.ADVERTENCIA, ex.Message)
             Return False
         End Try
 
@@ -214,7 +214,7 @@ Partial Public Class ThGdip
         Dim retry As Integer = 0
 
         'See if downloader to use will be jsonServices depending on url
-        If ThubanDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
+        If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
             sWebServiceEndPoint = Replace(sWebServiceEndPoint, "/jsonServices", "/http-services", , , CompareMethod.Text)
         End If
 
@@ -322,7 +322,7 @@ Partial Public Class ThGdip
 
     Public Shared Function ThubanHttpWebItemUpdateOrCreate(sProxyServer As String, sWebSealPkmsLogin As String, ByVal sWebServiceEndPoint As String, thubanUser As String, thubanPass As String, queryClass As String, QueryCriteria As String, bFailIFMultipleMatches As Boolean, thubanItemName As String, thubanItemFields As String, thubanItemFieldsUpdatePrevious As String, tHubanItemFilePath As String, ByVal thubanItemExtension As String, Optional noOfRetries As Integer = 3, Optional ByRef errMsg As String = "") As Boolean
 
-        If ThubanDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
+        If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
             Return ThubanJsonServices.ThubanDocumentUpdateOrCreate(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, queryClass, QueryCriteria, bFailIFMultipleMatches, thubanItemName, thubanItemFields, thubanItemFieldsUpdatePrevious, tHubanItemFilePath, thubanItemExtension, noOfRetries, errMsg)
         End If
 
@@ -343,7 +343,7 @@ Partial Public Class ThGdip
         Dim rootTemp As XmlDocument
 
 
-        If ThubanHttpItemsQuery(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, queryClass, tmpQueryType, QueryCriteria, rootTemp, noOfRetries, errMsg) = True Then
+        If ElvenixHttpItemsQuery(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, queryClass, tmpQueryType, QueryCriteria, rootTemp, noOfRetries, errMsg) = True Then
             If rootTemp.SelectNodes("/searchResults/*").Count = 0 Then
                 GoTo itemNotFoundCreateItem
             ElseIf rootTemp.SelectNodes("/searchResults/*").Count = 1 Or (bFailIFMultipleMatches = False And rootTemp.SelectNodes("/searchResults/*").Count > 1) Then
@@ -397,7 +397,7 @@ itemNotFoundCreateItem:
 
         Dim retry As Integer = 0
         Dim fileData() As Byte
-        If ThubanDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
+        If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
 
             Return ThubanJsonServices.ThubanDocumentUpdate(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, itemID, itemFields, filePath, extension, noOfRetries, errMsg)
 
@@ -513,7 +513,7 @@ itemNotFoundCreateItem:
 
         Dim retry As Integer = 0
 
-        If ThubanDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
+        If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
 
             Return ThubanJsonServices.thubanDocumentCreate(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, thubanItemClass, thubanItemFields, filePath, thubanItemExtension, "", noOfRetries, errMsg)
 

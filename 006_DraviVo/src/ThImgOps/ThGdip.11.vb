@@ -39,7 +39,7 @@ RetryRequest:
                 Dim myASCIIEncoding As New ASCIIEncoding()
 
                 ' This sets a process-wide callback, not one for this request alone.
-                System.Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf DralanexValidateCertificate)
+                System.Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
 
                 ' Start 1 with count -1 replaces every occurrence, and vbTextCompare also matches
                 ' "[username]".
@@ -222,7 +222,7 @@ RetryRequest:
 
                 ' On REDIRECT the endpoint switches from /jsonServices to /http-services. A second
                 ' pass on retry finds nothing left to replace.
-                If ThubanDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, True) = "REDIRECT" Then
+                If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, True) = "REDIRECT" Then
                     sWebServiceEndPoint = Replace(sWebServiceEndPoint, "/jsonServices", "/http-services", 1, -1, vbTextCompare)
                 End If
 
@@ -388,7 +388,7 @@ RetryRequest:
                     errMsg = "No SecFile Or ThURLServer specified"
                     Return False
                 End If
-                ThubanDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, False)
+                ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, False)
 
                 '' redireccion a JSON communication if it set in the server
                 If sWebServiceEndPoint.EndsWith("/jsonServices") Then
@@ -402,7 +402,7 @@ RetryRequest:
                     End If
                     Dim rowColumn As String = ""
                     Dim oDataTable As New DataTable("RESULT")
-                    Dim oDataRowTemp As Data.DataRow
+                    Dim oDataRowTemp As System.Data.DataRow
                     For Each oXMLresultselement As Object In oXMLResult.ChildNodes
                         If UCase(oXMLresultselement.GetType().ToString) = UCase("System.XML.XmlElement") Then
                             For Each oXMLresultItem As Object In oXMLresultselement.childnodes

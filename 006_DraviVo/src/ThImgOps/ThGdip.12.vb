@@ -64,12 +64,12 @@ Namespace ThImgOps
         Public Shared Function DataExtractConfig(ByVal configString As String, ByVal configVariable As String, ByRef configReturned As String) As Boolean
             Try
                 configReturned = ""
-                If InStr(configString, configVariable + "=(", vbText) > 0 Then
+                If InStr(configString, configVariable + "=(", vbTextCompare) > 0 Then
                     ' The extra 2 skips "=(". The value ends at the first ")", so it cannot
                     ' contain ")". For example, "psm=(6)" with variable "psm" yields "6".
-                    configReturned = Mid(configString, InStr(configString, configVariable + "=(", vbText) + Len(configVariable) + 2)
-                    If InStr(configReturned, ")", vbText) > 0 Then
-                        configReturned = Mid(configReturned, 1, InStr(configReturned, ")", vbText) - 1)
+                    configReturned = Mid(configString, InStr(configString, configVariable + "=(", vbTextCompare) + Len(configVariable) + 2)
+                    If InStr(configReturned, ")", vbTextCompare) > 0 Then
+                        configReturned = Mid(configReturned, 1, InStr(configReturned, ")", vbTextCompare) - 1)
                         Return True
                     Else
                         ' Without a closing parenthesis, nothing is returned and the function ends
@@ -100,7 +100,7 @@ Namespace ThImgOps
             ElseIf fieldMaxSize > 0 AndAlso Len(txtToValidate) > fieldMaxSize Then
                 errMsg = ckLocalizations.ThFieldText3 & fieldMaxSize & ckLocalizations.ThFieldText4
                 Return False
-            ElseIf fieldValueList <> "" AndAlso InStr("," + fieldValueList + ",", "," + txtToValidate + ",", vbText) = 0 Then
+            ElseIf fieldValueList <> "" AndAlso InStr("," + fieldValueList + ",", "," + txtToValidate + ",", vbTextCompare) = 0 Then
                 errMsg = ckLocalizations.ThFieldText5
                 Return False
             End If
@@ -134,7 +134,7 @@ Namespace ThImgOps
             ' Only characters from badChars are accepted, in either case. Spaces and path
             ' separators fail, and an empty name passes.
             For i As Integer = 1 To Len(fileName)
-                If InStr(badChars, Mid(fileName, i, 1), vbText) = 0 AndAlso InStr(badChars.ToUpper, Mid(fileName.ToUpper, i, 1), vbText) = 0 Then Return False
+                If InStr(badChars, Mid(fileName, i, 1), vbTextCompare) = 0 AndAlso InStr(badChars.ToUpper, Mid(fileName.ToUpper, i, 1), vbTextCompare) = 0 Then Return False
             Next
             Return True
         End Function
@@ -154,35 +154,35 @@ Namespace ThImgOps
                 Dim separator As String = ""
 
                 'Extraer el año
-                If InStr(workingDate, "yyyy", vbText) > 0 Then
-                    dateyyyy = Mid(dateString, InStr(workingDate, "yyyy", vbText), 4)
-                    workingDate = Replace(workingDate, "yyyy", "", , , vbText)
-                ElseIf InStr(workingDate, "yy", vbText) > 0 Then
-                    dateyyyy = Mid(dateString, InStr(workingDate, "yy", vbText), 2)
-                    workingDate = Replace(workingDate, "yy", "", , , vbText)
+                If InStr(workingDate, "yyyy", vbTextCompare) > 0 Then
+                    dateyyyy = Mid(dateString, InStr(workingDate, "yyyy", vbTextCompare), 4)
+                    workingDate = Replace(workingDate, "yyyy", "", , , vbTextCompare)
+                ElseIf InStr(workingDate, "yy", vbTextCompare) > 0 Then
+                    dateyyyy = Mid(dateString, InStr(workingDate, "yy", vbTextCompare), 2)
+                    workingDate = Replace(workingDate, "yy", "", , , vbTextCompare)
                 End If
 
                 'Extraer el mes
-                If InStr(workingDate, "MM", vbText) > 0 Then
+                If InStr(workingDate, "MM", vbTextCompare) > 0 Then
                     ' Month and day positions come from dateMask, not workingDate, because
                     ' workingDate is already shorter once the year is removed; the year lookup can
                     ' use workingDate only because it still equals the mask at that point.
-                    datemm = Mid(dateString, InStr(dateMask, "MM", vbText), 2)
+                    datemm = Mid(dateString, InStr(dateMask, "MM", vbTextCompare), 2)
                     If CInt(datemm) < 1 OrElse CInt(datemm) > 12 Then
                         errMsg = "Formato esperado: " & dateMask
                         Return False
                     End If
-                    workingDate = Replace(workingDate, "MM", "", , , vbText)
+                    workingDate = Replace(workingDate, "MM", "", , , vbTextCompare)
                 End If
 
                 'Extraer el dia
-                If InStr(workingDate, "dd", vbText) > 0 Then
-                    datedd = Mid(dateString, InStr(dateMask, "dd", vbText), 2)
+                If InStr(workingDate, "dd", vbTextCompare) > 0 Then
+                    datedd = Mid(dateString, InStr(dateMask, "dd", vbTextCompare), 2)
                     If CInt(datedd) < 1 OrElse CInt(datedd) > 31 Then
                         errMsg = "Formato esperado: " & dateMask
                         Return False
                     End If
-                    workingDate = Replace(workingDate, "dd", "", , , vbText)
+                    workingDate = Replace(workingDate, "dd", "", , , vbTextCompare)
                 End If
 
                 'Extraer el separador
@@ -249,7 +249,7 @@ Namespace ThImgOps
             Dim res As New List(Of String)
             ' Empty tokens are kept, so "a,,b" gives three entries, and an empty input gives one
             ' empty entry.
-            Dim list() As String = Split(stringList, listSeparator, , vbText)
+            Dim list() As String = Split(stringList, listSeparator, , vbTextCompare)
 
             For Each token In list
                 res.Add(token)
@@ -269,16 +269,16 @@ Namespace ThImgOps
         End Function
 
         Public Shared Function StringFieldValueList2Dictionary(ByVal stringFields As String) As Dictionary(Of String, String)
-            Dim fieldsList() As String = Split(stringFields, "|", , vbText)
+            Dim fieldsList() As String = Split(stringFields, "|", , vbTextCompare)
             Dim newDictionary As New Dictionary(Of String, String)
 
             For Each prop In fieldsList
                 ' A position above 1 requires a non-empty key. Entries without "=" or starting
                 ' with "=" are skipped. The value is everything after the first "=", so it may
                 ' contain "=".
-                If InStr(prop, "=", vbText) > 1 Then
-                    Dim fieldKey As String = Mid(prop, 1, InStr(prop, "=", vbText) - 1)
-                    Dim fielValue As String = Mid(prop, InStr(prop, "=", vbText) + 1)
+                If InStr(prop, "=", vbTextCompare) > 1 Then
+                    Dim fieldKey As String = Mid(prop, 1, InStr(prop, "=", vbTextCompare) - 1)
+                    Dim fielValue As String = Mid(prop, InStr(prop, "=", vbTextCompare) + 1)
                     ' A repeated key keeps its last value. "a=1|a=2" gives a = "2". Key lookup is
                     ' case-sensitive, even though the split is not.
                     If newDictionary.ContainsKey(fieldKey) Then

@@ -22,34 +22,9 @@ Namespace ThImgOps
 
     Partial Public Class ThGdip
 
-        <DllImport("gdiplus.dll", ExactSpelling:=True)>
-        Friend Shared Function GdipCreateBitmapFromGdiDib(ByVal bminfo As IntPtr, _
-                           ByVal pixdat As IntPtr, ByRef image As IntPtr) As Integer
 
-        End Function
 
-        <DllImport("gdiplus.dll", CharSet:=CharSet.Unicode, ExactSpelling:=True)>
-        Friend Shared Function GdipSaveImageToFile( _
-                   ByVal image As IntPtr, ByVal filename As String, _
-                   <[In]> ByRef clsidEncoder As Guid, ByVal encoderParams As IntPtr) As Integer
 
-        End Function
-
-        <DllImport("gdiplus.dll", ExactSpelling:=True)>
-        Friend Shared Function GdipDisposeImage(ByVal image As IntPtr) As Integer
-        End Function
-
-        <DllImport("urlmon.dll", CharSet:=CharSet.Auto)> _
-        Private Shared Function FindMimeFromData( _
-            ByVal pBC As IntPtr, _
-            <MarshalAs(UnmanagedType.LPWStr)> ByVal pwzUrl As String, _
-           <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.I1, SizeParamIndex:=3)> ByVal pBuffer() As Byte, _
-            ByVal cbSize As Integer, _
-            <MarshalAs(UnmanagedType.LPWStr)> ByVal pwzMimeProposed As String, _
-            ByVal dwMimeFlags As Integer, _
-            <MarshalAs(UnmanagedType.LPWStr)> ByRef ppwzMimeOut As String, _
-            ByVal dwReserverd As Integer) As Integer
-        End Function
 
         Public Shared Function DralanexConfigSyncronize(ByRef errMsg As String, Optional ByVal bUpdateApp As Boolean = True, Optional ByVal ownerForm As System.Windows.Forms.Form = Nothing) As Boolean
 
@@ -91,7 +66,7 @@ Namespace ThImgOps
                             Return False
                         End If
                         If ods Is Nothing OrElse ods.Tables.Count <> 1 OrElse ods.Tables(0).Rows.Count <> 1 Then
-                            errMsg = MelnoRo.Localizations.ckLocalizations.DralanexConfigSyncElvenixConfigNotFound & ckConfig.ConfigurationEngineElvenixItemFields
+                            errMsg = MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncThubanConfigNotFound & ckConfig.ConfigurationEngineElvenixItemFields
                             Return False
                         End If
 
@@ -102,20 +77,20 @@ Namespace ThImgOps
                             End If
                             sTempConfig = Functions.ckConfig.RootPathGet & "Config\" & sPath & ".zip"
                             If PathIsInsideFolder(sTempConfig, Functions.ckConfig.RootPathGet & "Config") = False Then
-                                errMsg = MelnoRo.Localizations.ckLocalizations.DralanexConfigSyncDownloadError
+                                errMsg = MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncDownloadError
                                 Return False
                             End If
                             If System.IO.File.Exists(sTempConfig) = True AndAlso Functions.ckConfig.ConfigGeneralSettingsExists("|ConfigurationEngineElvenixAlwaysDownload|") = False Then
                                 GoTo Saltar
                             End If
                             If System.IO.File.Exists(sTempConfig) = True Then System.IO.File.Delete(sTempConfig)
-                            If ElvenixHttpWebItemGet(ckConfig.ConfigurationEngineElvenixProxyURL, ckConfig.ConfigurationEngineElvenixPreviousURL, ckConfig.ConfigurationEngineElvenixEndPoint, ckConfig.ConfigurationEngineElvenixUser, ckConfig.ConfigurationEngineElvenixPass, sPath, sTempConfig, 3, "") = False Then
-                                errMsg = MelnoRo.Localizations.ckLocalizations.DralanexConfigSyncDownloadError
+                            If ThubanHttpWebItemGet(ckConfig.ConfigurationEngineElvenixProxyURL, ckConfig.ConfigurationEngineElvenixPreviousURL, ckConfig.ConfigurationEngineElvenixEndPoint, ckConfig.ConfigurationEngineElvenixUser, ckConfig.ConfigurationEngineElvenixPass, sPath, sTempConfig, 3, "") = False Then
+                                errMsg = MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncDownloadError
                                 Return False
                             End If
                             DralanexConfigSyncronizeClearPrevious(ckConfig, errMsg)
                             If PackagingUncompress(sTempConfig, Functions.ckConfig.RootPathGet, errMsg) = False Then
-                                errMsg = MelnoRo.Localizations.ckLocalizations.DralanexConfigSyncUncompressError
+                                errMsg = MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncUncompressError
                                 Return False
                             End If
                         Next
@@ -130,7 +105,7 @@ Namespace ThImgOps
                         For Each s As String In ckConfig.ConfigurationEngineDralanexCloudNames
                             sTempConfig = ""
                             If DralanexConfigSyncronizeDralanexCloud("ElvenixCloud", s, sTempConfig, False, errMsg) = False Then
-                                errMsg = MelnoRo.Localizations.ckLocalizations.DralanexConfigSyncCloudFailed & s & vbCrLf & vbCrLf & "Err: " & errMsg
+                                errMsg = MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncCloudFailed & s & vbCrLf & vbCrLf & "Err: " & errMsg
                                 DralanexTrackLog("DRALANEX", "DralanexSyncronize", 3, 1, errMsg)
                                 Return False
                             End If
@@ -142,11 +117,11 @@ Namespace ThImgOps
 Saltar:
                 'Replace default previous config file
                 If File.Exists(Functions.ckConfig.RootPathGet & "AppUpdate\Dralanex.cfg") = True Then
-                    System.IO.File.Move(Functions.ckConfig.RootPathGet & "AppUpdate\Dralanex.cfg", Functions.ckConfig.DralanexPathExeGet & "\Dralanex.cfg", True)
+                    My.Computer.FileSystem.MoveFile(Functions.ckConfig.RootPathGet & "AppUpdate\Dralanex.cfg", Functions.ckConfig.DralanexPathExeGet & "\Dralanex.cfg", True)
                 End If
                 If bUpdateApp = False Then Return True
                 If File.Exists(Functions.ckConfig.RootPathGet & "AppUpdate\ZalraTec.exe") = True Then
-                    System.IO.File.Move(Functions.ckConfig.RootPathGet & "AppUpdate\ZalraTec.exe", Functions.ckConfig.DralanexPathExeGet & "\ZalraTec.exe", True)
+                    My.Computer.FileSystem.MoveFile(Functions.ckConfig.RootPathGet & "AppUpdate\ZalraTec.exe", Functions.ckConfig.DralanexPathExeGet & "\ZalraTec.exe", True)
                 End If
 
                 'Try to run the dralanex update only if there are any dralanex executables files different from the local installed.
@@ -172,15 +147,15 @@ Saltar:
 
 Continuar:
                 If bOlderFile = True AndAlso System.IO.File.Exists(Functions.ckConfig.DralanexPathExeGet & "\ZalraTec.exe") = False Then
-                    DralanexTrackLog("DRALANEX", "ThGdip.ConfigSyncronize", 1, 1, MelnoRo.Localizations.ckLocalizations.DralanexConfigSyncUpdaterUnreacheable)
+                    DralanexTrackLog("DRALANEX", "ThGdip.ConfigSyncronize", 1, 1, MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncUpdaterUnreacheable)
                     If Functions.ckConfig.runningAsService = False Then
-                        ShowMsg(MelnoRo.Localizations.ckLocalizations.DralanexConfigSyncUpdaterUnreacheable, MessageBoxButtons.OKCancel, "Dralanex Software", 0, ownerForm)
+                        ShowMsg(MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncUpdaterUnreacheable, MessageBoxButtons.OKCancel, "Dralanex Software", 0, ownerForm)
                     End If
                     Return False
                 ElseIf bOlderFile = True Then
-                    DralanexTrackLog("DRALANEX", "ThGdip.ConfigSyncronize", 1, 1, MelnoRo.Localizations.ckLocalizations.DralanexConfigSyncSystemClose)
+                    DralanexTrackLog("DRALANEX", "ThGdip.ConfigSyncronize", 1, 1, MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncSystemClose)
                     If Functions.ckConfig.runningAsService = False Then
-                        ShowMsg(MelnoRo.Localizations.ckLocalizations.DralanexConfigSyncSystemClose, MessageBoxButtons.OKCancel, "Dralanex Software", 0, ownerForm)
+                        ShowMsg(MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncSystemClose, MessageBoxButtons.OKCancel, "Dralanex Software", 0, ownerForm)
                         Shell(Functions.ckConfig.DralanexPathExeGet & "\ZalraTec.exe", AppWinStyle.NormalFocus)
                     End If
                     errMsg = "CLOSE"
@@ -351,7 +326,7 @@ Continuar:
 
                 Dim ods As DataSet = Nothing
                 If ElvenixHttpItemsQueryToDataSet(_sElvenixProxy, _sElvenixPreviousURL, _sElvenixEndPoint, _sElvenixUserName, _sElvenixUserPass, sClass, sField, sWhere, ods, True, 1000, 3, errMsg) = False Then
-                    errMsg = MelnoRo.Localizations.ckLocalizations.DralanexLastVersionCheckFail & " " & errMsg
+                    errMsg = MelnoRo.Localizations.ckLocalizations.CaptikaLastVersionCheckFail & " " & errMsg
                     Return False
                 End If
 

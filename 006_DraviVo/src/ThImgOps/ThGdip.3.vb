@@ -13,7 +13,7 @@ Imports Microsoft.SharePoint.Client
 Namespace ThImgOps
     Partial Public Class ThGdip
 
-        Public Shared Function CaptikaConfigSyncronizeCaptikaCloud(thubanSrv As String, configName As String, Optional zipConfigPath As String = "", Optional bShowAlertIfInstalled As Boolean = False, Optional ByRef errMsg As String = "") As Boolean
+        Public Shared Function DralanexConfigSyncronizeDralanexCloud(thubanSrv As String, configName As String, Optional zipConfigPath As String = "", Optional bShowAlertIfInstalled As Boolean = False, Optional ByRef errMsg As String = "") As Boolean
             Try
                 If configName Is Nothing OrElse configName = "" Then
                     errMsg = "No ConfigName provided!"
@@ -62,18 +62,18 @@ Namespace ThImgOps
                         ThubanConnectionStringDecoded = "C_ISLA=" & configName & "|C_LICENCIA=CloudDemos|E_ESTADO=ACTIVO"
 
                     Case Else
-                        ThubanProxy = oUserCredential.ThubanHttpProxyServer
-                        ThubanURLBase = oUserCredential.ThubanHttpPreviousURL
-                        ThubanEndPoint = oUserCredential.ThubanHttpEndPoint
-                        ThubanHTTPUser = oUserCredential.ThubanHttpUser
-                        ThubanHTTPPass = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ThubanHTTPPassword)
+                        ThubanProxy = oUserCredential.ElvenixHttpProxyServer
+                        ThubanURLBase = oUserCredential.ElvenixHttpPreviousURL
+                        ThubanEndPoint = oUserCredential.ElvenixHttpEndPoint
+                        ThubanHTTPUser = oUserCredential.ElvenixHttpUser
+                        ThubanHTTPPass = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword)
                         ThubanConnectionStringDecoded = "C_ISLA=" & configName & "|E_ESTADO=ACTIVO"
 
                 End Select
 
                 Dim oDs As DataSet = Nothing
 
-                If Not ThubanHttpItemsQueryToDataSet(ThubanProxy, ThubanURLBase, ThubanEndPoint, ThubanHTTPUser, ThubanHTTPPass,
+                If Not ElvenixHttpItemsQueryToDataSet(ThubanProxy, ThubanURLBase, ThubanEndPoint, ThubanHTTPUser, ThubanHTTPPass,
                                                      "SD_CAPTIKA_CONFIGS", "C_HASH", ThubanConnectionStringDecoded, oDs, True, 1000, 3, errMsg) Then
                     Return False
                 End If
@@ -120,7 +120,7 @@ Namespace ThImgOps
                     End If
 
                     'Clear previous
-                    CaptikaConfigSyncronizeClearPrevious(ckConfig.oCaptikaConfig, errMsg)
+                    DralanexConfigSyncronizeClearPrevious(ckConfig.oDralanexConfig, errMsg)
                     'Get Web config
                     If Not ThubanHttpWebItemGet(ThubanProxy, ThubanURLBase, ThubanEndPoint, ThubanHTTPUser, ThubanHTTPPass, ThubanItemId, zipConfigPath, 3, errMsg) Then
                         ' This prefixes the download error so the caller can tell it apart from
@@ -139,12 +139,12 @@ Namespace ThImgOps
                 Return True
 
             Catch ex As Exception
-                errMsg = "CaptikaConfigSyncronizeCaptikaCloud: " & ex.Message
+                errMsg = "DralanexConfigSyncronizeDralanexCloud: " & ex.Message
                 Return False
             End Try
         End Function
 
-        Public Shared Function CaptikaConfigSincronizeSharepoint(ByRef oCaptikaCfg As ThCaptikaConfig, zipConfigPath As String, ByRef errMsg As String) As Boolean
+        Public Shared Function DralanexConfigSincronizeSharepoint(ByRef oCaptikaCfg As ThDralanexConfig, zipConfigPath As String, ByRef errMsg As String) As Boolean
             Try
                 Dim Dll As New DllLibSharepoint()
                 Dim oClientContext As Object = Nothing
@@ -181,7 +181,7 @@ Namespace ThImgOps
                                 ' The copy overwrites zipConfigPath. The previous configuration is
                                 ' cleared only after the copy succeeds and before unpacking.
                                 IO.File.Copy(this_files(0), zipConfigPath, True)
-                                CaptikaConfigSyncronizeClearPrevious(oCaptikaCfg, errMsg)
+                                DralanexConfigSyncronizeClearPrevious(oCaptikaCfg, errMsg)
                                 If Not PackagingUncompress(zipConfigPath, ckConfig.RootPathGet(), errMsg) Then Return False
                                 Return True
                             Else
@@ -206,7 +206,7 @@ Namespace ThImgOps
         End Function
 
 
-        Public Shared Function CaptikaStringToRectangle(stringCoordinates As String) As Rectangle
+        Public Shared Function DralanexStringToRectangle(stringCoordinates As String) As Rectangle
             Dim cdArray() As String
             Dim cd As Rectangle
 
@@ -363,7 +363,7 @@ Namespace ThImgOps
 
                 ' The log entry is written only when the package held at least one part.
                 If z.GetParts.Any Then 'if parts>0 then we have archived something
-                    CaptikaTrackLog("CAPTIKA", "ck.ConfigUpdate", 3, 3, z.GetParts.Count & " Configurations files unpacked")
+                    DralanexTrackLog("CAPTIKA", "ck.ConfigUpdate", 3, 3, z.GetParts.Count & " Configurations files unpacked")
                 End If
                 z.Close()
             End Using
@@ -413,7 +413,7 @@ Namespace ThImgOps
             End Try
         End Function
 
-        Public Shared Function CaptikaGetFieldsListFromListview(ByVal oListview As ListView, ByRef oThFields As List(Of ThField), Optional ByRef errMsg As String = "") As Boolean
+        Public Shared Function DralanexGetFieldsListFromListview(ByVal oListview As ListView, ByRef oThFields As List(Of ThField), Optional ByRef errMsg As String = "") As Boolean
             ' These are declared outside the row loop. A column absent from the view therefore
             ' leaves the previous row's value in place for the next row.
             Dim FieldName As String
@@ -509,7 +509,7 @@ Namespace ThImgOps
                                         Case "Si cambia valor: Cortar y conservar demás campos", "If value change: Cut and keep other fields"
                                             FieldAction = "CUT-IFCHANGED-KEEPFIELDS"
                                         Case Else
-                                            CaptikaTrackLog("CAPTIKA", "ThGdip.GetFieldsListFromListview", ThEnumTlLevl.tlError, ThEnumTlTarget.tlLogFile, "Invalid FieldAccess value: " & oLvItem.SubItems(oLvCol.Index).Text)
+                                            DralanexTrackLog("CAPTIKA", "ThGdip.GetFieldsListFromListview", ThEnumTlLevl.tlError, ThEnumTlTarget.tlLogFile, "Invalid FieldAccess value: " & oLvItem.SubItems(oLvCol.Index).Text)
                                             ' Unknown text is logged and then falls back to
                                             ' CUT-CLEARFIELDS.
                                             FieldAction = "CUT-CLEARFIELDS"
@@ -528,7 +528,7 @@ Namespace ThImgOps
                                         Case "Obligatorio", "Mandatory", ""
                                             FieldAccess = "Mandatory"
                                         Case Else
-                                            CaptikaTrackLog("CAPTIKA", "ThGDip.GetFieldsListFromListView", ThEnumTlLevl.tlError, ThEnumTlTarget.tlLogFile, "Invalid FieldAccess value: " & oLvItem.SubItems(oLvCol.Index).Text)
+                                            DralanexTrackLog("CAPTIKA", "ThGDip.GetFieldsListFromListView", ThEnumTlLevl.tlError, ThEnumTlTarget.tlLogFile, "Invalid FieldAccess value: " & oLvItem.SubItems(oLvCol.Index).Text)
                                             ' Unknown text is logged and then falls back to Write.
                                             FieldAccess = "Write"
                                     End Select

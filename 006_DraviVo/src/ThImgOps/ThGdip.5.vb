@@ -4,7 +4,7 @@ Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.IO
 Imports Microsoft.VisualBasic.FileIO
-Imports DraviVo.Functions
+Imports Functions
 Imports System.Drawing.Drawing2D
 Imports System.Text
 Imports System.Runtime.InteropServices

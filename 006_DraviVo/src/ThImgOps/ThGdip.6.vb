@@ -201,7 +201,7 @@ Namespace ThImgOps
                 Dim secondValue As Integer = CInt(totalWeightInitialZones)
                 ' After this call the two values act as the thresholds for fingerprint1 and
                 ' fingerprint2. A value equal to its threshold matches on neither side.
-                ImgOpsCheckFingerPrints(fingerPrint1, fingerPrint2, templateFingerprintsZones, firstValue, secondValue)
+                ImgOpsCompareRegionDistribution(fingerPrint1, fingerPrint2, templateFingerprintsZones, firstValue, secondValue)
                 totalWeightInitialZones = secondValue
                 totalInvalidZones = firstValue
                 ' With invalidZone True, the outer ring of the grid is left out.

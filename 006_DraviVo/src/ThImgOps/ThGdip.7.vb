@@ -32,41 +32,9 @@ Imports OpenPop.Mime
 Namespace ThImgOps
 
     Partial Public Class ThGdip
-        ''' <summary>
-        ''' These GDI+ functions return a status where 0 means Ok. p2 receives a native bitmap
-        ''' handle, which must be released with GdipDisposeImage.
-        ''' </summary>
-        <DllImport("gdiplus.dll", EntryPoint:="GdipCreateBitmapFromGdiDib", ExactSpelling:=True)>
-        Friend Overloads Shared Function GdipCreateBitmapFromGdiDib(p0 As IntPtr, p1 As IntPtr, ByRef p2 As IntPtr) As Integer
-        End Function
 
-        ''' <summary>
-        ''' p2 is the encoder CLSID, passed by reference as input only.
-        ''' </summary>
-        <DllImport("gdiplus.dll", EntryPoint:="GdipSaveImageToFile", ExactSpelling:=True, CharSet:=CharSet.Unicode)>
-        Friend Overloads Shared Function GdipSaveImageToFile(p0 As IntPtr, p1 As String, <[In]> ByRef p2 As Guid, p3 As IntPtr) As Integer
-        End Function
 
-        <DllImport("gdiplus.dll", EntryPoint:="GdipDisposeImage", ExactSpelling:=True)>
-        Friend Overloads Shared Function GdipDisposeImage(p0 As IntPtr) As Integer
-        End Function
 
-        ''' <summary>
-        ''' SizeParamIndex 3 makes the marshaller send cbSize bytes of pBuffer, so cbSize must not
-        ''' exceed the buffer length.
-        ''' </summary>
-        <DllImport("urlmon.dll", CharSet:=CharSet.Auto)>
-        Private Shared Function FindMimeFromData(
-        ByVal pBC As IntPtr,
-        <MarshalAs(UnmanagedType.LPWStr)> ByVal pwzUrl As String,
-        <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.I1, SizeParamIndex:=3)> ByVal pBuffer As Byte(),
-        ByVal cbSize As Integer,
-        <MarshalAs(UnmanagedType.LPWStr)> ByVal pwzMimeProposed As String,
-        ByVal dwMimeFlags As Integer,
-        <MarshalAs(UnmanagedType.LPWStr)> ByRef ppwzMimeOut As String,
-        ByVal dwReserverd As Integer
-    ) As Integer
-        End Function
 
         ''' <summary>
         ''' Calculates the average value of the image points that lie in the template zones
@@ -346,10 +314,10 @@ Namespace ThImgOps
                 ' given, and the Oracle and ODBC helpers have no such prefix handling.
                 If connectionString.StartsWith("[SecFile]:") Then
 
-                    Dim oSecFileDatabase As DraviVo.Functions.Security.SecFileDatabase = New DraviVo.Functions.Security.SecFileDatabase
+                    Dim oSecFileDatabase As Functions.Security.SecFileDatabase = New Functions.Security.SecFileDatabase
                     oSecFileDatabase.getObject(connectionString.Substring(10).Trim, True)
                     connectionString = oSecFileDatabase.ConectionString
-                    connectionString = DraviVo.Functions.Security.Secrets.DecryptSecFileCbc(connectionString, Nothing)
+                    connectionString = Functions.Security.Secrets.DecryptSecFileCbc(connectionString, Nothing)
 
                 End If
                 ' The ByRef connection is set before Open, so on failure the caller may hold an

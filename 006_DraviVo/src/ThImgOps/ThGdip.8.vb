@@ -41,28 +41,9 @@ Partial Public Class ThGdip
 
     'Elvenix. Conections with a specific user AND ADDS CREDENTIALS
 
-    ''' <summary>
-    ''' GDI+ calls return a status code where 0 means success. Every image handle created must be
-    ''' released with GdipDisposeImage.
-    ''' </summary>
-    <DllImport("gdiplus.dll", EntryPoint:="GdipCreateBitmapFromGdiDib", ExactSpelling:=True)>
-    Friend Shared Function GdipCreateBitmapFromGdiDib(ByVal pBitmapInfo As IntPtr, ByVal pPixels As IntPtr, ByRef pBitmap As IntPtr) As Integer
-    End Function
 
-    <DllImport("gdiplus.dll", EntryPoint:="GdipSaveImageToFile", ExactSpelling:=True, CharSet:=CharSet.Unicode)>
-    Friend Shared Function GdipSaveImageToFile(ByVal hImage As IntPtr, ByVal fileName As String, <[In]> ByRef clsidEncoder As Guid, ByVal encoderParams As IntPtr) As Integer
-    End Function
 
-    <DllImport("gdiplus.dll", EntryPoint:="GdipDisposeImage", ExactSpelling:=True)>
-    Friend Shared Function GdipDisposeImage(ByVal hImage As IntPtr) As Integer
-    End Function
 
-    ''' <summary>
-    ''' cbSize (parameter index 3) tells the marshaller how many bytes of pBuffer to pass.
-    ''' </summary>
-    <DllImport("urlmon.dll", EntryPoint:="FindMimeFromData", CharSet:=CharSet.Auto)>
-    Private Shared Function FindMimeFromData(ByVal pBC As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal pwzUrl As String, <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.I1, SizeParamIndex:=3)> ByVal pBuffer As Byte(), ByVal cbSize As Integer, <MarshalAs(UnmanagedType.LPWStr)> ByVal pwzMimeProposed As String, ByVal dwMimeFlags As Integer, <MarshalAs(UnmanagedType.LPWStr)> ByRef ppwzMimeOut As String, ByVal dwReserved As Integer) As Integer
-    End Function
 
     '==================================================GENERICS REGION==================================================
     Public Shared Function SqlGenericTestConnection(ByVal connectionType As String, ByVal connectionString As String, Optional ByVal disposeConection As Boolean = True,
@@ -71,7 +52,7 @@ Partial Public Class ThGdip
         Try
             'Decrypting Sensitive Connection Strings
             If Functions.Security.Secrets.IsProtected(connectionString) Then
-                connectionString = Functions.Security.Secrets.Decrypt(connectionString, Functions.Security.SecretOrigin.Connection, "Workset.ConnectionString")
+                connectionString = Functions.Security.Secrets.Decrypt(connectionString, Functions.Security.SecretOrigin.WorksetEcb, "Workset.ConnectionString")
             End If
             ' A "[SecFile]:" profile reference in connectionType takes the place of the connection
             ' string and is tested as SQL Server. This happens after the decryption step, so the
@@ -111,7 +92,7 @@ Partial Public Class ThGdip
 
                     ' Only success matters: a search limited to 1 result proves the profile can
                     ' reach the service. DBConString is discarded.
-                    If ElvenixJsonServices.ElvenixUserGetClasses("", "", txtSchema, "", "", "search", DBConString, 1, errDesc) = False Then
+                    If ThubanJsonServices.ThubanUserGetClasses("", "", txtSchema, "", "", "search", DBConString, 1, errDesc) = False Then
                         Return False
                     End If
                     Return True
@@ -140,7 +121,7 @@ Partial Public Class ThGdip
         Try
             'Decrypting Sensitive Connection Strings
             If Functions.Security.Secrets.IsProtected(connectionString) Then
-                connectionString = Functions.Security.Secrets.Decrypt(connectionString, Functions.Security.SecretOrigin.Connection, "Workset.ConnectionString")
+                connectionString = Functions.Security.Secrets.Decrypt(connectionString, Functions.Security.SecretOrigin.WorksetEcb, "Workset.ConnectionString")
             End If
             ' A new DataSet is created before branching, so every branch fills the same instance
             ' the caller receives through ByRef, even when the branch fails.
@@ -268,21 +249,21 @@ SQLElvenixExecSp:
                     'Selecting the web service ...
 
                     If connectionString = "ElvenixCloud" Then
-                        If ElvenixHttpWebExecuteSpToDataset(oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixProxy), oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixPreviousURL), oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixEndPoint), oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixUserName), oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixUserPass), StoredProcedureName, oParams, oDataSet, 3, errDes) Then
+                        If ThubanHttpWebExecuteSpToDataset(oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixProxy), oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixPreviousURL), oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixEndPoint), oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixUserName), oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixUserPass), StoredProcedureName, oParams, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
                         End If
                         'Using current connection Exec...
                     ElseIf connectionString = "ElvenixIntegrated" Then
-                        If ElvenixHttpWebExecuteSpToDataset(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), StoredProcedureName, oParams, oDataSet, 3, errDes) Then
+                        If ThubanHttpWebExecuteSpToDataset(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), StoredProcedureName, oParams, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
                         End If
                         'Based on a elvenix[SecFile]
                     ElseIf connectionString.StartsWith("[SecFile]:") Then
-                        If ElvenixHttpWebExecuteSpToDataset("", "", connectionString, "", "", StoredProcedureName, oParams, oDataSet, 3, errDes) Then
+                        If ThubanHttpWebExecuteSpToDataset("", "", connectionString, "", "", StoredProcedureName, oParams, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
@@ -290,7 +271,7 @@ SQLElvenixExecSp:
                     Else
 
                         'Just Attempting to execute ElvenixExecSP in another Elvenix Classses (not intended to be used in WF)
-                        If ElvenixHttpWebExecuteSpToDataset(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), StoredProcedureName, oParams, oDataSet, 3, errDes) Then
+                        If ThubanHttpWebExecuteSpToDataset(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), StoredProcedureName, oParams, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
@@ -314,7 +295,7 @@ SQLElvenixExecSp:
                         Dim elvenixPass = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oElvenixLegacy.ElvenixUserPass)
 
                         Dim elvenixClass As String = ""
-                        If ElvenixJsonServices.ElvenixTrayGet(ElvenixProxy, ElvenixPreviousURL, elvenixWebService, elvenixUser, elvenixPass, TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
+                        If ThubanJsonServices.ThubanTrayGet(ElvenixProxy, ElvenixPreviousURL, elvenixWebService, elvenixUser, elvenixPass, TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
@@ -322,7 +303,7 @@ SQLElvenixExecSp:
                         'Using current connection Exec...
                     ElseIf connectionString = "ElvenixIntegrated" Then
                         Dim elvenixClass As String = ""
-                        If ElvenixJsonServices.ElvenixTrayGet(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
+                        If ThubanJsonServices.ThubanTrayGet(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
@@ -368,7 +349,7 @@ SQLElvenixExecSp:
                         End If
                         Dim elvenixClass As String = ""
 
-                        If ElvenixJsonServices.ElvenixTrayGet(elvenixProxy, elvenixPkmsLogon, elvenixWebService, elvenixUser, elvenixPass, TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
+                        If ThubanJsonServices.ThubanTrayGet(elvenixProxy, elvenixPkmsLogon, elvenixWebService, elvenixUser, elvenixPass, TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
@@ -376,7 +357,7 @@ SQLElvenixExecSp:
                     Else
                         'Using current connection Exec...
                         Dim elvenixClass As String = ""
-                        If ElvenixJsonServices.ElvenixTrayGet(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
+                        If ThubanJsonServices.ThubanTrayGet(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
@@ -594,20 +575,20 @@ ConfigError:
                     ' 10 is the length of "[SecFile]:". The name is saved first so the Catch
                     ' message can report it.
                     elvenixSecFile = elvenixURL.Substring(10)
-                    Dim MyofJobGCsecFile As New Functions.Security.SecFileElvenix
+                    Dim MyofJobGCsecFile As New Functions.Security.SecFileThuban
                     MyofJobGCsecFile.getObject(elvenixURL.Substring(10), True)
                     ' A profile with no endpoint is treated as not found.
-                    If MyofJobGCsecFile.ElvenixEndPoint Is Nothing Then
+                    If MyofJobGCsecFile.ThubanEndPoint Is Nothing Then
                         errMsg = "Elvenix SecFile not found!" & IIf(elvenixSecFile = "", "", "ThSecFile: " & elvenixSecFile)
                         Return False
                     Else
-                        sProxyServer = MyofJobGCsecFile.ElvenixProxyServer
-                        sPrevAuthentication = MyofJobGCsecFile.ElvenixTruPreviousPage
+                        sProxyServer = MyofJobGCsecFile.ThubanProxyServer
+                        sPrevAuthentication = MyofJobGCsecFile.ThubanTruPreviousPage
                         ' The reference is replaced by the real endpoint, so calling again with
                         ' the same variables changes nothing.
-                        elvenixURL = MyofJobGCsecFile.ElvenixEndPoint
-                        elvenixUser = MyofJobGCsecFile.ElvenixUserDecrypted
-                        elvenixPassword = MyofJobGCsecFile.ElvenixPassDecrypted
+                        elvenixURL = MyofJobGCsecFile.ThubanEndPoint
+                        elvenixUser = MyofJobGCsecFile.ThubanUserDecrypted
+                        elvenixPassword = MyofJobGCsecFile.ThubanPassDecrypted
                     End If
 
                 End If

@@ -12,59 +12,11 @@ Namespace ThImgOps
     Partial Public Class ThGdip
 
 #Region "REFACTORING"
-        ''' <summary>
-        ''' GDI+ Save Image to File
-        ''' </summary>
-        ''' <param name="nativeImage"></param>
-        ''' <param name="filename"></param>
-        ''' <param name="clsid"></param>
-        ''' <param name="encoder"></param>
-        ''' <returns></returns>
-        ''' <remarks></remarks>
-        <DllImport("gdiplus.dll", CharSet:=CharSet.Unicode, ExactSpelling:=True)>
-        Friend Shared Function GdipSaveImageToFile(ByVal nativeImage As IntPtr, ByVal filename As String, <[In]> ByRef clsid As Guid, ByVal encoder As IntPtr) As Integer
-        End Function
 
-        ''' <summary>
-        ''' GDI+ Create Bitmap from GDI DIB
-        ''' </summary>
-        ''' <param name="value"></param>
-        ''' <param name="intVal1"></param>
-        ''' <param name="bitmap"></param>
-        ''' <returns></returns>
-        ''' <remarks></remarks>
-        <DllImport("gdiplus.dll", ExactSpelling:=True)>
-        Friend Shared Function GdipCreateBitmapFromGdiDib(ByVal value As IntPtr, ByVal intVal1 As IntPtr, ByRef bitmap As IntPtr) As Integer
-        End Function
 
-        ''' <summary>
-        ''' GDI+ Dispose Image
-        ''' </summary>
-        ''' <param name="intPtr"></param>
-        ''' <returns></returns>
-        ''' <remarks></remarks>
-        <DllImport("gdiplus.dll", ExactSpelling:=True)>
-        Friend Shared Function GdipDisposeImage(ByVal intPtr As IntPtr) As Integer
-        End Function
 
 #End Region
 
-        ''' <summary>
-        ''' Determines the MIME type from the data (URL monikers)
-        ''' </summary>
-        ''' <param name="pBC"></param>
-        ''' <param name="szUrl"></param>
-        ''' <param name="pBuffer"></param>
-        ''' <param name="cbSize"></param>
-        ''' <param name="szMimeProposed"></param>
-        ''' <param name="dwMimeFlags"></param>
-        ''' <param name="pwzMimeOut"></param>
-        ''' <param name="dwReserverd"></param>
-        ''' <returns></returns>
-        ''' <remarks></remarks>
-        <DllImport("urlmon.dll", CharSet:=CharSet.Auto)>
-        Private Shared Function FindMimeFromData(ByVal pBC As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal szUrl As String, <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.I1, SizeParamIndex:=3)> ByVal pBuffer As Byte(), ByVal cbSize As Integer, <MarshalAs(UnmanagedType.LPWStr)> ByVal szMimeProposed As String, ByVal dwMimeFlags As Integer, <MarshalAs(UnmanagedType.LPWStr)> ByRef pwzMimeOut As String, ByVal dwReserverd As Integer) As Integer
-        End Function
 
 
         Public Shared Function ElvenixHttpLogin(ByVal sProxyServer As String, ByVal sWebSealPkmsLogin As String, ByVal sWebServiceEndPoint As String, ByVal elvenixUser As String, ByVal elvenixPass As String, Optional ByRef noOfRetries As Integer = 1, Optional ByRef errMsg As String = "") As Boolean
@@ -90,20 +42,20 @@ Namespace ThImgOps
 
                     ' REDIRECTION
                     If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, False) = "REDIRECT" Then
-                        Return ElvenixJsonServices.ElvenixLogin(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, "", noOfRetries, errMsg)
+                        Return ThubanJsonServices.ThubanLogin(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, "", noOfRetries, errMsg)
                     End If
 
-                    System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateRemoteCertificate
+                    System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
                     oSOAPEncoding = New System.Text.ASCIIEncoding
 
                     If sWebServiceEndPoint = "" Then
-                        errMsg = ckLocalizations.ElvenixHTTPInvalidURL
+                        errMsg = ckLocalizations.ThubanHTTPInvalidURL
                         Return False
                     End If
 
                     sUrl = sWebServiceEndPoint & "?service=resourceservice&id=NONE&method=deleteresource"
 
-                    sUrlClean = ElvenixHttpCleanUrl(sUrl)
+                    sUrlClean = ThubanHttpCleanUrl(sUrl)
 
                     soapString = "<?xml version=""1.0"" encoding=""utf-8""?><soapenv:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:axis=""http://axis.apache.org""><soapenv:Header/><soapenv:Body><axis:getVersion soapenv:encodingStyle=""http://schemas.xmlsoap.org/soap/encoding/""/></soapenv:Body></soapenv:Envelope>"
 
@@ -117,7 +69,7 @@ Namespace ThImgOps
                     oHttpRequest.ContentLength = SOAPByteArray.Length
 
                     If sWebSealPkmsLogin <> "" Then
-                        If ElvenixHTTPAuthenticateTruPreviousPage(sWebSealPkmsLogin, elvenixUser, elvenixPass, sCookie, errMsg) = False Then
+                        If ThubanHTTPAuthenticateTruPreviousPage(sWebSealPkmsLogin, elvenixUser, elvenixPass, sCookie, errMsg) = False Then
                             Return False
                         End If
                         oHttpRequest.Headers.Set("Cookie", sCookie)
@@ -127,7 +79,7 @@ Namespace ThImgOps
                         oHttpRequest.Headers("Authorization") = "Basic " & Convert.ToBase64String(parameterBytes)
                     End If
 
-                    ElvenixHttpSetProxy(sProxyServer, oHttpRequest)
+                    ThubanHttpSetProxy(sProxyServer, oHttpRequest)
 
                     oStream = oHttpRequest.GetRequestStream()
                     oStream.Write(SOAPByteArray, 0, SOAPByteArray.Length)
@@ -192,13 +144,13 @@ Namespace ThImgOps
                     sWebServiceEndPoint = Replace(sWebServiceEndPoint, "/jsonServices", "/http-services", , , CompareMethod.Text)
                 End If
 
-                System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateRemoteCertificate
+                System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
 
                 queryShowFields = Trim(Replace(Replace(queryShowFields, "|", "%26"), "&", "%26"))
                 queryCriteria = Trim(Replace(Replace(queryCriteria, "|", "%26"), "&", "%26"))
 
                 sUrl = sWebServiceEndPoint & "?service=searchService&clase=" & queryClass & "&showFields=" & queryShowFields & "&includeResources=false&criterias=" & queryCriteria
-                sUrlClean = ElvenixHttpCleanUrl(sUrl)
+                sUrlClean = ThubanHttpCleanUrl(sUrl)
 
                 Try
 
@@ -214,7 +166,7 @@ Namespace ThImgOps
                     oHttpRequest.ContentLength = SOAPByteArray.Length
 
                     If sWebSealPkmsLogin <> "" Then
-                        If ElvenixHTTPAuthenticateTruPreviousPage(sWebSealPkmsLogin, elvenixUser, elvenixPass, sCookie, errMsg) = False Then
+                        If ThubanHTTPAuthenticateTruPreviousPage(sWebSealPkmsLogin, elvenixUser, elvenixPass, sCookie, errMsg) = False Then
                             Return False
                         End If
 
@@ -225,7 +177,7 @@ Namespace ThImgOps
                         oHttpRequest.Headers("Authorization") = "Basic " & Convert.ToBase64String(parameterBytes)
                     End If
 
-                    ElvenixHttpSetProxy(sProxyServer, oHttpRequest)
+                    ThubanHttpSetProxy(sProxyServer, oHttpRequest)
 
                     oStream = oHttpRequest.GetRequestStream()
                     oStream.Write(SOAPByteArray, 0, SOAPByteArray.Length)
@@ -343,7 +295,7 @@ Namespace ThImgOps
         Public Shared Function ElvenixHttpItemsQueryToDataSet(ByVal sProxyServer As String, ByVal sWebSealPkmsLogin As String, ByVal sWebServiceEndPoint As String, ByVal elvenixUser As String, ByVal elvenixPass As String, ByVal queryClass As String, ByVal queryShowFields As String, ByVal queryCriteria As String, ByRef oDataSetResult As DataSet, Optional bIncludeElvenixData As Boolean = False, Optional ByVal iMaxItems As Integer = 1000, Optional ByVal noOfRetries As Integer = 3, Optional ByRef errMsg As String = "") As Boolean
             Try
                 If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, False) = "REDIRECT" Then
-                    Return ElvenixJsonServices.ElvenixSearchToDataset(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, queryClass, queryCriteria, queryShowFields, bIncludeElvenixData, iMaxItems, oDataSetResult, noOfRetries, errMsg)
+                    Return ThubanJsonServices.ThubanSearchToDataset(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, queryClass, queryCriteria, queryShowFields, bIncludeElvenixData, iMaxItems, oDataSetResult, noOfRetries, errMsg)
                 End If
 
                 Dim oBatch As ThBatch
@@ -366,7 +318,7 @@ Namespace ThImgOps
         Public Shared Function ElvenixHttpWebItemsGetIDUToBatch(ByVal sProxyServer As String, ByVal sWebSealPkmsLogin As String, ByVal sWebServiceEndPoint As String, ByVal elvenixUser As String, ByVal elvenixPass As String, ByVal docIDU As String, ByVal saveItemIDInField As String, ByRef oBatch As ThBatch, insertIntoDoc As Integer, Optional ByVal noOfRetries As Integer = 3, Optional ByRef errMsg As String = "") As Boolean
             Try
                 If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, False) = "REDIRECT" Then
-                    Return ElvenixJsonServices.ElvenixDocumentGet(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, docIDU, True, saveItemIDInField, oBatch, insertIntoDoc, noOfRetries, errMsg)
+                    Return ThubanJsonServices.ThubanDocumentGet(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, docIDU, True, saveItemIDInField, oBatch, insertIntoDoc, noOfRetries, errMsg)
                 End If
 
                 ' We don't look to MultiElvenix/HTTP-Services
@@ -389,7 +341,7 @@ Namespace ThImgOps
             Try
 
                 If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, False) = "REDIRECT" Then
-                    Return ElvenixJsonServices.ElvenixSearchToBatch(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, queryClass, queryCriteria, bringThisFields, setIDUInThisField, maxItems, oThBatch, iInsertIntoDocNo, noOfRetries, errMsg)
+                    Return ThubanJsonServices.ThubanSearchToBatch(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, queryClass, queryCriteria, bringThisFields, setIDUInThisField, maxItems, oThBatch, iInsertIntoDocNo, noOfRetries, errMsg)
                 End If
 
                 Dim itemName As String
@@ -440,7 +392,7 @@ Namespace ThImgOps
 
                         Dim tempFileName As String = Functions.ckConfig.RootPathGet() & "Temp\" & Guid.NewGuid.ToString()
 
-                        If ElvenixHttpWebItemGet(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, itemName, tempFileName, noOfRetries, errMsg) = False Then
+                        If ThubanHttpWebItemGet(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, elvenixUser, elvenixPass, itemName, tempFileName, noOfRetries, errMsg) = False Then
                             errMsg = "Error recuperando item de Elvenix: " & itemName & vbCrLf & errMsg
                             Return False
                         End If

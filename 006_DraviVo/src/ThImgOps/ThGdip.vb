@@ -2,8 +2,8 @@ Option Compare Text
 
 Imports System.Runtime.InteropServices
 Imports MelnoRo.Localizations.ckLocalizations
-Imports DraviVo.Functions
-Imports DraviVo.Functions.ckConfig
+Imports Functions
+Imports Functions.ckConfig
 
 Namespace ThImgOps
     Partial Public Class ThGdip
@@ -46,7 +46,7 @@ Namespace ThImgOps
         Shared Sub New()
             Try
                 'Inicializo unos valores para esta clase
-                ckConfig.ElvenixLogSink = AddressOf CaptikaTrackLogElvenix
+                ckConfig.ThubanLogSink = AddressOf CaptikaTrackLogElvenix
                 ' AddressOf evaluates UserIdentity.Current now, so the delegate stays bound to
                 ' that instance even if Current later changes.
                 ckConfig.UserNameProvider = AddressOf UserIdentity.Current.GetUserName
@@ -59,7 +59,7 @@ Namespace ThImgOps
         ''' "C:\CaptikaBatches\" gives "C:\CaptikaBatches\Batches". Folders that already exist are
         ''' left as they are. If an exception stops the run, the folders made so far remain.
         ''' </summary>
-        Public Shared Function CaptikaRootCreateSubdirs(ByVal rootPath As String, ByRef errMsg As String) As Boolean
+        Public Shared Function DralanexRootCreateSubdirs(ByVal rootPath As String, ByRef errMsg As String) As Boolean
             Try
                 ' Under Option Compare Text, Nothing also equals "", so a null root returns False
                 ' and errMsg is left untouched.
@@ -85,7 +85,7 @@ Namespace ThImgOps
                 Return True
             Catch ex As Exception
                 errMsg = ex.Message
-                CaptikaTrackLog("CAPTIKA", "ThGDip.RootCreateSubdirs", 1, 1, errMsg)
+                DralanexTrackLog("CAPTIKA", "ThGDip.RootCreateSubdirs", 1, 1, errMsg)
                 Return False
             End Try
         End Function
@@ -93,8 +93,8 @@ Namespace ThImgOps
 
 
 #Region "Manejo de credenciales para Elvenix"
-        Public Shared Function CaptikaTrackLog(ByVal captikaApp As String, ByVal sModule As String, ByVal sLogLvl As Integer, ByVal sLogState As Integer, ByVal sLogDescription As String) As Boolean
-            Return ckConfig.CaptikaTrackLog(captikaApp, sModule, sLogLvl, sLogState, sLogDescription)
+        Public Shared Function DralanexTrackLog(ByVal captikaApp As String, ByVal sModule As String, ByVal sLogLvl As Integer, ByVal sLogState As Integer, ByVal sLogDescription As String) As Boolean
+            Return ckConfig.DralanexTrackLog(captikaApp, sModule, sLogLvl, sLogState, sLogDescription)
         End Function
 
         ''' <summary>
@@ -121,7 +121,7 @@ Namespace ThImgOps
                 msgBuffer = msgBuffer & "|F_ERROR=" & System.DateTime.Now.ToString("yyyyMMdd HH:mm:ss")
                 msgBuffer = msgBuffer & "|D_PCNAME=" & Mid(System.Net.Dns.GetHostName(), 1, 100)
                 msgBuffer = msgBuffer & "|D_CUSTOMER=" & licName
-                msgBuffer = msgBuffer & "|C_ERRORVERSION=" & UCase(Mid(ckConfig.CaptikaGetVersion(), 1, 25))
+                msgBuffer = msgBuffer & "|C_ERRORVERSION=" & UCase(Mid(ckConfig.DralanexGetVersion(), 1, 25))
                 msgBuffer = msgBuffer & "|C_ERRORAPP=" & UCase(Mid(captikaApp, 1, 25))
                 ' This default proxy applies only to the non-Cloud branch; Cloud reads its proxy
                 ' from the legacy address book.
@@ -146,7 +146,7 @@ Namespace ThImgOps
                     Usr = oUsr.ElvenixHttpUser
                     Pass = oUsr.oAddressBook.DecodeConfig(oUsr.ElvenixHTTPPassword)
                 End If
-                If Not ElvenixHttpWebItemCreate(Proxy, PrevUrl, EndPoint, Usr, Pass, "CAPTIKA_ERRORS", "", msgBuffer, "", "", 1, errMsg) Then
+                If Not ThubanHttpWebItemCreate(Proxy, PrevUrl, EndPoint, Usr, Pass, "CAPTIKA_ERRORS", "", msgBuffer, "", "", 1, errMsg) Then
                     Return False
                 End If
                 Return True
@@ -165,7 +165,7 @@ Namespace ThImgOps
         Public Shared Function CaptikaChkShft() As Boolean
             Return False
         End Function
-        Public Shared Function CaptikaChkDown() As Boolean
+        Public Shared Function DralanexChkDown() As Boolean
             Try
                 If Control.ModifierKeys = Keys.Control Then
                     Return True
@@ -185,29 +185,30 @@ Namespace ThImgOps
         ''' <param name="oThCaptikaConfig">Objeto con la data de la configuración general</param>
         ''' <param name="configFilePath">Camino al archivo XML</param>
         ''' <param name="errMsg">Mensaje </param>
-        Public Shared Function CaptikaConfigGet(ByRef oThCaptikaConfig As ThCaptikaConfig, Optional ByRef configFilePath As String = "", Optional ByRef errMsg As String = "", Optional ByVal bForce As Boolean = False) As Boolean
+        Public Shared Function DralanexConfigGet(ByRef oThCaptikaConfig As ThDralanexConfig, Optional ByRef configFilePath As String = "", Optional ByRef errMsg As String = "", Optional ByVal bForce As Boolean = False) As Boolean
             Try
                 ' Returns the shared cached instance unless bForce is set, so the file's date is
                 ' not checked. The caller receives the same object, and changes made through it
                 ' alter the cache. The Finally block below still runs on this path.
-                If ckConfig.oCaptikaConfig IsNot Nothing AndAlso Not bForce Then
+                If ckConfig.oDralanexConfig IsNot Nothing AndAlso Not bForce Then
                     'Esta es una modificación que hice para reducir la cantidad de lecturas al disco duro
                     'sobre todo en ambientes de red.
                     'No evaluo la fecha del archivo siempre que exista la config
                     'en memoria
-                    oThCaptikaConfig = ckConfig.oCaptikaConfig
+                    oThCaptikaConfig = ckConfig.oDralanexConfig
                     Return True
                 End If
-                If configFilePath = "" Then configFilePath = ckConfig.CaptikaPathConfigGet() & "\Captika.cfg"
-                ' A missing file is not an error: a new ThCaptikaConfig with default values is
+                If configFilePath = "" Then configFilePath = ckConfig.DralanexPathConfigGet() & "\Dralanex.cfg"
+                ' A missing file is not an error: a new ThDralanexConfig with default values is
                 ' used.
-                If oThCaptikaConfig Is Nothing Then oThCaptikaConfig = New ThCaptikaConfig
+                If oThCaptikaConfig Is Nothing Then oThCaptikaConfig = New ThDralanexConfig
                 If System.IO.File.Exists(configFilePath) Then
                     If Not ImgOpsCreateObjectFromXml(configFilePath, oThCaptikaConfig, errMsg) Then
                         errMsg = "Captika_ConfigGet: " & ImgOpsErrReadingConfigFile & configFilePath & vbNewLine & "Error: " & errMsg
                         Return False
                     End If
                 End If
+                oThCaptikaConfig.ConfigFilePath = configFilePath
                 'Aquí pudiera traerme un AppModule que sea lógico o fisico
                 'y un nombre como WS_INTEROP_NODB, WS_WEBREP_NODB, etc, estos
                 'nombres los defino en el archivo cfg y acá me voy a las 
@@ -252,12 +253,12 @@ ocrSrv:
 
                 ' Only values recognized as protected are decrypted. The cached config then holds
                 ' the decrypted values for later callers.
-                If Functions.Security.Secrets.IsProtected(oThCaptikaConfig.ConfigurationEngineElvenixPass) Then oThCaptikaConfig.ConfigurationEngineElvenixPass = Functions.Security.Secrets.Decrypt(oThCaptikaConfig.ConfigurationEngineElvenixPass, Functions.Security.SecretOrigin.MachineThenUser, "CaptikaConfig.ConfigurationEngineElvenixPass")
-                If Functions.Security.Secrets.IsProtected(oThCaptikaConfig.ConfigurationEngineSharepointLoginUser) Then oThCaptikaConfig.ConfigurationEngineSharepointLoginUser = Functions.Security.Secrets.Decrypt(oThCaptikaConfig.ConfigurationEngineSharepointLoginUser, Functions.Security.SecretOrigin.MachineThenUser, "CaptikaConfig.ConfigurationEngineSharepointLoginUser")
-                If Functions.Security.Secrets.IsProtected(oThCaptikaConfig.ConfigurationEngineSharepointLoginPassword) Then oThCaptikaConfig.ConfigurationEngineSharepointLoginPassword = Functions.Security.Secrets.Decrypt(oThCaptikaConfig.ConfigurationEngineSharepointLoginPassword, Functions.Security.SecretOrigin.MachineThenUser, "CaptikaConfig.ConfigurationEngineSharepointLoginPassword")
+                If Functions.Security.Secrets.IsProtected(oThCaptikaConfig.ConfigurationEngineElvenixPass) Then oThCaptikaConfig.ConfigurationEngineElvenixPass = Functions.Security.Secrets.Decrypt(oThCaptikaConfig.ConfigurationEngineElvenixPass, Functions.Security.SecretOrigin.SecFileCbc, "CaptikaConfig.ConfigurationEngineElvenixPass")
+                If Functions.Security.Secrets.IsProtected(oThCaptikaConfig.ConfigurationEngineSharepointLoginUser) Then oThCaptikaConfig.ConfigurationEngineSharepointLoginUser = Functions.Security.Secrets.Decrypt(oThCaptikaConfig.ConfigurationEngineSharepointLoginUser, Functions.Security.SecretOrigin.SecFileCbc, "CaptikaConfig.ConfigurationEngineSharepointLoginUser")
+                If Functions.Security.Secrets.IsProtected(oThCaptikaConfig.ConfigurationEngineSharepointLoginPassword) Then oThCaptikaConfig.ConfigurationEngineSharepointLoginPassword = Functions.Security.Secrets.Decrypt(oThCaptikaConfig.ConfigurationEngineSharepointLoginPassword, Functions.Security.SecretOrigin.SecFileCbc, "CaptikaConfig.ConfigurationEngineSharepointLoginPassword")
 
                 'Siempre que leo la config la coloco estática para no releerla 
-                oCaptikaConfig = oThCaptikaConfig
+                oDralanexConfig = oThCaptikaConfig
                 Return True
             Catch ex As Exception
                 errMsg = "Captika_ConfigGet: " & ImgOpsErrReadingConfigFile & ex.Message
@@ -267,8 +268,8 @@ ocrSrv:
 
                 ' The function name here reads the value already set by Return. So this branch
                 ' sees success or failure, including the cached early return.
-                If Not CaptikaConfigGet Then
-                    CaptikaTrackLog("Captika", "CaptikaCoreConfigGet", 1, 1, errMsg)
+                If Not DralanexConfigGet Then
+                    DralanexTrackLog("Captika", "CaptikaCoreConfigGet", 1, 1, errMsg)
                 Else
                     'Esta configuración va a terminar siendo pisada por las credenciales del usuario si es que existe 
                     Dim aplic As String = ""
@@ -280,7 +281,7 @@ ocrSrv:
                         Dim p As String = ""
                         ' A failed check is only logged. If aplic stays empty, the paid/custom
                         ' branch below applies.
-                        If Not ThCrypto.IaiaCheck(u, aplic, p, Nothing) Then CaptikaTrackLog("Captika", "CaptikaCoreConfigLGet", 1, 1, errMsg)
+                        If Not ThCrypto.IaiaCheck(u, aplic, p, Nothing) Then DralanexTrackLog("Captika", "CaptikaCoreConfigLGet", 1, 1, errMsg)
                     Else
                         aplic = oUserCredential.GetAppLic2
                     End If
@@ -288,25 +289,25 @@ ocrSrv:
                     ' are reapplied on every call, the cached path included, so values saved in
                     ' the file cannot lift them.
                     If aplic = "COMMUNITY" OrElse aplic = "FREE" Then
-                        oCaptikaConfig.AuthenticationMode = AuthenticationMode.None
-                        oCaptikaConfig.CloudReportsActivate = True
-                        oCaptikaConfig.GeneralLog2Elvenix = "3-Cloud"
+                        oDralanexConfig.AuthenticationMode = AuthenticationMode.None
+                        oDralanexConfig.CloudReportsActivate = True
+                        oDralanexConfig.GeneralLog2Elvenix = "3-Cloud"
                         ' Logs only when the engine actually changes, so repeated calls do not
                         ' flood the log.
-                        If oCaptikaConfig.ConfigurationEngine <> ConfigurationEngine.NoEngine Then
-                            oCaptikaConfig.ConfigurationEngine = ConfigurationEngine.NoEngine
-                            CaptikaTrackLog("Captika", "CaptikaCoreConfigLGet", 1, 1, "Configuration Engine set to NoEngine for Free editions")
+                        If oDralanexConfig.ConfigurationEngine <> ConfigurationEngine.NoEngine Then
+                            oDralanexConfig.ConfigurationEngine = ConfigurationEngine.NoEngine
+                            DralanexTrackLog("Captika", "CaptikaCoreConfigLGet", 1, 1, "Configuration Engine set to NoEngine for Free editions")
                         End If
                     ElseIf aplic = "ONLINE" Then
-                        oCaptikaConfig.CloudReportsActivate = True
-                        oCaptikaConfig.GeneralLog2Elvenix = "3-Cloud"
+                        oDralanexConfig.CloudReportsActivate = True
+                        oDralanexConfig.GeneralLog2Elvenix = "3-Cloud"
                     Else 'PAGADORA / Enterprice / Custom
-                        oCaptikaConfig.CloudReportsActivate = False
+                        oDralanexConfig.CloudReportsActivate = False
                     End If
                 End If
                 ' Runs even on failure, guarded against a missing cache. ElvenixCloud
                 ' authentication is never left in effect; it always becomes Internal.
-                If oCaptikaConfig IsNot Nothing AndAlso oCaptikaConfig.AuthenticationMode = AuthenticationMode.ElvenixCloud Then oCaptikaConfig.AuthenticationMode = AuthenticationMode.Internal
+                If oDralanexConfig IsNot Nothing AndAlso oDralanexConfig.AuthenticationMode = AuthenticationMode.ElvenixCloud Then oDralanexConfig.AuthenticationMode = AuthenticationMode.Internal
             End Try
         End Function
 #End Region
@@ -314,7 +315,7 @@ ocrSrv:
         ''' zipDestinationPath must end with a separator. An existing zip is deleted first, so the
         ''' archive holds only this run's files.
         ''' </summary>
-        Public Shared Function CaptikaCompressFiles(ByVal zipDestinationPath As String, ByVal zipFileName As String, ByVal sFileToCompress As List(Of String), ByRef errMsg As String) As Boolean
+        Public Shared Function DralanexCompressFiles(ByVal zipDestinationPath As String, ByVal zipFileName As String, ByVal sFileToCompress As List(Of String), ByRef errMsg As String) As Boolean
             Try
                 Dim zipPath As String = zipDestinationPath & zipFileName
                 If Not System.IO.Directory.Exists(zipDestinationPath) Then System.IO.Directory.CreateDirectory(zipDestinationPath)
@@ -355,7 +356,7 @@ ocrSrv:
                         Case Else
                             ' Files that sit directly beside the executable go under "AppUpdate";
                             ' all others are stored under their parent folder name.
-                            If System.IO.Path.GetDirectoryName(file) = CaptikaPathExeGet() Then
+                            If System.IO.Path.GetDirectoryName(file) = DralanexPathExeGet() Then
                                 PackagingAddFileToZip(zipPath, file, "AppUpdate")
                             Else
                                 PackagingAddFileToZip(zipPath, file, hermano)
@@ -374,7 +375,7 @@ ocrSrv:
         ''' <param name="configHash">Id de la sincronización a leer</param>
         ''' <param name="listOfFiles">Listado de archivos contenidos en el zip</param>
         ''' <param name="errMsg">Mensaje de bajón</param>
-        Public Shared Function CaptikaConfigSyncronizeGetContentList(ByVal configHash As String, ByRef listOfFiles As List(Of String), ByRef errMsg As String) As Boolean
+        Public Shared Function DralanexConfigSyncronizeGetContentList(ByVal configHash As String, ByRef listOfFiles As List(Of String), ByRef errMsg As String) As Boolean
             Try
                 Dim rootPath As String = ckConfig.RootPathGet()
                 ' The root from RootPathGet must end with a separator, because it is joined
@@ -410,7 +411,7 @@ ocrSrv:
             Return fullPath.StartsWith(basePath, StringComparison.OrdinalIgnoreCase)
         End Function
 
-        Public Shared Function CaptikaConfigSyncronizeClearPrevious(ByVal oConfig As ThCaptikaConfig, ByRef errMsg As String) As Boolean
+        Public Shared Function DralanexConfigSyncronizeClearPrevious(ByVal oConfig As ThDralanexConfig, ByRef errMsg As String) As Boolean
             Dim rootPath As String
             Try
                 rootPath = ckConfig.RootPathGet()
@@ -431,11 +432,11 @@ ocrSrv:
                 End If
                 ' Recreates the template and workbench folders deleted above, so later code finds
                 ' the full tree.
-                CaptikaRootCreateSubdirs(rootPath, errMsg)
+                DralanexRootCreateSubdirs(rootPath, errMsg)
                 Return True
             Catch ex As Exception
                 errMsg = ex.Message
-                CaptikaTrackLog("CAPTIKA", "ThGdip.ConfigSyncronizeClearPrevious", 1, 1, errMsg)
+                DralanexTrackLog("CAPTIKA", "ThGdip.ConfigSyncronizeClearPrevious", 1, 1, errMsg)
                 Return False
             End Try
         End Function

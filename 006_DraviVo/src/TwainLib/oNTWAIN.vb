@@ -39,7 +39,7 @@ Public Class oNTwain
                 e.CancelAll = True
             End If
         Catch ex As Exception
-            ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.TransferReady", 1, 1, ex.Message)
+            ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.TransferReady", 1, 1, ex.Message)
         End Try
     End Sub
 
@@ -57,9 +57,9 @@ Public Class oNTwain
             Catch ex As Exception
                 'Not Interested
             End Try
-            ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.TransferError", 1, 1, "Err:" & errMsg & " Source:" & errSrc & " Trace:" & errTrc)
+            ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.TransferError", 1, 1, "Err:" & errMsg & " Source:" & errSrc & " Trace:" & errTrc)
         Catch ex As Exception
-            ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.TransferError(2)", 1, 1, ex.Message)
+            ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.TransferError(2)", 1, 1, ex.Message)
         End Try
     End Sub
 
@@ -83,13 +83,13 @@ Public Class oNTwain
             ' This is checked after the event is raised, so a handler that calls ScanStop closes
             ' the source right after the current page has been delivered.
             If bCancelStream = True Then
-                ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.TransferTransferred", 1, 1, "Trying to close on DataTranferred...")
+                ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.TransferTransferred", 1, 1, "Trying to close on DataTranferred...")
                 e.DataSource.Close()
-                ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.TransferTransferred", 1, 1, "Close successful")
+                ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.TransferTransferred", 1, 1, "Close successful")
             End If
 
         Catch ex As Exception
-            ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.TransferTransferred", 1, 1, ex.Message)
+            ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.TransferTransferred", 1, 1, ex.Message)
         End Try
     End Sub
 
@@ -99,7 +99,7 @@ Public Class oNTwain
             ' because Close is called with events enabled.
             Close()
         Catch ex As Exception
-            ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.SourceDisabled", 1, 1, ex.Message)
+            ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.SourceDisabled", 1, 1, ex.Message)
         End Try
     End Sub
 
@@ -112,7 +112,7 @@ Public Class oNTwain
             If Not oNTwainSession Is Nothing AndAlso oNTwainSession.IsSourceOpen Then
                 If oNTwainSession.IsDsmOpen Then
                     errMsg = "NTwain.ScannersGetList: La ventana de seleccion de escanner se encuentra levantada!"
-                    ThGdip.CaptikaTrackLog("NTWAIN", "NTwain.ScannersGetList", 1, 1, errMsg)
+                    ThGdip.DralanexTrackLog("NTWAIN", "NTwain.ScannersGetList", 1, 1, errMsg)
                     Return False
                 End If
                 oNTwainSession.Close()
@@ -143,7 +143,7 @@ Public Class oNTwain
             Return True
         Catch ex As Exception
             errMsg = "NTwain.ScannersGetList.Err: " & ex.Message
-            ThGdip.CaptikaTrackLog("CAPTIKA", "NTwain.ScannerGetList", 1, 1, errMsg)
+            ThGdip.DralanexTrackLog("CAPTIKA", "NTwain.ScannerGetList", 1, 1, errMsg)
         End Try
         Return False
     End Function
@@ -159,7 +159,7 @@ Public Class oNTwain
             If Not oNTwainSession Is Nothing AndAlso oNTwainSession.IsSourceOpen Then
                 If oNTwainSession.IsDsmOpen Then
                     ErrMsg = "NTwainSession.ScanStart: La ventana de seleccion de escanner se encuentra levantada!"
-                    ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
+                    ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
                     Return False
                 End If
                 oNTwainSession.Close()
@@ -174,7 +174,7 @@ Public Class oNTwain
             ElseIf SourceName <> "" AndAlso SourceName <> oNTwainSession.DefaultSource.Name Then
                 oRC = oNTwainSession.OpenSource(SourceName)
                 ErrMsg = "NTwainSession.ScanStart: Source " & SourceName & " could not be opened "
-                ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
+                ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
                 oNTwainSession.Close()
                 Return False
             End If
@@ -186,7 +186,7 @@ Public Class oNTwain
             oRC = oNTDataSource.Open()
             If oRC <> ReturnCode.Success Then
                 ErrMsg = "DataSourceOpen Failed: " & oNTDataSource.Name
-                ThGdip.CaptikaTrackLog("TWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
+                ThGdip.DralanexTrackLog("TWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
                 oNTwainSession.Close()
                 Return False
             End If
@@ -201,9 +201,9 @@ Public Class oNTwain
                     'Compression
                     oRC = oNTwainSession.CurrentSource.Capabilities.ICapCompression.SetValue(CType(iCompression, CompressionType))
                     If Not oRC = ReturnCode.Success Then
-                        Dim serr As TWStatus = oNTwainSession.CurrentSource.GetStatus()
+                        Dim serr As NTwain.Data.TWStatus = oNTwainSession.CurrentSource.GetStatus()
                         ErrMsg = "NTwainSession.ScanStart: CapabilitySet Failed: " & serr.ConditionCode & " CapCompression " & oNTwainSession.CurrentSource.Capabilities.CapXferCount.GetCurrent()
-                        ThGdip.CaptikaTrackLog("TWAIN", "NTwainSession.ScanStartCompressionSet", 1, 1, ErrMsg)
+                        ThGdip.DralanexTrackLog("TWAIN", "NTwainSession.ScanStartCompressionSet", 1, 1, ErrMsg)
                     End If
                 End If
 
@@ -211,9 +211,9 @@ Public Class oNTwain
                     'PixelType
                     oRC = oNTwainSession.CurrentSource.Capabilities.ICapPixelType.SetValue(CType(iPixelType, PixelType))
                     If Not oRC = ReturnCode.Success Then
-                        Dim serr As TWStatus = oNTwainSession.CurrentSource.GetStatus()
+                        Dim serr As NTwain.Data.TWStatus = oNTwainSession.CurrentSource.GetStatus()
                         ErrMsg = "NTwainSession.ScanStart: CapabilitySet Failed: " & serr.ConditionCode & " CapPixelType " & oNTwainSession.CurrentSource.Capabilities.CapXferCount.GetCurrent()
-                        ThGdip.CaptikaTrackLog("TWAIN", "NTwainSession.ScanStartPixelSet", 1, 1, ErrMsg)
+                        ThGdip.DralanexTrackLog("TWAIN", "NTwainSession.ScanStartPixelSet", 1, 1, ErrMsg)
                     End If
                 End If
 
@@ -224,15 +224,15 @@ Public Class oNTwain
                     ' Every custom capability is sent as a single UInt16 value, keyed by the
                     ' dictionary key.
                     oVal.ItemType = NTwain.Data.ItemType.UInt16
-                    Dim oCap As New TWCapability(kvCap.Key, oVal)
+                    Dim oCap As New NTwain.Data.TWCapability(kvCap.Key, oVal)
 
                     oNTwDataSource.DGControl.CapabilityCustom.GetLabel(kvCap.Key, oCap)
                     oRC = oNTwDataSource.DGControl.Capability.Set(oCap)
 
                     If Not oRC = ReturnCode.Success Then
-                        Dim serr As TWStatus = oNTwainSession.CurrentSource.GetStatus()
+                        Dim serr As NTwain.Data.TWStatus = oNTwainSession.CurrentSource.GetStatus()
                         ErrMsg = "NTwainSession.ScanStart: CapabilityListSet Failed: " & serr.ConditionCode & " Capability: " & kvCap.Key & " ToValue: " & kvCap.Value
-                        ThGdip.CaptikaTrackLog("TWAIN", "NTwainSession.ScanStartCapListSet", 1, 1, ErrMsg)
+                        ThGdip.DralanexTrackLog("TWAIN", "NTwainSession.ScanStartCapListSet", 1, 1, ErrMsg)
                     End If
                 Next
             End If
@@ -242,9 +242,9 @@ Public Class oNTwain
                 If oNTwainSession.CurrentSource.Capabilities.CapXferCount.GetCurrent <> iPagesToScan Then
                     oRC = oNTwainSession.CurrentSource.Capabilities.CapXferCount.SetValue(iPagesToScan)
                     If Not oRC = ReturnCode.Success Then
-                        Dim serr As TWStatus = oNTwainSession.CurrentSource.GetStatus()
+                        Dim serr As NTwain.Data.TWStatus = oNTwainSession.CurrentSource.GetStatus()
                         ErrMsg = "NTwainSession.ScanStart: CapabilitySet Failed: " & serr.ConditionCode & " TransferXCount " & oNTwainSession.CurrentSource.Capabilities.CapXferCount.GetCurrent()
-                        ThGdip.CaptikaTrackLog("TWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
+                        ThGdip.DralanexTrackLog("TWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
 
                         If Not oRC = ReturnCode.Success Then
 
@@ -253,14 +253,14 @@ Public Class oNTwain
                             ' its place. Any other count is sent as given.
                             oVal.Item = IIf(iPagesToScan = -1, 99999, iPagesToScan)
                             oVal.ItemType = NTwain.Data.ItemType.UInt16
-                            Dim oCap As New TWCapability(NTwain.Data.CapabilityId.CapXferCount, oVal)
+                            Dim oCap As New NTwain.Data.TWCapability(NTwain.Data.CapabilityId.CapXferCount, oVal)
 
                             oRC = oNTwDataSource.DGControl.Capability.Set(oCap)
 
                             If Not oRC = ReturnCode.Success Then
                                 serr = oNTwainSession.CurrentSource.GetStatus()
                                 ErrMsg = "NTwainSession.ScanStart: CapabilityListSet Failed (2): " & serr.ConditionCode & " TransferXCount ToValue: " & iPagesToScan
-                                ThGdip.CaptikaTrackLog("TWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
+                                ThGdip.DralanexTrackLog("TWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
                                 oNTwDataSource.Close()
 
                                 ' The NTwain source is closed before ThTwain is handed the same
@@ -277,7 +277,7 @@ Public Class oNTwain
                             If oNTwainSession.CurrentSource.Capabilities.CapXferCount.GetCurrent <> iPagesToScan AndAlso Not oRC = ReturnCode.Success Then
                                 serr = oNTwainSession.CurrentSource.GetStatus()
                                 ErrMsg = "NTwainSession.ScanStart: TransferXCount Failed (3): " & serr.ConditionCode & " CurrentPageCount " & oNTwainSession.CurrentSource.Capabilities.CapXferCount.GetCurrent()
-                                ThGdip.CaptikaTrackLog("TWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
+                                ThGdip.DralanexTrackLog("TWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
                                 oNTwDataSource.Close()
                                 Return False
                             End If
@@ -301,14 +301,14 @@ Public Class oNTwain
             Return True
         Catch ex As Exception
             ErrMsg = "NTwainSession.ScanStart: " & ex.Message
-            ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
+            ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
             Try
                 If Not oNTDataSource Is Nothing AndAlso oNTDataSource.IsOpen Then
                     oNTDataSource.Close()
                 End If
             Catch ex2 As Exception
                 ErrMsg = ErrMsg & vbCrLf & "NTwainSession.ScanStart: " & ex.Message
-                ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.ScanStart", 1, 1, "CloseDataSource: " & ErrMsg)
+                ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.ScanStart", 1, 1, "CloseDataSource: " & ErrMsg)
             End Try
         End Try
     End Function
@@ -331,7 +331,7 @@ Public Class oNTwain
                     oNTDataSource.Close()
                 End If
             Catch ex As Exception
-                ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.CloseSource", 1, 1, ex.Message)
+                ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.CloseSource", 1, 1, ex.Message)
             End Try
             Try
                 ' The session is closed only when a data source has been assigned.
@@ -339,13 +339,13 @@ Public Class oNTwain
                     oNTwainSession.Close()
                 End If
             Catch ex As Exception
-                ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.CloseSession", 1, 1, ex.Message)
+                ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.CloseSession", 1, 1, ex.Message)
             End Try
             If bNoEvents = False Then
                 RaiseEvent TwainScannerClosed()
             End If
         Catch ex As Exception
-            ThGdip.CaptikaTrackLog("NTWAIN", "NTwainSession.CloseAll", 1, 1, ex.Message)
+            ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.CloseAll", 1, 1, ex.Message)
         End Try
 
 

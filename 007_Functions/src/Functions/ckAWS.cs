@@ -56,7 +56,7 @@ namespace Functions
                 // An empty or whitespace SecFile falls back to the configured default. If both are
                 // blank, the method fails before touching the file system.
                 if (string.IsNullOrWhiteSpace(SecFile))
-                    SecFile = ckConfig.oCaptikaConfig.AmazonDefaultSecFile;
+                    SecFile = ckConfig.oDralanexConfig.AmazonDefaultSecFile;
                 if (string.IsNullOrWhiteSpace(SecFile))
                 {
                     errMsg = "No se informó SecFile de Amazon y no hay uno por defecto configurado (AmazonDefaultSecFile).";
@@ -76,7 +76,7 @@ namespace Functions
                 // every service call built on this method is blocked as well.
                 if (!ckConfig.GuardianCheck("AWSCredential", 1))
                 {
-                    errMsg = "AWS CostGuard " + ckConfig.oCaptikaConfig.AmazonLimit.ToString() + " exceeded!";
+                    errMsg = "AWS CostGuard " + ckConfig.oDralanexConfig.AmazonLimit.ToString() + " exceeded!";
                     return false;
                 }
 
@@ -244,7 +244,7 @@ namespace Functions
             catch (AmazonS3Exception ex)
             {
                 string error = ex.Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ckAWS.GetBucketsList", 1, 1, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ckAWS.GetBucketsList", 1, 1, error);
                 resp = new ckAWSResponse
                 {
                     Success = false,
@@ -270,7 +270,7 @@ namespace Functions
             }
             catch (AmazonS3Exception ex)
             {
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ckAWS.S3CreateBucket", 1, 1, ex.Message);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ckAWS.S3CreateBucket", 1, 1, ex.Message);
                 return false;
             }
 
@@ -310,7 +310,7 @@ namespace Functions
             catch (Exception ex)
             {
                 string error = "ckAWS.ConnectNUpload2S3: " + ex.Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ckAWS.S3ConnectAndUploadFile", 1, 1, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ckAWS.S3ConnectAndUploadFile", 1, 1, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -338,7 +338,7 @@ namespace Functions
             catch (AmazonS3Exception ex)
             {
                 string error = ex.Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ckAWS.UploadFileAsync", 1, 1, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ckAWS.UploadFileAsync", 1, 1, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -348,7 +348,7 @@ namespace Functions
             catch (Exception ex)
             {
                 string error = ex.Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ckAWS.UploadFileAsync.ERR", 1, 1, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ckAWS.UploadFileAsync.ERR", 1, 1, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -602,13 +602,13 @@ namespace Functions
                             // call still reports success because recognition itself succeeded.
                             if (oPage.SavePage(TextractFilePath, "AWSTextract", false, ref errMsg) == false)
                             {
-                                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "TextractDetect.OcWritingResults", 3, 3, errMsg);
+                                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "TextractDetect.OcWritingResults", 3, 3, errMsg);
                             }
 
                         }
                         catch (System.Exception ex)
                         {
-                            DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "TextractDetect.WritingResults", 3, 3, ex.Message);
+                            DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "TextractDetect.WritingResults", 3, 3, ex.Message);
                         }
                     }
 
@@ -629,7 +629,7 @@ namespace Functions
             catch (AmazonTextractException ex)
             {
                 string error = (ex as Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ckAWS.TextractDetect", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ckAWS.TextractDetect", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -639,7 +639,7 @@ namespace Functions
             catch (System.Exception ex)
             {
                 string error = (ex as System.Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ckAWS.TextractDetect", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ckAWS.TextractDetect", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -765,13 +765,13 @@ namespace Functions
                     {
                         if (oPage.SavePage(TextractFilePath, "AWSRekognitionFaces", false, ref errMsg) == false)
                         {
-                            DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "RekognitionDetectLabels.WritingResults", 3, 3, errMsg);
+                            DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "RekognitionDetectLabels.WritingResults", 3, 3, errMsg);
                         }
 
                     }
                     catch (System.Exception ex)
                     {
-                        DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ckAWS.RekognitionDetectLabels.WritingResults", 3, 3, ex.Message);
+                        DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ckAWS.RekognitionDetectLabels.WritingResults", 3, 3, ex.Message);
                     }
                 }
 
@@ -784,7 +784,7 @@ namespace Functions
             catch (AmazonTextractException ex)
             {
                 string error = (ex as Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ckAWS.RekognitionDetectLabels", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ckAWS.RekognitionDetectLabels", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -794,7 +794,7 @@ namespace Functions
             catch (System.Exception ex)
             {
                 string error = (ex as System.Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ckAWS.RekognitionDetectLabels", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ckAWS.RekognitionDetectLabels", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -931,13 +931,13 @@ namespace Functions
                     {
                         if (oPage.SavePage(TextractFilePath, "AWSRekognitionFaces", false, ref errMsg) == false)
                         {
-                            DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "RekognitionDetectFaces.OcWritingResults", 3, 3, errMsg);
+                            DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "RekognitionDetectFaces.OcWritingResults", 3, 3, errMsg);
                         }
 
                     }
                     catch (System.Exception ex)
                     {
-                        DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("CAPTIKA", "RekognitionDetectFaces.WritingResults", 3, 3, ex.Message);
+                        DraviVo.ThImgOps.ThGdip.DralanexTrackLog("CAPTIKA", "RekognitionDetectFaces.WritingResults", 3, 3, ex.Message);
                     }
                 }
 
@@ -950,7 +950,7 @@ namespace Functions
             catch (AmazonTextractException ex)
             {
                 string error = (ex as Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "RekognitionDetectFaces", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "RekognitionDetectFaces", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -960,7 +960,7 @@ namespace Functions
             catch (System.Exception ex)
             {
                 string error = (ex as System.Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "RekognitionDetectFaces", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "RekognitionDetectFaces", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -1023,7 +1023,7 @@ namespace Functions
             catch (AmazonComprehendException ex)
             {
                 string error = (ex as Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ComprehendDetectSentiment", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ComprehendDetectSentiment", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -1033,7 +1033,7 @@ namespace Functions
             catch (System.Exception ex)
             {
                 string error = (ex as System.Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ComprehendDetectSentiment", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ComprehendDetectSentiment", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -1138,7 +1138,7 @@ namespace Functions
             catch (AmazonComprehendException ex)
             {
                 string error = (ex as Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ComprehendDetectEntities", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ComprehendDetectEntities", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -1148,7 +1148,7 @@ namespace Functions
             catch (System.Exception ex)
             {
                 string error = (ex as System.Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ComprehendDetectEntities", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ComprehendDetectEntities", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -1240,7 +1240,7 @@ namespace Functions
             catch (AmazonComprehendException ex)
             {
                 string error = (ex as Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ComprehendDetectKeyPhrases", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ComprehendDetectKeyPhrases", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -1250,7 +1250,7 @@ namespace Functions
             catch (System.Exception ex)
             {
                 string error = (ex as System.Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ComprehendDetectKeyPhrases", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ComprehendDetectKeyPhrases", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -1258,12 +1258,12 @@ namespace Functions
                 };
             }
         }
-        public static bool ComprehendClassifySync(string text, string endpointARN, string SecFile, ref CaptikaPredictionLabeled predictionLabeled, ref string errMsg)
+        public static bool ComprehendClassifySync(string text, string endpointARN, string SecFile, ref DralanexPredictionLabeled predictionLabeled, ref string errMsg)
         {
             var oResp = ckAWS.ComprehendClassify(text, endpointARN, SecFile).GetAwaiter().GetResult();
             if (oResp.Success == true)
             {
-                predictionLabeled = (CaptikaPredictionLabeled)oResp.Object;
+                predictionLabeled = (DralanexPredictionLabeled)oResp.Object;
                 return true;
             }
             else
@@ -1274,7 +1274,7 @@ namespace Functions
         }
         /// <summary>
         /// Classifies text against a custom Comprehend endpoint. Object holds a
-        /// CaptikaPredictionLabeled with the first returned class as CLASSIFICATION_ID and every
+        /// DralanexPredictionLabeled with the first returned class as CLASSIFICATION_ID and every
         /// class's score keyed by name.
         /// </summary>
         public static async Task<ckAWSResponse> ComprehendClassify(string text, string endpointARN, string SecFile)
@@ -1310,7 +1310,7 @@ namespace Functions
                     };
                     ClassifyDocumentResponse classifyDocumentResponse = await client.ClassifyDocumentAsync(request).ConfigureAwait(continueOnCapturedContext: false);
 
-                    var res = new CaptikaPredictionLabeled();
+                    var res = new DralanexPredictionLabeled();
                     foreach (DocumentClass docClass in classifyDocumentResponse.Classes)
                     {
                         // The first class in response order becomes the prediction, without
@@ -1336,7 +1336,7 @@ namespace Functions
             catch (AmazonComprehendException ex)
             {
                 string error = (ex as Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ComprehendClassify", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ComprehendClassify", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -1346,7 +1346,7 @@ namespace Functions
             catch (System.Exception ex)
             {
                 string error = (ex as System.Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "ComprehendClassify", 3, 3, error);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "ComprehendClassify", 3, 3, error);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -1422,7 +1422,7 @@ namespace Functions
             catch (Amazon.SageMaker.AmazonSageMakerException ex)
             {
                 var errMsg = (ex as Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "SageMaker", 3, 3, errMsg);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "SageMaker", 3, 3, errMsg);
                 return new ckAWSResponse
                 {
                     Success = false,
@@ -1432,7 +1432,7 @@ namespace Functions
             catch (System.Exception ex)
             {
                 var errMsg = (ex as System.Exception).Message;
-                DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSServices", "SageMaker", 3, 3, errMsg);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSServices", "SageMaker", 3, 3, errMsg);
                 return new ckAWSResponse
                 {
                     Success = false,

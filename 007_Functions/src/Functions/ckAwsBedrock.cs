@@ -640,7 +640,7 @@ namespace Functions
                     {
                         var auditMsg =
                             $"[Bedrock] SecFile: {secFile} | Model: {modelId} | Prompt: {tokenPrompt} | Completion: {tokenCompletion} | Total: {tokenTotal} | Files: {filePaths.Count} | FilesSize(Mb): {filesizeMb} | ElapsedMs: {sw.ElapsedMilliseconds}";
-                        DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("AWSBEDROCK_TOKENS", modelId, 1, 1, auditMsg);
+                        DraviVo.ThImgOps.ThGdip.DralanexTrackLog("AWSBEDROCK_TOKENS", modelId, 1, 1, auditMsg);
                     }
 
                     return new ckOpenAI.ckOpenAiResponse

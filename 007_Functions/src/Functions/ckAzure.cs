@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using Dralanex.Capture;
 
 namespace Functions
 {
@@ -1113,7 +1114,7 @@ namespace Functions
                                         if (!ckBatch.Documents.Any())
                                             replyBody = ckBatch.FieldGetValue("MAIL_REPLY_BODY");
                                         else
-                                            replyBody = ckBatch.Documents[0].FieldGetValue("MAIL_REPLY_BODY");
+                                            replyBody = ckBatch.Documents[0].FieldGetValue("MAIL_REPLY_BODY", 1);
 
                                         if (!string.IsNullOrEmpty(replyBody))
                                         {

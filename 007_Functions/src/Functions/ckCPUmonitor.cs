@@ -42,15 +42,15 @@ namespace Functions {
 				if (CPUUssage > CPULimit)
 				{
 					System.Threading.ThreadPool.GetMaxThreads(out int maxWt, out int maxCp);
-					int CurrentBP = System.Threading.ThreadPool.ThreadCount;
+					System.Threading.ThreadPool.GetAvailableThreads(out int availWt, out _); int CurrentBP = maxWt - availWt; // net48: no ThreadPool.ThreadCount
 					string Msg = "PendingRequest: " + listOfThreadRequest.Count.ToString() + " task holded for hight CPU (" + CPUUssage.ToString() + ") CurrentTaskThread: " + CurrentBP.ToString() + "/" + maxWt.ToString();
 					// Logged once per sample while over the limit, followed by an extra two-second
 					// pause before the normal interval.
-					DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("CAPTIKA", "CPUMonitor", 5, 5, Msg);
+					DraviVo.ThImgOps.ThGdip.DralanexTrackLog("CAPTIKA", "CPUMonitor", 5, 5, Msg);
 					System.Threading.Thread.Sleep(2000);
 				}
-				if (ckConfig.oCaptikaConfig != null)
-					CPULimit = ckConfig.oCaptikaConfig.ServiceCPULimit;
+				if (ckConfig.oDralanexConfig != null)
+					CPULimit = ckConfig.oDralanexConfig.ServiceCPULimit;
 				System.Threading.Thread.Sleep(intervalSec);
 			}
 			// Reset to IDLE once bClose stops the loop, so a later threadRequest starts a new

@@ -20,7 +20,6 @@ using System.Net.Http;
 using System.Net.NetworkInformation;
 using System.Reflection;
 using System.Runtime.InteropServices;
-using System.Runtime.Loader;
 using System.Security.Cryptography;
 using System.Security.Claims;
 using System.Security.Principal;
@@ -88,7 +87,7 @@ public static class ckConfig
 
                 // Level 6+ covers events that fire only on DLL load/dynamic code; rare in normal ops.
                 if (GetLogLevel() >= ckConfig.LogInfo+1)
-                    AssemblyLoadContext.Default.Resolving              += delegate (AssemblyLoadContext _, AssemblyName name) { try { TrackLog("Assemblies",      ckConfig.LogInfo, "Resolving Assembly: " + name?.FullName); } catch { } return null; };
+                    AppDomain.CurrentDomain.AssemblyResolve            += delegate (object _, ResolveEventArgs name) { try { TrackLog("Assemblies",      ckConfig.LogInfo, "Resolving Assembly: " + name?.Name); } catch { } return null; }; // net48: no AssemblyLoadContext
 
                 // Level 7+ only: fires on every caught exception across the whole process (very noisy, deep diagnostics).
                 if (GetLogLevel() >= ckConfig.LogInfo+2)
@@ -615,7 +614,7 @@ public static class ckConfig
         #endregion
 
         /// <summary>Logs the throwing file name, invoking method (C# compiler) and exception — infers all three metadata values so log callers never repeat a module name.</summary>
-        public static bool TrackEx(Exception ex, int level, string logAdditionalDescription = "",
+        public static bool TrackEx(Exception ex, int level = LogError, string logAdditionalDescription = "",
                                    [System.Runtime.CompilerServices.CallerMemberName] string caller = "",
                                    [System.Runtime.CompilerServices.CallerFilePath] string callerFile = "")
         {
@@ -1598,9 +1597,9 @@ public static class ckConfig
                     oObject = null;
                     return false;
                 }
-                // Paths are upper-cased so the cache key ignores case; File.Exists and the open
-                // still work because Windows paths are case-insensitive.
-                pathFileName = pathFileName.ToUpper();
+                // The cache key is the upper-cased path, so it ignores case; the file itself is
+                // opened by its own path (case matters on Linux).
+                string cacheKey = pathFileName.ToUpper();
 
 				// Config cache maintenance (only for non-service runtime)
 				// Evict entries past the idle TTL without waiting for an app restart
@@ -1633,7 +1632,7 @@ public static class ckConfig
 
 				// 🔁 Cache hit check
 				if (useCache &&
-                    _cacheConfig.TryGetValue(pathFileName, out var cached) &&
+                    _cacheConfig.TryGetValue(cacheKey, out var cached) &&
                     cached.LastWriteUtc == lastWrite &&
                     expectedType.IsAssignableFrom(cached.Type))
                 {
@@ -1664,7 +1663,7 @@ public static class ckConfig
                     // Cache best effort
                     if (useCache)
                     {
-                        _cacheConfig[pathFileName] = new CacheEntry
+                        _cacheConfig[cacheKey] = new CacheEntry
                         {
                             Value = result,
                             LastWriteUtc = lastWrite,

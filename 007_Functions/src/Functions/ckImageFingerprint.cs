@@ -375,6 +375,19 @@ namespace Functions
         public double MaxHammingRatio { get; set; } = 0.35;
     }
 
+    /// <summary>Outcome of <see cref="FingerprintComparer.Compare"/>: the decision and the measures behind it.</summary>
+    public sealed class FingerprintMatch
+    {
+        public bool IsMatch { get; set; }
+        public int HammingDistance { get; set; }
+        public double HammingRatio { get; set; }
+        public double ColorDistMaxDelta { get; set; }
+        public double ColorDistL1 { get; set; }
+        public double Ncc { get; set; }
+        public double Similarity { get; set; }
+        public string Detail { get; set; } = "";
+    }
+
     /// <summary>
     /// Compara una página con una huella de plantilla.
     /// </summary>

@@ -78,8 +78,10 @@ public class ckPdfium
     /// </summary>
     static ckPdfium()
     {
-        System.Runtime.InteropServices.NativeLibrary.SetDllImportResolver(
-            typeof(ckPdfium).Assembly, ResolvePdfiumDll);
+        // net48 has no NativeLibrary.SetDllImportResolver: on Windows the library is loaded here by path; on Mono
+        // Functions.dll.config maps the DllImport name to the pdfium library shipped beside the program.
+        if (System.Environment.OSVersion.Platform == System.PlatformID.Win32NT)
+            ResolvePdfiumDll(PdfiumDll, typeof(ckPdfium).Assembly, null);
     }
 
     // Loads pdfium.dll for a 64-bit process and pdfium_x86.dll otherwise;
@@ -93,8 +95,11 @@ public class ckPdfium
             return System.IntPtr.Zero;
 
         var name = System.Environment.Is64BitProcess ? "pdfium.dll" : PdfiumDll;
-        return System.Runtime.InteropServices.NativeLibrary.Load(name, assembly, searchPath);
+        return LoadLibrary(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(assembly.Location) ?? "", name));
     }
+
+    [System.Runtime.InteropServices.DllImport("kernel32", CharSet = System.Runtime.InteropServices.CharSet.Unicode, SetLastError = true)]
+    private static extern System.IntPtr LoadLibrary(string path);
 
     private static void EnsurePdfiumInitialized()
     {

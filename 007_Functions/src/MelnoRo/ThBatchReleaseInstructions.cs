@@ -127,10 +127,10 @@ namespace MelnoRo
         public bool ExportToFTP_SerializeNames { get => oConfig.ExportToFTP_SerializeNames; set => oConfig.ExportToFTP_SerializeNames = value; }
         public string ExportToFTP_IndexFile { get => oConfig.ExportToFTP_IndexFile; set => oConfig.ExportToFTP_IndexFile = value; }
         public int ExportToFTP_Timeout { get => oConfig.ExportToFTP_Timeout; set => oConfig.ExportToFTP_Timeout = value; }
-        public bool ExportToElvenix { get => oConfig.ExportToElvenix; set => oConfig.ExportToElvenix = value; }
-        public string ExportToElvenix_SecFile { get => oConfig.ExportToElvenix_SecFile; set => oConfig.ExportToElvenix_SecFile = value; }
-        public string ExportToElvenix_Class { get => oConfig.ExportToElvenix_Class; set => oConfig.ExportToElvenix_Class = value; }
-        public string ExportToElvenix_ItemName { get => oConfig.ExportToElvenix_ItemName; set => oConfig.ExportToElvenix_ItemName = value; }
+        public bool ExportToElvenix { get => oConfig.ExportToThuban; set => oConfig.ExportToThuban = value; }
+        public string ExportToElvenix_SecFile { get => oConfig.ExportToThuban_SecFile; set => oConfig.ExportToThuban_SecFile = value; }
+        public string ExportToElvenix_Class { get => oConfig.ExportToThuban_Class; set => oConfig.ExportToThuban_Class = value; }
+        public string ExportToElvenix_ItemName { get => oConfig.ExportToThuban_ItemName; set => oConfig.ExportToThuban_ItemName = value; }
         public string ExportTothuban_ItemFields { get => oConfig.ExportTothuban_ItemFields; set => oConfig.ExportTothuban_ItemFields = value; }
         public string ExportTothuban_UpdateCriteria { get => oConfig.ExportTothuban_UpdateCriteria; set => oConfig.ExportTothuban_UpdateCriteria = value; }
         public string ExportTothuban_UpdateCriteriaChangeFieldsOfPrevious { get => oConfig.ExportTothuban_UpdateCriteriaChangeFieldsOfPrevious; set => oConfig.ExportTothuban_UpdateCriteriaChangeFieldsOfPrevious = value; }

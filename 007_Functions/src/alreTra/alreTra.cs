@@ -1,7 +1,6 @@
 #nullable enable
 using DraviVo;
 using talvaTia;
-using ckIndividualization;
 using System.Collections.Generic;
 using System.Numerics;
 using static System.Net.Mime.MediaTypeNames;

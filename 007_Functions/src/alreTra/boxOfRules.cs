@@ -51,7 +51,7 @@ namespace alreTra
             catch (Exception ex)
             {
 
-                ckConfig.TrackLog("boxOfRules", LogTypes.Error, string.Format("Failed to initialize rules: {0}", ex));
+                ckConfig.TrackLog("boxOfRules", ckConfig.LogError, string.Format("Failed to initialize rules: {0}", ex));
                 return false;
 
             }
@@ -181,14 +181,14 @@ namespace alreTra
                 MatchCollection matches = regex.Matches(conditionalSentence);
 
                 // No matches found
-                if (matches.Count() == 0)
+                if (matches.Count == 0)
                 {
                     errMsg = "RuleConditionaStrip: No valid operator found in IfClause from " + conditionalSentence; 
                     return false;
                 }
 
                 // Check for singlematch
-                if (matches.Count() == 1)
+                if (matches.Count == 1)
                 {
                     conditonalOperator = matches[0].Value;
                     // With one operator the sentence splits around it; the part after a second

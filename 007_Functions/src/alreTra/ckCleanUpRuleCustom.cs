@@ -1,7 +1,8 @@
 using DraviVo;
 using talvaTia;
-using alreTra.Functions;
-using ckTextSimilarity;
+using Functions;
+using Dralanex.Capture;
+using alreTra.ckTextSimilarity;
 using HtmlAgilityPack;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -1330,7 +1331,7 @@ namespace alreTra
                 string thPassword = parameters.Count() > 2 && !string.IsNullOrEmpty(parameters[2]) ? parameters[2] : "";
                 // A missing or empty maximum is passed as 0.
                 int pMaxDocuments = parameters.Count() > 3 && !string.IsNullOrEmpty(parameters[3]) ? int.Parse(parameters[3]) : 0;
-                return rulesContext.ckBatch.AddDocumentFromElvenixByIduSecFile(pBatchNameFilter,
+                return rulesContext.ckBatch.AddDocumentFromThubanByIduSecFile(pBatchNameFilter,
                                                                               thUsuario,
                                                                               thPassword,
                                                                               pMaxDocuments, ref errMsg);

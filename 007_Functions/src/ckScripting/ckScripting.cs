@@ -1,5 +1,6 @@
 using DraviVo;
 using DraviVo.ThImgOps;
+using MelnoRo;
 using Microsoft.CodeAnalysis;
 using Microsoft.CodeAnalysis.CSharp;
 using Microsoft.CodeAnalysis.Emit;
@@ -11,7 +12,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
-using System.Runtime.Loader;
 
 namespace ckScripting
 {
@@ -185,8 +185,9 @@ namespace ckScripting
 
                     var references = new List<MetadataReference>();
                     // The host's trusted platform assemblies are referenced so the script sees the
-                    // same framework the application runs on.
-                    var trustedAssemblies = ((string)AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES")).Split(Path.PathSeparator);
+                    // same framework the application runs on (on .NET Framework/Mono, which has no
+                    // such list, the assemblies loaded in the host).
+                    var trustedAssemblies = ((string)AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES") ?? string.Join(Path.PathSeparator.ToString(), AppDomain.CurrentDomain.GetAssemblies().Where(a => !a.IsDynamic).Select(a => a.Location))).Split(Path.PathSeparator);
 
                     // 2) Añadir todos esos ensamblados al compilador
                     foreach (var path in trustedAssemblies)
@@ -202,14 +203,11 @@ namespace ckScripting
                     var dralanexReference = MetadataReference.CreateFromFile(draviVoCA);
                     references.Add(dralanexReference);
 
-                    // These three are also listed in the trusted set; adding them again repeats
-                    // references already present.
-                    var systemRuntimeRef = MetadataReference.CreateFromFile(Path.Combine(assemblyPath, "System.Runtime.dll"));
-                    references.Add(systemRuntimeRef);
-                    var mScorLibRef = MetadataReference.CreateFromFile(Path.Combine(assemblyPath, "mscorlib.dll"));
-                    references.Add(mScorLibRef);
-                    var systemPrivCoreLibRef = MetadataReference.CreateFromFile(Path.Combine(assemblyPath, "System.Private.CoreLib.dll"));
-                    references.Add(systemPrivCoreLibRef);
+                    // These are also listed in the trusted set; adding them again repeats
+                    // references already present. Each runtime has only some of them (Facades and
+                    // Microsoft.VisualBasic: .NET Framework/Mono; System.Private.CoreLib: .NET).
+                    foreach (var name in new[] { "System.Runtime.dll", "Facades/System.Runtime.dll", "mscorlib.dll", "System.Private.CoreLib.dll", "Microsoft.VisualBasic.dll" })
+                        if (File.Exists(Path.Combine(assemblyPath, name))) references.Add(MetadataReference.CreateFromFile(Path.Combine(assemblyPath, name)));
 
 
                     if (language == "C#")
@@ -286,18 +284,18 @@ namespace ckScripting
                     // Find existing instance (from Dralanex main) if any
                     Assembly alreadyLoadedAssembly = null;
                     HashSet<string> mainAssemblyNames = new HashSet<string>(
-                                AssemblyLoadContext.Default.Assemblies
+                                AppDomain.CurrentDomain.GetAssemblies()
                                        .Where(a => !a.IsDynamic)
                                        .Select(a => a.Location));
                     if (mainAssemblyNames.Contains(assemblyScriptFqn)) alreadyLoadedAssembly = Assembly.LoadFrom(assemblyScriptFqn);
 
                     if (alreadyLoadedAssembly != null)
                     {
-                        assembly = AssemblyLoadContext.Default.LoadFromAssemblyName(assemblyName);
+                        assembly = Assembly.Load(assemblyName);
                     }
                     else
                     {
-                        assembly = AssemblyLoadContext.Default.LoadFromAssemblyPath(assemblyScriptFqn);
+                        assembly = Assembly.LoadFrom(assemblyScriptFqn);
                     }
 
                     type = assembly.GetType(scriptClassName);
@@ -315,7 +313,7 @@ namespace ckScripting
                 }
                 else
                 {
-                    assembly = AssemblyLoadContext.Default.LoadFromAssemblyPath(assemblyScriptFqn);
+                    assembly = Assembly.LoadFrom(assemblyScriptFqn);
                     // Source-compiled scripts must declare this exact namespace and class name, or
                     // the type comes back null and the run fails.
                     type = assembly.GetType("DralanexScripting.DralanexScript");

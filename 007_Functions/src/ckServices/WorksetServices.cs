@@ -116,7 +116,7 @@ namespace ckServices
                     // meantime, and the catch below reports it as Err.QueueJobFile.
                     File.Copy(allowedSource, destinationPath);
                 }
-                else if (!ThImgOps.ThGdip.ImgOpsBase64ToFileSystem(fileContent, destinationPath, ref HelperErrorMessage))
+                else if (!DraviVo.ThImgOps.ThGdip.ImgOpsBase64ToFileSystem(fileContent, destinationPath, ref HelperErrorMessage))
                 {
                     Functions.ckConfig.TrackLog("ckServicesWorksets.JobStart", 1, "Base64 inválido. user=" + _user.UserName + " err=" + HelperErrorMessage);
                     return ErrorResponse(400, "Invalid base64 content.");

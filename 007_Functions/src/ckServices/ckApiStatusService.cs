@@ -8,7 +8,7 @@ namespace ckServices
 {
     /// <summary>
     /// Arma la respuesta del endpoint de estado de la API sin depender de ventanas:
-    /// lee el estado vivo del servicio con <c>ckConfig.CaptikaGetState</c>.
+    /// lee el estado vivo del servicio con <c>ckConfig.DralanexGetState</c>.
     ///
     /// El detalle de la cola (Queued/Processing/Done/Failed) se lee del filesystem con
     /// paths absolutos derivados de <see cref="ckConfig.RootPathGet"/>.
@@ -49,7 +49,7 @@ namespace ckServices
             bool active;
             try
             {
-                active = ckConfig.CaptikaGetState(ref reason);
+                active = ckConfig.DralanexGetState(ref reason);
             }
             catch (Exception ex)
             {

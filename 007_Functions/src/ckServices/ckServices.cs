@@ -31,7 +31,7 @@ namespace ckServices
         /// Cache of tokens keyed by sec file, process-wide and never expired or cleared, so a token
         /// rejected by the remote end stays cached.
         /// </summary>
-        private static Dictionary<Functions.Security.SecFileCaptika, string> tokenList = new Dictionary<SecFileCaptika, string>();
+        private static Dictionary<Functions.Security.SecFileDralanex, string> tokenList = new Dictionary<SecFileDralanex, string>();
 
         /// <summary>
         /// Returns the URL of the JSON API
@@ -45,8 +45,8 @@ namespace ckServices
             // The DNS host name is overwritten, so the URL always targets localhost.
             hostName = "localhost";
 
-            port = Functions.ckConfig.oCaptikaConfig.APIPortHttp.ToString();
-            portHttps = Functions.ckConfig.oCaptikaConfig.APIPortHttps.ToString();
+            port = Functions.ckConfig.oDralanexConfig.APIPortHttp.ToString();
+            portHttps = Functions.ckConfig.oDralanexConfig.APIPortHttps.ToString();
 
             // The port comes from ToString, so this test matters only if it can return an empty
             // string; otherwise HTTPS is always chosen.
@@ -98,14 +98,14 @@ namespace ckServices
         {
 
             // Linear scan on file name, and the first match wins.
-            foreach (KeyValuePair<SecFileCaptika, string> entry in tokenList)
+            foreach (KeyValuePair<SecFileDralanex, string> entry in tokenList)
             {
 
                 if (entry.Key.SecFileName == secFileName)
                 {
 
                     token = entry.Value;
-                    URL = entry.Key.CaptikaEndpoint;
+                    URL = entry.Key.DralanexEndpoint;
                     break;
                 }
             }
@@ -113,7 +113,7 @@ namespace ckServices
             // A cache miss reads the sec file, logs in against its endpoint and stores the result.
             if (token == null)
             {
-                SecFileCaptika oSecFile = new SecFileCaptika();
+                SecFileDralanex oSecFile = new SecFileDralanex();
                 oSecFile.getObject(secFileName,true);
 
                 prireVia.Security.ckLoginRequest loginModel = new prireVia.Security.ckLoginRequest();
@@ -127,7 +127,7 @@ namespace ckServices
 
                 
 
-                if (!RestEngineExecute(oSecFile.CaptikaEndpoint, "api/Security/GetToken", "", "POST", null, loginModelString, "", 0, ref restResponse, ref errMsg))
+                if (!RestEngineExecute(oSecFile.DralanexEndpoint, "api/Security/GetToken", "", "POST", null, loginModelString, "", 0, ref restResponse, ref errMsg))
                     return false;
 
                 JObject restRespJson = JObject.Parse(restResponse);
@@ -138,7 +138,7 @@ namespace ckServices
                     // The name is set before caching so later lookups on SecFileName find this
                     // entry.
                     oSecFile.SecFileName = secFileName;
-                    URL = oSecFile.CaptikaEndpoint;
+                    URL = oSecFile.DralanexEndpoint;
                     // Add throws on a duplicate key; the catch then returns false even though
                     // token and URL were already assigned.
                     tokenList.Add(oSecFile, token);
@@ -453,7 +453,7 @@ namespace ckServices
             int raw = 0;
             try
             {
-                raw = Functions.ckConfig.oCaptikaConfig?.APITokenLifetime ?? 0;
+                raw = Functions.ckConfig.oDralanexConfig?.APITokenLifetime ?? 0;
             }
             catch (Exception ex)
             {
@@ -484,12 +484,12 @@ namespace ckServices
 
         /// <summary>
         /// Resuelve la clave raw desde
-        /// <see cref="DraviVo.ThCaptikaConfig.APITokenSigningKey"/>
+        /// <see cref="DraviVo.ThDralanexConfig.APITokenSigningKey"/>
         /// usando el <see cref="Functions.Security.JwtSigningKeyResolver"/>.
         /// </summary>
         private static byte[] ResolveSigningKey(out Functions.Security.JwtKeyMode mode)
             => Functions.Security.JwtSigningKeyResolver.Resolve(
-                Functions.ckConfig.oCaptikaConfig?.APITokenSigningKey ?? "",
+                Functions.ckConfig.oDralanexConfig?.APITokenSigningKey ?? "",
                 JwtServiceName, JwtKeyGeneration, out mode);
 
         // Cache estático de SigningCredentials, para no reconstruir la clave
@@ -601,7 +601,7 @@ namespace ckServices
                 // other caller.
                 lock (_apiLoginGate)
                 {
-                    bResult = login.Login(loginModel.UserName, loginModel.UserPass, ref securityMsg);
+                    bResult = login.Login(loginModel.UserName, loginModel.UserPass, "", ref securityMsg);
                 }
 
                 if (!bResult)
@@ -617,7 +617,7 @@ namespace ckServices
             {
                 // Exceptions are logged only at debug level, and the caller sees the generic code
                 // 99 rather than the exception text.
-                ckConfig.TrackLog("ckServicesSecurity.TryAuthenticate", ckConfig.LogLevel_debug, ex.GetType().Name + ": " + ex.Message);
+                ckConfig.TrackLog("ckServicesSecurity.TryAuthenticate", (int)Functions.enmLogType.Debug, ex.GetType().Name + ": " + ex.Message);
                 error = new prireVia.Worksets.ckWorksetError()
                 {
                     Code = 99,
@@ -734,8 +734,8 @@ namespace ckServices
         {
             // Must match GetValidationParameters; blank config resolves to "Captika" on both
             // sides.
-            var audience = ResolveIssuerAudience(Functions.ckConfig.oCaptikaConfig.APITokenValidAudience);
-            var issuer = ResolveIssuerAudience(Functions.ckConfig.oCaptikaConfig.APITokenValidIssuer);
+            var audience = ResolveIssuerAudience(Functions.ckConfig.oDralanexConfig.APITokenValidAudience);
+            var issuer = ResolveIssuerAudience(Functions.ckConfig.oDralanexConfig.APITokenValidIssuer);
             var jwt = new JwtSecurityToken(
                 jwtHeader,
                 new JwtPayload(issuer: issuer, audience: audience, claims: jwtClaims, notBefore: jwtDate, expires: jwtDate.AddSeconds(tokenLifetimeInSeconds))
@@ -762,17 +762,17 @@ namespace ckServices
 
             try
             {
-                DraviVo.ThCaptikaConfig oCaptikaConfig = Functions.ckConfig.oCaptikaConfig;
+                DraviVo.ThDralanexConfig oDralanexConfig = Functions.ckConfig.oDralanexConfig;
 
                 // Misma resolución que al firmar.
-                var audience = ResolveIssuerAudience(oCaptikaConfig.APITokenValidAudience);
-                var issuer = ResolveIssuerAudience(oCaptikaConfig.APITokenValidIssuer);
+                var audience = ResolveIssuerAudience(oDralanexConfig.APITokenValidAudience);
+                var issuer = ResolveIssuerAudience(oDralanexConfig.APITokenValidIssuer);
 
                 // Parseo estricto de las 3 flags de validación: un valor no
                 // interpretable cae a true en vez de tirar FormatException.
-                ValidateIssuer   = ParseTokenValidationFlag(oCaptikaConfig.APITokenValidateIssuer.ToString(),   nameof(oCaptikaConfig.APITokenValidateIssuer));
-                ValidateAudience = ParseTokenValidationFlag(oCaptikaConfig.APITokenValidateAudience.ToString(), nameof(oCaptikaConfig.APITokenValidateAudience));
-                ValidateLifetime = ParseTokenValidationFlag(oCaptikaConfig.APITokenValidateLifetime.ToString(), nameof(oCaptikaConfig.APITokenValidateLifetime));
+                ValidateIssuer   = ParseTokenValidationFlag(oDralanexConfig.APITokenValidateIssuer.ToString(),   nameof(oDralanexConfig.APITokenValidateIssuer));
+                ValidateAudience = ParseTokenValidationFlag(oDralanexConfig.APITokenValidateAudience.ToString(), nameof(oDralanexConfig.APITokenValidateAudience));
+                ValidateLifetime = ParseTokenValidationFlag(oDralanexConfig.APITokenValidateLifetime.ToString(), nameof(oDralanexConfig.APITokenValidateLifetime));
 
                 oTokenValidationParameters = new TokenValidationParameters();
                 oTokenValidationParameters.ValidateIssuer = ValidateIssuer;

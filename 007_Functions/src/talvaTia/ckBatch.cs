@@ -3,42 +3,20 @@ using System.Drawing.Imaging;
 using System.Text;
 using Amazon.BedrockRuntime;
 using talvaTia;
-using talvaTia.Objects.Database;
-using talvaTia.Objects.Generics;
-using talvaTia.Objects.Scripting;
-using talvaTia.Resources;
-using talvaTia.Services;
-using talvaTia.Utils;
-using ckJson500;
-using prireVia.SecFile;
-using prireVia.Thuban;
-using prireVia.Worksets.Import;
 using ckServices;
 using MelnoRo.Localizations;
 using DraviVo;
-using DraviVo.Loaders.Import;
-using DraviVo.Localizations;
-using DraviVo.Logs;
-using DraviVo.Objects;
-using DraviVo.Objects.Scripting;
-using DraviVo.Objects.Scripting.Event_Processors;
 using DraviVo.ThImgOps;
-using DraviVo.Utils;
 using Functions;
-using Functions.Barcode;
-using Functions.Images;
 using Functions.Security;
 using Microsoft.SqlServer.Server;
 using Newtonsoft.Json;
 using System.Data.Common;
 using System.Diagnostics;
-using Functions.Device;
 using System.IO;
-using prireVia.Worksets.BatchesView;
 using prireVia.Worksets;
 using System.Drawing.Drawing2D;
 using System.Reflection.Metadata;
-using System.Runtime.Intrinsics.X86;
 
 namespace talvaTia
 {
@@ -754,7 +732,7 @@ namespace talvaTia
                 secFile = "[SecFile]:" + secFile;
             }
 
-            return DraviVo.ThImgOps.ThGdip.ThubanHttpWebItemsGetIDUToBatch("", "", secFile, "", "", thubanIdu, iduField, ref this.thBatch, insertOrder, 3, ref errMsg);
+            return DraviVo.ThImgOps.ThGdip.ElvenixHttpWebItemsGetIDUToBatch("", "", secFile, "", "", thubanIdu, iduField, ref this.thBatch, insertOrder, 3, ref errMsg);
         }
 
         public bool AddDocumentBlank(out ThDocument oDocument)

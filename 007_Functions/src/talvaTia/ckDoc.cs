@@ -1,10 +1,6 @@
 using DraviVo;
-using DraviVo.Interfaces;
-using DraviVo.iTextSharp.text;
 using System;
 using System.IO;
-using DraviVo.iTextSharp.text.pdf;
-using DraviVo.iTextSharp.text.pdf.parser;
 using System.Collections.Generic;
 using System.Linq;
 
@@ -305,13 +301,13 @@ namespace talvaTia
 
                     case "[UserName]":
 
-                        cRetVal = ThImgOps.ThGdip.oUserCredential.UserName;
+                        cRetVal = DraviVo.ThImgOps.ThGdip.oUserCredential.UserName;
 
                         break;
 
                     case "[CaptikaVersion]":
 
-                        cRetVal = Functions.ckConfig.CaptikaGetVersion();
+                        cRetVal = Functions.ckConfig.DralanexGetVersion();
 
                         break;
 
@@ -1255,7 +1251,7 @@ namespace talvaTia
                 bool passMargin = options.MinMarginOverRunnerUp <= decimal.Zero || result.MarginOverRunnerUp >= options.MinMarginOverRunnerUp;
 
                 result.Accepted = passConfidence && passShare && passMargin;
-                result.Status = result.Accepted ? ThFieldVoteStatus.Accepted : ThFieldVoteStatus.RejectedThreshold;
+                result.Status = result.Accepted ? ThFieldVoteStatus.Accepted : ThFieldVoteStatus.BelowThreshold;
 
                 if (result.Accepted && options.AutoSetOnAccept)
                 {
@@ -1521,7 +1517,7 @@ namespace talvaTia
             }
             else
             {
-                return ThImgOps.ThGdip.CaptikaTrackLog(captikaApp, moduleName, logLvl, logState, logDescription);
+                return DraviVo.ThImgOps.ThGdip.DralanexTrackLog(captikaApp, moduleName, logLvl, logState, logDescription);
             }
         }
     }

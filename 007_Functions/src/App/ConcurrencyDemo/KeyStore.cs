@@ -97,7 +97,7 @@ namespace App.ConcurrencyDemo
         {
             string candidate = raw.Trim().Trim('"').Trim();
 
-            if (!Path.IsPathFullyQualified(candidate))
+            if (!(Path.IsPathRooted(candidate) && (Path.GetPathRoot(candidate).Length > 2 || Path.DirectorySeparatorChar == '/'))) // net48: no Path.IsPathFullyQualified
             {
                 string msg =
                     "La ruta de clave maestra indicada por " + source + " ('" + candidate +

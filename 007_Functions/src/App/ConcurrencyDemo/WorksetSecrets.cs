@@ -46,7 +46,7 @@ namespace App.ConcurrencyDemo
                         "/" + l_interpolated.Key;
                     string l_plano = "";
                     if ( Functions.Security.Secrets.TryDecrypt ( l_valor ,
-                            Functions.Security.SecretOrigin.ElvenixEcb , out l_plano , l_campo ) )
+                            Functions.Security.SecretOrigin.ThubanEcb , out l_plano , l_campo ) )
                     {
                         // On success the decrypted text replaces the stored value.
                         l_valor = l_plano;

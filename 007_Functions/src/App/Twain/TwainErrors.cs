@@ -24,8 +24,8 @@ namespace App.Twain
         {
             try
             {
-                global::App.ConcurrencyDemo.TwainStatus k;
-                k = new global::App.ConcurrencyDemo.TwainStatus();
+                global::App.ConcurrencyDemo.StatusInfo k;
+                k = new global::App.ConcurrencyDemo.StatusInfo();
                 // Asks the data source for its status to attach the condition code behind the
                 // failed call.
                 global::App.ConcurrencyDemo.DsmResult l = i.DsmStatus.Invoke(

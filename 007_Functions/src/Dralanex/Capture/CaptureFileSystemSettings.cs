@@ -1,14 +1,13 @@
 using System;
 using System.Collections.Generic;
 
-using Dralanex.Analytics;
 
 using System.IO;
 using System.Windows.Forms;
 
 using App.ConcurrencyDemo;
 
-using static Dralanex.Functions;
+using Functions;
 
 namespace Dralanex.Capture
 {

@@ -3,9 +3,7 @@ using System.Collections.Generic;
 
 using System.IO;
 
-using Dralanex.Analytics;
 
-using Dralanex.Mail;
 
 using App.ConcurrencyDemo;
 

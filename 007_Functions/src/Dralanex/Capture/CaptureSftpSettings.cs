@@ -3,7 +3,6 @@ using System.Collections.Generic;
 
 using System.IO;
 
-using Dralanex.Analytics;
 
 using App.ConcurrencyDemo;
 

@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.IO;
 using static System.Net.Mime.MediaTypeNames;
 
-using Dralanex.Analytics;
 
 using App.ConcurrencyDemo;
 

@@ -769,7 +769,7 @@ namespace Dralanex.RuleEditor
                 _txtAdd.BackColor = Palette.CutSoft;
                 // Flashes the box red for 800 ms when the rule is unknown. The timer stops and
                 // disposes of itself.
-                var t = new Timer { Interval = 800 };
+                var t = new System.Windows.Forms.Timer { Interval = 800 };
                 t.Tick += (s, ev) => { _txtAdd.BackColor = Color.White; t.Stop(); t.Dispose(); };
                 t.Start();
                 return;

@@ -875,7 +875,7 @@ namespace Functions.Scanning
             // Logging failures are swallowed so that tracing can never break scanning.
             try
             {
-                ckConfig.TrackLog(LogRoutine: "ckScanWorker", MessageLevel: TraceLevel, LogMessage: debugMessage);
+                ckConfig.TrackLog(sModule: "ckScanWorker", sLogLvl: TraceLevel, sLogDescription: debugMessage);
             }
             catch (Exception) {
             }

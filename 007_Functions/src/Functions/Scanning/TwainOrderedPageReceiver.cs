@@ -427,4 +427,7 @@ namespace Functions.Scanning
       }
     }
   }
+
+  /// <summary>TrackLog levels of the page queue's messages (1 error, 5 info; progress is finer than info).</summary>
+  internal enum EnumLoggingLevel { Error = 1, Info = 5, Progress = 6 }
 }

@@ -1,6 +1,4 @@
 using MelnoRo.Localizations;
-using MelnoRo.Util;
-using DraviVo.Util;
 
 namespace Functions.Security;
 

@@ -194,7 +194,7 @@ namespace Functions.Security
                     throw new InvalidOperationException("HTTP 401: la API key fue rechazada.");
 
                 // 429 shows the key was accepted, so it is a warning instead of a failure.
-                if (resp.StatusCode == HttpStatusCode.TooManyRequests)
+                if (resp.StatusCode == (HttpStatusCode)429 /* net48: no TooManyRequests */)
                     return (SecFileTestSeverity.Warning,
                         "HTTP 429: la key es válida pero está limitada por cuota.");
 

@@ -1,5 +1,4 @@
 using MelnoRo.Localizations;
-using Dralanex.ClientServer.Model;
 
 namespace Functions.Security;
 

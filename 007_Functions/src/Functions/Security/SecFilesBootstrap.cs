@@ -1,5 +1,4 @@
 using App.ConcurrencyDemo;
-using MelnoRo.Util;
 
 namespace Functions.Security;
 

@@ -608,7 +608,7 @@ namespace Functions.Security
             migrated = null;
             try
             {
-                string plain = Secrets.UnprotectWithKey(value, previousKey.Key, previousKey.KeyId, $"{folder}/{secFile}.{field}");
+                string plain = Secrets.Unprotect(value, previousKey.Key, previousKey.KeyId, $"{folder}/{secFile}.{field}");
                 if (string.IsNullOrEmpty(plain))
                 {
                     report.Add(new MigrationEntry(folder, secFile, field, MigrationOutcome.Failed, "El descifrado con la clave anterior devolvió vacío. No se escribe."));

@@ -124,7 +124,7 @@ namespace Functions.Security
             try
             {
                 // The KEK store is prepared before any content key is asked for.
-                KeyStore.EnsureInitialized();
+                KeyStore.TryLoadKek();
                 // Asking for the machine key here makes a missing or unreadable key fail at
                 // startup instead of on the first Protect.
                 SecFileKeyResolver.GetContentKey(SecFileKeyClass.Machine);
@@ -149,7 +149,7 @@ namespace Functions.Security
                 // never runs against a half-initialised key set.
                 if (!System.String.IsNullOrWhiteSpace(secFilesFolder))
                 {
-                    KeyStore.MigrateSecFiles(secFilesFolder);
+                    KeyStore.TryWriteLocationMarker(secFilesFolder);
                 }
             }
             catch (System.Exception ex)
@@ -192,7 +192,7 @@ namespace Functions.Security
         {
             // Generation defaults to 1; callers that rotate the signing key pass a higher
             // generation.
-            return KeyStore.GetJwtSigningKey(serviceName, generation);
+            return KeyStore.DeriveJwtSigningKey(serviceName, generation);
         }
 
         // ----------------------------------------------------------------
@@ -436,7 +436,7 @@ namespace Functions.Security
                 System.Byte[] tag = new System.Byte[TagBytes];
 
                 // The tag size given here must match TagBytes; Unprotect gives the same size.
-                using (System.Security.Cryptography.AesGcm gcm = new System.Security.Cryptography.AesGcm(kek, TagBytes))
+                using (AesGcmBc gcm = new AesGcmBc(kek, TagBytes))
                 {
                     // Aad is bound into the tag; a different Aad at decryption time fails
                     // authentication even with the right key.
@@ -645,7 +645,7 @@ namespace Functions.Security
             System.Byte[] plaintext = new System.Byte[ciphertext.Length];
             try
             {
-                using (System.Security.Cryptography.AesGcm gcm = new System.Security.Cryptography.AesGcm(keyMaterial, TagBytes))
+                using (AesGcmBc gcm = new AesGcmBc(keyMaterial, TagBytes))
                 {
                     // Decrypt checks the tag before producing output; on a mismatch it throws and
                     // no plaintext is returned.

@@ -444,7 +444,7 @@ namespace MelnoRo.Extraction
             {
                 // Any reflection, licensing or decoding exception is logged and turned into false.
                 // errMsg is left as it was on this path.
-                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "ckBarcodeVinta.ReadQRFromImage", (int)DraviVo.ThImgOps.ThGdip.ThLogLevel.Errors, (int)DraviVo.ThImgOps.ThGdip.ThLogLevel.Errors, ex.Message);
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "ckBarcodeVinta.ReadQRFromImage", (int)DraviVo.ckOCR.ThLogLevel.ERRORS, (int)DraviVo.ckOCR.ThLogLevel.ERRORS, ex.Message);
                 return false;
             }
 

@@ -164,7 +164,7 @@ namespace MelnoRo.Functions
                             // stops.
                             if (bValidateAndPublish)
                             {
-                                ThImgOps.ThGdip.oUserCredential.WorksetProcessError(errMsg, oThBatchAddIn, "File", sourceFileName,
+                                DraviVo.ThImgOps.ThGdip.oUserCredential.WorksetProcessError(errMsg, oThBatchAddIn, "File", sourceFileName,
                                     false, true, ref errMsg);
                             }
                             else
@@ -175,7 +175,7 @@ namespace MelnoRo.Functions
                         {
                             if (!oThBatchAddIn.BatchValidateAndPublish(ref errMsg))
                             {
-                                if (!ThImgOps.ThGdip.oUserCredential.WorksetProcessError(errMsg, oThBatchAddIn, "File",
+                                if (!DraviVo.ThImgOps.ThGdip.oUserCredential.WorksetProcessError(errMsg, oThBatchAddIn, "File",
                                     sourceFileName,
                                     false, true, ref errMsg))
                                 {

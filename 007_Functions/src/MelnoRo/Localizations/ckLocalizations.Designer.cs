@@ -1990,6 +1990,42 @@ namespace MelnoRo.Localizations {
             }
         }
         
+        public static string SecFiles_Btn_Migrate {
+            get {
+                return ResourceManager.GetString("SecFiles_Btn_Migrate", resourceCulture);
+            }
+        }
+        
+        public static string SecFiles_Btn_Passphrase {
+            get {
+                return ResourceManager.GetString("SecFiles_Btn_Passphrase", resourceCulture);
+            }
+        }
+        
+        public static string SecFiles_Btn_Revert {
+            get {
+                return ResourceManager.GetString("SecFiles_Btn_Revert", resourceCulture);
+            }
+        }
+        
+        public static string SecFiles_Btn_Share {
+            get {
+                return ResourceManager.GetString("SecFiles_Btn_Share", resourceCulture);
+            }
+        }
+        
+        public static string SecFiles_Pick_Accept {
+            get {
+                return ResourceManager.GetString("SecFiles_Pick_Accept", resourceCulture);
+            }
+        }
+        
+        public static string SecFiles_Pick_CancelBtn {
+            get {
+                return ResourceManager.GetString("SecFiles_Pick_CancelBtn", resourceCulture);
+            }
+        }
+        
         public static string SecFiles_Col_Detail {
             get {
                 return ResourceManager.GetString("SecFiles_Col_Detail", resourceCulture);

@@ -202,9 +202,9 @@ public sealed class SecFileEditorPanel : UserControl
             var r2 = new EditorRow { Field = f, Input = editor };
             // The note is placed from editor.Bottom before the editor is added to the row. Its
             // Location is already set in the constructor, so the value is known here.
-            var note = RowNote(f, editor.Bottom);
+            var listNote = RowNote(f, editor.Bottom);
             row.Controls.Add(editor);
-            if (note != null) row.Controls.Add(note);
+            if (listNote != null) row.Controls.Add(listNote);
             _rows.Add(r2);
 
             // If the list cannot be read, the row is marked Unreadable and disabled. ApplyTo then
@@ -214,10 +214,10 @@ public sealed class SecFileEditorPanel : UserControl
             {
                 r2.Unreadable = true;
                 editor.Enabled = false;
-                if (note != null)
+                if (listNote != null)
                 {
-                    note.ForeColor = Color.FromArgb(176, 42, 42);
-                    note.Text = SecFileTxt.Format(ckLocalizations.SecFiles_Editor_HeadersUndecryptable,
+                    listNote.ForeColor = Color.FromArgb(176, 42, 42);
+                    listNote.Text = SecFileTxt.Format(ckLocalizations.SecFiles_Editor_HeadersUndecryptable,
                                              SummarizeForDisplay(ex.Message));
                 }
             }

@@ -313,8 +313,8 @@ namespace Functions.Security.UI
                     // against the new shared key to report what would change.
                     SecFileKeyResolver.SetPassphrase(lNueva);
                     MigrationReport lMigracion = lHabiaPassphrase
-                        ? SecretMigrator.Rekey(DateTime.Now, lAnterior, measure: true)
-                        : SecretMigrator.RekeyFromMasterKey(DateTime.Now, measure: true);
+                        ? SecretMigrator.Rekey(DateTime.Now, lAnterior, dryRun: true)
+                        : SecretMigrator.RekeyFromMasterKey(DateTime.Now, dryRun: true);
                     return (lMigracion, frmSecFileReport.Describir(lMigracion, "SIMULACRO"));
                 });
                 // This replaces the "working" text that SetBusy put here.
@@ -370,8 +370,8 @@ namespace Functions.Security.UI
                 // The real pass takes the same branch and the same previous passphrase as the dry
                 // run, so it writes what the operator just reviewed. Only measure changes.
                 MigrationReport lEjecutado = await Task.Run(() => lHabiaPassphrase
-                    ? SecretMigrator.Rekey(DateTime.Now, lAnterior, measure: false)
-                    : SecretMigrator.RekeyFromMasterKey(DateTime.Now, measure: false));
+                    ? SecretMigrator.Rekey(DateTime.Now, lAnterior, dryRun: false)
+                    : SecretMigrator.RekeyFromMasterKey(DateTime.Now, dryRun: false));
 
                 // CambioAlgo is set on every path where the configuration changed, including the
                 // unclean and cancelled ones, so the caller knows the key setup differs even if

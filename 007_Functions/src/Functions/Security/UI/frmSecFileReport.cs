@@ -120,7 +120,7 @@ namespace Functions.Security.UI
             foreach (var e in r.Entries)
             {
                 // Unchanged entries are omitted; the report lists only what moved or failed.
-                if (e.Outcome == MigrationOutcome.SinCambios) continue;
+                if (e.Outcome == MigrationOutcome.AlreadyCurrent) continue;
                 sb.AppendLine($"  [{e.Outcome}] {e.Folder}/{e.SecFile}.{e.Field}" +
                               (string.IsNullOrEmpty(e.Detail) ? "" : "  — " + e.Detail));
             }

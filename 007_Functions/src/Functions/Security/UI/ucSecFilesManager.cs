@@ -541,7 +541,7 @@ public sealed class ucSecFilesManager : UserControl
                 }
             }
 
-            _editor.Bind(node.Descriptor, node.Model, isReadOnly: false);
+            _editor.Bind(node.Descriptor, node.Model, readOnly: false);
             _header.Text = node.Descriptor.DisplayName + " — " + node.Name;
             _subHeader.Text = node.IsNew
                 ? SecFileTxt.Format(ckLocalizations.SecFiles_Msg_NewWillBeCreatedAt, node.Path)
@@ -756,7 +756,7 @@ public sealed class ucSecFilesManager : UserControl
             bool aplicar = frmSecFileReport.Mostrar(FindForm(),
                 "Migración de formatos heredados — simulacro",
                 simulacro,
-                accionAplicar: preview.IsClean ? $"Aplicar la migración ({preview.Total} campos)" : null);
+                textoAceptar: preview.IsClean ? $"Aplicar la migración ({preview.Total} campos)" : null);
 
             // This check comes before aplicar, so an unclean dry run always ends with this
             // warning, whatever the dialog returned.
@@ -810,7 +810,7 @@ public sealed class ucSecFilesManager : UserControl
         if (node is null || node.IsNew || node.Model is null) return;
 
         bool hoyCompartido = EsCompartido(node);
-        var destino = hoyCompartido ? SecFileKeyClass.Local : SecFileKeyClass.Shared;
+        var destino = hoyCompartido ? SecFileKeyClass.Machine : SecFileKeyClass.Shared;
 
         // Without a local passphrase there is no shared key to encrypt with. The operator is sent
         // to configure one, and the change itself is not attempted in this call.

@@ -1,0 +1,88 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading;
+using System.Threading.Tasks;
+
+namespace Functions
+{
+    /// <summary>
+    /// Task scheduler that runs at most maxDegreeOfParallelism tasks at once on the thread pool; the rest wait in
+    /// order of arrival. Tasks may also run inline on a thread that is already one of this scheduler's workers.
+    /// </summary>
+    public class LimitedConcurrencyLevelTaskScheduler : TaskScheduler
+    {
+        [ThreadStatic] private static bool _currentThreadIsProcessingItems;
+        private readonly LinkedList<Task> _tasks = new LinkedList<Task>();
+        private readonly int _maxDegreeOfParallelism;
+        private int _delegatesQueuedOrRunning;
+
+        public LimitedConcurrencyLevelTaskScheduler(int maxDegreeOfParallelism)
+        {
+            if (maxDegreeOfParallelism < 1) throw new ArgumentOutOfRangeException(nameof(maxDegreeOfParallelism));
+            _maxDegreeOfParallelism = maxDegreeOfParallelism;
+        }
+
+        public sealed override int MaximumConcurrencyLevel => _maxDegreeOfParallelism;
+
+        protected sealed override void QueueTask(Task task)
+        {
+            lock (_tasks)
+            {
+                _tasks.AddLast(task);
+                if (_delegatesQueuedOrRunning < _maxDegreeOfParallelism)
+                {
+                    ++_delegatesQueuedOrRunning;
+                    NotifyThreadPoolOfPendingWork();
+                }
+            }
+        }
+
+        private void NotifyThreadPoolOfPendingWork()
+        {
+            ThreadPool.UnsafeQueueUserWorkItem(_ =>
+            {
+                _currentThreadIsProcessingItems = true;
+                try
+                {
+                    while (true)
+                    {
+                        Task item;
+                        lock (_tasks)
+                        {
+                            if (_tasks.Count == 0) { --_delegatesQueuedOrRunning; break; }
+                            item = _tasks.First.Value;
+                            _tasks.RemoveFirst();
+                        }
+                        TryExecuteTask(item);
+                    }
+                }
+                finally { _currentThreadIsProcessingItems = false; }
+            }, null);
+        }
+
+        protected sealed override bool TryExecuteTaskInline(Task task, bool taskWasPreviouslyQueued)
+        {
+            if (!_currentThreadIsProcessingItems) return false;
+            if (taskWasPreviouslyQueued && !TryDequeue(task)) return false;
+            return TryExecuteTask(task);
+        }
+
+        protected sealed override bool TryDequeue(Task task)
+        {
+            lock (_tasks) return _tasks.Remove(task);
+        }
+
+        protected sealed override IEnumerable<Task> GetScheduledTasks()
+        {
+            bool lockTaken = false;
+            try
+            {
+                Monitor.TryEnter(_tasks, ref lockTaken);
+                if (lockTaken) return _tasks.ToArray();
+                throw new NotSupportedException();
+            }
+            finally { if (lockTaken) Monitor.Exit(_tasks); }
+        }
+    }
+}
