@@ -1,10 +1,11 @@
 Option Explicit On
 Imports DraviVo
+Namespace DralanexScripting
 ''' <summary>
 ''' Each hook here returns True boxed as Object, which the host reads as success; no hook sets
 ''' bHalt, so every event passes through unchanged.
 ''' </summary>
-Public Class CaptikaScript
+Public Class DralanexScript
 
     ''Use the next properties to stop the script operation
 
@@ -29,7 +30,7 @@ Public Class CaptikaScript
         Return True
     End Function
 
-    Public Function Desktop_PublishRequested(ByRef ObdeRo As Object, ByRef oCaptikaBatch As ThBatch) As Object
+    Public Function Desktop_PublishRequested(ByRef ObdeRo As Object, ByRef oDralanexBatch As ThBatch) As Object
         Return True
     End Function
 
@@ -52,11 +53,11 @@ Public Class CaptikaScript
     ''' The service result arrives as a String passed ByRef, so assigning to it replaces the
     ''' caller's value.
     ''' </summary>
-    Public Function WebServiceValidation(ByRef oCaptikaDocument As ThDocument, ByRef oXMLDOCWebServiceResult As String) As Object
+    Public Function WebServiceValidation(ByRef oDralanexDocument As ThDocument, ByRef oXMLDOCWebServiceResult As String) As Object
         Return True
     End Function
 
-    Public Function Batch_BatchCreate(ByRef oCaptikaBatch As ThBatch) As Object
+    Public Function Batch_BatchCreate(ByRef oDralanexBatch As ThBatch) As Object
         Return True
     End Function
 
@@ -64,59 +65,59 @@ Public Class CaptikaScript
     ''' Hooks without an access modifier are still Public, since that is the default for methods in
     ''' a Visual Basic class.
     ''' </summary>
-    Function Batch_PageAdd(ByRef oCaptikaBatch As ThBatch, ByRef oCaptikaDocumentPage As ThDocumentPage) As Object
+    Function Batch_PageAdd(ByRef oDralanexBatch As ThBatch, ByRef oDralanexDocumentPage As ThDocumentPage) As Object
 
 
         Return True
     End Function
 
 
-    Function Batch_PageAdded(ByRef oCaptikaBatch As ThBatch, ByRef oCaptikaDocumentPage As ThDocumentPage) As Object
+    Function Batch_PageAdded(ByRef oDralanexBatch As ThBatch, ByRef oDralanexDocumentPage As ThDocumentPage) As Object
         Return True
     End Function
 
 
-    Function Batch_DocumentAdded(ByRef oCaptikaDocument As ThDocument) As Object
+    Function Batch_DocumentAdded(ByRef oDralanexDocument As ThDocument) As Object
         Return True
     End Function
 
-    Function Batch_DocumentFileAdded(ByRef oCaptikaDocument As ThDocument) As Object
+    Function Batch_DocumentFileAdded(ByRef oDralanexDocument As ThDocument) As Object
         Return True
     End Function
 
-    Function Batch_DocumentThubanAdded(ByRef oCaptikaDocument As ThDocument) As Object
+    Function Batch_DocumentThubanAdded(ByRef oDralanexDocument As ThDocument) As Object
         Return True
     End Function
 
-    Function Batch_DocumentValidate(ByRef oCaptikaDocument As ThDocument) As Object
+    Function Batch_DocumentValidate(ByRef oDralanexDocument As ThDocument) As Object
         Return True
     End Function
 
-    Function Batch_DocumentValidated(ByRef oCaptikaDocument As ThDocument) As Object
+    Function Batch_DocumentValidated(ByRef oDralanexDocument As ThDocument) As Object
         Return True
     End Function
 
-    Function Batch_PageValidate(ByRef oCaptikaDocumentPage As ThDocumentPage) As Object
+    Function Batch_PageValidate(ByRef oDralanexDocumentPage As ThDocumentPage) As Object
         Return True
     End Function
 
-    Function Batch_PageValidated(ByRef oCaptikaDocumentPage As ThDocumentPage) As Object
+    Function Batch_PageValidated(ByRef oDralanexDocumentPage As ThDocumentPage) As Object
         Return True
     End Function
 
-    Function Batch_DocumentsRecognized(ByRef oCaptikaBatch As ThBatch) As Object
+    Function Batch_DocumentsRecognized(ByRef oDralanexBatch As ThBatch) As Object
         Return True
     End Function
 
-    Function Batch_DocumentsSeparate(ByRef oCaptikaBatch As ThBatch) As Object
+    Function Batch_DocumentsSeparate(ByRef oDralanexBatch As ThBatch) As Object
         Return True
     End Function
 
-    Function Batch_DocumentsSeparated(ByRef oCaptikaBatch As ThBatch) As Object
+    Function Batch_DocumentsSeparated(ByRef oDralanexBatch As ThBatch) As Object
         Return True
     End Function
 
-    Function Batch_Release(ByRef oCaptikaBatch As ThBatch) As Object
+    Function Batch_Release(ByRef oDralanexBatch As ThBatch) As Object
         Return True
     End Function
 
@@ -124,35 +125,35 @@ Public Class CaptikaScript
     ''' All three arguments are ByRef, so reassigning any of them replaces the reference the caller
     ''' holds after this returns.
     ''' </summary>
-    Function Batch_DocumentPublish(ByRef oCaptikaBatch As ThBatch, ByRef oCaptikaDocument As ThDocument, ByRef oCaptikaReleaseInstructions As ThBatchReleaseInstructions) As Object
+    Function Batch_DocumentPublish(ByRef oDralanexBatch As ThBatch, ByRef oDralanexDocument As ThDocument, ByRef oDralanexReleaseInstructions As MelnoRo.ThBatchReleaseInstructions) As Object
         Return True
     End Function
 
-    Function Batch_Released(ByRef oCaptikaBatch As ThBatch) As Object
+    Function Batch_Released(ByRef oDralanexBatch As ThBatch) As Object
         Return True
     End Function
 
 #End Region
 #Region "Document Viewer"
 
-    Public Function DocViewer_PageLoad(ByRef oCaptikaDocumentPage As ThDocumentPage) As Object
+    Public Function DocViewer_PageLoad(ByRef oDralanexDocumentPage As ThDocumentPage) As Object
         Return True
     End Function
 
-    Public Function DocViewer_PageLoaded(ByRef oCaptikaDocumentPage As ThDocumentPage, ByRef oCaptikaDocumentViewer As ThDocumentViewer) As Object
+    Public Function DocViewer_PageLoaded(ByRef oDralanexDocumentPage As ThDocumentPage, ByRef oDralanexDocumentViewer As ThDocumentViewer) As Object
         Return True
     End Function
 
 
-    Public Function DocViewer_DocumentLoad(ByRef oCaptikaDocument As ThDocument) As Object
+    Public Function DocViewer_DocumentLoad(ByRef oDralanexDocument As ThDocument) As Object
         Return True
     End Function
 
-    Public Function DocViewer_DocumentLoaded(ByRef oCaptikaDocument As ThDocument, ByRef oCaptikaDocumentViewer As ThDocumentViewer) As Object
+    Public Function DocViewer_DocumentLoaded(ByRef oDralanexDocument As ThDocument, ByRef oDralanexDocumentViewer As ThDocumentViewer) As Object
         Return True
     End Function
 
-    Public Function DocViewer_DocumentClose(ByRef oCaptikaDocument As ThDocument, ByRef oCaptikaDocumentViewer As ThDocumentViewer) As Object
+    Public Function DocViewer_DocumentClose(ByRef oDralanexDocument As ThDocument, ByRef oDralanexDocumentViewer As ThDocumentViewer) As Object
         Return True
     End Function
 
@@ -160,34 +161,34 @@ Public Class CaptikaScript
     ''' Only the document order arrives, ByVal and untyped, so assigning to it does not reach the
     ''' caller.
     ''' </summary>
-    Public Function DocViewer_DocumentClosed(ByVal iCaptikaDocumentOrder As Object) As Object
+    Public Function DocViewer_DocumentClosed(ByVal iDralanexDocumentOrder As Object) As Object
         Return True
     End Function
 
-    Public Function DocViewer_FieldGotFocus(ByRef oCaptikaDocumentViewer As ThDocumentViewer, ByRef oCaptikaField As ThField, ByRef oVisualFieldObj As Object) As Object
+    Public Function DocViewer_FieldGotFocus(ByRef oDralanexDocumentViewer As ThDocumentViewer, ByRef oDralanexField As ThField, ByRef oVisualFieldObj As Object) As Object
         Return True
     End Function
 
-    Public Function DocViewer_FieldLostFocus(ByRef oCaptikaDocumentViewer As ThDocumentViewer, ByRef oCaptikaField As ThField, ByRef oVisualFieldObj As Object) As Object
+    Public Function DocViewer_FieldLostFocus(ByRef oDralanexDocumentViewer As ThDocumentViewer, ByRef oDralanexField As ThField, ByRef oVisualFieldObj As Object) As Object
         Return True
     End Function
 
-    Public Function DocViewer_FieldKeyUp(ByRef oCaptikaDocumentViewer As ThDocumentViewer, ByRef oCaptikaField As ThField, ByRef oVisualFieldObj As Object) As Object
+    Public Function DocViewer_FieldKeyUp(ByRef oDralanexDocumentViewer As ThDocumentViewer, ByRef oDralanexField As ThField, ByRef oVisualFieldObj As Object) As Object
         Return True
     End Function
 
-    Public Function DocViewer_FieldValueChanged(ByRef oCaptikaDocumentViewer As ThDocumentViewer, ByRef oCaptikaField As ThField, ByRef oVisualFieldObj As Object) As Object
+    Public Function DocViewer_FieldValueChanged(ByRef oDralanexDocumentViewer As ThDocumentViewer, ByRef oDralanexField As ThField, ByRef oVisualFieldObj As Object) As Object
         Return True
     End Function
 
-    Public Function DocViewer_CustomButton1(ByRef oCaptikaDocument As ThDocument, ByRef oCaptikaDocumentViewer As ThDocumentViewer) As Object
+    Public Function DocViewer_CustomButton1(ByRef oDralanexDocument As ThDocument, ByRef oDralanexDocumentViewer As ThDocumentViewer) As Object
         Return True
     End Function
 
-    Public Function DocViewer_CustomButton2(ByRef oCaptikaDocument As ThDocument, ByRef oCaptikaDocumentViewer As ThDocumentViewer) As Object
+    Public Function DocViewer_CustomButton2(ByRef oDralanexDocument As ThDocument, ByRef oDralanexDocumentViewer As ThDocumentViewer) As Object
         Return True
     End Function
-    Public Function DocViewer_CustomButton3(ByRef oCaptikaDocument As ThDocument, ByRef oCaptikaDocumentViewer As ThDocumentViewer) As Object
+    Public Function DocViewer_CustomButton3(ByRef oDralanexDocument As ThDocument, ByRef oDralanexDocumentViewer As ThDocumentViewer) As Object
         Return True
     End Function
 
@@ -215,3 +216,4 @@ Public Class CaptikaScript
 
     End Function
 End Class
+End Namespace

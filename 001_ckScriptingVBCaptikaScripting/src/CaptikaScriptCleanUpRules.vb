@@ -1,6 +1,7 @@
 Option Explicit On
 Imports DraviVo
-Public Class CaptikaScriptCleanUpRules
+Namespace DralanexScripting
+Public Class DralanexScriptCleanUpRules
     ''Use the next properties to stop the script operation
     ''Set bHalt = True and sHaltMSG = "Script halted!!"
     Public bHalt As Boolean
@@ -14,12 +15,12 @@ Public Class CaptikaScriptCleanUpRules
     ''' </summary>
     Public Function ProcessText(
         oTextStreamIn As String,
-        ByRef oCaptikaDocumentPage As ThDocumentPage) As Object
+        ByRef oDralanexDocumentPage As ThDocumentPage) As Object
         Try
             oTextStreamOut = "Hello world!"
             Return True
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             bHalt = True
             sHaltMsg = ex.Message
             Return False
@@ -27,3 +28,4 @@ Public Class CaptikaScriptCleanUpRules
     End Function
 
 End Class
+End Namespace

@@ -1,13 +1,14 @@
 Option Explicit On
 Imports DraviVo
-Public Class CaptikaScriptTemplate
+Namespace DralanexScripting
+Public Class DralanexScriptTemplate
     ''Use the next properties to stop the script operation
     ''Set bHalt = True and sHaltMSG = "Script halted!!"
     Public bHalt As Boolean
     Public sHaltMsg As String
 
     Public Function TemplateRecognize(
-           ByRef oCaptikaDocumentPage As ThDocumentPage,
+           ByRef oDralanexDocumentPage As ThDocumentPage,
            oBitmap As Object,
            oRecoTemplate As ThImgRecognitionTemplate) As Object
 
@@ -18,7 +19,7 @@ Public Class CaptikaScriptTemplate
             bHalt = False
             Return True
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             bHalt = True
             sHaltMsg = ex.Message
             Return False
@@ -26,3 +27,4 @@ Public Class CaptikaScriptTemplate
 
     End Function
 End Class
+End Namespace

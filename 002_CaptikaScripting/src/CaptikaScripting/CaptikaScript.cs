@@ -1,19 +1,19 @@
 using DraviVo;
 using System;
 
-namespace CaptikaScripting
+namespace DralanexScripting
 {
     /// <summary>
     /// Hook methods for desktop, batch, document-viewer and server events. Each one receives the
     /// host objects by reference and returns true to let processing continue.
     /// </summary>
-    public class CaptikaScript
+    public class DralanexScript
     {
         public Boolean Desktop_ScanningStart(ref System.Object ObdeRo)
         {
             return true;
         }
-        public Boolean Desktop_PublishRequested(ref System.Object ObdeRo, ref ThBatch oCaptikaBatch)
+        public Boolean Desktop_PublishRequested(ref System.Object ObdeRo, ref ThBatch oDralanexBatch)
         {
             return true;
         }
@@ -33,123 +33,123 @@ namespace CaptikaScripting
         /// The web service result arrives as a string passed by reference, so a hook may replace it
         /// before the caller reads it back.
         /// </summary>
-        public Boolean WebServiceValidation(ref ThDocument oCaptikaDocument, ref string oXMLDOCWebServiceResult)
+        public Boolean WebServiceValidation(ref ThDocument oDralanexDocument, ref string oXMLDOCWebServiceResult)
         {
             return true;
         }
-        public Boolean Batch_BatchCreate(ref ThBatch oCaptikaBatch)
+        public Boolean Batch_BatchCreate(ref ThBatch oDralanexBatch)
         {
             return true;
         }
-        public Boolean Batch_PageAdd(ref ThBatch oCaptikaBatch, ref ThDocumentPage oCaptikaDocumentPage)
+        public Boolean Batch_PageAdd(ref ThBatch oDralanexBatch, ref ThDocumentPage oDralanexDocumentPage)
         {
             return true;
         }
-        public Boolean Batch_PageAdded(ref ThBatch oCaptikaBatch, ref ThDocumentPage oCaptikaDocumentPage)
+        public Boolean Batch_PageAdded(ref ThBatch oDralanexBatch, ref ThDocumentPage oDralanexDocumentPage)
         {
             return true;
         }
-        public Boolean Batch_DocumentAdded(ref ThDocument oCaptikaDocument)
+        public Boolean Batch_DocumentAdded(ref ThDocument oDralanexDocument)
         {
             return true;
         }
-        public Boolean Batch_DocumentFileAdded(ref ThDocument oCaptikaDocument)
+        public Boolean Batch_DocumentFileAdded(ref ThDocument oDralanexDocument)
         {
             return true;
         }
-        public Boolean Batch_DocumentElvenixAdded(ref ThDocument oCaptikaDocument)
+        public Boolean Batch_DocumentElvenixAdded(ref ThDocument oDralanexDocument)
         {
             return true;
         }
-        public Boolean Batch_DocumentValidate(ref ThDocument oCaptikaDocument)
+        public Boolean Batch_DocumentValidate(ref ThDocument oDralanexDocument)
         {
             return true;
         }
-        public Boolean Batch_DocumentValidated(ref ThDocument oCaptikaDocument)
+        public Boolean Batch_DocumentValidated(ref ThDocument oDralanexDocument)
         {
             return true;
         }
-        public Boolean Batch_PageValidate(ref ThDocumentPage oCaptikaDocumentPage)
+        public Boolean Batch_PageValidate(ref ThDocumentPage oDralanexDocumentPage)
         {
             return true;
         }
-        public Boolean Batch_PageValidated(ref ThDocumentPage oCaptikaDocumentPage)
+        public Boolean Batch_PageValidated(ref ThDocumentPage oDralanexDocumentPage)
         {
             return true;
         }
-        public Boolean Batch_DocumentsRecognized(ref ThBatch oCaptikaBatch)
+        public Boolean Batch_DocumentsRecognized(ref ThBatch oDralanexBatch)
         {
             return true;
         }
-        public Boolean Batch_DocumentsSeparate(ref ThBatch oCaptikaBatch)
+        public Boolean Batch_DocumentsSeparate(ref ThBatch oDralanexBatch)
         {
             return true;
         }
-        public Boolean Batch_DocumentsSeparated(ref ThBatch oCaptikaBatch)
+        public Boolean Batch_DocumentsSeparated(ref ThBatch oDralanexBatch)
         {
             return true;
         }
-        public Boolean Batch_Release(ref ThBatch oCaptikaBatch)
+        public Boolean Batch_Release(ref ThBatch oDralanexBatch)
         {
             return true;
         }
-        public Boolean Batch_DocumentPublish(ref ThBatch oCaptikaBatch, ref ThDocument oCaptikaDocument, ref ThBatchReleaseInstructions oCaptikaReleaseInstructions)
+        public Boolean Batch_DocumentPublish(ref ThBatch oDralanexBatch, ref ThDocument oDralanexDocument, ref MelnoRo.ThBatchReleaseInstructions oDralanexReleaseInstructions)
         {
             return true;
         }
-        public Boolean Batch_Released(ref ThBatch oCaptikaBatch)
+        public Boolean Batch_Released(ref ThBatch oDralanexBatch)
         {
             
             return true;
         }
-        public Boolean DocViewer_PageLoad(ref ThDocumentPage oCaptikaDocumentPage)
+        public Boolean DocViewer_PageLoad(ref ThDocumentPage oDralanexDocumentPage)
         {
             return true;
         }
-        public Boolean DocViewer_PageLoaded(ref ThDocumentPage oCaptikaDocumentPage, ref ThDocumentViewer oCaptikaDocumentViewer)
+        public Boolean DocViewer_PageLoaded(ref ThDocumentPage oDralanexDocumentPage, ref ThDocumentViewer oDralanexDocumentViewer)
         {
             return true;
         }
-        public Boolean DocViewer_DocumentLoad(ref ThDocument oCaptikaDocument)
+        public Boolean DocViewer_DocumentLoad(ref ThDocument oDralanexDocument)
         {
             return true;
         }
-        public Boolean DocViewer_DocumentLoaded(ref ThDocument oCaptikaDocument, ref ThDocumentViewer oCaptikaDocumentViewer)
+        public Boolean DocViewer_DocumentLoaded(ref ThDocument oDralanexDocument, ref ThDocumentViewer oDralanexDocumentViewer)
         {
             return true;
         }
-        public Boolean DocViewer_DocumentClose(ref ThDocument oCaptikaDocument, ref ThDocumentViewer oCaptikaDocumentViewer)
+        public Boolean DocViewer_DocumentClose(ref ThDocument oDralanexDocument, ref ThDocumentViewer oDralanexDocumentViewer)
         {
             return true;
         }
         /// <summary>
         /// Only the document's order number is passed here, not the document object itself.
         /// </summary>
-        public Boolean DocViewer_DocumentClosed(ref Int32 iCaptikaDocumentOrder)
+        public Boolean DocViewer_DocumentClosed(ref Int32 iDralanexDocumentOrder)
         {
             return true;
         }
-        public Boolean DocViewer_FieldGotFocus(ref ThDocumentViewer oCaptikaDocumentViewer, ref ThField oCaptikaField, ref System.Object oVisualFieldObj)
+        public Boolean DocViewer_FieldGotFocus(ref ThDocumentViewer oDralanexDocumentViewer, ref ThField oDralanexField, ref System.Object oVisualFieldObj)
         {
             return true;
         }
-        public Boolean DocViewer_FieldKeyUp(ref ThDocumentViewer oCaptikaDocumentViewer, ref ThField oCaptikaField, ref System.Object oVisualFieldObj)
+        public Boolean DocViewer_FieldKeyUp(ref ThDocumentViewer oDralanexDocumentViewer, ref ThField oDralanexField, ref System.Object oVisualFieldObj)
         {
             return true;
         }
-        public Boolean DocViewer_FieldValueChanged(ref ThDocumentViewer oCaptikaDocumentViewer, ref ThField oCaptikaField, ref System.Object oVisualFieldObj)
+        public Boolean DocViewer_FieldValueChanged(ref ThDocumentViewer oDralanexDocumentViewer, ref ThField oDralanexField, ref System.Object oVisualFieldObj)
         {
             return true;
         }
-        public Boolean DocViewer_CustomButton1(ref ThDocument oCaptikaDocument, ref ThDocumentViewer oCaptikaDocumentViewer)
+        public Boolean DocViewer_CustomButton1(ref ThDocument oDralanexDocument, ref ThDocumentViewer oDralanexDocumentViewer)
         {
             return true;
         }
-        public Boolean DocViewer_CustomButton2(ref ThDocument oCaptikaDocument, ref ThDocumentViewer oCaptikaDocumentViewer)
+        public Boolean DocViewer_CustomButton2(ref ThDocument oDralanexDocument, ref ThDocumentViewer oDralanexDocumentViewer)
         {
             return true;
         }
-        public Boolean DocViewer_CustomButton3(ref ThDocument oCaptikaDocument, ref ThDocumentViewer oCaptikaDocumentViewer)
+        public Boolean DocViewer_CustomButton3(ref ThDocument oDralanexDocument, ref ThDocumentViewer oDralanexDocumentViewer)
         {
             return true;
         }
@@ -174,15 +174,15 @@ namespace CaptikaScripting
     }
     /// <summary>
     /// Holds the page-template recognition hook, with its own halt flag and message, separate from
-    /// those in CaptikaScript.
+    /// those in DralanexScript.
     /// </summary>
-    public class CaptikaScriptTemplate
+    public class DralanexScriptTemplate
     {
         /// <summary>
         /// The bitmap is typed as object and, like the template, is passed by value; only the page
         /// is passed by reference.
         /// </summary>
-        public Boolean TemplateRecognize(ref ThDocumentPage oCaptikaDocumentPage, object oBitmap, ThImgRecognitionTemplate oRecoTemplate)
+        public Boolean TemplateRecognize(ref ThDocumentPage oDralanexDocumentPage, object oBitmap, ThImgRecognitionTemplate oRecoTemplate)
         {
             try
             {
@@ -203,14 +203,14 @@ namespace CaptikaScripting
     /// <summary>
     /// Holds the text clean-up hook. The output field persists on the instance between calls.
     /// </summary>
-    public class CaptikaScriptCleanUpRules
+    public class DralanexScriptCleanUpRules
     {
         public string oTextStreamOut;
         /// <summary>
         /// The cleaned text is handed back through oTextStreamOut rather than the return value; the
         /// return value only signals success or failure.
         /// </summary>
-        public Boolean ProcessText(string oTextStreamIn, ref ThDocumentPage oCaptikaDocumentPage)
+        public Boolean ProcessText(string oTextStreamIn, ref ThDocumentPage oDralanexDocumentPage)
         {
             try
             {
