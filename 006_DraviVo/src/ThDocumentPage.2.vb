@@ -613,10 +613,10 @@ Partial Public Class ThDocumentPage
                     '---------------------------------------------------------------------------------
                     ' No pdfLayer available
                     ' If the page is rotated, it could also be taken from the original
-                    If pageRotated AndAlso File.Exists(Path.Combine(sDirectory, PagePhysicalID & "_ORIGINAL.tif")) Then
+                    If pageRotated AndAlso File.Exists(Path.Combine(sDirectory, PagePhysicalID & "_ORIGINAL.TIF")) Then
                         ' For a rotated page, the unrotated _ORIGINAL.tif is preferred as the
                         ' OCR source when present.
-                        sLayerSourceFile = Path.Combine(sDirectory, PagePhysicalID & "_ORIGINAL.tif")
+                        sLayerSourceFile = Path.Combine(sDirectory, PagePhysicalID & "_ORIGINAL.TIF")
                     Else
                         sLayerSourceFile = PagePath
                     End If

@@ -122,7 +122,7 @@ Partial Public Class ThDocumentPage
             Dim newOutputFile As String = ""
             Dim currentImageFile As String = ""
 
-            Dim directory As String = Path.GetDirectoryName(PagePath)
+            Dim directory As String = Path.GetDirectoryName(PagePath.Replace("\", "/"))
             If PagePDFPath <> "" Then
                 directory = Path.GetDirectoryName(PagePDFPath)
             End If
@@ -158,8 +158,8 @@ Partial Public Class ThDocumentPage
 
             ' When compression grew the image past tolerance, the PDF is built from
             ' _ORIGINAL.tif instead, if it exists.
-            If bToleranceExceeded AndAlso File.Exists(Path.Combine(directory, PagePhysicalID & "_ORIGINAL.tif")) Then
-                currentImageFile = Path.Combine(directory, PagePhysicalID & "_ORIGINAL.tif")
+            If bToleranceExceeded AndAlso File.Exists(Path.Combine(directory, PagePhysicalID & "_ORIGINAL.TIF")) Then
+                currentImageFile = Path.Combine(directory, PagePhysicalID & "_ORIGINAL.TIF")
             Else
                 currentImageFile = Me.PagePath
             End If
@@ -201,8 +201,8 @@ Partial Public Class ThDocumentPage
             End If
 
             Dim iFile As System.IO.FileInfo
-            Dim directory As String = Path.GetDirectoryName(PagePath)
-            Dim newOutputFile As String = Path.Combine(directory, PagePhysicalID & "_ORIGINAL.tif")
+            Dim directory As String = Path.GetDirectoryName(PagePath.Replace("\", "/"))
+            Dim newOutputFile As String = Path.Combine(directory, PagePhysicalID & "_ORIGINAL.TIF")
 
             ' An existing _ORIGINAL.tif becomes the size baseline. The current PagePath is
             ' used as the source when it exists.

@@ -434,12 +434,12 @@ Partial Public Class ThDocumentPage
                 Dim oParentDoc As ThDocument = DocumentParentGet()
                 Dim sPageID As String = Guid.NewGuid.ToString
                 PagePhysicalID = sPageID
-                PagePath = DocumentParentGet.BatchParentGet.WorkingPath & sPageID & "ORIGINAL.TIF"
+                PagePath = DocumentParentGet.BatchParentGet.WorkingPath & sPageID & "_ORIGINAL.TIF"
             End If
 
             ' The old file is removed first so the save writes a fresh file at the same path.
             If File.Exists(PagePath) Then File.Delete(PagePath)
-            oImage.Save(PagePath)
+            oImage.Save(PagePath.Replace("\", "/"))
             ' PageSize is the byte length of the file just written, not of the bitmap in
             ' memory.
             PageSize = New IO.FileInfo(PagePath).Length

@@ -171,7 +171,7 @@ Partial Public Class frmImageRecongnition
                 Else
 
                     ckDocumentPage.PagePhysicalID = ckDocumentPage.PathGetRoot(ckDocumentPage.PagePath)
-                    Dim NewPagePath As String = Path.Combine(Path.GetDirectoryName(ckDocumentPage.PagePath), ckDocumentPage.PagePhysicalID & "_ORIGINAL.tif")
+                    Dim NewPagePath As String = Path.Combine(Path.GetDirectoryName(ckDocumentPage.PagePath), ckDocumentPage.PagePhysicalID & "_ORIGINAL.TIF")
                     ' If the source file is missing, the path stays unchanged but the physical ID
                     ' is still set.
                     If File.Exists(ckDocumentPage.PagePath) Then

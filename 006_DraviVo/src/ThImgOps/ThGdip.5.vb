@@ -96,7 +96,7 @@ Namespace ThImgOps
                     ' is prepared again with no resolution or compression and its resulting path
                     ' is used instead.
                     If bOriginalRelease Then
-                        oPagePath = IO.Path.Combine(IO.Path.GetDirectoryName(selPage.PagePath), selPage.PagePhysicalID & "_ORIGINAL.tif")
+                        oPagePath = IO.Path.Combine(IO.Path.GetDirectoryName(selPage.PagePath), selPage.PagePhysicalID & "_ORIGINAL.TIF")
 
                         If Not IO.File.Exists(oPagePath) Then
                             If selPage.PageImagePrepare2Publish(sRenderConfig, 0, 0, 0, "", 0, bOriginalRelease, errMsg) = False Then Return False

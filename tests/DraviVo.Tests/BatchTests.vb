@@ -1,0 +1,191 @@
+Imports System.Drawing
+
+' The batch model jobs (create, add pages, separate, validate, save/load, publish to the file system). Adding pages
+' from files passes the licence check first, which refuses here (no licence); pages are then added from the step behind
+' it: the document's own insert of page images (the desktop's scan insert). Publishing runs in the session the desktop
+' opens at start (ThUserCredentials).
+Public Class BatchTests
+
+    Private root As String
+
+    ''' <summary>Workset WS1: an Invoice field (document scope, mask ###-??), file-system release as PDF with an index file.</summary>
+    Private Function NewBatch() As ThBatch
+        root = NewRoot()
+        IO.File.WriteAllText(root & "Batches/WS1.xml",
+            "<WorkSet><rb_SaveAsPDF>True</rb_SaveAsPDF><cb_ReleaseFileSystem>True</cb_ReleaseFileSystem>" &
+            "<txt_RealeasePath>" & root & "out</txt_RealeasePath><txt_ReleaseName>INV-[Invoice]</txt_ReleaseName>" &
+            "<chk_ReleaseIndexFile>True</chk_ReleaseIndexFile><txt_ReleaseIndexFile>Invoice=[Invoice]</txt_ReleaseIndexFile>" &
+            "<WorkSetFields><Field txt_FieldName=""Invoice"" cmb_FieldScope=""Document"" cmb_FieldType=""Text"" cmb_FieldAccess=""Mandatory""" &
+            " txt_FieldMask=""###-??"" txt_FieldMinSize=""0"" txt_FieldMaxSize=""0"" txt_FieldValueList="""" /></WorkSetFields></WorkSet>")
+        Dim b As New ThBatch()
+        Dim err = ""
+        Assert.True(b.BatchStartup("WS1", "", "B1", err), err)
+        Return b
+    End Function
+
+    ''' <summary>A page file (PNG), as an import folder holds it.</summary>
+    Private Function PageFile(name As String) As String
+        Dim f = root & name & ".png"
+        Using bmp As New Bitmap(40, 60)
+            Using g = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                g.FillRectangle(Brushes.Black, 5, 5, 30, 10)
+            End Using
+            bmp.Save(f, Imaging.ImageFormat.Png)
+        End Using
+        Return f
+    End Function
+
+    ''' <summary>Behind the licence check: the document inserts the page read from the file, saved into the batch folder.</summary>
+    Private Sub AddPage(b As ThBatch, doc As ThDocument, file As String)
+        Dim err = ""
+        Dim imgs As New List(Of Bitmap) From {New Bitmap(file)}
+        Assert.True(doc.PagesInsertFromImages(imgs, doc.Pages.Count + 1, err, True), err)
+        imgs(0).Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub BatchStartup_creates_the_batch_folder_with_the_workset_fields()
+        Dim b = NewBatch()
+        Assert.True(Directory.Exists(root & "Batches/WS1/B1"))
+        Assert.Equal("Invoice", b.FieldsDefinition.Single().FieldName)
+        Assert.True(b.oThBatchReleaseInstructions.ExportToFileSystem)
+    End Sub
+
+    <Fact>
+    Public Sub BatchStartup_of_an_unknown_workset_fails()
+        NewRoot()
+        Dim err = ""
+        Assert.False(New ThBatch().BatchStartup("Nope", "", "B1", err))
+        Assert.Contains("Workset XML Definition not found", err)
+    End Sub
+
+    <Fact>
+    Public Sub AddFile_is_refused_by_the_licence_check_here()
+        Dim b = NewBatch()
+        Dim err = ""
+        Assert.False(b.AddFile(PageFile("p1"), 0, 0, 0, "", False, "", "", "", New List(Of String), False, "", False, False, New List(Of String) From {".PNG"}, False, 0, 0, "", err))
+        Assert.Equal(0, b.BatchPagesCount(0))
+        Assert.Contains("availabilityCheck", err)
+    End Sub
+
+    <Fact>
+    Public Sub Pages_from_files_are_stored_in_the_batch_folder()
+        Dim b = NewBatch()
+        Dim doc As ThDocument = Nothing
+        Dim err = ""
+        Assert.True(b.DocumentAdd(doc, err), err)
+        AddPage(b, doc, PageFile("p1"))
+        AddPage(b, doc, PageFile("p2"))
+        Assert.Equal(2, doc.Pages.Count)
+        Assert.All(doc.Pages, Sub(p) Assert.True(IO.File.Exists(p.PagePath) AndAlso p.PagePath.StartsWith(b.WorkingPath)))
+        Assert.Equal({1, 2}, doc.Pages.Select(Function(p) p.PageOrder).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Documents_are_separated_where_a_field_value_changes()
+        Dim b = NewBatch()
+        Dim doc As ThDocument = Nothing
+        Dim err = ""
+        Assert.True(b.DocumentAdd(doc, err), err)
+        For i = 1 To 3
+            AddPage(b, doc, PageFile("p" & i))
+        Next
+        doc.PageGet(1).FieldSetValue("Invoice", "001-AA", "", "", False)
+        doc.PageGet(2).FieldSetValue("Invoice", "001-AA", "", "", False)
+        doc.PageGet(3).FieldSetValue("Invoice", "002-BB", "", "", False)
+        doc.FieldSetValue("Invoice", "001-AA", 0, False, "", "")
+        Assert.True(b.BatchDocumentsSeparate(err), err)
+        Assert.Equal(2, b.Documents.Count)
+        Assert.Equal({2, 1}, b.Documents.Select(Function(d) d.Pages.Count).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Field_validation_applies_mandatory_mask_size_and_list()
+        Dim b = NewBatch()
+        Dim f = b.FieldsDefinition.Single()
+        Dim err = ""
+        Assert.True(f.IsValidValue("123-AB", Nothing, 1, err), err)
+        Assert.False(f.IsValidValue("", Nothing, 1, err))                 ' mandatory
+        Assert.False(f.IsValidValue("12-AB", Nothing, 1, err))            ' mask ###-??
+        Dim n As New ThField With {.FieldName = "N", .FieldType = "Integer", .FieldMinSize = "2", .FieldMaxSize = "3", .FieldValueList = "10,20,300"}
+        Assert.True(n.IsValidValue("20", Nothing, 1, err), err)
+        Assert.True(n.IsValidValue("", Nothing, 1, err))                  ' not mandatory
+        Assert.False(n.IsValidValue("x1", Nothing, 1, err))               ' not a number
+        Assert.False(n.IsValidValue("5", Nothing, 1, err))                ' shorter than 2
+        Assert.False(n.IsValidValue("2000", Nothing, 1, err))             ' longer than 3
+        Assert.False(n.IsValidValue("30", Nothing, 1, err))               ' not in the list
+    End Sub
+
+    <Fact>
+    Public Sub BatchSave_writes_BatchDefinition_xml_and_a_new_batch_reads_it_back()
+        Dim b = NewBatch()
+        Dim doc As ThDocument = Nothing
+        Dim err = ""
+        Assert.True(b.DocumentAdd(doc, err), err)
+        AddPage(b, doc, PageFile("p1"))
+        doc.FieldSetValue("Invoice", "123-AB", 0, False, "", "")
+        Assert.True(b.BatchSave(True))
+        Dim file = b.WorkingPath & "BatchDefinition.xml"
+        Assert.True(IO.File.Exists(file), file)
+        Dim again As New ThBatch(b.WorkingPath)
+        Assert.Equal(1, again.Documents.Count)
+        Assert.Equal(doc.Pages(0).PagePath, again.DocumentGet(1).PageGet(1).PagePath)
+        Assert.Equal("123-AB", again.DocumentGet(1).FieldGetValue("Invoice", 0))
+    End Sub
+
+    <Fact>
+    Public Sub BatchPublish_releases_each_document_to_the_file_system()
+        Dim b = NewBatch()
+        If ThGdip.oUserCredential Is Nothing Then ThGdip.oUserCredential = New ThUserCredentials()   ' the session the desktop opens at start
+        Dim err = ""
+        For Each inv In {"111-AA", "222-BB"}
+            Dim doc As ThDocument = Nothing
+            Assert.True(b.DocumentAdd(doc, err), err)
+            AddPage(b, doc, PageFile(inv))
+            doc.FieldSetValue("Invoice", inv, 0, False, "", "")
+        Next
+        Directory.CreateDirectory(root & "out")
+        Assert.True(b.BatchPublish(root & "Temp", 0, 0, "", err), err)
+        Assert.True(IO.File.Exists(root & "out/INV-111-AA.PDF"))
+        Assert.True(IO.File.Exists(root & "out/INV-222-BB.PDF"))
+        Assert.All(b.Documents, Sub(d) Assert.Equal("RELEASED", d.DocumentState))
+    End Sub
+
+    <Fact>
+    Public Sub BatchPublish_fails_when_the_release_folder_is_unreachable()
+        Dim b = NewBatch()
+        Dim doc As ThDocument = Nothing
+        Dim err = ""
+        Assert.True(b.DocumentAdd(doc, err), err)
+        AddPage(b, doc, PageFile("p1"))
+        Assert.False(b.BatchPublish(root & "Temp", 0, 0, "", err))
+        Assert.Contains(MelnoRo.Localizations.ckLocalizations.TelmerenScanDesktopText15, err)
+        Assert.False(Directory.Exists(root & "out"))
+    End Sub
+
+    <Fact>
+    Public Sub Document_publish_writes_the_file_and_index_to_the_release_folder()
+        Dim b = NewBatch()
+        Dim doc As ThDocument = Nothing
+        Dim err = ""
+        Assert.True(b.DocumentAdd(doc, err), err)
+        AddPage(b, doc, PageFile("p1"))
+        AddPage(b, doc, PageFile("p2"))
+        doc.FieldSetValue("Invoice", "123-AB", 0, False, "", "")
+        Assert.True(doc.DocumentPublish(b.oThBatchReleaseInstructions.Clone(), err), err)
+        Dim pdf = IO.File.ReadAllText(root & "out/INV-123-AB.PDF")
+        Assert.StartsWith("%PDF", pdf)
+        Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(pdf, "/Type\s*/Page\b").Count)   ' both pages
+        Assert.Equal("Invoice=123-AB", IO.File.ReadAllText(root & "out/INV-123-AB.TXT"))
+        ' A released document is not published again; another document with the same name gets a serial suffix.
+        Assert.True(doc.DocumentPublish(b.oThBatchReleaseInstructions.Clone(), err), err)
+        Assert.Equal(2, Directory.GetFiles(root & "out").Length)
+        Dim doc2 As ThDocument = Nothing
+        Assert.True(b.DocumentAdd(doc2, err), err)
+        AddPage(b, doc2, PageFile("p3"))
+        doc2.FieldSetValue("Invoice", "123-AB", 0, False, "", "")
+        Assert.True(doc2.DocumentPublish(b.oThBatchReleaseInstructions.Clone(), err), err)
+        Assert.True(IO.File.Exists(root & "out/INV-123-AB_0001.PDF"))
+    End Sub
+End Class

@@ -1,0 +1,124 @@
+' Config synchronisation at start (ThGdip.DralanexConfigSyncronize) from a FileSystem master folder, and the
+' update hand-off to ZalraTec.exe (issue 8).
+Public Class ConfigSyncTests
+    Implements IDisposable
+
+    ReadOnly tmp As String = Path.Combine(Path.GetTempPath(), "dravivo-sync-" & Guid.NewGuid().ToString("N"))
+    ReadOnly bin As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin"))
+
+    Private Shared Sub Put(file As String, text As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        IO.File.WriteAllText(file, text)
+    End Sub
+
+    <Fact>
+    Public Sub FileSystem_master_folders_land_in_the_root()
+        Dim root = NewRoot()
+        Dim master = Path.Combine(tmp, "master")
+        Put(Path.Combine(master, "Batches", "WS1.xml"), "<ws/>")
+        Put(Path.Combine(master, "ImageTemplates", "WS1", "Invoice.xml"), "<t/>")
+        Put(Path.Combine(master, "Logs", "not-synced.txt"), "x")
+        Put(root & "Batches/Old.xml", "<old/>")
+        With ckConfig.oDralanexConfig
+            .ConfigurationEngine = ConfigurationEngine.FileSystem
+            .ConfigurationEngineFSMasterPath = master
+            .ConfigurationEngineDelPreviousBatches = True
+        End With
+        Dim err = ""
+        Assert.True(ThGdip.DralanexConfigSyncronize(err), err)   ' AppUpdate is empty: no update, no hand-off
+        Assert.Equal("<ws/>", IO.File.ReadAllText(root & "Batches/WS1.xml"))
+        Assert.Equal("<t/>", IO.File.ReadAllText(root & "ImageTemplates/WS1/Invoice.xml"))
+        Assert.False(IO.File.Exists(root & "Batches/Old.xml"))           ' previous worksets cleared first
+        Assert.False(IO.File.Exists(root & "Logs/not-synced.txt"))       ' only the configuration folders
+    End Sub
+
+    <Fact>
+    Public Sub Newer_files_without_an_updater_fail_the_sync_without_CLOSE()
+        Dim root = NewRoot()
+        Dim master = Path.Combine(tmp, "master")
+        Put(Path.Combine(master, "AppUpdate", "Dralanex.exe"), "new program")     ' no ZalraTec.exe anywhere
+        With ckConfig.oDralanexConfig
+            .ConfigurationEngine = ConfigurationEngine.FileSystem
+            .ConfigurationEngineFSMasterPath = master
+        End With
+        ckConfig.runningAsService = True                                          ' the service: logged, no message box
+        Try
+            Dim err = ""
+            Assert.False(ThGdip.DralanexConfigSyncronize(err))
+            Assert.NotEqual("CLOSE", err)
+            Assert.True(IO.File.Exists(root & "AppUpdate/Dralanex.exe"))          ' left for a later run
+        Finally
+            ckConfig.runningAsService = False
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The desktop's program folder is the folder of the running executable, so this test runs the sync in a child
+    ''' process started from a fake program folder: a copy of xunit's console runner named Dralanex.exe, running
+    ''' this same test (DRAVIVO_SYNC_CHILD set). The master's AppUpdate holds the real ZalraTec.exe and a newer
+    ''' Dralanex.exe (a script that notes its start). The sync returns "CLOSE" and the child ends; ZalraTec waits
+    ''' for it, moves AppUpdate over the fake program folder and starts the new Dralanex.exe.
+    ''' </summary>
+    <Fact>
+    Public Sub Newer_AppUpdate_files_hand_off_to_ZalraTec_and_CLOSE()
+        If Environment.GetEnvironmentVariable("DRAVIVO_SYNC_CHILD") <> "" Then
+            ' Child (the desktop): the message boxes before the hand-off are answered by closing them.
+            Dim t As New Windows.Forms.Timer With {.Interval = 300}
+            AddHandler t.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList().ForEach(Sub(f) f.Close())
+            t.Start()
+            Dim err = ""
+            Dim ok = ThGdip.DralanexConfigSyncronize(err)
+            t.Stop()
+            Assert.False(ok)
+            Assert.Equal("CLOSE", err)
+            Return
+        End If
+        Dim prog = Path.Combine(tmp, "prog"), root = Path.Combine(tmp, "root") & "/", master = Path.Combine(tmp, "master")
+        Dim xunitTools = Path.GetDirectoryName(Path.GetFullPath(Environment.GetCommandLineArgs()(0)))   ' the runner running this test
+        Directory.CreateDirectory(prog)
+        Directory.CreateDirectory(root)
+        For Each f In Directory.GetFiles(xunitTools, "xunit*")
+            IO.File.Copy(f, Path.Combine(prog, Path.GetFileName(f).Replace("xunit.console.exe", "Dralanex.exe")))
+        Next
+        Put(Path.Combine(prog, "Dralanex.cfg"), "<ThDralanexConfig><GeneralWorkingPath>" & root & "</GeneralWorkingPath>" &
+            "<ConfigurationEngine>FileSystem</ConfigurationEngine><ConfigurationEngineFSMasterPath>" & master & "</ConfigurationEngineFSMasterPath></ThDralanexConfig>")
+        Put(Path.Combine(master, "Batches", "WS1.xml"), "<ws/>")
+        Put(Path.Combine(master, "AppUpdate", "Dralanex.cfg"), "<ThDralanexConfig><GeneralWorkingPath>" & root & "</GeneralWorkingPath></ThDralanexConfig>")
+        Put(Path.Combine(master, "AppUpdate", "Dralanex.exe"), "#!/bin/sh" & vbLf & "echo started > """ & Path.Combine(tmp, "started.txt") & """" & vbLf)
+        Process.Start("chmod", "+x """ & Path.Combine(master, "AppUpdate", "Dralanex.exe") & """").WaitForExit()
+        IO.File.Copy(Path.Combine(bin, "ZalraTec.exe"), Path.Combine(master, "AppUpdate", "ZalraTec.exe"))
+
+        Dim si As New ProcessStartInfo("mono", """" & Path.Combine(prog, "Dralanex.exe") & """ """ & GetType(ConfigSyncTests).Assembly.Location &
+            """ -noshadow -method DraviVo.Tests.ConfigSyncTests.Newer_AppUpdate_files_hand_off_to_ZalraTec_and_CLOSE") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        si.EnvironmentVariables("DRAVIVO_SYNC_CHILD") = "1"
+        si.EnvironmentVariables("MONO_IOMAP") = "all"
+        si.EnvironmentVariables("MONO_PATH") = bin   ' ZalraTec's package assemblies
+        Dim child = Process.Start(si)
+        Dim output = child.StandardOutput.ReadToEndAsync()
+        Dim ended = child.WaitForExit(60000)
+        If Not ended Then child.Kill()
+        Assert.True(ended, "the desktop did not end")
+        Assert.True(child.ExitCode = 0, output.Result)
+
+        Assert.Equal("<ws/>", IO.File.ReadAllText(root & "Batches/WS1.xml"))          ' configuration synced
+        Assert.True(IO.File.Exists(Path.Combine(prog, "ZalraTec.exe")))                 ' updater placed beside the program
+        Assert.True(Threading.SpinWait.SpinUntil(Function() IO.File.Exists(Path.Combine(tmp, "started.txt")), 40000), "the new Dralanex.exe was not started")
+        Assert.StartsWith("#!/bin/sh", IO.File.ReadAllText(Path.Combine(prog, "Dralanex.exe")))   ' moved over the program
+        Assert.False(IO.File.Exists(root & "AppUpdate/Dralanex.exe"))
+        Assert.Contains(root, IO.File.ReadAllText(Path.Combine(prog, "Dralanex.cfg")))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Environment.GetEnvironmentVariable("DRAVIVO_SYNC_CHILD") <> "" OrElse Not Directory.Exists(tmp) Then Return
+        ' A process of this test still running (an updater that did not end): stopped by its own id.
+        For Each d In Directory.GetDirectories("/proc")
+            Try
+                If IO.File.ReadAllText(d & "/cmdline").Contains(tmp) Then Process.GetProcessById(CInt(Path.GetFileName(d))).Kill()
+            Catch
+            End Try
+        Next
+        Threading.Thread.Sleep(500)
+        Directory.Delete(tmp, True)
+    End Sub
+End Class
