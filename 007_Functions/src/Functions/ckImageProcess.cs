@@ -74,7 +74,7 @@ namespace Functions
         /// Indexed formats are copied byte by byte because GDI+ cannot create a Graphics object on
         /// an indexed bitmap. Other formats are redrawn at the same pixel format and DPI.
         /// </summary>
-        public static Bitmap CloneBitmapSafe(Bitmap source) { if ((source.PixelFormat & PixelFormat.Indexed) == PixelFormat.Indexed) return CopyIndexedPreserve(source); var clone = new Bitmap(source.Width, source.Height, source.PixelFormat); clone.SetResolution(source.HorizontalResolution, source.VerticalResolution); using (Graphics gx = Graphics.FromImage(clone)) { gx.DrawImage(source, 0, 0, source.Width, source.Height); return clone; } }
+        public static Bitmap CloneBitmapSafe(Bitmap source) { if ((source.PixelFormat & PixelFormat.Indexed) == PixelFormat.Indexed) return CopyIndexedPreserve(source); var clone = new Bitmap(source.Width, source.Height, source.PixelFormat); if (source.HorizontalResolution > 0 && source.VerticalResolution > 0) clone.SetResolution(source.HorizontalResolution, source.VerticalResolution); using (Graphics gx = Graphics.FromImage(clone)) { gx.DrawImage(source, 0, 0, source.Width, source.Height); return clone; } }
         /// <summary>
         /// The palette is assigned before the pixel indexes are copied so those indexes keep their
         /// meaning. Each row is copied separately because the two bitmaps' strides can differ, and
