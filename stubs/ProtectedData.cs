@@ -58,10 +58,14 @@ namespace System.Security.Cryptography
                 if (File.Exists(file)) return File.ReadAllBytes(file);
                 Directory.CreateDirectory(dir);
                 byte[] key = RandomNumberGenerator.GetBytes(32);
-                using (var fs = new FileStream(file, new FileStreamOptions { Mode = FileMode.CreateNew, Access = FileAccess.Write,
-                           UnixCreateMode = UnixFileMode.UserRead | UnixFileMode.UserWrite }))
+                try
+                {
+                    using var fs = new FileStream(file, new FileStreamOptions { Mode = FileMode.CreateNew, Access = FileAccess.Write,
+                        UnixCreateMode = UnixFileMode.UserRead | UnixFileMode.UserWrite });
                     fs.Write(key);
-                return key;
+                    return key;
+                }
+                catch (IOException) when (File.Exists(file)) { return File.ReadAllBytes(file); } // another process made it first
             }
         }
     }

@@ -37,7 +37,7 @@ namespace Functions.Tests
             Assert.True(ckConfig.RootPathSet(TestEnv.Root, ref err), err);
             string root = ckConfig.RootPathGet();
             Assert.StartsWith(TestEnv.Root, root);
-            Assert.EndsWith("\\", root);
+            Assert.EndsWith(Path.DirectorySeparatorChar.ToString(), root);
             Assert.Equal(root, ckConfig.oDralanexConfig.GeneralWorkingPath);
         }
 

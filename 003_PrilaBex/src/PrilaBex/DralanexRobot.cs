@@ -68,7 +68,7 @@ public class DralanexRobot(
 				if (Functions.ckWorksetProcess.WorksetProcessingCheck("%%DralanexConfigSync%%", 600, ref pRootPath))
 				{
 					//  process DralanexConfigSync
-					if (!ThImgOps.ThGdip.DralanexConfigSyncronize(ref pRootPath, false, null)) {
+					if (!DraviVo.ThImgOps.ThGdip.DralanexConfigSyncronize(ref pRootPath, false, null)) {
 						Functions.ckConfig.TrackLog("PrilaBex", 1, $"ConfigUpdate failed: {pRootPath}");	
 					}
 					// update the process control: wait 10 minutes	
@@ -78,7 +78,7 @@ public class DralanexRobot(
 				// refresh the local config for this cycle
 				ThDralanexConfig localConfig = new();
 				string configPath = "";
-				if (!ThImgOps.ThGdip.DralanexConfigGet(ref localConfig, ref configPath, ref pRootPath, true)) {
+				if (!DraviVo.ThImgOps.ThGdip.DralanexConfigGet(ref localConfig, ref configPath, ref pRootPath, true)) {
 					Functions.ckConfig.TrackLog("PrilaBex", 1, $"ConfigRefresh failed: {pRootPath}");
 				}
 
@@ -191,7 +191,7 @@ public class DralanexRobot(
 				}
 
 				//  process APIs
-				string locationDBxFS_Workset = Functions.ckConfig.RootPathGet() + "JobsAPIQueue\\";
+				string locationDBxFS_Workset = Functions.ckConfig.RootPathGet() + "JobsAPIQueue" + System.IO.Path.DirectorySeparatorChar;
 				UC_API.WorksetProcessAsyncFileSystem("[JobAPI]", 1000, ref pRootPath, locationDBxFS_Workset, true);
 
 				await Task.Delay(TimeSpan.FromSeconds(1), stoppingToken);

@@ -80,7 +80,7 @@ public class Startup
 
 		services.AddRazorPages();
 
-		string oAccepterOrigin = Functions.ckConfig.oCaptikaConfig.APIAcceptedOrigins;
+		string oAccepterOrigin = Functions.ckConfig.oDralanexConfig.APIAcceptedOrigins;
 
 		// The literal "false" in the setting means no explicit list, so the built-in origin is
 		// used instead.
@@ -167,7 +167,7 @@ public class Startup
 		// A read failure keeps the default of 10 per minute rather than stopping startup.
 		try
 		{
-			iLoginPerMinute = Functions.ckConfig.oCaptikaConfig.APILoginRateLimitPerMinute;
+			iLoginPerMinute = Functions.ckConfig.oDralanexConfig.APILoginRateLimitPerMinute;
 		}
 		catch (Exception)
 		{
@@ -312,7 +312,7 @@ public class Startup
 		{
 			// A missing config object or setting becomes empty, which falls through to the
 			// environment default.
-			sSetting = (Functions.ckConfig.oCaptikaConfig?.APIDocsMode ?? "") ?? "";
+			sSetting = (Functions.ckConfig.oDralanexConfig?.APIDocsMode ?? "") ?? "";
 		}
 		catch (Exception)
 		{

@@ -152,7 +152,7 @@ namespace SampleApp
                         {
                             if (iPortHttp != 0)
                             {
-                                serverOptions.Listen(System.Net.IPAddress.Any, iPortHttp);
+                                serverOptions.Listen(System.Net.IPAddress.Loopback, iPortHttp);
                                 Functions.ckConfig.TrackLog("DralanexAPI", Functions.ckConfig.DEBUG_LevelActionForced, "Startup.HTTP Listening on port: " + iPortHttp.ToString());
                             }
                         }

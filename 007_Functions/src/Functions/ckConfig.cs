@@ -283,9 +283,9 @@ public static class ckConfig
                     strRootPath = DralanexRootPath;
                 } 
                 // Adding the last "\" at the end  to confirm that directory existence  is met
-                if  ( !strRootPath.EndsWith("\\"))
+                if  ( !strRootPath.EndsWith(Path.DirectorySeparatorChar.ToString()))
                 {
-                    strRootPath += "\\";
+                    strRootPath += Path.DirectorySeparatorChar;
                 }
                 return (strRootPath);
             }
@@ -300,9 +300,9 @@ public static class ckConfig
             try
             {
                 // Fine the last "\" at the end  to confirm that directory existence  is met
-				if (!newRootPath.EndsWith("\\"))
+				if (!newRootPath.EndsWith(Path.DirectorySeparatorChar.ToString()))
 				{
-					newRootPath += "\\";
+					newRootPath += Path.DirectorySeparatorChar;
 				}
 				// A root that does not exist is ignored silently and still returns true; the
 				// in-memory config is changed but not written back to the file.
@@ -429,6 +429,8 @@ public static class ckConfig
 
 
         private const int ALWAYS_LOG_LEVEL = 10;   // 10 = always log, regardless of configured level
+        public const int DEBUG_LevelError = LogError;
+        public const int DEBUG_LevelActionForced = ALWAYS_LOG_LEVEL;
         private const int DEFAULT_LOG_LEVEL = 3;   // used when no log level is configured
 
         // Target prefix routed to ThubanSpLogSink; the rest of the target is the SecFile name.

@@ -101,6 +101,10 @@ public class ckPdfium
     [System.Runtime.InteropServices.DllImport("kernel32", CharSet = System.Runtime.InteropServices.CharSet.Unicode, SetLastError = true)]
     private static extern System.IntPtr LoadLibrary(string path);
 
+    // Paths handed to native code (pdfium, libgdiplus) need this system's separator: the program builds them with "\",
+    // which Mono maps only for managed file calls.
+    private static string NativePath(string p) => System.IO.Path.DirectorySeparatorChar == '/' && p != null ? p.Replace('\\', '/') : p;
+
     private static void EnsurePdfiumInitialized()
     {
         // Double-checked locking: the fast path skips the lock once initialisation has succeeded.
@@ -150,7 +154,7 @@ public bool extractAllPagesAndThumbsFromPDF(string FilePath, string exportToDire
             // Docnet's DocLib singleton is not thread-safe: share the pdfium lock.
             lock (ckConfig.lockPdfium)
             using (var reader = Docnet.Core.DocLib.Instance.GetDocReader(
-                       path, new Docnet.Core.Models.PageDimensions(2d)))
+                       NativePath(path), new Docnet.Core.Models.PageDimensions(2d)))
                 return reader.GetPageCount();
         }
         catch { return 0; }
@@ -185,7 +189,7 @@ public bool extractAllPagesAndThumbsFromPDF(string FilePath, string exportToDire
 
             lock (ckConfig.lockPdfium)
             using (var reader = Docnet.Core.DocLib.Instance.GetDocReader(
-                       sourcePath, new Docnet.Core.Models.PageDimensions(2d)))
+                       NativePath(sourcePath), new Docnet.Core.Models.PageDimensions(2d)))
                 totalPages = reader.GetPageCount();
             // A document with no pages cannot give a page-complete copy, so it is rejected.
             if (totalPages <= 0) { errMsg = "PDFium.sizeLimit: no pages"; return false; }
@@ -300,6 +304,7 @@ public bool extractAllPagesAndThumbsFromPDF(string FilePath, string exportToDire
     {
         try {
             PdfExtraction = new DraviVo.PDFExtractionResult();
+            path = NativePath(path);
             var dimensions = new Docnet.Core.Models.PageDimensions(2d);
 
             // Serialise all Docnet operations on the shared pdfium lock.
@@ -322,11 +327,11 @@ public bool extractAllPagesAndThumbsFromPDF(string FilePath, string exportToDire
                         var newPdfPage = new DraviVo.PDFExtraction();
                         using (var page = reader.GetPageReader(i)) {
                             // File names use the 0-based page index, so the first page is PAGE_0.
-                            var destFilepathPdf = destDirectory + "\\PAGE_" + i + ".pdf";
+                            var destFilepathPdf = System.IO.Path.Combine(destDirectory, "PAGE_" + i + ".pdf");
                             PageSplit(path, i, i, destFilepathPdf);
                             newPdfPage.PagePath = destFilepathPdf;
 
-                            var destFilepathPng = destDirectory + "\\PAGE_" + i + ".png";
+                            var destFilepathPng = System.IO.Path.Combine(destDirectory, "PAGE_" + i + ".png");
                             if (captureConfiguration.Contains("NORENDER")) {
                                 // NORENDER replaces the page render with the file's associated
                                 // shell icon, marked with origin ICON.
@@ -342,7 +347,7 @@ public bool extractAllPagesAndThumbsFromPDF(string FilePath, string exportToDire
                             }
 
                             if (!captureConfiguration.Contains("NOTEXT")) {
-                                var destFilepathTextLayer = destDirectory + "\\PAGE_" + i + ".txt";
+                                var destFilepathTextLayer = System.IO.Path.Combine(destDirectory, "PAGE_" + i + ".txt");
                                 // A text-layer failure is logged and leaves TextLayerPath unset,
                                 // but the page is still added and extraction goes on.
                                 try {
@@ -624,7 +629,7 @@ public bool extractAllPagesAndThumbsFromPDF(string FilePath, string exportToDire
     {
         // fromPage and toPage are 0-based and both inclusive. This method takes no lock itself;
         // its callers here call it while holding ckConfig.lockPdfium.
-        var splittedPdf = Docnet.Core.DocLib.Instance.Split(filepath, fromPage, toPage);
+        var splittedPdf = Docnet.Core.DocLib.Instance.Split(NativePath(filepath), fromPage, toPage);
         using (var fs = new System.IO.FileStream(destFilepath, System.IO.FileMode.Create, System.IO.FileAccess.Write)) {
             fs.Write(splittedPdf, 0, splittedPdf.Length);
         }
@@ -672,7 +677,7 @@ public bool extractAllPagesAndThumbsFromPDF(string FilePath, string exportToDire
             // Serialise all pdfium access on the shared lock.
             lock (ckConfig.lockPdfium) {
                 // The document is opened without a password.
-                var doc = FPDF_LoadDocument(filePath, (string)null);
+                var doc = FPDF_LoadDocument(NativePath(filePath), (string)null);
                 if (doc == System.IntPtr.Zero) {
                     ckConfig.TrackLog("ckPdfium", 1, "documentGetSignaturesCount: Failed to load the PDF document.");
                     return false;

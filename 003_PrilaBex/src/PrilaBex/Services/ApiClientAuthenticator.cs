@@ -25,7 +25,7 @@ public static class ApiClientAuthenticator
 
         try
         {
-            List<ThApiClient>? oClients = Functions.ckConfig.oCaptikaConfig?.APIClients;
+            List<ThApiClient>? oClients = Functions.ckConfig.oDralanexConfig?.APIClients;
 
             if (oClients == null)
             {
@@ -81,7 +81,7 @@ public static class ApiClientAuthenticator
 
         try
         {
-            List<ThApiClient>? oClients = Functions.ckConfig.oCaptikaConfig?.APIClients;
+            List<ThApiClient>? oClients = Functions.ckConfig.oDralanexConfig?.APIClients;
 
             if (oClients == null || oClients.Count == 0)
             {

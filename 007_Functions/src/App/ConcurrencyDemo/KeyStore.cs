@@ -492,7 +492,7 @@ namespace App.ConcurrencyDemo
             try
             {
                 var dirInfo = new DirectoryInfo(dirPath);
-                AuthorizationRuleCollection rules = dirInfo.GetAccessControl().GetAccessRules(true, true, typeof(System.Security.Principal.SecurityIdentifier));
+                AuthorizationRuleCollection rules = FileSystemAclExtensions.GetAccessControl(dirInfo).GetAccessRules(true, true, typeof(System.Security.Principal.SecurityIdentifier));
                 bool hasExplicitEveryone = false;
                 foreach (FileSystemAccessRule rule in rules)
                 {
@@ -525,8 +525,8 @@ namespace App.ConcurrencyDemo
             try
             {
                 AuthorizationRuleCollection rules = isDirectory
-                    ? new DirectoryInfo(path).GetAccessControl().GetAccessRules(true, true, typeof(System.Security.Principal.SecurityIdentifier))
-                    : new FileInfo(path).GetAccessControl().GetAccessRules(true, true, typeof(System.Security.Principal.SecurityIdentifier));
+                    ? FileSystemAclExtensions.GetAccessControl(new DirectoryInfo(path)).GetAccessRules(true, true, typeof(System.Security.Principal.SecurityIdentifier))
+                    : FileSystemAclExtensions.GetAccessControl(new FileInfo(path)).GetAccessRules(true, true, typeof(System.Security.Principal.SecurityIdentifier));
 
                 string subject = isDirectory ? "La carpeta de la clave maestra" : "El archivo de clave maestra";
 

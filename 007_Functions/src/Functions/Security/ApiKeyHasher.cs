@@ -5,12 +5,12 @@ using System.Text;
 namespace Functions.Security
 {
     /// <summary>
-    /// API client tokens: NewToken gives "dxk_" + 43 base64url characters (32 random bytes); only their hash is
+    /// API client tokens: NewToken gives "ckapi_" + 43 base64url characters (32 random bytes); only their hash is
     /// stored, "|ApiV1|" + hex SHA-256 of the token (a random 256-bit token needs no slow hash).
     /// </summary>
     public static class ApiKeyHasher
     {
-        private const string TokenPrefix = "dxk_";
+        private const string TokenPrefix = "ckapi_";
         private const string HashPrefix = "|ApiV1|";
         private const int TokenBytes = 32;
 

@@ -8,14 +8,14 @@ namespace PrilaBex.Controllers.V1;
 [Route("api/v1/auth")]
 [Produces("application/json")]
 [Microsoft.AspNetCore.Http.Tags("Auth")]
-public class AuthController : DralanexApiControllerBase
+public class AuthController : CaptikaApiControllerBase
 {
     /// <summary>
-    /// Open to anonymous callers but throttled by the "dralanex-login" limiter, so repeated
+    /// Open to anonymous callers but throttled by the "captika-login" limiter, so repeated
     /// attempts can be answered with 429 before any credential check runs.
     /// </summary>
     [AllowAnonymous]
-    [Microsoft.AspNetCore.RateLimiting.EnableRateLimiting("dralanex-login")]
+    [Microsoft.AspNetCore.RateLimiting.EnableRateLimiting(PrilaBex.Startup.LoginRateLimitPolicy)]
     [HttpPost("token")]
     [ProducesResponseType(StatusCodes.Status200OK)]
     [ProducesResponseType(typeof(ProblemDetails), StatusCodes.Status401Unauthorized)]

@@ -11,7 +11,7 @@ namespace PrilaBex.Controllers.V1;
 [Route("api/v1/jobs")]
 [Produces("application/json")]
 [Microsoft.AspNetCore.Http.Tags("Jobs")]
-public class JobsController : DralanexApiControllerBase
+public class JobsController : CaptikaApiControllerBase
 {
     [HttpPost]
     [ProducesResponseType(typeof(JobCreatedResponse), StatusCodes.Status202Accepted)]

@@ -9,7 +9,7 @@ namespace PrilaBex.Controllers.V1;
 [Route("api/v1/status")]
 [Produces("application/json")]
 [Microsoft.AspNetCore.Http.Tags("Status")]
-public class StatusController : DralanexApiControllerBase
+public class StatusController : CaptikaApiControllerBase
 {
     [AllowAnonymous]
     [HttpGet]

@@ -10,7 +10,7 @@ namespace PrilaBex.Controllers.V1;
 [Route("api/v1/worksets")]
 [Produces("application/json")]
 [Microsoft.AspNetCore.Http.Tags("Worksets")]
-public class WorksetsV1Controller : DralanexApiControllerBase
+public class WorksetsV1Controller : CaptikaApiControllerBase
 {
     /// <summary>
     /// Lists only what WorksetServices exposes for the current user; filtering by access happens
