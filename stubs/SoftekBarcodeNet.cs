@@ -1,7 +1,8 @@
 // Stand-in for SoftekBarcodeNet (Softek barcode reader for .NET, a commercial DLL not served here): BarcodeReader
 // with the members 007 Functions and 006 DraviVo use. Reading is handed on to ZXing.Net: images (every frame of a
 // multi-page TIFF) and bitmaps are scanned for the symbologies switched on; results are read back 1-based with
-// GetBarString*. PDF input (and PDF-to-TIF conversion) is not done by this stand-in: ScanBarCode returns -1.
+// GetBarString*. PDF pages are rendered at pdfdpi with pdfium (Docnet.Core, served) and scanned, or, with ConvertPDFToTIF,
+// written beside the PDF as <TifSplitPath's name><page>.tif.
 using System.Drawing;
 using System.Drawing.Imaging;
 using ZXing;
@@ -52,14 +53,17 @@ namespace SoftekBarcodeNet
 
         private readonly List<(string text, string type, int direction, int page, Rectangle rect)> _found = new List<(string, string, int, int, Rectangle)>();
 
-        /// <summary>Scans an image file; the number of barcodes found, or -1 when the file cannot be read here (PDF, missing).</summary>
+        /// <summary>Scans an image or PDF file; the number of barcodes found (pages written with ConvertPDFToTIF), or -1 when the file cannot be read.</summary>
         public int ScanBarCode(string fileName)
         {
             _found.Clear();
-            if (ConvertPDFToTIF || string.IsNullOrEmpty(fileName) || !File.Exists(fileName)
-                || Path.GetExtension(fileName).Equals(".pdf", StringComparison.OrdinalIgnoreCase)) return -1;
+            if (string.IsNullOrEmpty(fileName) || !File.Exists(fileName)) return -1;
+            // pdfium and libgdiplus are native: they need this system's separator ("\\" is mapped by Mono for managed file calls only)
+            if (Path.DirectorySeparatorChar == '/') fileName = fileName.Replace('\\', '/');
             try
             {
+                if (Path.GetExtension(fileName).Equals(".pdf", StringComparison.OrdinalIgnoreCase)) return ScanPdf(fileName);
+                if (ConvertPDFToTIF) return -1;
                 using var img = Image.FromFile(fileName);
                 int pages = 1;
                 try { pages = img.GetFrameCount(FrameDimension.Page); } catch { }
@@ -72,6 +76,34 @@ namespace SoftekBarcodeNet
                 return _found.Count;
             }
             catch { return -1; }
+        }
+
+        private static readonly object PdfiumLock = new object();
+
+        private int ScanPdf(string fileName)
+        {
+            int pages;
+            lock (PdfiumLock)
+                using (var doc = Docnet.Core.DocLib.Instance.GetDocReader(fileName, new Docnet.Core.Models.PageDimensions(pdfdpi / 72.0)))
+                {
+                    pages = doc.GetPageCount();
+                    for (int i = 0; i < pages; i++)
+                        using (var page = doc.GetPageReader(i))
+                        using (var raw = new Bitmap(page.GetPageWidth(), page.GetPageHeight(), PixelFormat.Format32bppArgb))
+                        using (var bmp = new Bitmap(raw.Width, raw.Height, PixelFormat.Format24bppRgb))
+                        {
+                            var data = raw.LockBits(new Rectangle(0, 0, raw.Width, raw.Height), ImageLockMode.WriteOnly, raw.PixelFormat);
+                            var bytes = page.GetImage();
+                            System.Runtime.InteropServices.Marshal.Copy(bytes, 0, data.Scan0, bytes.Length);
+                            raw.UnlockBits(data);
+                            using (var g = Graphics.FromImage(bmp)) { g.Clear(Color.White); g.DrawImageUnscaled(raw, 0, 0); }
+                            if (ConvertPDFToTIF)
+                                bmp.Save(Path.Combine(Path.GetDirectoryName(fileName), Path.GetFileNameWithoutExtension(TifSplitPath) + (i + 1) + ".tif"), ImageFormat.Tiff);
+                            else
+                                Scan(bmp, i + 1);
+                        }
+                }
+            return ConvertPDFToTIF ? pages : _found.Count;
         }
 
         public int ScanBarCodeFromBitmap(Bitmap bitmap)

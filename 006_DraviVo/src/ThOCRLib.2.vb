@@ -35,7 +35,7 @@ Partial Public Class ThOCRLib
                 ' The Boolean result is not checked here; any filter message stays in errMsg and
                 ' goes on to ReadOCR.
                 Call ApplyFilterToImage(selectionZoomFile, ocrZoneImageFilterList, errMsg)
-                selectionZoomFile.Save(selectionZoomFilePath & ".tif")
+                Using fs = IO.File.Create(selectionZoomFilePath & ".tif") : selectionZoomFile.Save(fs, Imaging.ImageFormat.Png) : End Using
                 g.Dispose()
             End Using
             selectionZoomFile.Dispose()

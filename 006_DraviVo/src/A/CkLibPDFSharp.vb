@@ -186,7 +186,7 @@ Module CkLibPDFSharp
             Using document As New PdfSharp.Pdf.PdfDocument()
 
                 ' Load an image
-                Using _firstImage As PdfSharp.Drawing.XImage = PdfSharp.Drawing.XImage.FromFile(ImgPath)
+                Using _firstImage As PdfSharp.Drawing.XImage = XImageLoad(ImgPath)
                     'Insert the image in a PDF page
                     Dim ThisPDFPage As New PdfSharp.Pdf.PdfPage()
 
@@ -231,7 +231,7 @@ Module CkLibPDFSharp
             Using document As New PdfSharp.Pdf.PdfDocument()
 
                 ' Load an image
-                Using ImageFile As PdfSharp.Drawing.XImage = PdfSharp.Drawing.XImage.FromFile(ImagePath)
+                Using ImageFile As PdfSharp.Drawing.XImage = XImageLoad(ImagePath)
                     'Insert the image in a PDF page
                     Dim ThisPDFPage As New PdfSharp.Pdf.PdfPage()
 
@@ -283,6 +283,7 @@ Module CkLibPDFSharp
             Dim PdfGraphics As XGraphics = XGraphics.FromPdfPage(MainPdfPage)
 
             'define the font
+            FontFallbackSet()
             Dim font As New XFont(FontName, FontSize, FontStyle)
             Dim formatter As New XTextFormatter(PdfGraphics)
             For Each FieldValue As KeyValuePair(Of String, String) In FieldValues
@@ -357,6 +358,7 @@ Module CkLibPDFSharp
                     xGraph.RotateTransform(CDbl(angle - 1))
                 End If
                 'define the font
+                FontFallbackSet()
                 Dim ThisFont As New XFont(FontName, FontSize, FontStyle)
 
                 Dim formatter As New XTextFormatter(xGraph)
@@ -390,6 +392,25 @@ Module CkLibPDFSharp
         End Try
     End Function
 
+    ' PDFsharp 6 (core build) reads JPEG, PNG, BMP and GIF only: other images (TIFF pages) go in as PNG made by System.Drawing.
+    Private Function XImageLoad(path As String) As XImage
+        Try
+            Return XImage.FromFile(path)
+        Catch ex As Exception
+            Dim ms As New MemoryStream()
+            Using fs As FileStream = File.OpenRead(path), bmp As New Bitmap(fs)
+                bmp.Save(ms, Imaging.ImageFormat.Png)
+            End Using
+            ms.Position = 0
+            Return XImage.FromStream(ms)
+        End Try
+    End Function
+
+    ' PDFsharp 6 (core build) finds no system fonts on Linux: families it cannot resolve fall back to the package's fail-safe font.
+    Private Sub FontFallbackSet()
+        If PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver Is Nothing Then PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver = New PdfSharp.Snippets.Font.FailsafeFontResolver()
+    End Sub
+
     Public Function CreateDocFromTxt(DocString As String, PDFName As String, Optional ByRef ErrString As String = "") As Boolean
 
         ' Everything is drawn on one page. XGraphics.DrawString does not wrap, so text beyond the
@@ -403,6 +424,7 @@ Module CkLibPDFSharp
                 Dim xgr = XGraphics.FromPdfPage(ThisPdfDocument.AddPage())
 
                 ' Crear una fuente
+                FontFallbackSet()
                 Dim font As XFont = New XFont("Arial", 12)
 
                 ' Dibujar el texto

@@ -32,6 +32,10 @@ Public Class ckOCR
                 errMsg = "ckOCR.ReadFromPath: file not found: " & filePath
                 Return False
             End If
+            ' The paths go to another program: on Mono/Linux the program's "\" separators are turned into "/".
+            If Path.DirectorySeparatorChar = "/"c Then
+                filePath = filePath.Replace("\", "/") : tessdataPath = tessdataPath.Replace("\", "/") : outputPdf = outputPdf.Replace("\", "/")
+            End If
             If language = "" Then language = "eng"
             If pageMode = "" OrElse Not IsNumeric(pageMode) Then pageMode = "3"
             If timeOutSec <= 0 Then timeOutSec = 60
