@@ -14,6 +14,11 @@ namespace Functions
         /// </summary>
         private static Dictionary<Microsoft.Identity.Client.AuthenticationResult, string> listOftokens = new Dictionary<Microsoft.Identity.Client.AuthenticationResult, string>();
 
+        /// <summary>Graph host; the general setting AzureGraphUrl (e.g. a stand-in on this machine) replaces it.</summary>
+        private static string GraphUrl { get { ckConfig.ConfigGeneralSettingsGet("AzureGraphUrl", out string url, "https://graph.microsoft.com"); return url.TrimEnd('/'); } }
+        /// <summary>Sign-in host; the general setting AzureLoginUrl (an https stand-in on this machine) replaces it, and then MSAL asks no instance discovery.</summary>
+        private static string LoginUrl { get { ckConfig.ConfigGeneralSettingsGet("AzureLoginUrl", out string url, "https://login.microsoftonline.com"); return url.TrimEnd('/'); } }
+
         internal static string SanitizeForLog(string sIn)
         {
             if (string.IsNullOrEmpty(sIn))
@@ -222,7 +227,7 @@ namespace Functions
                 // ExecuteAsync.
                 var resultTokenBytes = Microsoft.Identity.Client.ConfidentialClientApplicationBuilder.Create(appId)
                     .WithClientSecret(clientSecret)
-                    .WithAuthority($"https://login.microsoftonline.com/{tenantId}/v2.0", true)
+                    .WithAuthority($"{LoginUrl}/{tenantId}/v2.0", true).WithInstanceDiscovery(LoginUrl == "https://login.microsoftonline.com")
                     .Build().AcquireTokenForClient(new[] { @"https://graph.microsoft.com/.default" })
                     .ExecuteAsync().GetAwaiter().GetResult();
 
@@ -328,7 +333,7 @@ namespace Functions
             {
                 // Results come back 100 folders per page, and the loop follows @odata.nextLink
                 // until Graph stops returning it. Hidden folders are included as well.
-                string webNodeRequestUri = @"https://graph.microsoft.com/v1.0/users/" + mailboxName + "/mailFolders?includeHiddenFolders=true&$top=100";
+                string webNodeRequestUri = GraphUrl + @"/v1.0/users/" + mailboxName + "/mailFolders?includeHiddenFolders=true&$top=100";
                 while (!string.IsNullOrEmpty(webNodeRequestUri))
                 {
                     if (!ckServices.ServiceManager.RestEngineExecute(webNodeRequestUri, "", token, "GET", null, "", "", 0, ref responseStr, ref errMsg))
@@ -367,7 +372,7 @@ namespace Functions
             {
                 // The REST result is not checked. A failed call leaves responseStr as it was, and
                 // the parse below either throws, which is caught, or reads a stale response.
-                ckServices.ServiceManager.RestEngineExecute($@"https://graph.microsoft.com/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages?$filter=isRead+ne+true&top={noItems}", "", token, "GET", null, "", "", 0, ref responseStr, ref errMsg);
+                ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages?$filter=isRead+ne+true&top={noItems}", "", token, "GET", null, "", "", 0, ref responseStr, ref errMsg);
 
                 Newtonsoft.Json.Linq.JArray extractedMails = (Newtonsoft.Json.Linq.JArray)((Newtonsoft.Json.Linq.JObject)Newtonsoft.Json.JsonConvert
                                                 .DeserializeObject(responseStr)).SelectToken("value");
@@ -392,7 +397,7 @@ namespace Functions
         {
             try
             {
-                ckServices.ServiceManager.RestEngineExecute($@"https://graph.microsoft.com/v1.0/users/{mailboxName}/messages/" + messageID + @"/$value", "", token, "GET", null, "", "", 0, ref responseStr, ref errMsg);
+                ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/messages/" + messageID + @"/$value", "", token, "GET", null, "", "", 0, ref responseStr, ref errMsg);
 
                 // The raw MIME text is re-encoded as UTF-8 and parsed by MimeKit, then written out
                 // as <downloadPath>\<messageID>.eml. A null response becomes an empty stream.
@@ -415,7 +420,7 @@ namespace Functions
         {
             try
             {
-                ckServices.ServiceManager.RestEngineExecute($@"https://graph.microsoft.com/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}", "", token, "DELETE", null, "", "", 0, ref responseStr, ref errMsg);
+                ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}", "", token, "DELETE", null, "", "", 0, ref responseStr, ref errMsg);
 
                 // Success is recognised only by the literal response "No Content". Any other
                 // response text is reported as a failure.
@@ -454,7 +459,7 @@ namespace Functions
                 // dictionary makes Remove(-1) throw, which the catch reports.
                 string sParams = "{" + paramJson.Remove(paramJson.Length - 1) + "}";
                 
-                if (ckServices.ServiceManager.RestEngineExecute($@"https://graph.microsoft.com/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}", "", token, "PATCH", null, sParams, "", 0, ref responseStr, ref errMsg))
+                if (ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}", "", token, "PATCH", null, sParams, "", 0, ref responseStr, ref errMsg))
                     return true;
                 else
                 {
@@ -478,7 +483,7 @@ namespace Functions
                 // isRead is sent as the JSON string "true" rather than the boolean.
                 string paramJson = "{\"isRead\": \"true\"}";
                 
-                if (ckServices.ServiceManager.RestEngineExecute($@"https://graph.microsoft.com/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}", "", token, "PATCH", null, paramJson, "", 0, ref responseStr, ref errMsg))
+                if (ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}", "", token, "PATCH", null, paramJson, "", 0, ref responseStr, ref errMsg))
                     return true;
                 else
                 {
@@ -510,7 +515,7 @@ namespace Functions
 
         public static bool MailSend(string token, string mailboxName, string emailSubject, string emailBody, string emailTo, string emailCc, string emailBcc, string filePathAttachment, string bodyContentType, ref string responseStr, ref string errMsg)
         {
-            string webNodeRequestUri = @"https://graph.microsoft.com/v1.0/users/" + mailboxName + "/sendMail";
+            string webNodeRequestUri = GraphUrl + @"/v1.0/users/" + mailboxName + "/sendMail";
             string emailJsonResponse = "";
 
             // Any body type other than exactly "Text" or "HTML" is replaced by "HTML".
@@ -593,7 +598,7 @@ namespace Functions
         {
             try
             {
-                ckServices.ServiceManager.RestEngineExecute($@"https://graph.microsoft.com/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}/createReply", "", token, "POST", null, "", "", 0, ref responseStr, ref errMsg);
+                ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}/createReply", "", token, "POST", null, "", "", 0, ref responseStr, ref errMsg);
                 // A reply draft counts as created only when the response is "Created". The body is
                 // then patched with HTML content whose text is JSON-escaped by
                 // JsonConvert.ToString.
@@ -627,7 +632,7 @@ namespace Functions
             {
                 string paramJson = "{\"message\":{\"toRecipients\":{\"emailAddress\": {\"address\":\"reply.user@mail.example\",\"name\":\"Alex Sample\"}},\"emailAddress\":{\"address\":\"reply.user@mail.example\",\"name\":\"Jamie Sample\"}}]},\"comment\": \"Alex, Jamie, would you name the group please?\"}";
 
-                ckServices.ServiceManager.RestEngineExecute($@"https://graph.microsoft.com/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}/reply", paramJson, token, "POST", null, "", "", 0, ref responseStr, ref errMsg);
+                ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}/reply", paramJson, token, "POST", null, "", "", 0, ref responseStr, ref errMsg);
                 if (responseStr == "Created")
                     return true;
                 else
