@@ -100,27 +100,54 @@ Partial Public Class ThTwain
     End Function
 
     <DllImport("kernel32.dll", EntryPoint:="GlobalAlloc", ExactSpelling:=True)>
-    Friend Shared Function GlobalAlloc(ByVal flags As Integer, ByVal size As Integer) As IntPtr
+    Private Shared Function WinGlobalAlloc(ByVal flags As Integer, ByVal size As Integer) As IntPtr
     End Function
 
     <DllImport("kernel32.dll", EntryPoint:="GlobalLock", ExactSpelling:=True)>
-    Friend Shared Function GlobalLock(ByVal handle As IntPtr) As IntPtr
+    Private Shared Function WinGlobalLock(ByVal handle As IntPtr) As IntPtr
     End Function
 
     <DllImport("kernel32.dll", EntryPoint:="GlobalUnlock", ExactSpelling:=True)>
-    Friend Shared Function GlobalUnlock(ByVal handle As IntPtr) As Boolean
+    Private Shared Function WinGlobalUnlock(ByVal handle As IntPtr) As Boolean
     End Function
 
     <DllImport("kernel32.dll", EntryPoint:="GlobalFree", ExactSpelling:=True)>
-    Friend Shared Function GlobalFree(ByVal handle As IntPtr) As IntPtr
+    Private Shared Function WinGlobalFree(ByVal handle As IntPtr) As IntPtr
     End Function
 
     <DllImport("user32.dll", EntryPoint:="GetMessagePos", ExactSpelling:=True)>
-    Private Shared Function GetMessagePos() As Integer
+    Private Shared Function WinGetMessagePos() As Integer
     End Function
 
     <DllImport("user32.dll", EntryPoint:="GetMessageTime", ExactSpelling:=True)>
+    Private Shared Function WinGetMessageTime() As Integer
+    End Function
+
+    ' Off Windows (Mono on Linux) there is no kernel32/user32: a TWAIN handle is the memory itself (as the Linux
+    ' data source manager hands it out), and a message has no cursor position or time.
+    Private Shared ReadOnly IsWindows As Boolean = Environment.OSVersion.Platform = PlatformID.Win32NT
+    Friend Shared Function GlobalAlloc(ByVal flags As Integer, ByVal size As Integer) As IntPtr
+        If IsWindows Then Return WinGlobalAlloc(flags, size)
+        Dim h As IntPtr = Marshal.AllocHGlobal(size)
+        Marshal.Copy(New Byte(size - 1) {}, 0, h, size)
+        Return h
+    End Function
+    Friend Shared Function GlobalLock(ByVal handle As IntPtr) As IntPtr
+        Return If(IsWindows, WinGlobalLock(handle), handle)
+    End Function
+    Friend Shared Function GlobalUnlock(ByVal handle As IntPtr) As Boolean
+        Return If(IsWindows, WinGlobalUnlock(handle), True)
+    End Function
+    Friend Shared Function GlobalFree(ByVal handle As IntPtr) As IntPtr
+        If IsWindows Then Return WinGlobalFree(handle)
+        Marshal.FreeHGlobal(handle)
+        Return IntPtr.Zero
+    End Function
+    Private Shared Function GetMessagePos() As Integer
+        Return If(IsWindows, WinGetMessagePos(), 0)
+    End Function
     Private Shared Function GetMessageTime() As Integer
+        Return If(IsWindows, WinGetMessageTime(), 0)
     End Function
 
     <DllImport("gdi32.dll", EntryPoint:="GetDeviceCaps", ExactSpelling:=True)>

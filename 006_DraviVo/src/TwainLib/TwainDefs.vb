@@ -125,7 +125,7 @@ Namespace TwainLib
 
     <StructLayout(LayoutKind.Sequential, Pack:=2, CharSet:=CharSet.Ansi)>
     Public Class TwIdentity
-        Public Id As IntPtr
+        Public Id As Integer   ' TW_UINT32
         Public Version As TwVersion
         Public ProtocolMajor As Short
         Public ProtocolMinor As Short

@@ -1,4 +1,5 @@
 using System;
+using System.Runtime.InteropServices;
 using App.ConcurrencyDemo;
 
 namespace App.Twain
@@ -11,10 +12,14 @@ namespace App.Twain
 		private const uint GmemMoveable = 0x0002;
 		private const uint GmemZeroinit = 0x0040;
 
+		internal static readonly bool IsWindows = Environment.OSVersion.Platform == PlatformID.Win32NT;
+
 		public static IntPtr Allocate(int cb)
 		{
 			// A negative size would convert to a huge unsigned value, making the allocation fail.
-			IntPtr h = NativeMethods.GlobalAlloc(GmemMoveable | GmemZeroinit, (UIntPtr)cb);
+			// Off Windows a TWAIN handle is the memory itself (as the Linux data source manager hands it out).
+			IntPtr h = IsWindows ? NativeMethods.GlobalAlloc(GmemMoveable | GmemZeroinit, (UIntPtr)cb) : Marshal.AllocHGlobal(cb);
+			if (!IsWindows) Marshal.Copy(new byte[cb], 0, h, cb);
 			if (h == IntPtr.Zero)
 			{
 				LogBridge.Trace($"GlobalAlloc failed for {cb} bytes.");
@@ -28,7 +33,7 @@ namespace App.Twain
 		/// </summary>
 		public static IntPtr Lock(IntPtr h)
 		{
-			IntPtr p = NativeMethods.GlobalLock(h);
+			IntPtr p = IsWindows ? NativeMethods.GlobalLock(h) : h;
 			if (p == IntPtr.Zero)
 			{
 				LogBridge.Trace("GlobalLock returned NULL.");
@@ -40,7 +45,7 @@ namespace App.Twain
 		public static void Unlock(IntPtr h)
 		{
 			if (h == IntPtr.Zero) return;
-			NativeMethods.GlobalUnlock(h);
+			if (IsWindows) NativeMethods.GlobalUnlock(h);
 		}
 
 		/// <summary>
@@ -49,7 +54,7 @@ namespace App.Twain
 		public static void Free(IntPtr h)
 		{
 			if (h == IntPtr.Zero) return;
-			NativeMethods.GlobalFree(h);
+			if (IsWindows) NativeMethods.GlobalFree(h); else Marshal.FreeHGlobal(h);
 		}
 	}
 }

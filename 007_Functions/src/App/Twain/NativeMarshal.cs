@@ -19,7 +19,8 @@ namespace App.Twain
             try
             {
                 // Passing false for the last argument skips freeing any old contents at the
-                // target, since the block has only just been allocated.
+                // target, since the block has only just been allocated. The block is unlocked,
+                // not freed: the caller hands the handle to the source and frees it afterwards.
                 Marshal.StructureToPtr(new global::App.ConcurrencyDemo.OneValueInt16
                 {
                     ItemType = (ushort)i,
@@ -29,7 +30,7 @@ namespace App.Twain
             }
             finally
             {
-                GlobalMemory.Free(k);
+                GlobalMemory.Unlock(k);
             }
         }
 
@@ -51,7 +52,7 @@ namespace App.Twain
             }
             finally
             {
-                GlobalMemory.Free(k);
+                GlobalMemory.Unlock(k);
             }
         }
     }

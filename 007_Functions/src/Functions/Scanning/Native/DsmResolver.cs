@@ -38,26 +38,29 @@ namespace Functions.Scanning.Native
 		/// </summary>
 		public static IReadOnlyList<DsmInfo> GetCandidates()
 		{
-			string system32 = Environment.SystemDirectory;
+			// Off Windows the manager is a shared library (libtwaindsm.so) in the program's folder.
+			bool win = NativeLibraryLoader.IsWindows;
+			string system32 = win ? Environment.SystemDirectory : AppDomain.CurrentDomain.BaseDirectory;
 			bool is64 = Environment.Is64BitProcess;
+			Func<string, string> name = dll => win ? dll : "lib" + Path.GetFileNameWithoutExtension(dll) + ".so";
 
 			var candidates = new List<DsmInfo>
 			{
 				new DsmInfo
 				{
 					Kind = DsmKind.TwainWorkingGroup,
-					DllName = "twaindsm.dll",
-					FullPath = Path.Combine(system32, "twaindsm.dll"),
-					Exists = File.Exists(Path.Combine(system32, "twaindsm.dll")),
+					DllName = name("twaindsm.dll"),
+					FullPath = Path.Combine(system32, name("twaindsm.dll")),
+					Exists = File.Exists(Path.Combine(system32, name("twaindsm.dll"))),
 					Is64BitProcess = is64,
 					Diagnostics = "Preferred modern DSM from TWAIN Working Group."
 				},
 				new DsmInfo
 				{
 					Kind = DsmKind.LegacyWindows,
-					DllName = "twain_32.dll",
-					FullPath = Path.Combine(system32, "twain_32.dll"),
-					Exists = File.Exists(Path.Combine(system32, "twain_32.dll")),
+					DllName = name("twain_32.dll"),
+					FullPath = Path.Combine(system32, name("twain_32.dll")),
+					Exists = File.Exists(Path.Combine(system32, name("twain_32.dll"))),
 					Is64BitProcess = is64,
 					Diagnostics = "Legacy Windows DSM fallback."
 				}

@@ -1070,7 +1070,7 @@ namespace Functions.Scanning.Native
             }
             finally
             {
-                GlobalMemory.Unlock(hContainer);
+                GlobalMemory.Free(hContainer);
             }
         }
 
@@ -1115,7 +1115,7 @@ namespace Functions.Scanning.Native
             }
             finally
             {
-                GlobalMemory.Unlock(hContainer);
+                GlobalMemory.Free(hContainer);
             }
         }
 

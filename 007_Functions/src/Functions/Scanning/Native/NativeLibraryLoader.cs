@@ -1,5 +1,7 @@
 using System;
 using System.Diagnostics;
+using System.IO;
+using System.Runtime.InteropServices;
 using App.ConcurrencyDemo;
 
 namespace Functions.Scanning.Native
@@ -38,7 +40,9 @@ namespace Functions.Scanning.Native
 		/// </summary>
 		public static IntPtr LoadLibrary(string fileName)
 		{
-			IntPtr handle = NativeMethods.LoadLibrary(fileName);
+			// Off Windows: dlopen, trying the program's folder first as Windows' LoadLibrary does.
+			string local = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fileName);
+			IntPtr handle = IsWindows ? NativeMethods.LoadLibrary(fileName) : Dl.dlopen(File.Exists(local) ? local : fileName, 2 /* RTLD_NOW */);
 			if (handle == IntPtr.Zero)
 			{
 				LogBridge.Trace("LoadLibrary failed for '" + fileName + "'.");
@@ -50,7 +54,7 @@ namespace Functions.Scanning.Native
 		public static void FreeLibrary(IntPtr handle)
 		{
 			if (handle != IntPtr.Zero)
-				NativeMethods.FreeLibrary(handle);
+				if (IsWindows) NativeMethods.FreeLibrary(handle); else Dl.dlclose(handle);
 		}
 
 		public static IntPtr GetProcAddress(IntPtr handle, string procName)
@@ -58,13 +62,22 @@ namespace Functions.Scanning.Native
 			// A zero handle is rejected before the native call.
 			if (handle == IntPtr.Zero) throw new ArgumentNullException(nameof(handle));
 
-			IntPtr proc = NativeMethods.GetProcAddress(handle, procName);
+			IntPtr proc = IsWindows ? NativeMethods.GetProcAddress(handle, procName) : Dl.dlsym(handle, procName);
 			if (proc == IntPtr.Zero)
 			{
 				LogBridge.Trace("GetProcAddress failed for '" + procName + "'.");
 				throw new EntryPointNotFoundException("Procedure '" + procName + "' was not found.");
 			}
 			return proc;
+		}
+
+		internal static bool IsWindows => App.Twain.GlobalMemory.IsWindows;
+
+		private static class Dl
+		{
+			[DllImport("libdl.so.2")] public static extern IntPtr dlopen(string fileName, int flags);
+			[DllImport("libdl.so.2")] public static extern IntPtr dlsym(IntPtr handle, string symbol);
+			[DllImport("libdl.so.2")] public static extern int dlclose(IntPtr handle);
 		}
 	}
 }

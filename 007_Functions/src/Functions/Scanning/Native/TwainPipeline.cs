@@ -50,21 +50,36 @@ namespace Functions.Scanning.Pipeline
     /// <summary>user32 message loop calls of the acquisition loop.</summary>
     internal static class MessagePump
     {
-        [DllImport("user32")]
-        public static extern bool PeekMessage(out WinMessage msg, IntPtr hwnd, uint filterMin, uint filterMax, uint remove);
+        [DllImport("user32", EntryPoint = "PeekMessage")]
+        private static extern bool WinPeekMessage(out WinMessage msg, IntPtr hwnd, uint filterMin, uint filterMax, uint remove);
 
-        [DllImport("user32")]
-        public static extern bool TranslateMessage(ref WinMessage msg);
+        [DllImport("user32", EntryPoint = "TranslateMessage")]
+        private static extern bool WinTranslateMessage(ref WinMessage msg);
 
-        [DllImport("user32")]
-        public static extern IntPtr DispatchMessage(ref WinMessage msg);
+        [DllImport("user32", EntryPoint = "DispatchMessage")]
+        private static extern IntPtr WinDispatchMessage(ref WinMessage msg);
+
+        // Off Windows (Mono) there is no user32 queue: the thread's forms messages are handled, and every poll
+        // (one queue interval) passes an empty message to the source, which answers it with its events.
+        public static bool PeekMessage(out WinMessage msg, IntPtr hwnd, uint filterMin, uint filterMax, uint remove)
+        {
+            if (App.Twain.GlobalMemory.IsWindows) return WinPeekMessage(out msg, hwnd, filterMin, filterMax, remove);
+            System.Windows.Forms.Application.DoEvents();
+            System.Threading.Thread.Sleep(15);
+            msg = default;
+            return true;
+        }
+
+        public static bool TranslateMessage(ref WinMessage msg) => !App.Twain.GlobalMemory.IsWindows || WinTranslateMessage(ref msg);
+
+        public static IntPtr DispatchMessage(ref WinMessage msg) => App.Twain.GlobalMemory.IsWindows ? WinDispatchMessage(ref msg) : IntPtr.Zero;
     }
 
     /// <summary>Global-memory calls on the DIB handle of a native transfer.</summary>
     internal static class WinNative
     {
-        public static IntPtr GlobalLock(IntPtr handle) => NativeMethods.GlobalLock(handle);
-        public static bool GlobalUnlock(IntPtr handle) => NativeMethods.GlobalUnlock(handle);
-        public static IntPtr GlobalFree(IntPtr handle) => NativeMethods.GlobalFree(handle);
+        public static IntPtr GlobalLock(IntPtr handle) => App.Twain.GlobalMemory.IsWindows ? NativeMethods.GlobalLock(handle) : handle;
+        public static bool GlobalUnlock(IntPtr handle) => !App.Twain.GlobalMemory.IsWindows || NativeMethods.GlobalUnlock(handle);
+        public static IntPtr GlobalFree(IntPtr handle) { if (App.Twain.GlobalMemory.IsWindows) return NativeMethods.GlobalFree(handle); Marshal.FreeHGlobal(handle); return IntPtr.Zero; }
     }
 }
