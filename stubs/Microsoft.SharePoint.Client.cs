@@ -3,7 +3,8 @@
 // A site is a folder of this machine: <root>/<host>/<site path>, root = environment variable SHAREPOINT_STANDIN_ROOT
 // (default <temp>/sharepoint-standin). A list (library) is a sub-folder named by its title; a document is a file in it,
 // with its field values in "<file>.fields.json". The list's fields are the lines of "<list>/_fields.txt"
-// ("InternalName" or "InternalName|Taxonomy"). Terms are in "<site>/_taxonomy/<store>/<group>/<set>.txt", one term a
+// ("InternalName" or "InternalName|Type", then optional "|Hidden" / "|ReadOnly"). A site's description is its
+// "_description.txt". Terms are in "<site>/_taxonomy/<store>/<group>/<set>.txt", one term a
 // line ("Name" or "Name|guid"; child terms indented). Operations take effect at once; ExecuteQuery fails when the
 // site folder does not exist (that is how a wrong site shows). Credentials are accepted as given.
 using System.Collections;
@@ -89,14 +90,18 @@ namespace Microsoft.SharePoint.Client
         public ListCollection Lists { get; }
         public string Title => Path.GetFileName(Context.SiteFolder);
         public string Url => Context.Url;
+        public string Description { get { string f = Path.Combine(Context.SiteFolder, "_description.txt"); return System.IO.File.Exists(f) ? System.IO.File.ReadAllText(f).Trim() : ""; } }
         public File GetFileByUrl(string url) => new File(Context, Context.LocalPath(url));
         public File GetFileByServerRelativeUrl(string url) => GetFileByUrl(url);
     }
 
-    public class ListCollection : ClientObject
+    public class ListCollection : ClientObject, IEnumerable<List>
     {
         internal ListCollection(ClientContext ctx) { Context = ctx; }
         public List GetByTitle(string title) => new List(Context, title);
+        public IEnumerator<List> GetEnumerator() => (Directory.Exists(Context.SiteFolder) ? Directory.GetDirectories(Context.SiteFolder) : new string[0])
+            .Select(Path.GetFileName).Where(n => !n.StartsWith("_")).OrderBy(n => n, StringComparer.OrdinalIgnoreCase).Select(GetByTitle).GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class List : ClientObject
@@ -111,6 +116,8 @@ namespace Microsoft.SharePoint.Client
         public string Title { get; }
         public Folder RootFolder { get; }
         public string DocumentTemplateUrl => "/" + Title + "/Forms/template.dotx";
+        public DateTime Created => Directory.GetCreationTime(Folder);
+        public int ItemCount => GetItems(null).Count;
 
         public FieldCollection Fields
         {
@@ -122,8 +129,11 @@ namespace Microsoft.SharePoint.Client
                     foreach (var line in System.IO.File.ReadAllLines(def).Select(l => l.Trim()).Where(l => l.Length > 0))
                     {
                         var p = line.Split('|');
-                        fields.Add(p.Length > 1 && p[1].Equals("Taxonomy", StringComparison.OrdinalIgnoreCase)
-                            ? new TaxonomyField(p[0]) : new Field(p[0]));
+                        var f = p.Length > 1 && p[1].Equals("Taxonomy", StringComparison.OrdinalIgnoreCase)
+                            ? new TaxonomyField(p[0]) : new Field(p[0]) { Type = p.Length > 1 && p[1].Length > 0 ? p[1] : "Text" };
+                        f.Hidden = p.Skip(2).Contains("Hidden", StringComparer.OrdinalIgnoreCase);
+                        f.ReadOnlyField = p.Skip(2).Contains("ReadOnly", StringComparer.OrdinalIgnoreCase);
+                        fields.Add(f);
                     }
                 return fields;
             }
@@ -256,7 +266,11 @@ namespace Microsoft.SharePoint.Client
         public string InternalName { get; }
         public string StaticName { get; }
         public string Title { get; }
-        public virtual string TypeAsString => "Text";
+        internal string Type { get; set; } = "Text";
+        public virtual string TypeAsString => Type;
+        public string TypeDisplayName => TypeAsString;
+        public bool Hidden { get; internal set; }
+        public bool ReadOnlyField { get; internal set; }
     }
 
     public class FieldCollection : ClientObject, IEnumerable<Field>

@@ -11,13 +11,7 @@ Imports Functions
 Partial Public Class ObdeRo
     Inherits System.Windows.Forms.Form
 
-    <DllImport("user32.dll", EntryPoint:="SetWindowLong", SetLastError:=True)>
-    Private Shared Function SetWindowLong(ByVal hWnd As IntPtr, ByVal nIndex As Integer, ByVal dwNewLong As IntPtr) As IntPtr
-    End Function
 
-    <DllImport("user32.dll", EntryPoint:="GetWindowRect")>
-    Private Shared Function GetWindowRect(ByVal hWnd As IntPtr, ByRef lpRect As WindowRect) As Boolean
-    End Function
 
     Public Function WorksetConfigurationClearObj(ByVal oObjetoData As Object, filterByName As String)
         Try
@@ -156,8 +150,8 @@ Partial Public Class ObdeRo
         Dim attempt As Integer = 1
         Do While attempt <= 3
             Try
-                ' Overwrite is True, so an existing target is replaced in one step.
-                IO.File.Move(stagePath, targetPath, True)
+                ' net48 has no File.Move with overwrite: the copy replaces an existing target, then the stage goes.
+                IO.File.Copy(stagePath, targetPath, True) : IO.File.Delete(stagePath)
                 Exit Sub
             Catch ex As IO.IOException
                 ' If the target is held open, the new content stays in stagePath;
@@ -341,7 +335,7 @@ Partial Public Class ObdeRo
             Dim listOfWorksetFields As New List(Of ThField)
 
             ' On any failure this returns Nothing, so callers must check for it.
-            If Not ThGdip.CaptikaGetFieldsListFromListview(lv_DataFields, listOfWorksetFields, errMsg) Then
+            If Not ThGdip.DralanexGetFieldsListFromListview(lv_DataFields, listOfWorksetFields, errMsg) Then
                 ckConfig.TrackLog("CAPTIKA", "WorksetConfig", 1, 1, $"FieldCollectionFailed: {errMsg}")
                 Return Nothing
             End If

@@ -67,7 +67,6 @@ Partial Public Class ObdeRo
     Private WithEvents oNTwainNew As Functions.Scanning.ckNTwainSession
     Private WithEvents oNTwainBeta As Functions.Scanning.ckNTwain4Session
     Private WithEvents twainNaps2 As Functions.Scanning.ckNTwainNAPS2
-    Private WithEvents ckTwain As Functions.Scanning.Native.ScannerServiceDynamicDsm
     Public WithEvents oUserCredentials As DraviVo.ThUserCredentials
     Public WithEvents oAsyncWorksetProcessing As DraviVo.ThUserCredentials
 

@@ -369,7 +369,7 @@ Partial Public Class ObdeRo
 
                                                         ' Stored values pass through TryDecrypt, with the
                                                         ' control name as a "Workset.<name>" label.
-                                                        If Not Functions.Security.Secrets.TryDecrypt(reader.Value, Functions.Security.SecretOrigin.ORIGIN_SWITCH_FILE, wValue, $"Workset.{oControlItem.Name}") Then
+                                                        If Not Functions.Security.Secrets.TryDecrypt(reader.Value, Functions.Security.SecretOrigin.WorksetEcb, wValue, $"Workset.{oControlItem.Name}") Then
 
 
                                                             ' The raw stored text is kept under the control

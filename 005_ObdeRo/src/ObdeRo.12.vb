@@ -307,7 +307,7 @@ Partial Public Class ObdeRo
             ' A document number above zero is redisplayed. Otherwise the thumbnail frames are
             ' rebuilt.
             If oThThumbs.CurrentDocument > 0 Then
-                oThThumbs.ShowDoc(oThThumbs.CurrentDocument)
+                oThThumbs.ShowDoc(oThThumbs.CurrentDocument, True, 1, 0)
             Else
                 oThThumbs.FramePrepare(False)
             End If

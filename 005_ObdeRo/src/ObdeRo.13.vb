@@ -1,8 +1,8 @@
 Option Compare Text
 
 Imports MelnoRo.Localizations
-Imports ObdeRo.Functions
-Imports ObdeRo.Functions.ckConfig
+Imports Functions
+Imports Functions.ckConfig
 Imports DraviVo
 
 Partial Public Class ObdeRo

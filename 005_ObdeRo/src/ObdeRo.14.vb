@@ -277,18 +277,18 @@ Partial Public Class ObdeRo
 
             ' An empty mode only flags the field and stops; no connection is attempted.
             If cmbThubanInputMode.Text = "" Then
-                ThGdip.DataValidateField(cmbThubanInputMode, "")
+                ThGdip.DataValidateField(cmbThubanInputMode, "", True, True, True, "")
                 Exit Sub
             End If
             ' "[Integrated]" uses the stored user credentials, with the password decoded. Any
             ' other entry is passed as a "[SecFile]:name" endpoint, and proxy, user and password
             ' stay empty.
             If cmbThubanInputMode.Text = "[Integrated]" Then
-                sServerProxy = oUserCredentials.ThubanHttpProxyServer
-                sHttpPreviousUrl = oUserCredentials.ThubanHttpPreviousURL
-                sEndPoint = oUserCredentials.ThubanHttpEndPoint
-                sRestUser = oUserCredentials.ThubanHttpUser
-                sRestPassword = ThGdip.oUserCredential.oAddressBook.DecodeConfig(oUserCredentials.ThubanHTTPPassword)
+                sServerProxy = oUserCredentials.ElvenixHttpProxyServer
+                sHttpPreviousUrl = oUserCredentials.ElvenixHttpPreviousURL
+                sEndPoint = oUserCredentials.ElvenixHttpEndPoint
+                sRestUser = oUserCredentials.ElvenixHttpUser
+                sRestPassword = ThGdip.oUserCredential.oAddressBook.DecodeConfig(oUserCredentials.ElvenixHTTPPassword)
 
 
             Else
@@ -486,6 +486,30 @@ Partial Public Class ObdeRo
         End Try
 
     End Sub
+    ''' <summary>
+    ''' Imports up to nupEmailInputCount mails of the workset's mailbox into the selected batch
+    ''' (ThBatch.CaptureFromMail) and shows the last document. False with errMsg set on failure.
+    ''' </summary>
+    Public Function BatchImportFromMail(ByRef errMsg As String) As Boolean
+        Try
+            Me.Enabled = False
+            If Not BatchCheckSelected(errMsg) Then Return False
+            If Not oThThumbs.oThBatch.CaptureFromMail(errMsg, True, CInt(nupEmailInputCount.Value)) Then Return False
+            oThThumbs.CurrentDocument = oThThumbs.BatchDocumentsCount
+            If oThThumbs.CurrentDocument = 0 Then
+                oThThumbs.ShowNothing()
+            Else
+                oThThumbs.ShowDoc(oThThumbs.CurrentDocument, True, oThThumbs.FrameGetFirstPageOrder, 0)
+            End If
+            Return True
+        Catch ex As Exception
+            errMsg = "ObdeRo.BatchImportFromMail: " & ex.Message
+            Return False
+        Finally
+            Me.Enabled = True
+        End Try
+    End Function
+
     Private Sub OnEmailImportClick(sender As Object, e As EventArgs) Handles btnBatchImportFromMail.Click
         Try
             Dim msg As String = ""

@@ -41,7 +41,7 @@ Partial Public Class ObdeRo
             If Me.oThThumbs.CurrentDocument = 0 Then
                 Me.oThThumbs.ShowNothing()
             Else
-                Call Me.oThThumbs.ShowDoc(Me.oThThumbs.CurrentDocument, True, Me.oThThumbs.FrameGetFirstPageOrder)
+                Call Me.oThThumbs.ShowDoc(Me.oThThumbs.CurrentDocument, True, Me.oThThumbs.FrameGetFirstPageOrder, 0)
             End If
 
             Return True
@@ -168,7 +168,7 @@ Partial Public Class ObdeRo
             ' current zone text seeds the selection so the user starts from the existing zone.
             If Not Me.oThThumbs.oThDocumentViewer.oThCurrentPage Is Nothing Then
                 Call Me.oThThumbs.oThDocumentViewer.oThPageViewer.SelectionSetFromString(Me.cmb_FieldConfig.Text)
-                Call Me.oThThumbs.oThDocumentViewer.oThPageViewer.SelectionStartUserSelection("COORDINATES_TO_FIELD", , , , , , Me.cmb_FieldConfig)
+                Call Me.oThThumbs.oThDocumentViewer.oThPageViewer.SelectionStartUserSelection("COORDINATES_TO_FIELD", "", "", "", , , Me.cmb_FieldConfig)
             Else
                 Call Me.ShowMsg("Debe estar visualizando una pagina en el Visor de imagenes para poder seleccionar la zona")
             End If
@@ -182,7 +182,7 @@ Partial Public Class ObdeRo
         Try
             If Not Me.oThThumbs.oThDocumentViewer.oThCurrentPage Is Nothing Then
                 Call Me.oThThumbs.oThDocumentViewer.oThPageViewer.SelectionSetFromString(Me.txt_FieldBarcodeZone.Text)
-                Call Me.oThThumbs.oThDocumentViewer.oThPageViewer.SelectionStartUserSelection("COORDINATES_TO_FIELD", , , , , , Me.txt_FieldBarcodeZone)
+                Call Me.oThThumbs.oThDocumentViewer.oThPageViewer.SelectionStartUserSelection("COORDINATES_TO_FIELD", "", "", "", , , Me.txt_FieldBarcodeZone)
             Else
                 Call Me.ShowMsg("Debe estar visualizando una pagina en el Visor de imagenes para poder seleccionar la zona!")
             End If
@@ -471,7 +471,7 @@ Partial Public Class ObdeRo
                 If Not Me.oThThumbs.oThCurrentDocument Is Nothing Then
                     Dim firstpage As DraviVo.ThDocumentPage = Me.oThThumbs.GetSelectedPage()
                     If firstpage Is Nothing Then
-                        firstpage = Me.oThThumbs.oThCurrentDocument.PageGetVisibleFirst()
+                        firstpage = Me.oThThumbs.oThCurrentDocument.PageGet(Me.oThThumbs.oThCurrentDocument.PageGetVisibleFirst())
                     End If
                     ' Templates are stored per workset. For example, workset "Invoices" uses
                     ' RootPath & "ImageTemplates\Invoices\".

@@ -284,7 +284,7 @@ Caso_ThubanExecSp:
             Dim sHttpPass As String = ""
 
             If cmbThubanPublishMode.Text = "" Then
-                DataValidateField(cmbThubanPublishMode, "", True, True, False)
+                DataValidateField(cmbThubanPublishMode, "", True, True, False, "")
                 Exit Sub
 
             ElseIf cmbThubanPublishMode.Text = "[Integrated]" Then
@@ -294,11 +294,11 @@ Caso_ThubanExecSp:
                     Exit Sub
                 End If
 
-                sHttpProxyServer = oUserCredentials.ThubanHttpProxyServer
-                sHttpPreviousURL = oUserCredentials.ThubanHttpPreviousURL
-                sHttpEndPoint = oUserCredentials.ThubanHttpEndPoint
-                sHttpUser = oUserCredentials.ThubanHttpUser
-                sHttpPass = oUserCredential.oAddressBook.DecodeConfig(oUserCredentials.ThubanHTTPPassword)
+                sHttpProxyServer = oUserCredentials.ElvenixHttpProxyServer
+                sHttpPreviousURL = oUserCredentials.ElvenixHttpPreviousURL
+                sHttpEndPoint = oUserCredentials.ElvenixHttpEndPoint
+                sHttpUser = oUserCredentials.ElvenixHttpUser
+                sHttpPass = oUserCredential.oAddressBook.DecodeConfig(oUserCredentials.ElvenixHTTPPassword)
 
             Else
                 Dim oThubanSecFile As New SecFileThuban
@@ -364,7 +364,7 @@ Caso_ThubanExecSp:
             Dim sThubanHTTPPassword As String = ""
 
             If cmbThubanPublishMode.Text = "" Then
-                DataValidateField(cmbThubanPublishMode, "", True, True, False)
+                DataValidateField(cmbThubanPublishMode, "", True, True, False, "")
                 Exit Sub
 
             ElseIf cmbThubanPublishMode.Text = "[Integrated]" Then
@@ -374,11 +374,11 @@ Caso_ThubanExecSp:
                     Exit Sub
                 End If
 
-                sHttpProxyServer = oUserCredentials.ThubanHttpProxyServer
-                sHerePrevHTTPURL = oUserCredentials.ThubanHttpPreviousURL
-                sHttpEndPoint = oUserCredentials.ThubanHttpEndPoint
-                sThubanHttpUser = oUserCredentials.ThubanHttpUser
-                sThubanHTTPPassword = oUserCredential.oAddressBook.DecodeConfig(oUserCredentials.ThubanHTTPPassword)
+                sHttpProxyServer = oUserCredentials.ElvenixHttpProxyServer
+                sHerePrevHTTPURL = oUserCredentials.ElvenixHttpPreviousURL
+                sHttpEndPoint = oUserCredentials.ElvenixHttpEndPoint
+                sThubanHttpUser = oUserCredentials.ElvenixHttpUser
+                sThubanHTTPPassword = oUserCredential.oAddressBook.DecodeConfig(oUserCredentials.ElvenixHTTPPassword)
 
             Else
                 sHttpProxyServer = ""

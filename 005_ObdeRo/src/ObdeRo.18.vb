@@ -66,6 +66,19 @@ Partial Public Class ObdeRo
         End If
     End Sub
 
+    ''' <summary>
+    ''' Shows the licence form for a limit reported by ThUserCredentials. _licenseFormOpen keeps a
+    ''' second form from stacking up while this one is open.
+    ''' </summary>
+    Private Sub LicenseShowLimitReached(ByVal sRestriction As String)
+        _licenseFormOpen = True
+        Try
+            ThCrypto.ShowLicencesForm(sRestriction, False)
+        Finally
+            _licenseFormOpen = False
+        End Try
+    End Sub
+
     Private Sub EndApplicationSafe()
         Try
             End
@@ -97,7 +110,7 @@ Partial Public Class ObdeRo
             ' Recorrer todos los documentos delo batch actual
             For Each oDocument As ThDocument In Me.oThThumbs.oThBatch.Documents
                 ' Buscar en los campos de documento
-                For Each oField As ThField In Me.oThThumbs.oThBatch.GetThubanFieldsDefinitions
+                For Each oField As ThField In Me.oThThumbs.oThBatch.GetElvenixFieldsDefinitions
                     ' A field with scope "Document" or an empty scope is treated as
                     ' document-level.
                     If oField.FieldScope = "Document" OrElse oField.FieldScope = "" Then
@@ -115,7 +128,7 @@ Partial Public Class ObdeRo
             ' Recorrer las páginas, varibles de la página para encontrar coincidencias
             For Each oDocument As ThDocument In Me.oThThumbs.oThBatch.Documents
                 ' Buscar en los campos a nivel de página
-                For Each oField As ThField In Me.oThThumbs.oThBatch.GetThubanFieldsDefinitions
+                For Each oField As ThField In Me.oThThumbs.oThBatch.GetElvenixFieldsDefinitions
                     ' Any scope other than Batch, Document or empty is treated as page-level.
                     If oField.FieldScope <> "Batch" AndAlso oField.FieldScope <> "Document" AndAlso oField.FieldScope <> "" Then
                         For Each oPage As ThDocumentPage In oDocument.Pages
@@ -552,7 +565,7 @@ Partial Public Class ObdeRo
     ''' <summary>
     ''' The handler never sets e.Cancel, so closing goes ahead once the stop call returns.
     ''' </summary>
-    Private Sub StopServicesOnClosing(sender As Object, e As CancelEventArgs)
+    Private Sub StopServicesOnClosing(sender As Object, e As CancelEventArgs) Handles Me.FormClosing
         Me.oThThumbs.BatchName = ""
         Me.ProcessingShow(Me, "Cerrando servicios", "Cerrando servicios, por favor aguarde...", 0, 0)
         AsyncWorksetProcessingStop(True)

@@ -8,14 +8,7 @@ Imports DraviVo
 Partial Public Class ObdeRo
     Inherits Form
 
-    Friend WithEvents PanelElvenixWorkflow As Panel
 
-    <DllImport("user32.dll", EntryPoint:="SetWindowLong", SetLastError:=True)>
-    Private Shared Function SetWindowLong(ByVal p0 As IntPtr, ByVal p1 As Integer, ByVal p2 As IntPtr) As IntPtr
-    End Function
-    <DllImport("user32.dll", EntryPoint:="GetWindowRect")>
-    Private Shared Function GetWindowRect(ByVal p0 As IntPtr, ByRef p1 As WindowRect) As Boolean
-    End Function
 
     Private Sub AddDocumentFieldsFromTemplate(sender As Object, e As EventArgs) Handles DocumentToolStripMenuItem.Click
         Dim sError As String = ""
@@ -119,7 +112,7 @@ Partial Public Class ObdeRo
                     PanelWorkSetConfig.Enabled = True
                     PanelQA.Enabled = True
                     PanelDocumentSearch.Enabled = True
-                    PanelElvenixWorkflow.Enabled = True
+                    PanelThubanWorkflow.Enabled = True
                     oThThumbs.Enabled = True
                     StatusStrip.Enabled = True
                     Select Case sourceModule
@@ -178,7 +171,7 @@ Partial Public Class ObdeRo
                     PanelWorkSetConfig.Enabled = False
                     PanelQA.Enabled = False
                     PanelDocumentSearch.Enabled = False
-                    PanelElvenixWorkflow.Enabled = False
+                    PanelThubanWorkflow.Enabled = False
                     oThThumbs.Enabled = False
                     StatusStrip.Enabled = False
                     Dim oCancelButton As Button = Nothing

@@ -43,7 +43,7 @@ Partial Public Class ObdeRo
 #Enable Warning CA1509 ' Las claves de configuración de DpiAware deben usar el prefijo "WinForms"
         Dim optInitResultDescError As String = ""
 
-        Dim initialConfig As New ThCaptikaConfig
+        Dim initialConfig As New ThDralanexConfig
         InitializeComponent()
 
         Try
@@ -59,14 +59,14 @@ Partial Public Class ObdeRo
             lblStatus.Text = ckLocalizations.StartingStateStart
             lblStatus.Refresh()
             lblStatus.Visible = True
-            Me.Text = Me.Text & " (" & Functions.ckConfig.CaptikaGetVersion & ") .NET10"
+            Me.Text = Me.Text & " (" & Functions.ckConfig.DralanexGetVersion & ") .NET10"
 #End Region
 
 #Region "CaptikaConfig"
 
             Dim optionalUserPath As String = ""
             Dim optionalAppDataPath As String = ""
-            ThImgOps.ThGdip.CaptikaConfigGet(initialConfig, optionalUserPath, optionalAppDataPath)
+            ThImgOps.ThGdip.DralanexConfigGet(initialConfig, optionalUserPath, optionalAppDataPath)
 
             oUserCredentials = userCredentials
             ' Secure-file authentication is active for every authentication mode except NONE.
@@ -126,7 +126,7 @@ Partial Public Class ObdeRo
                 lblStatus.Text = ckLocalizations.StartStateSyncConfigs
                 lblStatus.Refresh()
                 Dim parent As Form = lblStatus.Parent
-                If Not ThImgOps.ThGdip.CaptikaConfigSyncronize(
+                If Not ThImgOps.ThGdip.DralanexConfigSyncronize(
                 optInitResultDescError, True, lblStatus.Parent) Then
                     ' "CLOSE" ends the whole process at once. Any other failure is shown and
                     ' logged, and startup goes on.
@@ -137,7 +137,7 @@ Partial Public Class ObdeRo
                     lblStatus.Refresh()
                     ' DoEvents lets the failure text show before the log call runs.
                     System.Windows.Forms.Application.DoEvents()
-                    ThImgOps.ThGdip.CaptikaTrackLog("CAPTIKA" _
+                    ThImgOps.ThGdip.DralanexTrackLog("CAPTIKA" _
                     , "ckDesktop.Startup" _
                     , 1 _
                     , 1 _
@@ -158,7 +158,7 @@ Partial Public Class ObdeRo
 
             WireThumbsEvents()
 
-            Captika_VisualCustomizationFillLists(Me, Me.clbVisualCustomizationMainButtons, Me.clbVisualCustomizationThumbsButtons, Me.clbVisualCustomizationDocumentButtons)
+            Dralanex_VisualCustomizationFillLists(Me, Me.clbVisualCustomizationMainButtons, Me.clbVisualCustomizationThumbsButtons, Me.clbVisualCustomizationDocumentButtons)
 
 
             WorkSetRefreshList()
@@ -200,7 +200,7 @@ Partial Public Class ObdeRo
                 Page.AutoScroll = True
 
             Next
-            ThImgOps.ThGdip.SetComboCaptureStrategies(cmbConfigureDataExtractionOCRMode)
+            ThImgOps.ThGdip.SetComboCaptureStrategies(cmbConfigureDataExtractionOCRMode, True, True, True)
 
             ' Each extra input type is offered only when its "Capture.<EXT>" token is in the
             ' startup configuration. The same whole-token match is used.
@@ -279,7 +279,7 @@ Partial Public Class ObdeRo
             ' empty list no workset configuration is applied.
             If cmbWorkSet.Items.Count > 0 Then
                 cmbWorkSet.Text = cmbWorkSet.Items(0)
-                WorksetConfigurationApply()
+                WorksetConfigurationApply(optInitResultDescError)
 
                 OnDocsTotalResized(txtDocsTotal, Nothing)
                 OnDocCurrentValidated(txtDocCurrent, Nothing)
@@ -288,7 +288,7 @@ Partial Public Class ObdeRo
             ' This field is Shared, so its value is common to every instance. It is reset before
             ' the first visual customization.
             LastLayoutIDApplied = "NONE"
-            Captika_VisualCustomization("", Me)
+            Dralanex_VisualCustomization("", Me)
 
             lblStatus.Text = ckLocalizations.ObdeRoStartLoadingWorkbenches
             lblStatus.Refresh()

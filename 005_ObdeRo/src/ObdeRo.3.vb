@@ -152,7 +152,7 @@ Partial Public Class ObdeRo
         End Try
     End Function
 
-    Private Sub HandleFormResize(sender As Object, e As EventArgs)
+    Private Sub HandleFormResize(sender As Object, e As EventArgs) Handles Me.Resize
         Call ResizeControls()
     End Sub
 
@@ -160,7 +160,7 @@ Partial Public Class ObdeRo
         Call PanelShowHide(PanelWorkSetConfig)
     End Sub
 
-    Public Sub FormKeyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs)
+    Public Sub FormKeyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
         Try
             Dim ResponseMessage As String = ""
 
@@ -430,13 +430,13 @@ Partial Public Class ObdeRo
     ''' navigation, and batch mode allows it only while no field has key focus.
     ''' </summary>
     Private Function CanHandleKeyNavigation() As Boolean
-        If oThThumbs.ThumbsDocumentView = DraviVo.ThumbsDocumentView.Frames OrElse oThThumbs.ThumbsDocumentView = DraviVo.ThumbsDocumentView.Pages Then
+        If oThThumbs.ThumbsDocumentView = DraviVo.ThumbsDocumentView.ShowDocumentFramesOnPageSelected OrElse oThThumbs.ThumbsDocumentView = DraviVo.ThumbsDocumentView.ShowDocumentOnPageSelected Then
             'Frame view or page view
             If oThThumbs.scThumbsContainer.Panel1Collapsed = False Then
                 Return True
             End If
         Else
-            If oThThumbs.DocumentViewerFieldPaneView = DraviVo.ThDocumentViewerFieldPaneView.PageView Then
+            If oThThumbs.DocumentViewerFieldPaneView = DraviVo.ThDocumentViewerFieldPaneView.NoFieldPanel Then
                 'Page view mode
                 Return True
             Else
@@ -472,13 +472,13 @@ Partial Public Class ObdeRo
     ''' </summary>
     Private Sub WireThumbsEvents()
         Try
-            AddHandler oThThumbs.CurrentDocumentChanged, AddressOf currentdocument_changed
+            AddHandler oThThumbs.CurrentDocumentChanged, AddressOf UpdateDocumentCounters
             ' Keys pressed while the thumbnail control has focus are forwarded, so the shortcuts
             ' also work from there.
             AddHandler oThThumbs.KeyUp, AddressOf ForwardKeyUp
             AddHandler oThThumbs.MouseWheel, AddressOf HandleThumbsMouseWheel
             AddHandler oThThumbs.ThumbsDocumentViewChange, AddressOf SetThumbViewImage
-            AddHandler oThThumbs.BatchLoadInvalid, AddressOf BatchLoadInvalid
+            AddHandler oThThumbs.BatchLoadInvalid, AddressOf ClearBatchText
             AddHandler oThThumbs.ShowCriteriaChanged, AddressOf HighlightValidateCriteria 'Calculated on updated criteria event
             AddHandler oUserCredentials.LicenseRestrictionDetected, AddressOf ShowLicenseRestriction
             AddHandler oUserCredentials.RequestAppClose, AddressOf EndApplicationSafe

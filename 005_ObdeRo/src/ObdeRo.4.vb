@@ -93,11 +93,11 @@ Partial Public Class ObdeRo
 
     Private Sub SetThumbViewImage(ByVal view As ThumbsDocumentView)
         Select Case view
-            Case ThumbsDocumentView.Thumb, ThumbsDocumentView.Full
+            Case ThumbsDocumentView.Hide, ThumbsDocumentView.ShowDocumentOnDoubleClick
                 btnThumbView.Image = My.Resources.Resources.botonViewNone
-            Case ThumbsDocumentView.TwoPagesColumns
+            Case ThumbsDocumentView.Right
                 btnThumbView.Image = My.Resources.Resources.botonViewRightLeft
-            Case ThumbsDocumentView.TwoPagesRows
+            Case ThumbsDocumentView.Down
                 btnThumbView.Image = My.Resources.Resources.botonViewTopBottom
         End Select
     End Sub
@@ -356,7 +356,7 @@ Partial Public Class ObdeRo
             ' returned.
             Return WorksetConfigurationApply(errMsg)
         Catch ex As Exception
-            ThImgOps.ThGdip.CaptikaTrackLog("CAPTIKA", "ckDesktop.BatchCheckSelected", 1, 1, "ckDesktop.BatchCheckSelected: " & ex.Message)
+            ThImgOps.ThGdip.DralanexTrackLog("CAPTIKA", "ckDesktop.BatchCheckSelected", 1, 1, "ckDesktop.BatchCheckSelected: " & ex.Message)
         End Try
     End Function
 
@@ -449,10 +449,10 @@ Partial Public Class ObdeRo
             End If
 
             ' Si la entrada son lotes de Captika los importamos directamente
-            If chkInputCaptikaBatches.Checked Then
+            If chkInputDralanexBatches.Checked Then
                 ' Captika batch input skips the file rules below and handles existing batch names
                 ' with "Rename".
-                Return BatchImportFromSpecificDirBatch(directory, Functions.ckConfig.RootPathGet() & "Batches\" & cmbWorkSet.Text, "Rename", errMsg)
+                Return oThThumbs.oThBatch.CaptureBatchFromFileSystem(directory, Functions.ckConfig.RootPathGet() & "Batches\" & cmbWorkSet.Text, "Rename", errMsg)
             End If
 
             ' Controls stay disabled for the whole import; Finally restores them.

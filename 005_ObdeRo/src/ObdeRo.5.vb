@@ -296,7 +296,7 @@ Noneed2Check:
         Scanning_Start("New")
     End Sub
 
-    Private Sub OnDocCurrentEntered(sender As Object, e As EventArgs) Handles cmbWorkSet.GotFocus, oThTwain.TwainScannerClosed
+    Private Sub OnDocCurrentEntered() Handles cmbWorkSet.GotFocus, oThTwain.TwainScannerClosed
         txtDocCurrent.Focus()
     End Sub
 

@@ -3,7 +3,7 @@ Option Compare Text
 Imports System.IO
 Imports System.Threading
 Imports DraviVo
-Imports ObdeRo.Functions.ckConfig
+Imports Functions.ckConfig
 
 
 Partial Public Class ObdeRo
@@ -418,8 +418,8 @@ Partial Public Class ObdeRo
             ' instance is still created.
             If DynamoForm IsNot Nothing Then
                 Try
-                    RemoveDynamoHandler("Twain_PageScanned", "ThreadTask_ScanPage")
-                    RemoveDynamoHandler("Twain_ScannerClosed", "ThreadTask_ScanClose")
+                    RemoveDynamoHandler("Twain_PageScanned", "DispatchScannedPage")
+                    RemoveDynamoHandler("Twain_ScannerClosed", "RequestScanEnd")
                 Catch ex As Exception
                     DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "DynaScan", 1, 1, $"Init.RemoveHandlers: {ex.Message}")
                 End Try
@@ -438,8 +438,8 @@ Partial Public Class ObdeRo
             Dim t = DynamoAssembly.GetType("DralanexDynaScan.DynaForm", True)
             DynamoForm = Activator.CreateInstance(t)
 
-            Me.AddDynamoHandler("Twain_PageScanned", "ThreadTask_ScanPage")
-            Me.AddDynamoHandler("Twain_ScannerClosed", "ThreadTask_ScanClose")
+            Me.AddDynamoHandler("Twain_PageScanned", "DispatchScannedPage")
+            Me.AddDynamoHandler("Twain_ScannerClosed", "RequestScanEnd")
 
             ' With no settings flags present, DetectDualPages is False and the other five
             ' properties are True.
@@ -455,6 +455,21 @@ Partial Public Class ObdeRo
         Catch ex As Exception
             errMsg = ex.Message
             DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "DynaScan", 1, 1, $"Init: {ex.Message}")
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Starts a scan through the DralanexDynaScan module (loaded by Scanning_DynaInit); its pages
+    ''' and close arrive through the Twain_PageScanned/Twain_ScannerClosed handlers.
+    ''' </summary>
+    Public Function Scanning_DynaStart(bShowSourceSelector As Boolean, bShowSourceGuid As Boolean, sSourceName As String, iTransferMode As Integer, iPagesToScan As Integer, ByRef errMsg As String) As Boolean
+        Try
+            If Not Scanning_DynaInit(errMsg) Then Return False
+            Return DynamoForm.DynaScanStart(Me.Handle, bShowSourceSelector, sSourceName, bShowSourceGuid, iTransferMode, iPagesToScan, errMsg)
+        Catch ex As Exception
+            errMsg = ex.Message
+            DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "DynaScan", 1, 1, $"Start: {ex.Message}")
             Return False
         End Try
     End Function

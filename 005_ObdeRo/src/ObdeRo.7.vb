@@ -4,9 +4,9 @@ Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports ObdeRo.DralanexFunctionForms
-Imports ObdeRo.Functions
-Imports ObdeRo.Functions.Scanning
-Imports ObdeRo.Functions.Workset
+Imports Functions
+Imports Functions.Scanning
+Imports Functions.Workset
 Imports ObdeRo.SearchByList
 Imports DraviVo
 Imports DraviVo.Scanner.Workset
@@ -16,13 +16,7 @@ Imports Newtonsoft.Json
 Partial Public Class ObdeRo
     Inherits System.Windows.Forms.Form
 
-    <DllImport("user32.dll", EntryPoint:="SetWindowLong", SetLastError:=True)>
-    Private Shared Function SetWindowLong(hWnd As IntPtr, nIndex As Integer, dwNewLong As IntPtr) As IntPtr
-    End Function
 
-    <DllImport("user32.dll", EntryPoint:="GetWindowRect")>
-    Private Shared Function GetWindowRect(hWnd As IntPtr, ByRef lpRect As WindowRect) As Boolean
-    End Function
 
     Private Sub AddDynamoHandler(eventName As String, methodName As String)
         ' The event is looked up by name; if DynamoForm has no such event, nothing is attached and
@@ -335,7 +329,7 @@ Partial Public Class ObdeRo
             Dim workerExe As String = IO.Path.Combine(ckConfig.DralanexPathExeGet(), "GarnoTor.exe")
 
             ' The worker runs on the thread pool while the UI thread waits below.
-            Dim runTask = Task.Run(Function() GarnoTorClient.Run(workerExe, workerTmpPath, sSourceName, bShowSourceSelector, iPagesToScan))
+            Dim runTask = Task.Run(Function() GarnoTorClient.RunScanWorkerAndMonitorAsync(workerExe, workerTmpPath, sSourceName, bShowSourceSelector, AddressOf Scanning_FileScanned, pagesToScan:=iPagesToScan, winForm:=Me))
 
             While Not runTask.IsCompleted
                 ' DoEvents keeps the form responsive during the wait. It also runs queued UI
@@ -410,14 +404,14 @@ Partial Public Class ObdeRo
             .Duplex = True,
             .UseFeeder = True,
             .ResolutionDpi = 300,
-            .PixelMode = Functions.Scanning.Native.PixelMode.Color
+            .PixelMode = Functions.Scanning.Native.PixelMode.RgbColor
         }
             Dim ct As CancellationToken = _scanCts.Token
 
             'Fire-and-forget call with cancellation support
             Dim th = New Threading.Thread(
             Sub()
-                ckTwain.ScanAsync(req, ct)
+                ckTwain.ScanAsync(req, IntPtr.Zero, ct)
             End Sub)
 
             th.SetApartmentState(Threading.ApartmentState.STA)

@@ -20,13 +20,7 @@ Imports CkTwain = DraviVo.TwainLib
 Partial Public Class ObdeRo
     Inherits System.Windows.Forms.Form
 
-    <DllImport("user32.dll", EntryPoint:="SetWindowLong", SetLastError:=True)>
-    Private Shared Function SetWindowLong(hWnd As IntPtr, nIndex As Integer, dwNewLong As IntPtr) As IntPtr
-    End Function
 
-    <DllImport("user32.dll", EntryPoint:="GetWindowRect")>
-    Private Shared Function GetWindowRect(hWnd As IntPtr, ByRef lpRect As WindowRect) As Boolean
-    End Function
 
 
     ' <<== Scanning
@@ -267,6 +261,16 @@ Partial Public Class ObdeRo
 
     ' <<== AsyncBatchRecover
 #Region "AsyncBatchRecover"
+    ''' <summary>
+    ''' Start-up worker: queues on the background releaser the batches an earlier run left half
+    ''' published (AsyncProcessing.xml with a publishing state). Runs off the UI thread, so the view
+    ''' is not touched; a failure is only logged.
+    ''' </summary>
+    Private Sub ReleasePendingBatches()
+        Dim errMsg As String = ""
+        If Not oThThumbs.BatchReleasePendingBatchesAsync(False, errMsg) Then TrackLog("ReleasePendingBatches: " & errMsg, 1)
+    End Sub
+
     Private Sub AddBatchToList(worksetName As String, batchName As String)
         Try
             ' The = test ignores case under Option Compare Text, but Items.Contains uses String
@@ -303,8 +307,6 @@ Partial Public Class ObdeRo
         End Try
 
     End Sub
-
-    Private Delegate Sub SetStateCallback(state As String, currentStateMsg As String, stateColor As Color, stateImage As Image)
 
     Private Sub UpdateReleaserStatusAsync(state As String, currentStateMsg As String, stateColor As Color, stateImage As Image)
         Try

@@ -9,12 +9,6 @@ Imports MelnoRo.Localizations
 Partial Public Class ObdeRo
     Inherits System.Windows.Forms.Form
 
-    Private Declare Auto Function SetWindowLong Lib "user32.dll" (ByVal p0 As IntPtr, _
-     ByVal p1 As Integer, ByVal p2 As IntPtr) As IntPtr
-    'Windows OS API Call 
-    <DllImport("user32.dll", EntryPoint:="GetWindowRect")>
-    Private Shared Function GetWindowRect(ByVal p0 As IntPtr, ByRef p1 As WindowRect) As Boolean
-    End Function
 
     Public Function BatchImportFromThubanPoolCacheAsyncStart(worksetName As String, itemsToCache As Integer, threadsToCache As Integer)
         Dim errMsg As String = ""
@@ -53,7 +47,7 @@ Partial Public Class ObdeRo
                 If taskDic.Count + batchesCompletedList.Count < itemsToCache Then
 
                     Dim threadDataset As New DataSet
-                    If Not oUserCredentials.WorksetProcessAsyncThubanGetList(worksetName, threadDataset, itemsToCache, errMsg) Then
+                    If Not oUserCredentials.WorksetProcessAsyncElvenixGetList(worksetName, threadDataset, itemsToCache, errMsg) Then
                         PostWorksetStatus(worksetName, "GetWork", errMsg)
                         Return False
                     Else
@@ -215,6 +209,65 @@ LoadMonitor:
 
 
     End Function
+    ''' <summary>
+    ''' Auto-open without a cache: takes the next item of the workset's Thuban list into a new
+    ''' batch named after it and selects that batch.
+    ''' </summary>
+    Public Function BatchImportFromThubanOpenNext(ByRef errMsg As String) As Boolean
+        Dim ws As String = cmbWorkSet.Text
+        Dim oData As DataSet = Nothing
+        If Not oUserCredentials.WorksetProcessAsyncElvenixGetList(ws, oData, 1, errMsg) Then Return False
+        If oData Is Nothing OrElse oData.Tables.Count = 0 OrElse oData.Tables(0).Rows.Count = 0 Then
+            errMsg = ckLocalizations.NoItemToProcess
+            Return False
+        End If
+        Dim oTable As DataTable = oData.Tables(0)
+        Dim sIdu As String = CStr(oTable.Rows(0)(If(oTable.Columns.Contains("ITEM_ID"), "ITEM_ID", oTable.Columns(0).ColumnName)))
+        If Not BatchImportFromThuban2NewBatch(ws, sIdu, errMsg) Then Return False
+        AddBatchToList(ws, sIdu)
+        cmbBatches.Text = sIdu
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Auto-open with a cache: keeps one pool robot per workset filling batches in the background
+    ''' (BatchImportFromThubanPoolCacheAsyncStart) and opens the first batch it has ready other than
+    ''' the current one.
+    ''' </summary>
+    Public Function BatchImportFromThubanPoolCacheRobot(ByRef errMsg As String) As Boolean
+        Dim ws As String = cmbWorkSet.Text
+        Dim oRobot As Task = Nothing
+        If Not oElvenixWorksetCacheRobot.TryGetValue(ws, oRobot) OrElse oRobot.IsCompleted Then
+            Dim iItems As Integer = nupThubanInputAutoOpenCacheItems.Value, iThreads As Integer = nupThubanInputAutoOpenThreads.Value
+            oElvenixWorksetCacheRobot(ws) = Task.Run(Sub() BatchImportFromThubanPoolCacheAsyncStart(ws, iItems, iThreads))
+        End If
+        For Each sBatch As String In oUserCredentials.BatchGetLists(ws, True)
+            If sBatch <> cmbBatches.Text Then
+                AddBatchToList(ws, sBatch)
+                cmbBatches.Text = sBatch
+                Return True
+            End If
+        Next
+        errMsg = ckLocalizations.NoItemToProcess
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Lists the workset's Thuban items in the workflow panel (oThubanWorkflow), from where
+    ''' btnThubanWorkflowAddSelected adds the selected ones to the batch.
+    ''' </summary>
+    Public Function BatchImportFromThubanShowResults(ByRef errMsg As String) As Boolean
+        Dim oData As DataSet = Nothing
+        If Not oUserCredentials.WorksetProcessAsyncElvenixGetList(cmbWorkSet.Text, oData, 0, errMsg) Then Return False
+        If oThubanWorkflow Is Nothing Then
+            oThubanWorkflow = New ThMonitorStep With {.Top = btnThubanWorkflowRefresh.Bottom + 6, .Left = 6, .Size = New Size(PanelThubanWorkflow.Width - 12, 400)}
+            PanelThubanWorkflow.Controls.Add(oThubanWorkflow)
+        End If
+        oThubanWorkflow.UIUpdateInterface(oData)
+        If Not PanelThubanWorkflow.Visible Then PanelShowHide(PanelThubanWorkflow)
+        Return True
+    End Function
+
     Public Function BatchImportFromTh(ByRef errMsg As String, Optional sThubanInputCriteria As String = "") As Boolean
         Try
 

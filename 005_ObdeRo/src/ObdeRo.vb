@@ -3,7 +3,7 @@ Imports System.Threading
 Imports System.Reflection
 Imports DraviVo
 Imports DraviVo.ThImgOps
-Imports ObdeRo.Functions.Scanning.Native
+Imports Functions.Scanning.Native
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class ObdeRo
@@ -77,26 +77,8 @@ Partial Public Class ObdeRo
     ''' thread does.
     ''' </summary>
     Friend WithEvents BackgroundWorker1 As System.ComponentModel.BackgroundWorker
-    Friend WithEvents chkInputCaptikaBatches As CheckBox
 
-    ''' <summary>
-    ''' Sets a window long value and returns the previous one. A previous value of zero is
-    ''' legitimate, so failure is known only when the return is zero and Marshal.GetLastWin32Error
-    ''' is non-zero. SetLastError:=True is what makes that error readable.
-    ''' </summary>
-    <DllImport("user32.dll", EntryPoint:="SetWindowLong", SetLastError:=True)>
-    Private Shared Function SetWindowLong(ByVal hWnd As IntPtr, ByVal nIndex As Integer, ByVal dwNewLong As IntPtr) As IntPtr
-    End Function
 
-    ''' <summary>
-    ''' Fills a RECT with the window's outer bounds in screen coordinates, including the frame. The
-    ''' structure passed must be laid out as four Int32 fields in the order Left, Top, Right,
-    ''' Bottom. Right and Bottom are exclusive, so Left 100 and Right 900 give a width of 800. The
-    ''' contents are not meaningful when the call returns False.
-    ''' </summary>
-    <DllImport("user32.dll", EntryPoint:="GetWindowRect")>
-    Private Shared Function GetWindowRect(ByVal hWnd As IntPtr, ByRef lpRect As WindowRect) As Boolean
-    End Function
 
     ''' <summary>
     ''' With SetWindowLong, index -8 changes the owner of a top-level window, not its parent. An

@@ -158,7 +158,7 @@ Public Class ThEulaManager
     End Function
 
     Private Function SaveRtfSnapshot(acceptanceDateUtc As DateTime) As String
-        Dim snapshotsDir As String = Path.Combine(CaptikaPathConfigGet(), LOCAL_SNAPSHOTS_FOLDER)
+        Dim snapshotsDir As String = Path.Combine(DralanexPathConfigGet(), LOCAL_SNAPSHOTS_FOLDER)
         If Not Directory.Exists(snapshotsDir) Then
             Directory.CreateDirectory(snapshotsDir)
         End If
@@ -186,7 +186,7 @@ Public Class ThEulaManager
     ''' </summary>
     Private Sub LogEulaEvent(message As String)
         Try
-            ThGdip.CaptikaTrackLog("CAPTIKA", "ThEulaManager", CtkLogType.error, CtkNotifyLevel.TRACK_DEVELOPER, message)
+            ThGdip.DralanexTrackLog("CAPTIKA", "ThEulaManager", enmLogType.Err, enmLogItemType.Trace, message)
         Catch
         End Try
     End Sub
@@ -226,7 +226,7 @@ Public Class ThEulaManager
     End Function
 
     Private Function GetLocalAcceptancePath() As String
-        Return Path.Combine(CaptikaPathConfigGet(), LOCAL_ACCEPTANCE_FILE)
+        Return Path.Combine(DralanexPathConfigGet(), LOCAL_ACCEPTANCE_FILE)
     End Function
 
     ''' <summary>

@@ -8,7 +8,7 @@ Imports Functions.Security
 Partial Public Class frmConfigApp
     Inherits Form
 
-    Dim oCaptikaConfig As DraviVo.ThCaptikaConfig
+    Dim oCaptikaConfig As DraviVo.ThDralanexConfig
     ' Valor mostrado en el campo de la clave de firma de tokens de API
     ' cuando ya existe una clave configurada: se muestra una máscara en
     ' lugar de la clave real
@@ -25,9 +25,9 @@ Partial Public Class frmConfigApp
         Dim sServer As String = ""
         Try
             ' If the main configuration can't be read, nothing on the form is touched.
-            If ThImgOps.ThGdip.CaptikaConfigGet(oCaptikaConfig, sCurrentPath, sOtherCaptikaPath, False) = False Then
+            If ThImgOps.ThGdip.DralanexConfigGet(oCaptikaConfig, sCurrentPath, sOtherCaptikaPath, False) = False Then
                 errMsg = "ConfigGet: no se pudo leer la configuración principal de Captika."
-                ckConfig.TrackLog("CAPTIKA", eLogTyp.eError, errMsg)
+                ckConfig.TrackLog("CAPTIKA", enmLogType.Err, errMsg)
                 Return False
             End If
 
@@ -179,7 +179,7 @@ Partial Public Class frmConfigApp
                 ' A failure here only leaves the sync tree unticked. It is logged as an alert, and
                 ' errMsg is cleared so the load still returns True.
                 If Not ConfigTreeCheck(.ConfigurationFilesToSyncronize, errMsg) Then
-                    ckConfig.TrackLog("CAPTIKA", eLogTyp.eAlert, "ConfigGet: no se pudo tildar el árbol de sincronización: " & errMsg)
+                    ckConfig.TrackLog("CAPTIKA", enmLogType.Warning, "ConfigGet: no se pudo tildar el árbol de sincronización: " & errMsg)
                     errMsg = "" 'No detiene todo el Get, queda el árbol sin tildar
                 End If
 
@@ -195,9 +195,9 @@ Partial Public Class frmConfigApp
                 txtConfigEngineThubanTruPreviousPage.Text = .ConfigurationEngineThubanPreviousURL
                 txtConfigEngineThubanEndPoint.Text = .ConfigurationEngineThubanEndPoint
                 txtConfigEngineThubanUser.Text = .ConfigurationEngineThubanUser
-                ' Decrypted with the MACHINE origin, like the SharePoint credentials below. The
-                ' certificate password further down uses the BACKEND origin instead.
-                txtConfigEngineThubanPass.Text = Secrets.Decrypt(.ConfigurationEngineThubanPass, SecretOrigin.MACHINE, "CaptikaConfig.ConfigurationEngineThubanPass")
+                ' Decrypted with the SecFileCbc origin, like the SharePoint credentials below and the
+                ' certificate password further down.
+                txtConfigEngineThubanPass.Text = Secrets.Decrypt(.ConfigurationEngineThubanPass, SecretOrigin.SecFileCbc, "CaptikaConfig.ConfigurationEngineThubanPass")
                 txtConfigEngineThubanItemClass.Text = .ConfigurationEngineThubanItemClass
                 txtConfigEngineThubanItemName.Text = .ConfigurationEngineThubanItemName
                 txtConfigEngineThubanItemFields.Text = .ConfigurationEngineThubanItemFields
@@ -223,8 +223,8 @@ Partial Public Class frmConfigApp
                     rbConfigEngineSharepointLoginCredentials.Checked = True
 
                 End If
-                txtConfigEngineSharepointLoginUser.Text = Secrets.Decrypt(.ConfigurationEngineSharepointLoginUser, SecretOrigin.MACHINE, "CaptikaConfig.ConfigurationEngineSharepointLoginUser")
-                txtConfigEngineSharepointLoginPassword.Text = Secrets.Decrypt(.ConfigurationEngineSharepointLoginPassword, SecretOrigin.MACHINE, "CaptikaConfig.ConfigurationEngineSharepointLoginPassword")
+                txtConfigEngineSharepointLoginUser.Text = Secrets.Decrypt(.ConfigurationEngineSharepointLoginUser, SecretOrigin.SecFileCbc, "CaptikaConfig.ConfigurationEngineSharepointLoginUser")
+                txtConfigEngineSharepointLoginPassword.Text = Secrets.Decrypt(.ConfigurationEngineSharepointLoginPassword, SecretOrigin.SecFileCbc, "CaptikaConfig.ConfigurationEngineSharepointLoginPassword")
                 ' Empty or Nothing shows the "Cloud" filter.
                 If .ConfigurationEngineCaptikaCloudServer = "" Then
                     cmbConfigEngineCaptikaCloudServerFilter.Text = "Cloud"
@@ -251,7 +251,7 @@ Partial Public Class frmConfigApp
                 SetClampedNumericValue(nupWebScanAPiPortHttp, .APIPortHttp)
                 SetClampedNumericValue(nupWebScanAPiPortHttps, .APIPortHttps)
                 txtWebScanAPisCertifName.Text = .APIsCertifName
-                txtWebScanAPisCertifPass.Text = Secrets.Decrypt(.APIsCertifPass, SecretOrigin.BACKEND, "CaptikaConfig.APIsCertifPass")
+                txtWebScanAPisCertifPass.Text = Secrets.Decrypt(.APIsCertifPass, SecretOrigin.SecFileCbc, "CaptikaConfig.APIsCertifPass")
                 cmbWebScanAPiConnectionStr.Text = .APIDBConnectionStr
 
                 ' Uses the designer's range, as do the three limits below.
@@ -291,7 +291,7 @@ Partial Public Class frmConfigApp
                     ' Get no debe tronarse por un valor inesperado: Off es
                     ' el más seguro (la documentación no se expone).
                     If Len(sDocsMode) > 0 Then
-                        ckConfig.TrackLog("CAPTIKA", eLogTyp.eAlert, "ConfigGet: APIDocsMode='" & sDocsMode & "' no es un valor reconocido (Off / Authenticated / Anonymous). Se muestra Off, que es como lo interpreta la API.")
+                        ckConfig.TrackLog("CAPTIKA", enmLogType.Warning, "ConfigGet: APIDocsMode='" & sDocsMode & "' no es un valor reconocido (Off / Authenticated / Anonymous). Se muestra Off, que es como lo interpreta la API.")
                     End If
                     ' This relies on Off being the first item of cmbAPIDocsMode; reordering the
                     ' items changes what unknown values fall back to. An empty value also lands
@@ -317,11 +317,11 @@ Partial Public Class frmConfigApp
 
             Return True
         Catch ex As System.Security.Cryptography.CryptographicException
-            ckConfig.TrackEx(ex, eLogTyp.eError, "")
+            ckConfig.TrackEx(ex, enmLogType.Err, "")
             errMsg = "ConfigGet: no se pudo descifrar un valor de la configuración. Si este archivo se copió desde otro equipo, las credenciales hay que volver a ingresarlas en esta máquina. Detalle: " & ex.Message
             Return False
         Catch ex As Exception
-            ckConfig.TrackEx(ex, eLogTyp.eError, "")
+            ckConfig.TrackEx(ex, enmLogType.Err, "")
             errMsg = "ConfigGet: " & ex.Message
             Return False
         End Try
@@ -344,18 +344,18 @@ Partial Public Class frmConfigApp
         ' caller goes on.
         Try
             If value < nup.Minimum Then
-                ckConfig.TrackLog("CAPTIKA", eLogTyp.eAlert, $"ConfigGet: {nup.Name} tenía {value} en la configuración, por debajo " &
+                ckConfig.TrackLog("CAPTIKA", enmLogType.Warning, $"ConfigGet: {nup.Name} tenía {value} en la configuración, por debajo " &
                                   $"del mínimo {nup.Minimum}. Se ajusta al mínimo.")
                 nup.Value = nup.Minimum
             ElseIf value > nup.Maximum Then
-                ckConfig.TrackLog("CAPTIKA", eLogTyp.eAlert, $"ConfigGet: {nup.Name} tenía {value} en la configuración, por encima " &
+                ckConfig.TrackLog("CAPTIKA", enmLogType.Warning, $"ConfigGet: {nup.Name} tenía {value} en la configuración, por encima " &
                                   $"del máximo {nup.Maximum}. Se ajusta al máximo.")
                 nup.Value = nup.Maximum
             Else
                 nup.Value = value
             End If
         Catch ex As Exception
-            ckConfig.TrackEx(ex, eLogTyp.eAlert, "")
+            ckConfig.TrackEx(ex, enmLogType.Warning, "")
         End Try
     End Sub
 End Class

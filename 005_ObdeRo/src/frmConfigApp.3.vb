@@ -10,20 +10,6 @@ Partial Public Class frmConfigApp
     'marcador en vez del valor (no se expone la clave en UI). La presencia del marcador al
     'guardar significa "no tocar"; campo vacío = borrar; texto nuevo = rotar.
 
-    Friend WithEvents rbConfigEngineElvenix As System.Windows.Forms.RadioButton
-    Friend WithEvents txtConfigEngineElvenixPass As System.Windows.Forms.TextBox
-    Friend WithEvents txtConfigEngineElvenixUser As System.Windows.Forms.TextBox
-    Friend WithEvents txtConfigEngineElvenixEndPoint As System.Windows.Forms.TextBox
-    Friend WithEvents txtConfigEngineElvenixItemName As System.Windows.Forms.TextBox
-    Friend WithEvents txtConfigEngineElvenixItemClass As System.Windows.Forms.TextBox
-    Friend WithEvents txtConfigEngineElvenixItemFields As System.Windows.Forms.TextBox
-    Friend WithEvents tvConfigEngineElvenixComponents As System.Windows.Forms.TreeView
-    Friend WithEvents txtAuthenticateElvenixEndPoint As System.Windows.Forms.TextBox
-    Friend WithEvents txtAuthenticateElvenixAdminUsers As System.Windows.Forms.TextBox
-    Friend WithEvents txtConfigEngineElvenixItemFieldsUpdatePrevious As System.Windows.Forms.TextBox
-    Friend WithEvents txtAuthenticateElvenixTruPreviousPage As System.Windows.Forms.TextBox
-    Friend WithEvents txtConfigEngineElvenixTruPreviousPage As System.Windows.Forms.TextBox
-    Friend WithEvents txtAuthenticateElvenixProxyServer As System.Windows.Forms.TextBox
 
     'ConfigSave
     Public Function ConfigSave(ByRef errMsg As String) As Boolean
@@ -56,12 +42,12 @@ Partial Public Class frmConfigApp
                         Return False
                     End If
                 Case "Elvenix"
-                    If txtAuthenticateElvenixEndPoint.Text = "" Then
-                        errMsg = ckLocalizations.ThCaptikaConfigAuthenticationElvenixEndPoint
+                    If txtAuthenticateThubanEndPoint.Text = "" Then
+                        errMsg = ckLocalizations.ThCaptikaConfigAuthenticationThubanEndPoint
                         Return False
                     End If
-                    If txtAuthenticateElvenixAdminUsers.Text = "" Then
-                        errMsg = ckLocalizations.ThCaptikaConfigAuthenticationElvenixAdminList
+                    If txtAuthenticateThubanAdminUsers.Text = "" Then
+                        errMsg = ckLocalizations.ThCaptikaConfigAuthenticationThubanAdminList
                         Return False
                     End If
             End Select
@@ -108,7 +94,7 @@ Partial Public Class frmConfigApp
                     DraviVo.ThOCRLib.TesseractDefaultLibrary = .OCRLibrary
                 End If
                 .GeneralBatchName = cmbGeneralBatchName.Text
-                .GeneralLog2Elvenix = cmbGeneralLog2Elvenix.Text
+                .GeneralLog2Elvenix = cmbGeneralLog2Thuban.Text
                 .TimeOutPDFExtractImages = nupTimeOutPDFExtractImages.Value
                 .TimeOutPDFExtractPages = nupTimeOutPDFExtractPages.Value
                 .ServiceHealthMemRestart = nupServiceHealthMemRestart.Value
@@ -135,9 +121,9 @@ Partial Public Class frmConfigApp
                 ' the dialog are dropped. The password is taken from the item Tag exactly as held
                 ' there.
                 .AuthenticationCaptikaUsers.Clear()
-                Dim oUser As DraviVo.ThCaptikaUser
+                Dim oUser As DraviVo.ThDralanexUser
                 For g = 0 To lvAuthenticateInternalUsersList.Items.Count - 1
-                    oUser = New DraviVo.ThCaptikaUser
+                    oUser = New DraviVo.ThDralanexUser
                     oUser.UserID = lvAuthenticateInternalUsersList.Items(g).Text
                     oUser.UserPass = lvAuthenticateInternalUsersList.Items(g).Tag
                     oUser.UserName = lvAuthenticateInternalUsersList.Items(g).SubItems(1).Text
@@ -164,12 +150,12 @@ Partial Public Class frmConfigApp
                 .AuthenticationDomainDefault = txtAuthenticateDomainName.Text
                 .AuthenticationDomainAdminGroups = txtAuthenticateDomainAdminGroups.Text
                 .AuthenticationDomainUserGroups = txtAuthenticateDomainUserGroups.Text
-                .AuthenticationElvenixProxy = txtAuthenticateElvenixProxyServer.Text
-                .AuthenticationElvenixPreviousURL = txtAuthenticateElvenixTruPreviousPage.Text
-                .AuthenticationElvenixEndPoint = txtAuthenticateElvenixEndPoint.Text
+                .AuthenticationElvenixProxy = txtAuthenticateThubanProxyServer.Text
+                .AuthenticationElvenixPreviousURL = txtAuthenticateThubanTruPreviousPage.Text
+                .AuthenticationElvenixEndPoint = txtAuthenticateThubanEndPoint.Text
                 ' Split on "|" gives one entry per name, so "ana|luis" gives two. Empty text still
                 ' gives one entry holding an empty string, and that entry is added.
-                Dim authThuAdms As String() = Split(txtAuthenticateElvenixAdminUsers.Text, "|")
+                Dim authThuAdms As String() = Split(txtAuthenticateThubanAdminUsers.Text, "|")
                 .AuthenticationElvenixAdminUsers.Clear()
                 For Each AdmThuItem As String In authThuAdms
                     .AuthenticationElvenixAdminUsers.Add(AdmThuItem)
@@ -181,7 +167,7 @@ Partial Public Class frmConfigApp
                     .ConfigurationEngine = DraviVo.ConfigurationEngine.FileSystem
                 ElseIf rbConfigEngineFTP.Checked Then
                     .ConfigurationEngine = DraviVo.ConfigurationEngine.FTP
-                ElseIf rbConfigEngineElvenix.Checked Then
+                ElseIf rbConfigEngineThuban.Checked Then
                     .ConfigurationEngine = DraviVo.ConfigurationEngine.Elvenix
                 ElseIf rbConfigEngineSharepoint.Checked Then
                     .ConfigurationEngine = DraviVo.ConfigurationEngine.SharePoint
@@ -193,7 +179,7 @@ Partial Public Class frmConfigApp
                 .ConfigurationFilesToSyncronize.Clear()
                 ' Only second-level nodes are read, so top-level nodes act as groups. A checked
                 ' node with no Tag throws, and the general Catch below reports it.
-                For Each oNode As TreeNode In tvConfigEngineElvenixComponents.Nodes
+                For Each oNode As TreeNode In tvConfigEngineThubanComponents.Nodes
                     For Each oNode2 As TreeNode In oNode.Nodes
                         If oNode2.Checked Then
                             .ConfigurationFilesToSyncronize.Add(oNode2.Tag.ToString)
@@ -204,17 +190,17 @@ Partial Public Class frmConfigApp
                 .ConfigurationEngineDelPreviousWorkbenches = chkConfigEngineDelPreviousWorkbenches.Checked
                 .ConfigurationEngineDelPreviousTemplates = chkConfigEngineDelPreviousTemplates.Checked
                 .ConfigurationEngineFSMasterPath = txtConfigEngineFSMasterPath.Text
-                .ConfigurationEngineElvenixProxyURL = txtAuthenticateElvenixProxyServer.Text       'Use the same Proxy Than Authenticate
-                .ConfigurationEngineElvenixPreviousURL = txtConfigEngineElvenixTruPreviousPage.Text
-                .ConfigurationEngineElvenixEndPoint = txtConfigEngineElvenixEndPoint.Text
-                .ConfigurationEngineElvenixUser = txtConfigEngineElvenixUser.Text
+                .ConfigurationEngineElvenixProxyURL = txtAuthenticateThubanProxyServer.Text       'Use the same Proxy Than Authenticate
+                .ConfigurationEngineElvenixPreviousURL = txtConfigEngineThubanTruPreviousPage.Text
+                .ConfigurationEngineElvenixEndPoint = txtConfigEngineThubanEndPoint.Text
+                .ConfigurationEngineElvenixUser = txtConfigEngineThubanUser.Text
                 ' Each secret is protected under its own label string. If protection fails, the
                 ' CryptographicException handler below returns False before SaveConfig runs.
-                .ConfigurationEngineElvenixPass = Functions.Security.Secrets.Protect(txtConfigEngineElvenixPass.Text, "CaptikaConfig.ConfigurationEngineElvenixPass", Functions.Security.SecFileKeyClass.None)
-                .ConfigurationEngineElvenixItemClass = txtConfigEngineElvenixItemClass.Text
-                .ConfigurationEngineElvenixItemName = txtConfigEngineElvenixItemName.Text
-                .ConfigurationEngineElvenixItemFields = txtConfigEngineElvenixItemFields.Text
-                .ConfigurationEngineElvenixItemFieldsUpdatePrevious = txtConfigEngineElvenixItemFieldsUpdatePrevious.Text
+                .ConfigurationEngineElvenixPass = Functions.Security.Secrets.Protect(txtConfigEngineThubanPass.Text, "CaptikaConfig.ConfigurationEngineElvenixPass", Functions.Security.SecFileKeyClass.Machine)
+                .ConfigurationEngineElvenixItemClass = txtConfigEngineThubanItemClass.Text
+                .ConfigurationEngineElvenixItemName = txtConfigEngineThubanItemName.Text
+                .ConfigurationEngineElvenixItemFields = txtConfigEngineThubanItemFields.Text
+                .ConfigurationEngineElvenixItemFieldsUpdatePrevious = txtConfigEngineThubanItemFieldsUpdatePrevious.Text
                 .ConfigurationEngineSharepointSiteURL = txtConfigEngineSharepointSiteURL.Text
                 ' If neither login option is selected, the schema is stored as "Network".
                 If rbConfigEngineSharepointLoginIntegrated.Checked Then
@@ -226,8 +212,8 @@ Partial Public Class frmConfigApp
                 End If
                 ' The SharePoint user name is protected like the password, not stored as plain
                 ' text.
-                .ConfigurationEngineSharepointLoginUser = Functions.Security.Secrets.Protect(txtConfigEngineSharepointLoginUser.Text, "CaptikaConfig.ConfigurationEngineSharepointLoginUser", Functions.Security.SecFileKeyClass.None)
-                .ConfigurationEngineSharepointLoginPassword = Functions.Security.Secrets.Protect(txtConfigEngineSharepointLoginPassword.Text, "CaptikaConfig.ConfigurationEngineSharepointLoginPassword", Functions.Security.SecFileKeyClass.None)
+                .ConfigurationEngineSharepointLoginUser = Functions.Security.Secrets.Protect(txtConfigEngineSharepointLoginUser.Text, "CaptikaConfig.ConfigurationEngineSharepointLoginUser", Functions.Security.SecFileKeyClass.Machine)
+                .ConfigurationEngineSharepointLoginPassword = Functions.Security.Secrets.Protect(txtConfigEngineSharepointLoginPassword.Text, "CaptikaConfig.ConfigurationEngineSharepointLoginPassword", Functions.Security.SecFileKeyClass.Machine)
                 .ConfigurationEngineSharepointLibrary = txtConfigEngineSharepointLibrary.Text
                 .ConfigurationEngineSharepointItemName = txtConfigEngineSharepointItemName.Text
                 .ConfigurationEngineSharepointCriteria = rtConfigEngineSharepointCriteria.Text
@@ -251,7 +237,7 @@ Partial Public Class frmConfigApp
                 .APIPortHttps = CType(nupWebScanAPiPortHttps.Value, Int32)
                 .APIsCertifName = txtWebScanAPisCertifName.Text
                 ' The certificate password uses its own label, separate from the other secrets.
-                .APIsCertifPass = Functions.Security.Secrets.Protect(txtWebScanAPisCertifPass.Text, "CaptikaConfig.APIsCertifPass", Functions.Security.SecFileKeyClass.None)
+                .APIsCertifPass = Functions.Security.Secrets.Protect(txtWebScanAPisCertifPass.Text, "CaptikaConfig.APIsCertifPass", Functions.Security.SecFileKeyClass.Machine)
                 .APIDBConnectionStr = cmbWebScanAPiConnectionStr.Text
                 '
                 'Passphrase de firma de tokens JWT (sección API): se valida con
@@ -269,7 +255,7 @@ Partial Public Class frmConfigApp
                         If Len(.APITokenSigningKey) > 0 Then
                             ' The warning is logged only when a key was actually stored, so saving
                             ' an empty field again adds no log entry.
-                            Functions.ckConfig.TrackLog("CAPTIKA", DraviVo.iTrackLogType.Warning,
+                            Functions.ckConfig.TrackLog("CAPTIKA", Functions.enmLogType.Warning,
                                                         "ConfigSave: se borró la passphrase de firma JWT; la clave pasa a derivarse del KEK de esta máquina. Los tokens vigentes quedan inválidos.")
                         End If
                         .APITokenSigningKey = String.Empty
@@ -288,8 +274,8 @@ Partial Public Class frmConfigApp
                         End If
                         ' The new passphrase is protected before it is stored, and every save of a
                         ' new value logs the warning, because existing tokens stop validating.
-                        .APITokenSigningKey = Functions.Security.Secrets.Protect(apiSigningKeyText, "CaptikaConfig.APITokenSigningKey", Functions.Security.SecFileKeyClass.None)
-                        Functions.ckConfig.TrackLog("CAPTIKA", DraviVo.iTrackLogType.Warning,
+                        .APITokenSigningKey = Functions.Security.Secrets.Protect(apiSigningKeyText, "CaptikaConfig.APITokenSigningKey", Functions.Security.SecFileKeyClass.Machine)
+                        Functions.ckConfig.TrackLog("CAPTIKA", Functions.enmLogType.Warning,
                                                     "ConfigSave: se definió una passphrase de firma JWT nueva. Los tokens vigentes quedan inválidos y los clientes de API tienen que autenticarse de nuevo.")
                     End If
                 End If
@@ -312,7 +298,7 @@ Partial Public Class frmConfigApp
                 ' The warning is logged on every save while the mode stays Anonymous, not only
                 ' when it changes.
                 If .APIDocsMode = "Anonymous" Then
-                    Functions.ckConfig.TrackLog("CAPTIKA", DraviVo.iTrackLogType.Warning,
+                    Functions.ckConfig.TrackLog("CAPTIKA", Functions.enmLogType.Warning,
                                                 "ConfigSave: APIDocsMode=Anonymous. La documentacion de la API queda publica en este nodo. Es para laboratorio, no para produccion.")
                 End If
                 .AmazonDefaultSecFile = cmbAmazonDefaultSecFile.Text
@@ -334,7 +320,7 @@ Partial Public Class frmConfigApp
             Return True
         Catch ex As System.Security.Cryptography.CryptographicException
             'No se pudo proteger un secreto: la configuración no se guarda.
-            Functions.ckConfig.TrackEx(ex, DraviVo.iTrackLogType.Error, "", "ConfigSave", "C:\LocalSourceCodes\CaptikaNet10\ObdeRoNET\Forms\frmConfigApp.vb")
+            Functions.ckConfig.TrackEx(ex, Functions.enmLogType.Err, "", "ConfigSave", "C:\LocalSourceCodes\CaptikaNet10\ObdeRoNET\Forms\frmConfigApp.vb")
             ' This handler must stay ahead of the general one, because CryptographicException also
             ' derives from Exception. It marks a failed protection step, and nothing has been
             ' saved.
@@ -343,7 +329,7 @@ Partial Public Class frmConfigApp
         Catch ex As Exception
             ' Any other failure, such as a null Tag or a failed conversion, ends here. Fields
             ' already copied stay in oCaptikaConfig unsaved.
-            Functions.ckConfig.TrackEx(ex, DraviVo.iTrackLogType.Error, "", "ConfigSave", "C:\LocalSourceCodes\CaptikaNet10\ObdeRoNET\Forms\frmConfigApp.vb")
+            Functions.ckConfig.TrackEx(ex, Functions.enmLogType.Err, "", "ConfigSave", "C:\LocalSourceCodes\CaptikaNet10\ObdeRoNET\Forms\frmConfigApp.vb")
             errMsg = "ConfigSave: " & ex.Message
             Return False
         End Try

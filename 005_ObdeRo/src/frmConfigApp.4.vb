@@ -7,7 +7,7 @@ Partial Public Class frmConfigApp
 
 #Region "App Visual Personalization"
 
-    Dim oCaptikaConfigVisualTemplate As DraviVo.ThCaptikaConfigVisualTemplate
+    Dim oCaptikaConfigVisualTemplate As DraviVo.ThDralanexConfigVisualTemplate
     Dim bNewImageLogin As Boolean
     Dim bNewImageLogo As Boolean
     Dim bNewImageToolbar As Boolean
@@ -21,7 +21,7 @@ Partial Public Class frmConfigApp
             ' Returns True only after the whole template has been applied. It returns False if the
             ' template cannot be read or if any later step throws; in that case errMsg starts with
             ' "ConfigTemplateGet: ".
-            If DraviVo.ThImgOps.ThGdip.CaptikaVisualCustomizationGet(oCaptikaConfigVisualTemplate, TemplateName, errMsg) Then
+            If DraviVo.ThImgOps.ThGdip.DralanexVisualCustomizationGet(oCaptikaConfigVisualTemplate, TemplateName, errMsg) Then
 
                 With oCaptikaConfigVisualTemplate
 

@@ -46,13 +46,8 @@ Partial Class frmConfigApp
     Friend WithEvents btnConfigEngineSharepointCriteriaCreate As System.Windows.Forms.Button
     Friend WithEvents btnWorkbenchReset As System.Windows.Forms.Button
     Friend WithEvents rbConfigEngineCMIS As System.Windows.Forms.RadioButton
-    Friend WithEvents PanelConfigEngineDralanexCloud As System.Windows.Forms.Panel
     Friend WithEvents Label41 As System.Windows.Forms.Label
-    Friend WithEvents oConfigEngineDralanexCloudList As DraviVo.ThMonitorStep
-    Friend WithEvents txtConfigEngineDralanexCloudName As System.Windows.Forms.TextBox
     Friend WithEvents Label42 As System.Windows.Forms.Label
-    Friend WithEvents btnConfigEngineDralanexCloudSave As System.Windows.Forms.Button
-    Friend WithEvents txtConfigEngineDralanexCloudDesc As System.Windows.Forms.TextBox
     Friend WithEvents Label43 As System.Windows.Forms.Label
 
 End Class

@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports DraviVo
 Imports DraviVo.ThImgOps.ThGdip
-Imports ObdeRo.Functions
+Imports Functions
 
 Partial Public Class frmConfigApp
     Inherits System.Windows.Forms.Form
@@ -226,7 +226,7 @@ Partial Public Class frmConfigApp
         Try
             Dim strAppUpdatePath As String = ckConfig.RootPathGet + "AppUpdate\"
             If ListOfItemsToCheck IsNot Nothing Then
-                For Each ParentNode As TreeNode In tvConfigEngineElvenixComponents.Nodes
+                For Each ParentNode As TreeNode In tvConfigEngineThubanComponents.Nodes
                     For Each ChildNode As TreeNode In ParentNode.Nodes
                         ' Every child is unchecked first, so only items in the list end up
                         ' checked. A Nothing list leaves the checks as they are.
@@ -277,7 +277,7 @@ Partial Public Class frmConfigApp
     Function ConfigTreeCheckedColors() As Boolean
         Dim colorChecked As Color = Color.DodgerBlue
         Try
-            For Each ParentNode As TreeNode In tvConfigEngineElvenixComponents.Nodes
+            For Each ParentNode As TreeNode In tvConfigEngineThubanComponents.Nodes
                 ' Everything is reset to black first, so nodes unchecked since the last call lose
                 ' their highlight. A parent is highlighted when any of its children is checked;
                 ' its own check state is not used.
@@ -305,15 +305,15 @@ Partial Public Class frmConfigApp
         Dim strInstancePath As String
         Try
             ' Clearing drops all check marks, so ConfigTreeCheck has to run again to restore them.
-            tvConfigEngineElvenixComponents.Nodes.Clear()
-            tvConfigEngineElvenixComponents.Nodes.Add("Batches")
-            tvConfigEngineElvenixComponents.Nodes.Add("Workbenches")
-            tvConfigEngineElvenixComponents.Nodes.Add("ImageTemplates")
-            tvConfigEngineElvenixComponents.Nodes.Add("Customize")
-            tvConfigEngineElvenixComponents.Nodes.Add("AppUpdate")
-            tvConfigEngineElvenixComponents.Nodes.Add("DigitalSignatures")
-            tvConfigEngineElvenixComponents.Nodes.Add("Demos")
-            For Each Folder As TreeNode In tvConfigEngineElvenixComponents.Nodes
+            tvConfigEngineThubanComponents.Nodes.Clear()
+            tvConfigEngineThubanComponents.Nodes.Add("Batches")
+            tvConfigEngineThubanComponents.Nodes.Add("Workbenches")
+            tvConfigEngineThubanComponents.Nodes.Add("ImageTemplates")
+            tvConfigEngineThubanComponents.Nodes.Add("Customize")
+            tvConfigEngineThubanComponents.Nodes.Add("AppUpdate")
+            tvConfigEngineThubanComponents.Nodes.Add("DigitalSignatures")
+            tvConfigEngineThubanComponents.Nodes.Add("Demos")
+            For Each Folder As TreeNode In tvConfigEngineThubanComponents.Nodes
                 ' RootPathGet is joined to the folder name without a separator, so it must end
                 ' with a backslash. Missing folders are created so the directory listings below do
                 ' not throw.

@@ -28,7 +28,6 @@ Partial Class frmConfigApp
     Friend WithEvents Label33 As Label
     Friend WithEvents txtGeneralPDFEnginePriorizeList As TextBox
     Friend WithEvents Label47 As Label
-    Friend WithEvents cmbGeneralLog2Elvenix As ComboBox
     Friend WithEvents Label48 As Label
     Friend WithEvents Label49 As Label
     Friend WithEvents Label50 As Label

@@ -67,7 +67,7 @@ Partial Public Class frmConfigApp
         ' Option Compare Text makes these matches ignore case. The panels depend on the combo's
         ' literal item text.
         gbAuthenticationWindows.Visible = IIf(cmbAuthenticationMode.Text = "Windows", True, False)
-        gbAuthenticationDralanex.Visible = IIf(cmbAuthenticationMode.Text = "Internal", True, False)
+        gbAuthenticationCaptika.Visible = IIf(cmbAuthenticationMode.Text = "Internal", True, False)
         gbAuthenticationThuban.Visible = IIf(cmbAuthenticationMode.Text = "Thuban", True, False)
     End Sub
 
@@ -107,7 +107,7 @@ Partial Public Class frmConfigApp
 
 
             If result Is Nothing Then
-                ShowMsg(ThDralanexConfigAuthenticationWindowsDomainConnect + domainName, MessageBoxButtons.OK, "Dralanex Software", 0)
+                ShowMsg(ThCaptikaConfigAuthenticationWindowsDomainConnect + domainName, MessageBoxButtons.OK, "Dralanex Software", 0)
             Else
                 Dim lvResultEntry As DirectoryServices.DirectoryEntry = result.GetDirectoryEntry()
                 Dim groupCount As Integer = result.Properties("memberOf").Count
@@ -121,7 +121,7 @@ Partial Public Class frmConfigApp
                     StartOUPos = group.IndexOf("=", 1)
                     EndOUPos = group.IndexOf(",", 1)
                     If StartOUPos = -1 Then
-                        ShowMsg(ThDralanexConfigAuthenticationWindowsDomainErrors, MessageBoxButtons.OK, "Dralanex Software", 0)
+                        ShowMsg(ThCaptikaConfigAuthenticationWindowsDomainErrors, MessageBoxButtons.OK, "Dralanex Software", 0)
                     End If
 
                     ' Keeps the text between the first "=" and the first ",". For example,
@@ -129,13 +129,13 @@ Partial Public Class frmConfigApp
                     OUGroup = group.Substring(StartOUPos + 1, EndOUPos - StartOUPos - 1)
                     ' Stored group lists are wrapped in pipes, so searching for "|name|" matches
                     ' whole names only. "|Scan|" does not match inside "|Scanners|".
-                    clbAuthenticateDomainAdminGroups.Items.Add(OUGroup, (oDralanexConfig.AuthenticationDomainAdminGroups.Contains("|" + OUGroup + "|") = True))
-                    clbAuthenticateDomainUserGroups.Items.Add(OUGroup, (oDralanexConfig.AuthenticationDomainUserGroups.Contains("|" + OUGroup + "|") = True))
+                    clbAuthenticateDomainAdminGroups.Items.Add(OUGroup, (oCaptikaConfig.AuthenticationDomainAdminGroups.Contains("|" + OUGroup + "|") = True))
+                    clbAuthenticateDomainUserGroups.Items.Add(OUGroup, (oCaptikaConfig.AuthenticationDomainUserGroups.Contains("|" + OUGroup + "|") = True))
                 Next
 
             End If
         Catch ex As Exception
-            ShowMsg(ThDralanexConfigAuthenticationWindowsDomainConnect + domainName + vbCrLf + "Err: " & ex.Message, MessageBoxButtons.OK, "Dralanex Software", 0)
+            ShowMsg(ThCaptikaConfigAuthenticationWindowsDomainConnect + domainName + vbCrLf + "Err: " & ex.Message, MessageBoxButtons.OK, "Dralanex Software", 0)
         End Try
     End Sub
 
@@ -558,7 +558,7 @@ Partial Public Class frmConfigApp
         Dim errorMsg As String
         ' errorMsg is filled by the call and added to the message whether the check passed or
         ' failed.
-        Dim bRet As Boolean = ThImgOps.ThGdip.oUserCredential.ThubanConnect(txtAuthenticateThubanProxyServer.Text, txtAuthenticateThubanTruPreviousPage.Text, txtAuthenticateThubanEndPoint.Text,
+        Dim bRet As Boolean = ThImgOps.ThGdip.oUserCredential.ElvenixConnect(txtAuthenticateThubanProxyServer.Text, txtAuthenticateThubanTruPreviousPage.Text, txtAuthenticateThubanEndPoint.Text,
                                                    txtAuthenticateThubanUser.Text, txtAuthenticateThubanPass.Text, errorMsg)
 
         If bRet Then
@@ -572,9 +572,9 @@ Partial Public Class frmConfigApp
         PanelConfigEngineThuban.Visible = True
         ' The engine panels take the cloud panel's left position and stretch to the form's right
         ' edge.
-        PanelConfigEngineThuban.Left = PanelConfigEngineDralanexCloud.Left
+        PanelConfigEngineThuban.Left = PanelConfigEngineCaptikaCloud.Left
         PanelConfigEngineThuban.Width = Width - PanelConfigEngineThuban.Left
-        PanelConfigEngineDralanexCloud.Visible = False
+        PanelConfigEngineCaptikaCloud.Visible = False
         PanelConfigEngineFileSystem.Visible = False
         PanelConfigEngineSharepoint.Visible = False
     End Sub
@@ -583,22 +583,22 @@ Partial Public Class frmConfigApp
         PanelConfigEngineThuban.Visible = False
         PanelConfigEngineFileSystem.Visible = False
         PanelConfigEngineSharepoint.Visible = False
-        PanelConfigEngineDralanexCloud.Visible = False
+        PanelConfigEngineCaptikaCloud.Visible = False
     End Sub
 
     Private Sub ShowFileSystemPanel(sender As Object, e As EventArgs) Handles rbConfigEngineFileSystem.CheckedChanged
         PanelConfigEngineThuban.Visible = False
         PanelConfigEngineFileSystem.Visible = True
-        PanelConfigEngineFileSystem.Left = PanelConfigEngineDralanexCloud.Left
+        PanelConfigEngineFileSystem.Left = PanelConfigEngineCaptikaCloud.Left
         PanelConfigEngineFileSystem.Width = Width - PanelConfigEngineFileSystem.Left
         PanelConfigEngineSharepoint.Visible = False
-        PanelConfigEngineDralanexCloud.Visible = False
+        PanelConfigEngineCaptikaCloud.Visible = False
     End Sub
 
     Private Sub ResetEnginePanels(sender As Object, e As EventArgs) Handles rbConfigEngineNone.CheckedChanged
         PanelConfigEngineThuban.Visible = False
         PanelConfigEngineFileSystem.Visible = False
         PanelConfigEngineSharepoint.Visible = False
-        PanelConfigEngineDralanexCloud.Visible = False
+        PanelConfigEngineCaptikaCloud.Visible = False
     End Sub
 End Class

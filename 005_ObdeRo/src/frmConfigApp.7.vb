@@ -17,7 +17,7 @@ Imports System.Security.Cryptography
 
 Imports Amazon
 Imports Amazon.S3.Model
-Imports ObdeRo.Functions.ckConfig
+Imports Functions.ckConfig
 
 Partial Public Class frmConfigApp
     Inherits System.Windows.Forms.Form
@@ -29,9 +29,9 @@ Partial Public Class frmConfigApp
         PanelConfigEngineSharepoint.Visible = True
         ' The SharePoint panel takes the cloud panel's left position and stretches to the form's
         ' right edge.
-        PanelConfigEngineSharepoint.Left = PanelConfigEngineDralanexCloud.Left
+        PanelConfigEngineSharepoint.Left = PanelConfigEngineCaptikaCloud.Left
         PanelConfigEngineSharepoint.Width = Me.Width - PanelConfigEngineSharepoint.Left
-        PanelConfigEngineDralanexCloud.Visible = False
+        PanelConfigEngineCaptikaCloud.Visible = False
     End Sub
 
     Private Sub HideAllConfigPanels(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbConfigEngineCMIS.CheckedChanged
@@ -39,27 +39,27 @@ Partial Public Class frmConfigApp
         PanelConfigEngineThuban.Visible = False
         PanelConfigEngineFileSystem.Visible = False
         PanelConfigEngineSharepoint.Visible = False
-        PanelConfigEngineDralanexCloud.Visible = False
+        PanelConfigEngineCaptikaCloud.Visible = False
     End Sub
 
-    Private Sub OnDralanexCloudChecked(sender As Object, e As EventArgs) Handles rbConfigEngineDralanexCloud.CheckedChanged
+    Private Sub OnDralanexCloudChecked(sender As Object, e As EventArgs) Handles rbConfigEngineCaptikaCloud.CheckedChanged
         Try
-            PanelConfigEngineDralanexCloud.Visible = True
+            PanelConfigEngineCaptikaCloud.Visible = True
             ' CheckedChanged also fires when the button is unchecked, so the fetch only happens
             ' for the newly checked button. It fetches "ALL" only when the list is still empty.
             If CType(sender, RadioButton).Checked Then
                 Dim rErr As String = ""
-                If oConfigEngineDralanexCloudList.GetSelectedListObject.Items.Count = 0 Then
-                    If Not DralanexCloudConfigGet("ALL", rErr) Then
+                If oConfigEngineCaptikaCloudList.GetSelectedListObject.Items.Count = 0 Then
+                    If Not CaptikaCloudConfigGet("ALL", rErr) Then
                         ShowMsg("DralanexCloud: " & rErr)
                     End If
                 End If
             End If
             ' The list stays hidden when nothing was loaded, including after a failed fetch.
-            If oConfigEngineDralanexCloudList.GetSelectedListObject.Items.Count = 0 Then
-                oConfigEngineDralanexCloudList.Visible = False
+            If oConfigEngineCaptikaCloudList.GetSelectedListObject.Items.Count = 0 Then
+                oConfigEngineCaptikaCloudList.Visible = False
             Else
-                oConfigEngineDralanexCloudList.Visible = True
+                oConfigEngineCaptikaCloudList.Visible = True
             End If
         Catch ex As Exception
             ShowMsg("DralanexCloud: " & ex.Message)
@@ -92,7 +92,7 @@ Partial Public Class frmConfigApp
             ShowMsg(rErr)
             Exit Sub
         End If
-        ShowMsg(ckLocalizations.ThDralanexConfigThubanConfigSave)
+        ShowMsg(ckLocalizations.ThCaptikaConfigThubanConfigSave)
     End Sub
 
     Private Sub OnThubanQueryServerClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnThubanConfigEngineThubanQueryServer.Click
@@ -115,7 +115,7 @@ Partial Public Class frmConfigApp
 
         ' The returned text is appended on success as well as on failure, so any detail from the
         ' login is shown either way.
-        If DraviVo.ThImgOps.ThGdip.ThubanHttpLogin(Proxy, PreviousPage, EndpointUrl, User, Password, nAttempts, rErr) Then
+        If DraviVo.ThImgOps.ThGdip.ElvenixHttpLogin(Proxy, PreviousPage, EndpointUrl, User, Password, nAttempts, rErr) Then
             ShowMsg(ckLocalizations.Thuban_CheckConectionOK & rErr)
         Else
             ShowMsg(ckLocalizations.Thuban_CheckConectionFailed & rErr)
@@ -151,7 +151,7 @@ Partial Public Class frmConfigApp
             'Check if something were selected to save
             If Not bItemChecked Then
                 ' Nothing checked means nothing is zipped or uploaded.
-                errMsg = ckLocalizations.ThDralanexConfigThubanConfigNoItemsChecked
+                errMsg = ckLocalizations.ThCaptikaConfigThubanConfigNoItemsChecked
                 Return False
             End If
 
@@ -168,7 +168,7 @@ Partial Public Class frmConfigApp
                             oTxt.BackColor = System.Drawing.Color.White
                         Else
                             oTxt.BackColor = System.Drawing.Color.PaleVioletRed
-                            errMsg = ckLocalizations.ThDralanexConfigThubanConfigMissingFields
+                            errMsg = ckLocalizations.ThCaptikaConfigThubanConfigMissingFields
                             Return False
                         End If
                     End If
@@ -205,7 +205,7 @@ Partial Public Class frmConfigApp
                     errMsg = ckLocalizations.Sharepoint_ConnectionFailed & errMsg & vbNewLine & vbNewLine & "URL: " & txtConfigEngineSharepointSiteURL.Text
                 End If
             Else
-                errMsg = ckLocalizations.ThDralanexConfigThubanConfigZipFailed & vbNewLine & errMsg
+                errMsg = ckLocalizations.ThCaptikaConfigThubanConfigZipFailed & vbNewLine & errMsg
             End If
             Return False
 
@@ -239,7 +239,7 @@ Partial Public Class frmConfigApp
             Next
             'Check if something were selected to save
             If Not bItemChecked Then
-                errMsg = ckLocalizations.ThDralanexConfigThubanConfigNoItemsChecked
+                errMsg = ckLocalizations.ThCaptikaConfigThubanConfigNoItemsChecked
                 Return False
             End If
 
@@ -255,7 +255,7 @@ Partial Public Class frmConfigApp
                             oTxt.BackColor = System.Drawing.Color.White
                         Else
                             oTxt.BackColor = System.Drawing.Color.PaleVioletRed
-                            errMsg = ckLocalizations.ThDralanexConfigThubanConfigMissingFields
+                            errMsg = ckLocalizations.ThCaptikaConfigThubanConfigMissingFields
                             Return False
                         End If
                     End If
@@ -271,7 +271,7 @@ Partial Public Class frmConfigApp
                     errMsg = ckLocalizations.Thuban_CheckConectionFailed & errMsg
                 End If
             Else
-                errMsg = ckLocalizations.ThDralanexConfigThubanConfigZipFailed & vbNewLine & errMsg
+                errMsg = ckLocalizations.ThCaptikaConfigThubanConfigZipFailed & vbNewLine & errMsg
             End If
             Return False
 
@@ -294,7 +294,7 @@ Partial Public Class frmConfigApp
             ' into the error message.
             sAttributeValue = Mid(txtConfigEngineThubanItemFields.Text, 1, InStr(txtConfigEngineThubanItemFields.Text, "=") - 1)
 
-            If DraviVo.ThImgOps.ThGdip.ThubanHttpItemsQuery(txtConfigEngineThubanProxy.Text,
+            If DraviVo.ThImgOps.ThGdip.ElvenixHttpItemsQuery(txtConfigEngineThubanProxy.Text,
                                                                txtConfigEngineThubanTruPreviousPage.Text,
                                                                txtConfigEngineThubanEndPoint.Text,
                                                                txtConfigEngineThubanUser.Text,
@@ -329,59 +329,59 @@ Partial Public Class frmConfigApp
         txtConfigEngineFSMasterPath.Text = FolderBrowserDialog1.SelectedPath
     End Sub
 
-    Private Sub OnDralanexCloudRefreshClick(sender As Object, e As EventArgs) Handles cmbConfigEngineDralanexCloudFilter.SelectedIndexChanged
+    Private Sub OnDralanexCloudRefreshClick(sender As Object, e As EventArgs) Handles cmbConfigEngineCaptikaCloudFilter.SelectedIndexChanged
         ' The cloud load handler disables the form while it resets this combo. That keeps a
         ' selection change here from starting a second fetch.
         If Me.Enabled Then
             Dim rErr As String = ""
             Dim DralanexCloudConfigName As String
-            If cmbConfigEngineDralanexCloudFilter.Text = "" Then
+            If cmbConfigEngineCaptikaCloudFilter.Text = "" Then
                 DralanexCloudConfigName = "ALL"
             Else
-                DralanexCloudConfigName = cmbConfigEngineDralanexCloudFilter.Text
+                DralanexCloudConfigName = cmbConfigEngineCaptikaCloudFilter.Text
             End If
 
-            If Not DralanexCloudConfigGet(DralanexCloudConfigName, rErr) Then
+            If Not CaptikaCloudConfigGet(DralanexCloudConfigName, rErr) Then
                 ShowMsg(rErr)
             End If
         End If
     End Sub
 
-    Private Sub OnDralanexCloudPanelLoad(sender As Object, e As EventArgs) Handles cmbConfigEngineDralanexCloudServerFilter.SelectedIndexChanged
+    Private Sub OnDralanexCloudPanelLoad(sender As Object, e As EventArgs) Handles cmbConfigEngineCaptikaCloudServerFilter.SelectedIndexChanged
         Dim rErr As String = ""
         Try
             Me.Enabled = False
             ' Skipped only when the engine is FileSystem and the cloud option is not checked.
-            If oDralanexConfig.ConfigurationEngine <> ConfigurationEngine.FileSystem OrElse rbConfigEngineDralanexCloud.Checked() Then
+            If oCaptikaConfig.ConfigurationEngine <> ConfigurationEngine.FileSystem OrElse rbConfigEngineCaptikaCloud.Checked() Then
                 Dim DralanexCloudConfigName As String
-                Select Case cmbConfigEngineDralanexCloudServerFilter.Text
+                Select Case cmbConfigEngineCaptikaCloudServerFilter.Text
                     Case "Cloud"
-                        btnConfigEngineDralanexCloudDelete.Visible = True
-                        btnConfigEngineDralanexCloudSave.Visible = True
-                        btnConfigEngineDralanexCloudNew.Visible = True
+                        btnConfigEngineCaptikaCloudDelete.Visible = True
+                        btnConfigEngineCaptikaCloudSave.Visible = True
+                        btnConfigEngineCaptikaCloudNew.Visible = True
                     Case "CloudDemos"
                         ' The startup config must contain the pipe-delimited token. The pipes keep
                         ' a longer token that merely contains this name from matching, and the
                         ' comparison ignores case.
                         Dim bViewDemoSelect As Boolean = IIf(InStr(txtGeneralStartupConfigs.Text, "|ManageDemoConfigCloudInterface|", CompareMethod.Text) > 0, True, False)
-                        btnConfigEngineDralanexCloudDelete.Visible = bViewDemoSelect
-                        btnConfigEngineDralanexCloudSave.Visible = bViewDemoSelect
-                        btnConfigEngineDralanexCloudNew.Visible = bViewDemoSelect
+                        btnConfigEngineCaptikaCloudDelete.Visible = bViewDemoSelect
+                        btnConfigEngineCaptikaCloudSave.Visible = bViewDemoSelect
+                        btnConfigEngineCaptikaCloudNew.Visible = bViewDemoSelect
                     Case Else
                         ' Other servers show the buttons according to the user's delete and add
                         ' rights.
-                        btnConfigEngineDralanexCloudDelete.Visible = ThGdip.oUserCredential.bAdminConfigDel
-                        btnConfigEngineDralanexCloudSave.Visible = ThGdip.oUserCredential.bAdminConfigAdd
-                        btnConfigEngineDralanexCloudNew.Visible = ThGdip.oUserCredential.bAdminConfigAdd
+                        btnConfigEngineCaptikaCloudDelete.Visible = ThGdip.oUserCredential.bAdminConfigDel
+                        btnConfigEngineCaptikaCloudSave.Visible = ThGdip.oUserCredential.bAdminConfigAdd
+                        btnConfigEngineCaptikaCloudNew.Visible = ThGdip.oUserCredential.bAdminConfigAdd
                 End Select
                 ' Clearing the filter makes the fetch below always request "ALL".
-                cmbConfigEngineDralanexCloudFilter.Text = ""
-                If cmbConfigEngineDralanexCloudFilter.Text = "" Then
+                cmbConfigEngineCaptikaCloudFilter.Text = ""
+                If cmbConfigEngineCaptikaCloudFilter.Text = "" Then
                     DralanexCloudConfigName = "ALL"
                 Else
-                    DralanexCloudConfigName = cmbConfigEngineDralanexCloudFilter.Text
+                    DralanexCloudConfigName = cmbConfigEngineCaptikaCloudFilter.Text
                 End If
-                If Not DralanexCloudConfigGet(DralanexCloudConfigName, rErr) Then
+                If Not CaptikaCloudConfigGet(DralanexCloudConfigName, rErr) Then
                     ShowMsg(rErr)
                 End If
             End If
@@ -392,22 +392,22 @@ Partial Public Class frmConfigApp
         End Try
     End Sub
 
-    Private Sub OnDralanexCloudSaveClick(sender As Object, e As EventArgs) Handles btnConfigEngineDralanexCloudSave.Click
+    Private Sub OnDralanexCloudSaveClick(sender As Object, e As EventArgs) Handles btnConfigEngineCaptikaCloudSave.Click
         Dim rErr As String = ""
         Try
             Me.Enabled = False
-            If ShowMsg(ckLocalizations.ThDralanexConfigDralanexCloudConfigSaveConfirm & " " & txtConfigEngineDralanexCloudName.Text,
+            If ShowMsg(ckLocalizations.ThCaptikaConfigCaptikaCloudConfigSaveConfirm & " " & txtConfigEngineCaptikaCloudName.Text,
                         MessageBoxButtons.YesNo,
                         "Dralanex Software", MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
                 If Not ConfigSave(rErr) Then
                     ShowMsg(rErr)
                 End If
-                If Not DralanexCloudConfigSet(rErr) Then
+                If Not CaptikaCloudConfigSet(rErr) Then
                     ShowMsg(rErr)
                 Else
-                    ShowMsg(txtConfigEngineDralanexCloudName.Text & " " & ckLocalizations.ThDralanexConfigThubanConfigSave)
+                    ShowMsg(txtConfigEngineCaptikaCloudName.Text & " " & ckLocalizations.ThCaptikaConfigThubanConfigSave)
                     ' The list is refreshed with the tags text as the filter, which may be empty.
-                    DralanexCloudConfigGet(cmbConfigEngineDralanexCloudTags.Text, rErr)
+                    CaptikaCloudConfigGet(cmbConfigEngineCaptikaCloudTags.Text, rErr)
                 End If
             End If
 
@@ -418,7 +418,7 @@ Partial Public Class frmConfigApp
         End Try
     End Sub
 
-    Private Sub OnDralanexCloudDownloadClick(sender As Object, e As EventArgs) Handles btnConfigEngineDralanexCloudDownload.Click
+    Private Sub OnDralanexCloudDownloadClick(sender As Object, e As EventArgs) Handles btnConfigEngineCaptikaCloudDownload.Click
         Dim rErr As String = ""
         Dim sDralanexConfig As String
         Dim hash As String
@@ -427,7 +427,7 @@ Partial Public Class frmConfigApp
         Try
             ' Maps the server filter to a source name. Any other value resets the filter to
             ' "Cloud".
-            Select Case cmbConfigEngineDralanexCloudServerFilter.Text
+            Select Case cmbConfigEngineCaptikaCloudServerFilter.Text
                 Case "Cloud"
                     sDralanexConfig = "ThubanCloud"
                 Case "CloudDemos"
@@ -435,18 +435,18 @@ Partial Public Class frmConfigApp
                 Case "Thuban"
                     sDralanexConfig = "ThubanIntegrated"
                 Case Else
-                    cmbConfigEngineDralanexCloudServerFilter.Text = "Cloud"
+                    cmbConfigEngineCaptikaCloudServerFilter.Text = "Cloud"
                     sDralanexConfig = "ThubanCloud"
             End Select
 
             ' The server mapping above runs even when no configuration is selected.
-            If txtConfigEngineDralanexCloudName.Text = "" Then
-                ShowMsg(ckLocalizations.DralanexConfigSelectOne)
+            If txtConfigEngineCaptikaCloudName.Text = "" Then
+                ShowMsg(ckLocalizations.CaptikaConfigSelectOne)
                 Exit Sub
             End If
             ' The hash is read before the sync and the tree refresh run.
-            hash = txtConfigEngineDralanexCloudHash.Text
-            If Not DraviVo.ThImgOps.ThGdip.DralanexConfigSyncronizeDralanexCloud(sDralanexConfig, txtConfigEngineDralanexCloudName.Text, "", True, rErr) Then
+            hash = txtConfigEngineCaptikaCloudHash.Text
+            If Not DraviVo.ThImgOps.ThGdip.DralanexConfigSyncronizeDralanexCloud(sDralanexConfig, txtConfigEngineCaptikaCloudName.Text, "", True, rErr) Then
                 ' A failure with an empty message exits without telling the user.
                 If rErr <> "" Then
                     ShowMsg(rErr)
@@ -465,62 +465,62 @@ Partial Public Class frmConfigApp
                 DraviVo.ThImgOps.ThGdip.DralanexConfigSyncronizeGetContentList(hash, FilePaths, rErr)
                 ConfigTreeCheck(FilePaths)
             End If
-            ShowMsg(ckLocalizations.ThDralanexConfigDralanexCloudConfigDownloadedOK)
+            ShowMsg(ckLocalizations.ThCaptikaConfigCaptikaCloudConfigDownloadedOK)
         Catch ex As Exception
         End Try
 
     End Sub
 
-    Private Sub OnDralanexCloudNewClick(sender As Object, e As EventArgs) Handles btnConfigEngineDralanexCloudNew.Click
+    Private Sub OnDralanexCloudNewClick(sender As Object, e As EventArgs) Handles btnConfigEngineCaptikaCloudNew.Click
         Try
             Dim rErr As String = ""
             ConfigTreeRefresh(rErr)
 
-            txtConfigEngineDralanexCloudDesc.Text = ""
-            txtConfigEngineDralanexCloudName.Text = ""
+            txtConfigEngineCaptikaCloudDesc.Text = ""
+            txtConfigEngineCaptikaCloudName.Text = ""
             ' With the name cleared, Download and Delete refuse to run until an item is selected
             ' again.
-            txtConfigEngineDralanexCloudHash.Text = ""
+            txtConfigEngineCaptikaCloudHash.Text = ""
         Catch ex As Exception
         End Try
     End Sub
 
-    Private Sub OnDralanexCloudDeleteClick(sender As Object, e As EventArgs) Handles btnConfigEngineDralanexCloudDelete.Click
+    Private Sub OnDralanexCloudDeleteClick(sender As Object, e As EventArgs) Handles btnConfigEngineCaptikaCloudDelete.Click
         Dim rErr As String = ""
         Try
             Me.Enabled = False
             ' Exit Sub inside Try still runs Finally, so the form is re-enabled.
-            If txtConfigEngineDralanexCloudName.Text = "" Then
-                ShowMsg(ckLocalizations.ThDralanexConfigDralanexCloudConfigSelect)
+            If txtConfigEngineCaptikaCloudName.Text = "" Then
+                ShowMsg(ckLocalizations.ThCaptikaConfigCaptikaCloudConfigSelect)
                 Exit Sub
             End If
-            If ShowMsg(ckLocalizations.ThDralanexConfigDralanexCloudConfigDeleteConfirm & txtConfigEngineDralanexCloudName.Text,
+            If ShowMsg(ckLocalizations.ThCaptikaConfigCaptikaCloudConfigDeleteConfirm & txtConfigEngineCaptikaCloudName.Text,
                         MessageBoxButtons.YesNo,
                         "Dralanex Software", MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
-                If Not DralanexCloudConfigDel(rErr) Then
+                If Not CaptikaCloudConfigDel(rErr) Then
                     ShowMsg(rErr)
                 Else
                     Dim sFilter As String
                     ' An empty tags filter reloads the list with "ALL".
-                    If cmbConfigEngineDralanexCloudTags.Text = "" Then
+                    If cmbConfigEngineCaptikaCloudTags.Text = "" Then
                         sFilter = "ALL"
                     Else
-                        sFilter = cmbConfigEngineDralanexCloudTags.Text
+                        sFilter = cmbConfigEngineCaptikaCloudTags.Text
                     End If
-                    DralanexCloudConfigGet(sFilter, rErr)
-                    ShowMsg(ckLocalizations.ThDralanexConfigDralanexCloudConfigDeleted)
+                    CaptikaCloudConfigGet(sFilter, rErr)
+                    ShowMsg(ckLocalizations.ThCaptikaConfigCaptikaCloudConfigDeleted)
                 End If
             End If
 
         Catch ex As Exception
-            ShowMsg("btnConfigEngineDralanexCloudDelete:" & ex.Message)
+            ShowMsg("btnConfigEngineCaptikaCloudDelete:" & ex.Message)
         Finally
             Me.Enabled = True
         End Try
     End Sub
 
-    Private Sub LoadDralanexCloudItem(oItem As ListViewItem) Handles oConfigEngineDralanexCloudList.ItemClicked,
-                                                                    oConfigEngineDralanexCloudList.ItemSelectionChanged
+    Private Sub LoadDralanexCloudItem(oItem As ListViewItem) Handles oConfigEngineCaptikaCloudList.ItemClicked,
+                                                                    oConfigEngineCaptikaCloudList.ItemSelectionChanged
         Dim rErr As String = ""
         Dim FilePaths As New List(Of String)
         Dim subItems As String()
@@ -529,9 +529,9 @@ Partial Public Class frmConfigApp
         Try
             ' Sub-item columns are 0 name, 1 description, 4 hash, 5 cloud path and 6 tags. A row
             ' with fewer than seven columns throws, and the empty Catch ignores it.
-            txtConfigEngineDralanexCloudName.Text = oItem.SubItems(0).Text
-            txtConfigEngineDralanexCloudDesc.Text = oItem.SubItems(1).Text
-            txtConfigEngineDralanexCloudHash.Text = oItem.SubItems(4).Text
+            txtConfigEngineCaptikaCloudName.Text = oItem.SubItems(0).Text
+            txtConfigEngineCaptikaCloudDesc.Text = oItem.SubItems(1).Text
+            txtConfigEngineCaptikaCloudHash.Text = oItem.SubItems(4).Text
             sCloudPath = oItem.SubItems(5).Text
 
             'First step update tree components
@@ -546,14 +546,14 @@ Partial Public Class frmConfigApp
                 ConfigTreeCheck(FilePaths)
             Else
                 ' The hash's content list is used only when the row has no explicit path.
-                If txtConfigEngineDralanexCloudHash.Text <> "" Then
-                    DraviVo.ThImgOps.ThGdip.DralanexConfigSyncronizeGetContentList(txtConfigEngineDralanexCloudHash.Text, FilePaths, rErr)
+                If txtConfigEngineCaptikaCloudHash.Text <> "" Then
+                    DraviVo.ThImgOps.ThGdip.DralanexConfigSyncronizeGetContentList(txtConfigEngineCaptikaCloudHash.Text, FilePaths, rErr)
                     ConfigTreeCheck(FilePaths)
                 End If
             End If
 
             'Second step update tags
-            cmbConfigEngineDralanexCloudTags.Text = oItem.SubItems(6).Text
+            cmbConfigEngineCaptikaCloudTags.Text = oItem.SubItems(6).Text
 
         Catch ex As Exception
         End Try

@@ -78,7 +78,7 @@ Partial Public Class frmConfigApp
                     ' In Oracle notation ComponentShow goes twice: as the ConfigType input and as
                     ' the name of a ResultSet output. Parameters are separated by "|" and carry no
                     ' "@".
-                    If oUserCredential.ThubanHTTPSPUseOracleNotation Then
+                    If oUserCredential.ElvenixHTTPSPUseOracleNotation Then
                         Me.oConfigEngineCaptikaCloudList.sMonitorStepSQLCommand = "StoredProcedureName=(ISP_CK_GETCONFIG)" &
                         " StoredProcedureParams=(ConfigType,string," & ComponentShow & "|" &
                         "ResultSet,ResultSet," & ComponentShow & ")"
@@ -250,7 +250,7 @@ Partial Public Class frmConfigApp
             End If
 
 
-            If Not CaptikaCompressFiles(ConfigPath, CaptikaCloudConfigSelectedComponentsZipedContentHash & ".ZIP", CaptikaCloudConfigSelectedComponents, errMsg) Then
+            If Not DralanexCompressFiles(ConfigPath, CaptikaCloudConfigSelectedComponentsZipedContentHash & ".ZIP", CaptikaCloudConfigSelectedComponents, errMsg) Then
                 ' The localized message comes first, then CaptikaCompressFiles' own error on a new
                 ' line.
                 errMsg = MelnoRo.Localizations.ckLocalizations.ThCaptikaConfigThubanConfigZipFailed & vbCrLf & errMsg
@@ -298,10 +298,10 @@ Partial Public Class frmConfigApp
                                                             "C_LICENCIA=" & "CloudDemos" & "|" &
                                                             "E_ESTADO=ACTIVO"
                 Case "Thuban"
-                    _CloudHTTPServerURL = oUserCredential.ThubanHttpPreviousURL
-                    _CloudHTTPEndPointServerURL = oUserCredential.ThubanHttpEndPoint
-                    _CloudHTTPServerUser = oUserCredential.ThubanHttpUser
-                    _CloudHTTPServerPass = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ThubanHTTPPassword)
+                    _CloudHTTPServerURL = oUserCredential.ElvenixHttpPreviousURL
+                    _CloudHTTPEndPointServerURL = oUserCredential.ElvenixHttpEndPoint
+                    _CloudHTTPServerUser = oUserCredential.ElvenixHttpUser
+                    _CloudHTTPServerPass = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword)
 
                     'INSERT OR UPDATE
                     Dim _SqlSpCreateOrUpdateServer As String = "StoredProcedureName=(ISP_CK_CREATE_RIGHT)" &
@@ -361,10 +361,10 @@ Partial Public Class frmConfigApp
                 _CloudHTTPServerUser = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oThubanLegacy.ThubanUserName)
                 _CloudHTTPServerPass = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oThubanLegacy.ThubanUserPass)
             Else
-                _CloudHTTPServerURL = oUserCredential.ThubanHttpPreviousURL
-                _CloudHTTPEndPointServerURL = oUserCredential.ThubanHttpEndPoint
-                _CloudHTTPServerUser = oUserCredential.ThubanHttpUser
-                _CloudHTTPServerPass = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ThubanHTTPPassword)
+                _CloudHTTPServerURL = oUserCredential.ElvenixHttpPreviousURL
+                _CloudHTTPEndPointServerURL = oUserCredential.ElvenixHttpEndPoint
+                _CloudHTTPServerUser = oUserCredential.ElvenixHttpUser
+                _CloudHTTPServerPass = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword)
             End If
 
             If Not ThImgOps.ThGdip.ThubanHttpWebItemUpdate(_Credentials, _CloudHTTPServerURL, _CloudHTTPEndPointServerURL,
@@ -381,7 +381,7 @@ Partial Public Class frmConfigApp
         End Try
     End Function
 
-    Private Sub OnCloudListMouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles cmbVisualCustomizationWellcomeWorkbench.MouseClick, oConfigEngineCaptikaCloudList.ItemClicked
+    Private Sub OnCloudListMouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles cmbVisualCustomizationWellcomeWorkbench.MouseClick
     End Sub
 
 #End Region

@@ -129,11 +129,11 @@ Partial Public Class frmConfigApp
 
     Private Sub SaveTemplateAs(sender As Object, e As EventArgs) Handles btnVisualCustomizationTemplateSave.Click
         Dim strMsg As String
-        Dim strName As String = InputBox(ckLocalizations.ThDralanexConfigVisualTemplateNameInput, , Me.cmbVisualCustomizationTemplateName.Text)
+        Dim strName As String = InputBox(ckLocalizations.ThCaptikaConfigVisualTemplateNameInput, , Me.cmbVisualCustomizationTemplateName.Text)
         ' InputBox returns "" both when cancelled and when left blank. Both cases are rejected
         ' here.
         If strName = "" Then
-            ShowMsg(ckLocalizations.ThDralanexConfigVisualTemplateNameInvalid)
+            ShowMsg(ckLocalizations.ThCaptikaConfigVisualTemplateNameInvalid)
             Exit Sub
         End If
         ' The name is checked with DataValidateTextForFileSystem before anything is saved.
@@ -153,7 +153,7 @@ Partial Public Class frmConfigApp
         Dim strMsg As String = Nothing
         If Not (Me.cmbVisualCustomizationTemplateName.Text) = "" Then
             ' Only Yes deletes. No and Cancel both leave the template in place.
-            If ShowMsg(ckLocalizations.ThDralanexConfigVisualTemplateDelete, MessageBoxButtons.YesNoCancel) = System.Windows.Forms.DialogResult.Yes Then
+            If ShowMsg(ckLocalizations.ThCaptikaConfigVisualTemplateDelete, MessageBoxButtons.YesNoCancel) = System.Windows.Forms.DialogResult.Yes Then
                 If Not ConfigTemplateDelete(strMsg) Then
                     ShowMsg(strMsg)
                     Exit Sub
@@ -175,9 +175,9 @@ Partial Public Class frmConfigApp
 
     Private Sub SaveTemplateCopy(sender As Object, e As EventArgs) Handles btnVisualCustomizationTemplateClone.Click
         Dim strMsg As String
-        Dim strName As String = InputBox(ckLocalizations.ThDralanexConfigVisualTemplateNameInput, , Me.cmbVisualCustomizationTemplateName.Text)
+        Dim strName As String = InputBox(ckLocalizations.ThCaptikaConfigVisualTemplateNameInput, , Me.cmbVisualCustomizationTemplateName.Text)
         If strName = "" Then
-            ShowMsg(ckLocalizations.ThDralanexConfigVisualTemplateNameInvalid)
+            ShowMsg(ckLocalizations.ThCaptikaConfigVisualTemplateNameInvalid)
             Exit Sub
         End If
         If Not (DraviVo.ThImgOps.ThGdip.DataValidateTextForFileSystem(strName)) Then
@@ -283,7 +283,7 @@ Partial Public Class frmConfigApp
         If Not SharepointConfigEngineSetConfig(strMsg) Then
             ShowMsg(strMsg)
         Else
-            ShowMsg(ckLocalizations.ThDralanexConfigThubanConfigSave)
+            ShowMsg(ckLocalizations.ThCaptikaConfigThubanConfigSave)
         End If
     End Sub
 
@@ -427,20 +427,20 @@ Partial Public Class frmConfigApp
     Private Sub OnFormShown(sender As Object, e As EventArgs) Handles Me.Shown
         Try
             If bShowDemosDownload Then
-                Me.picDralanexLogo.Visible = True
-                Me.picDralanexLogo.BringToFront()
+                Me.picCaptikaLogo.Visible = True
+                Me.picCaptikaLogo.BringToFront()
                 Me.btnCancelDemoClose.Visible = True
                 Me.tvConfigEngineThubanComponents.Height = 419
                 ' In demo mode the normal close and apply buttons are hidden, so
                 ' btnCancelDemoClose is the only button left to leave the form.
                 Me.btnCancel.Visible = False
-                Me.btnDralanexClose.Visible = False
+                Me.btnCaptikaClose.Visible = False
                 Me.btnApply.Visible = False
                 ' Demo mode opens the fourth tab, with the cloud source and the "CloudDemos"
                 ' filter already set.
                 Me.TabConfigApp.SelectedTab = Me.TabConfigApp.TabPages(3)
-                Me.rbConfigEngineDralanexCloud.Checked = True
-                Me.cmbConfigEngineDralanexCloudServerFilter.Text = "CloudDemos"
+                Me.rbConfigEngineCaptikaCloud.Checked = True
+                Me.cmbConfigEngineCaptikaCloudServerFilter.Text = "CloudDemos"
             End If
             ' The tab control is shown only after the demo layout is done, so it appears in its
             ' final state. If an exception happens earlier, it stays hidden and the error is only

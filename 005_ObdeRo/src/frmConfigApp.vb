@@ -23,8 +23,6 @@ Imports Microsoft.SharePoint.Client
 Partial Public Class frmConfigApp
     Inherits System.Windows.Forms.Form
 
-    Friend WithEvents rbConfigEngineDralanexCloud As RadioButton
-    Friend WithEvents cmbConfigEngineDralanexCloudServerFilter As ComboBox
     Friend WithEvents cmbGeneralLog2Thuban As ComboBox
     Friend WithEvents ColumnHeaderAPICli5 As ColumnHeader
     Friend WithEvents Label71 As Label
@@ -151,24 +149,24 @@ Partial Public Class frmConfigApp
                     ElseIf sTmpTabName = "TabVisualCustomization" Then
                         ' The markers are wrapped in pipes so that one name cannot match inside a
                         ' longer one.
-                        If Not oDralanexConfig.GeneralStartupConfigs.Contains("|TabVisualCustomization|") Then
+                        If Not oCaptikaConfig.GeneralStartupConfigs.Contains("|TabVisualCustomization|") Then
                             .TabPages.Remove(tab)
                         End If
                     ElseIf sTmpTabName = "TabConfiguration" Then
                         If Not bShowAdvanceChars Then
                             .TabPages.Remove(tab)
                         Else
-                            Me.rbConfigEngineDralanexCloud.Visible = Functions.ckConfig.ConfigGeneralSettingsExists("AllowCloudConfigurations")
+                            Me.rbConfigEngineCaptikaCloud.Visible = Functions.ckConfig.ConfigGeneralSettingsExists("AllowCloudConfigurations")
 
                         End If
                     ElseIf sTmpTabName = "TabCloudReports" Then
-                        If Not oDralanexConfig.GeneralStartupConfigs.Contains("|TabCloudReports|") Then
+                        If Not oCaptikaConfig.GeneralStartupConfigs.Contains("|TabCloudReports|") Then
                             .TabPages.Remove(tab)
                         End If
                     ElseIf sTmpTabName = "TabWebScan" Then
                         ' The WebScan tab is always kept. Only its API group depends on the
                         ' startup marker.
-                        Me.gbWebScanAPI.Visible = oDralanexConfig.GeneralStartupConfigs.Contains("|WebScanAPI|")
+                        Me.gbWebScanAPI.Visible = oCaptikaConfig.GeneralStartupConfigs.Contains("|WebScanAPI|")
 
                     End If
                 Next
@@ -186,8 +184,8 @@ Partial Public Class frmConfigApp
                 End If
             Next
 
-            Me.lblServiceThreads.Visible = oDralanexConfig.GeneralStartupConfigs.Contains("|WorkSetServiceAllowMultiThread|")
-            Me.nupServiceThreads.Visible = oDralanexConfig.GeneralStartupConfigs.Contains("|WorkSetServiceAllowMultiThread|")
+            Me.lblServiceThreads.Visible = oCaptikaConfig.GeneralStartupConfigs.Contains("|WorkSetServiceAllowMultiThread|")
+            Me.nupServiceThreads.Visible = oCaptikaConfig.GeneralStartupConfigs.Contains("|WorkSetServiceAllowMultiThread|")
 
             Try
                 Me.lblLicenseType.Text = DraviVo.ThImgOps.ThGdip.oUserCredential.GetAplicType
@@ -209,18 +207,18 @@ Partial Public Class frmConfigApp
             End Try
 
 
-            Me.cmbConfigEngineDralanexCloudServerFilter.Items.Add("Cloud")
-            Me.cmbConfigEngineDralanexCloudServerFilter.Items.Add("CloudDemos")
+            Me.cmbConfigEngineCaptikaCloudServerFilter.Items.Add("Cloud")
+            Me.cmbConfigEngineCaptikaCloudServerFilter.Items.Add("CloudDemos")
             ' The Thuban server is offered only under Thuban authentication, so COMMUNITY and
             ' FREE, which are forced to "None" above, never see it.
             If Me.cmbAuthenticationMode.Text = "Thuban" Then
-                Me.cmbConfigEngineDralanexCloudServerFilter.Items.Add("Thuban")
+                Me.cmbConfigEngineCaptikaCloudServerFilter.Items.Add("Thuban")
             End If
             ' An empty saved server falls back to "Cloud".
-            If oDralanexConfig.ConfigurationEngineDralanexCloudServer <> "" Then
-                Me.cmbConfigEngineDralanexCloudServerFilter.Text = oDralanexConfig.ConfigurationEngineDralanexCloudServer
+            If oCaptikaConfig.ConfigurationEngineDralanexCloudServer <> "" Then
+                Me.cmbConfigEngineCaptikaCloudServerFilter.Text = oCaptikaConfig.ConfigurationEngineDralanexCloudServer
             Else
-                Me.cmbConfigEngineDralanexCloudServerFilter.Text = "Cloud"
+                Me.cmbConfigEngineCaptikaCloudServerFilter.Text = "Cloud"
             End If
             ' Tab order is set after tabs are removed and controls are hidden, so it only covers
             ' what remains.
@@ -243,8 +241,8 @@ Partial Public Class frmConfigApp
     ''' <summary>
     ''' End stops the whole program at once, without closing or disposing the other forms.
     ''' </summary>
-    Private Sub ConfirmCloseApp(sender As Object, e As EventArgs) Handles btnDralanexClose.Click
-        If ShowMsg(ckLocalizations.DralanexCloseApp, MessageBoxButtons.YesNo, "Dralanex Software", 0) = DialogResult.Yes Then
+    Private Sub ConfirmCloseApp(sender As Object, e As EventArgs) Handles btnCaptikaClose.Click
+        If ShowMsg(ckLocalizations.CaptikaCloseApp, MessageBoxButtons.YesNo, "Dralanex Software", 0) = DialogResult.Yes Then
             End
         End If
     End Sub

@@ -158,7 +158,7 @@ Public Class frmKeyboardShortcuts
         AddHandler Me.txtFilter.TextChanged, Sub() BuildList(txtFilter.Text)
 
         Me.pnlTop.Dock = DockStyle.Top
-        Me.pnlTop.Height = 74
+        Me.pnlTop.Size = New Size(640, 74)
         Me.pnlTop.Controls.Add(lblLang)
         Me.pnlTop.Controls.Add(cmbLang)
         Me.pnlTop.Controls.Add(lblFilter)

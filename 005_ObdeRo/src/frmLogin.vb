@@ -9,11 +9,11 @@ Imports MelnoRo.Localizations
 
 Public Class frmLogin
     Private bNewVersion As Boolean
-    Private captikaCurrentVersion As String = Functions.ckConfig.CaptikaGetVersion()
+    Private captikaCurrentVersion As String = Functions.ckConfig.DralanexGetVersion()
     Private captikaLatestVersion As String
     Private captikaUrlDownloadLink As String
     Public mainFormLoaded As Boolean = False
-    Public oCaptikaConfig As New ThCaptikaConfig
+    Public oCaptikaConfig As New ThDralanexConfig
     Public WithEvents oUserCredentials As ThUserCredentials
     '///	<summary>
     '// 	Login Form Constructor
@@ -33,7 +33,7 @@ Public Class frmLogin
         Try
             If Process.GetProcessesByName("Captika").Count > 1 Then End
             'Show Software Version
-            lbl_CaptikaVersionNo.Text = Functions.ckConfig.CaptikaGetVersion()
+            lbl_CaptikaVersionNo.Text = Functions.ckConfig.DralanexGetVersion()
             'Check captika folder structure
             Functions.ckConfig.RootPathGet()
             ThImgOps.ThGdip.oUserCredential = New ThUserCredentials
@@ -51,7 +51,7 @@ Public Class frmLogin
             End If
             'Check new version
             Dim sReturn As String = ""
-            If Not ThImgOps.ThGdip.CaptikaLatestVersionCheck(sReturn, captikaUrlDownloadLink, captikaLatestVersion, bNewVersion, sIAIAErr) Then
+            If Not ThImgOps.ThGdip.DralanexLatestVersionCheck(sReturn, captikaUrlDownloadLink, captikaLatestVersion, bNewVersion, sIAIAErr) Then
                 If bNewVersion Then
                     'Captika update components
                     btnUpdateSoftware.Visible = True
@@ -73,7 +73,7 @@ Public Class frmLogin
             End If
 
             'Get captika config
-            If Not ThImgOps.ThGdip.CaptikaConfigGet(oCaptikaConfig, "", sIAIAErr, False) Then
+            If Not ThImgOps.ThGdip.DralanexConfigGet(oCaptikaConfig, "", sIAIAErr, False) Then
                 ShowMsg("Error recuperando configuración de Captika: " & sIAIAErr)
             End If
             ' Obtener los argumentos pasados al programa
@@ -92,7 +92,7 @@ Public Class frmLogin
                     Dim oScannerUser As New ThUserCredentials
                     oScannerUser.IsAvailable("")
                     Dim sWorkSet = Trim(Mid(arg, 10, 100))
-                    oScannerUser.WorksetProcess(sWorkSet, CInt(sIAIAErr), "")
+                    oScannerUser.WorksetProcess(sWorkSet, , sIAIAErr)
                     End
                 ElseIf Mid(arg, 1, 11) = "-Workbench:" Then
                     Dim sWorkBench As String = Trim(Mid(arg, 12, 100))
@@ -144,7 +144,7 @@ Public Class frmLogin
                     DomainTextBox.Visible = False
                     DomainLabel.Visible = False
                     UsernameTextBox.Items.Clear()
-                    For Each oCaptikaUser As ThCaptikaUser In oCaptikaConfig.AuthenticationCaptikaUsers
+                    For Each oCaptikaUser As ThDralanexUser In oCaptikaConfig.AuthenticationCaptikaUsers
                         UsernameTextBox.Items.Add(oCaptikaUser.UserID)
                     Next
             End Select
@@ -260,8 +260,8 @@ Public Class frmLogin
             Application.CurrentCulture = CultureInfo.GetCultureInfo(sLanguage)
             Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.GetCultureInfo(sLanguage)
             Thread.CurrentThread.CurrentUICulture = System.Globalization.CultureInfo.GetCultureInfo(sLanguage)
-            Functions.ckConfig.oCaptikaConfig.GeneralLanguage = sLanguage
-            Functions.ckConfig.oCaptikaConfig.SaveConfig("")
+            Functions.ckConfig.oDralanexConfig.GeneralLanguage = sLanguage
+            Functions.ckConfig.oDralanexConfig.SaveConfig("")
             Return True
         Catch ex As Exception
             Functions.ckConfig.TrackEx(ex, 4, "")
@@ -276,7 +276,7 @@ Public Class frmLogin
     '	<returns>return "true" on ok</returns>
     Public Function LanguageChanged() As Boolean
         Try
-            Select Case Functions.ckConfig.oCaptikaConfig.GeneralLanguage
+            Select Case Functions.ckConfig.oDralanexConfig.GeneralLanguage
                 Case "en"
                     lblWellcome.Text = "Welcome"
                     UsernameLabel.Text = "User"
@@ -392,19 +392,19 @@ Public Class frmLogin
             cmbLanguage.MaxDropDownItems = oImageList.Images.Count
             cmbLanguage.FlatStyle = FlatStyle.System
             If Debugger.IsAttached Then
-                Functions.ckConfig.oCaptikaConfig.GeneralLanguage = "en"
+                Functions.ckConfig.oDralanexConfig.GeneralLanguage = "en"
             End If
             'No language set on config, use computer language
-            If Functions.ckConfig.oCaptikaConfig.GeneralLanguage = "" Then
+            If Functions.ckConfig.oDralanexConfig.GeneralLanguage = "" Then
                 Dim sComputerLanguageString As String = CultureInfo.CurrentUICulture.ToString
                 If InStr(sComputerLanguageString, "-") > 0 Then
-                    Functions.ckConfig.oCaptikaConfig.GeneralLanguage = sComputerLanguageString.Remove(InStr(sComputerLanguageString, "-") - 1)
+                    Functions.ckConfig.oDralanexConfig.GeneralLanguage = sComputerLanguageString.Remove(InStr(sComputerLanguageString, "-") - 1)
                 Else
-                    Functions.ckConfig.oCaptikaConfig.GeneralLanguage = "en"
+                    Functions.ckConfig.oDralanexConfig.GeneralLanguage = "en"
                 End If
                 LanguageChanged()
             End If
-            Select Case Functions.ckConfig.oCaptikaConfig.GeneralLanguage
+            Select Case Functions.ckConfig.oDralanexConfig.GeneralLanguage
                 Case "zh", "zh-Hans"
                     cmbLanguage.SelectedIndex = 6
                 Case "de"
@@ -459,7 +459,7 @@ Public Class frmLogin
             If My.Computer.FileSystem.FileExists(Functions.ckConfig.RootPathGet() & "Config\" & "CaptikaUpdate" & captikaLatestVersion & ".ok") Then
                 'New version downloaded, start update
                 Dim sError As String
-                If Not ThImgOps.ThGdip.CaptikaLatestVersionApply(Functions.ckConfig.RootPathGet() & "Config\" & "CaptikaUpdate" & captikaLatestVersion & ".exe", sError) Then
+                If Not ThImgOps.ThGdip.DralanexLatestVersionApply(Functions.ckConfig.RootPathGet() & "Config\" & "CaptikaUpdate" & captikaLatestVersion & ".exe", sError) Then
                     lblLoginStatus.Text = sError
                     lblLoginStatus.Refresh()
                     Return False
@@ -493,7 +493,7 @@ Public Class frmLogin
         Try
             If ShowMsg(ckLocalizations.Login_AppStartInstall) <> MsgBoxResult.Ok Then Return False
             'New version downloaded, start update
-            If Not ThImgOps.ThGdip.CaptikaLatestVersionApply(Functions.ckConfig.RootPathGet() & "Config\" & "CaptikaUpdate" & captikaLatestVersion & ".exe", sError) Then
+            If Not ThImgOps.ThGdip.DralanexLatestVersionApply(Functions.ckConfig.RootPathGet() & "Config\" & "CaptikaUpdate" & captikaLatestVersion & ".exe", sError) Then
                 lblLoginStatus.Text = sError
             Else
                 End
@@ -510,14 +510,14 @@ Public Class frmLogin
     Public Sub StartUpdateDownload()
         Dim sErr As String = ""
         Try
-            If Not ThImgOps.ThGdip.CaptikaLatestVersionDownloadUrl(captikaUrlDownloadLink, captikaLatestVersion, captikaUrlDownloadLink, sErr, 40000) Then
+            If Not ThImgOps.ThGdip.DralanexLatestVersionDownloadUrl(captikaUrlDownloadLink, captikaLatestVersion, captikaUrlDownloadLink, sErr, 40000) Then
                 My.Computer.FileSystem.WriteAllText(Functions.ckConfig.RootPathGet() & "Config\" & "CaptikaUpdate" & captikaLatestVersion & ".err", sErr, True)
             Else
                 My.Computer.FileSystem.WriteAllText(Functions.ckConfig.RootPathGet() & "Config\" & "CaptikaUpdate" & captikaLatestVersion & ".ok", "", True)
             End If
         Catch ex As Exception
             sErr = ex.Message
-            ThImgOps.ThGdip.CaptikaTrackLog("CAPTIKA", "CaptikaVersionUpdate.Download", 1, 1, sErr)
+            ThImgOps.ThGdip.DralanexTrackLog("CAPTIKA", "CaptikaVersionUpdate.Download", 1, 1, sErr)
             My.Computer.FileSystem.WriteAllText(Functions.ckConfig.RootPathGet() & "Config\" & "CaptikaUpdate" & captikaLatestVersion & ".err", sErr, True)
         End Try
     End Sub

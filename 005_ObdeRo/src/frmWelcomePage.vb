@@ -45,7 +45,7 @@ Public Class frmWelcomePage
             ' The form stays disabled while the cloud sync runs, and Finally re-enables it after
             ' an early Return or an exception.
             Me.Enabled = False
-            If (Not (ThImgOps.ThGdip.CaptikaConfigSyncronizeCaptikaCloud("ElvenixCloudDemos", "ARG-FACT-AFIP", "", True, der))) Then
+            If (Not (ThImgOps.ThGdip.DralanexConfigSyncronizeDralanexCloud("ElvenixCloudDemos", "ARG-FACT-AFIP", "", True, der))) Then
                 ' A failed sync with an empty message returns without telling the user.
                 If (Not (der = "")) Then Functions.ckConfig.UiShowMsg(der, System.Windows.Forms.MessageBoxButtons.OK, "Captika Software", 0)
                 Return
@@ -82,7 +82,7 @@ Public Class frmWelcomePage
 
     Private Sub btnViewCaptikaWiki(ByVal sender As Object, ByVal e As EventArgs) Handles btnViewWiki.Click
         ' With version "5" and culture "en-US", the title becomes "Captika5x-en-US".
-        Dim sURL1 As String = oUserCredentials.oAddressBook.DecodeConfig(oUserCredentials.oAddressBook.sURLCaptikaWiki) + "/index.php?title=Captika" + Functions.ckConfig.CaptikaGetVersion() + "x-" + Globalization.CultureInfo.CurrentCulture.Name
+        Dim sURL1 As String = oUserCredentials.oAddressBook.DecodeConfig(oUserCredentials.oAddressBook.sURLCaptikaWiki) + "/index.php?title=Captika" + Functions.ckConfig.DralanexGetVersion() + "x-" + Globalization.CultureInfo.CurrentCulture.Name
         Me.WebBrowser1.Navigate(sURL1)
     End Sub
 

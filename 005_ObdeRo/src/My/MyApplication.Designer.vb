@@ -13,7 +13,7 @@ Namespace My
             Me.EnableVisualStyles = true
             Me.SaveMySettingsOnExit = true
             Me.ShutDownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
-            Me.HighDpiMode = HighDpiMode.DpiUnaware
+            ' HighDpiMode.DpiUnaware: net48 has no HighDpiMode setting and runs DPI-unaware by default.
         End Sub
         
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()>  _

@@ -15,7 +15,7 @@ Partial Class MyApplication
                 AddHandler System.Windows.Forms.Application.ThreadException, AddressOf OnUi_ThreadException
             End If
         Catch ex As Exception
-            DraviVo.ThImgOps.ThGdip.CaptikaTrackLog("CAPTIKA", "ckDesktop", 1, 1,
+            DraviVo.ThImgOps.ThGdip.DralanexTrackLog("CAPTIKA", "ckDesktop", 1, 1,
                     $"ckDesktop_Startup.HookUiEx: {ex.Message}")
         End Try
 
