@@ -279,7 +279,7 @@ Public Class ThCrypto
                 End If
             Next
 
-            System.Windows.Clipboard.SetText(MailBody)
+            System.Windows.Forms.Clipboard.SetText(MailBody)
         Catch ex As Exception
             Functions.ckConfig.TrackEx(ex)
         End Try

@@ -1,0 +1,160 @@
+Imports Xunit.Abstractions
+
+''' <summary>
+''' The main window's command groups, each driven through the handler its button reaches. Adding pages from files and
+''' releasing pass the licence's page check first, which refuses here (no licence): those tests see the refusal and
+''' go on from the step behind it.
+''' </summary>
+Public Class MainWindowTests
+    ReadOnly output As ITestOutputHelper
+
+    Public Sub New(output As ITestOutputHelper)
+        Me.output = output
+        Desk.Log = Sub(m) output.WriteLine("message: " & m)
+    End Sub
+
+    ''' <summary>The Invoice value of each document of the loaded batch, as the field pane sets it when the user types it.</summary>
+    Private Shared Sub Index(d As Desk, ParamArray values As String())
+        For i = 1 To values.Length
+            d.Main.oThThumbs.oThBatch.DocumentGet(i).FieldSetValue("Invoice", values(i - 1), 0, False, "", "")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Opens_with_the_worksets_of_the_root_and_their_single_batch()
+        Desk.Run(Sub(d)
+                     Dim ws = d.Member("cmbWorkSet")
+                     Assert.Contains("WS1", CType(ws.Items, IEnumerable).Cast(Of Object).Select(Function(x) CStr(x)))
+                     Assert.Equal("WS1", ws.Text)
+                     Assert.Equal("B1", d.Member("cmbBatches").Text)
+                     Assert.Equal("B1", d.Main.oThThumbs.BatchName)
+                 End Sub, Sub(d) d.Batch("B1", "111-AA"))
+    End Sub
+
+    <Fact>
+    Public Sub New_batch_asks_its_name_and_creates_its_folder()
+        Desk.Run(Sub(d)
+                     d.Answers.Enqueue("B7")
+                     d.Click("btnBatchNew")
+                     Assert.True(Directory.Exists(d.Root & "Batches/WS1/B7"))
+                     Assert.Equal("B7", d.Member("cmbBatches").Text)
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Import_from_folder_is_refused_by_the_licence_page_check_here()
+        Desk.Run(Sub(d)
+                     Directory.CreateDirectory(d.Root & "in")
+                     Desk.Page().Save(d.Root & "in/p1.png", Drawing.Imaging.ImageFormat.Png)
+                     d.Member("txtInputFolder").Text = d.Root & "in"
+                     d.Answers.Enqueue("B1")
+                     d.Click("btnBatchNew")
+                     d.Click("btnBatchImportFromFs")
+                     Assert.Contains(d.Messages, Function(m) m.Contains("p1.png") AndAlso m.Contains("availabilityCheck"))
+                     Assert.Equal(0, CInt(d.Main.oThThumbs.BatchDocumentPagesCount))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Recognize_hands_the_batch_to_the_background_processor()
+        Desk.Run(Sub(d)
+                     d.Click("btnBatchRecognize")
+                     Assert.Contains(d.Messages, Function(m) m.Contains("segundo plano"))
+                     Assert.Equal("", d.Main.oThThumbs.BatchName)      ' unloaded until the background recognition ends
+                     Assert.Equal("RECOGNIZING_ONBACKGROUND", New ThBatch(d.Root & "Batches/WS1/B1/").BatchState)
+                 End Sub, Sub(d) d.Batch("B1", "111-AA"))
+    End Sub
+
+    <Fact>
+    Public Sub Validate_QA_panel_shows_the_batch_pages()
+        Desk.Run(Sub(d)
+                     d.Click("btnBatchQA")
+                     Assert.True(d.Member("PanelQA").Visible)
+                     d.Click("btnValidateQAShowAllPages")
+                     Assert.Equal(2, CInt(d.Main.oThThumbs.BatchDocumentPagesCount))
+                 End Sub, Sub(d) d.Batch("B1", "111-AA", "222-BB"))
+    End Sub
+
+    <Fact>
+    Public Sub Validation_stops_at_the_document_missing_its_mandatory_field_then_passes()
+        Desk.Run(Sub(d)
+                     Dim err = ""
+                     Assert.False(d.Main.oThThumbs.BatchValidateFields(1, err, False))
+                     Assert.Contains("2", err)
+                     Assert.Equal(2, d.Main.oThThumbs.CurrentDocument)
+                     Index(d, "111-AA", "222-BB")
+                     Assert.True(d.Main.oThThumbs.BatchValidateFields(1, err, False), err)
+                 End Sub, Sub(d) d.Batch("B1", "111-AA", ""))
+    End Sub
+
+    <Fact>
+    Public Sub Release_is_refused_by_the_licence_page_check_and_behind_it_publishes_to_the_file_system()
+        Desk.Run(Sub(d)
+                     d.Click("btnBatchRelease")
+                     Assert.Contains(d.Messages, Function(m) m.Contains("FrmLicenseUpdate"))
+                     Assert.Empty(Directory.GetFiles(d.Root & "out"))
+                     ' the release steps behind the check (ObdeRo.Thuban.vb BatchPublish): the workset's release instructions, then the release
+                     Dim err = ""
+                     d.Main.oThThumbs.oThBatch.oThBatchReleaseInstructions = d.Main.WorksetConfigurationGetReleaseInstructions()
+                     Assert.True(d.Main.oThThumbs.BatchPublish(True, err), "err=" & err)
+                     Assert.True(File.Exists(d.Root & "out/INV-111-AA.PDF"))
+                     Assert.True(File.Exists(d.Root & "out/INV-222-BB.PDF"))
+                 End Sub, Sub(d) d.Batch("B1", "111-AA", "222-BB"))
+    End Sub
+
+    <Fact>
+    Public Sub Delete_batch_asks_and_removes_its_folder()
+        Desk.Run(Sub(d)
+                     d.Click("btnBatchDelete")
+                     Assert.Contains(d.Messages, Function(m) m.Contains("B1?"))
+                     Assert.False(Directory.Exists(d.Root & "Batches/WS1/B1"))
+                     Assert.Equal("", d.Member("cmbBatches").Text)
+                 End Sub, Sub(d) d.Batch("B1", "111-AA"))
+    End Sub
+
+    <Fact>
+    Public Sub Workset_new_is_refused_by_the_licence_limit_save_clone_and_delete_work()
+        Desk.Run(Sub(d)
+                     d.Click("btnConfigWorkset")
+                     d.Click("btnWorkSetNew")              ' the licence's workset limit (no licence here) refuses a second one
+                     Assert.Contains(d.Messages, Function(m) m.Contains("licencia"))
+                     Assert.Equal("WS1", d.Member("cmbWorkSet").Text)
+                     d.Member("txt_ReleaseName").Text = "DOC-[Invoice]"
+                     d.Member("clbInputAcceptedFiles").SetItemChecked(0, True)   ' saving asks for at least one accepted file type
+                     d.Click("btnWorkSetSave")
+                     Assert.Contains("<txt_ReleaseName>DOC-[Invoice]</txt_ReleaseName>", File.ReadAllText(d.Root & "Batches/WS1.xml"))
+                     d.Answers.Enqueue("WS3")
+                     d.Click("btnWorksetClone")
+                     Assert.Equal(File.ReadAllText(d.Root & "Batches/WS1.xml"), File.ReadAllText(d.Root & "Batches/WS3.xml"))
+                     Assert.Equal("WS3", d.Member("cmbWorkSet").Text)
+                     d.Click("btnWorkSetDelete")
+                     Assert.False(File.Exists(d.Root & "Batches/WS3.xml"))
+                     Assert.False(Directory.Exists(d.Root & "Batches/WS3"))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Config_dialog_opens_the_SecFiles_manager_and_saves_the_configuration()
+        Desk.Run(Sub(d)
+                     Dim managerShown = False
+                     d.OnDialog = Function(f)
+                                      If f.GetType().Name = "frmConfigApp" Then
+                                          f.BeginInvoke(New Action(Sub()
+                                                                       Desk.AllControls(f).OfType(Of Button).First(Function(b) b.Name = "btnSecFiles").PerformClick()
+                                                                       Desk.AllControls(f).OfType(Of TextBox).First(Function(b) b.Name = "txtGeneralStartupConfigs").Text = "|Capture.TXT|"
+                                                                       Desk.AllControls(f).OfType(Of Button).First(Function(b) b.Name = "btnApply").PerformClick()
+                                                                   End Sub))
+                                          Return True
+                                      ElseIf f.GetType().Name = "frmSecFilesManager" Then
+                                          managerShown = True
+                                          f.Close()
+                                          Return True
+                                      End If
+                                      Return False
+                                  End Function
+                     d.Click("btnConfigApp")
+                     Assert.True(managerShown)
+                     Assert.Contains("<GeneralStartupConfigs>|Capture.TXT|</GeneralStartupConfigs>", File.ReadAllText(d.Root & "Dralanex.cfg"))
+                 End Sub)
+    End Sub
+End Class
