@@ -28,7 +28,7 @@ step() {
 # Parts in the build so far (README.md, "Pending" names what is not in yet).
 ALL="stubs skeleton fref dravivo functions zalratec templates obdero scanworker prilabex tests"
 # Test projects in the build (tests/<name>/): net48 ones run by .ci/run with the xunit console on mono, *PrilaBex* with dotnet test.
-export TESTS="ZalraTec.Tests Functions.Tests Scripting.Tests DraviVo.Tests ScanWorker.Tests PrilaBex.Tests Recognition.Tests Login.Tests Cloud.Tests ScanEngines.Tests Forms.Tests Desktop.Tests"
+export TESTS="ZalraTec.Tests Functions.Tests Scripting.Tests DraviVo.Tests ScanWorker.Tests PrilaBex.Tests Recognition.Tests Login.Tests Cloud.Tests ScanEngines.Tests Forms.Tests Desktop.Tests Destinations.Tests"
 for s in ${@:-$ALL}; do
   # one build at a time on this machine (several shells may build at once)
   flock /tmp/dralanex-build.lock bash -c "set -euo pipefail; $(declare -f step); B='$B'; step $s"

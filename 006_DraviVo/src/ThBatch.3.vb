@@ -18,7 +18,7 @@ Partial Public Class ThBatch
         Dim frameNum As Integer
         Dim imgMultiTiff As Image
         Try
-            imgMultiTiff = Image.FromFile(imagePath)
+            imgMultiTiff = Image.FromFile(imagePath.Replace("\", "/"))
 
             'get the globally unique identifier (GUID)
             Dim objDimension As Guid = imgMultiTiff.FrameDimensionsList(0)

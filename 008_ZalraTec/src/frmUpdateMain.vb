@@ -103,7 +103,7 @@ Public Class frmUpdateMain
             Next
 
             lblUpdateData.Text = "Software actualizado con exito!"
-            Shell(My.Computer.FileSystem.GetFileInfo(Application.ExecutablePath).DirectoryName & "\Dralanex.exe", AppWinStyle.MinimizedFocus, False)
+            Shell(My.Computer.FileSystem.GetFileInfo(Application.ExecutablePath).DirectoryName & IO.Path.DirectorySeparatorChar & "Dralanex.exe", AppWinStyle.MinimizedFocus, False)
         Catch ex As Exception
             Dim err As String
             err = ex.Message

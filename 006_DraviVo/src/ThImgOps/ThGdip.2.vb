@@ -156,7 +156,7 @@ Continuar:
                     DralanexTrackLog("DRALANEX", "ThGdip.ConfigSyncronize", 1, 1, MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncSystemClose)
                     If Functions.ckConfig.runningAsService = False Then
                         ShowMsg(MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncSystemClose, MessageBoxButtons.OKCancel, "Dralanex Software", 0, ownerForm)
-                        Shell(Functions.ckConfig.DralanexPathExeGet & "\ZalraTec.exe", AppWinStyle.NormalFocus)
+                        Shell(Functions.ckConfig.DralanexPathExeGet & IO.Path.DirectorySeparatorChar & "ZalraTec.exe", AppWinStyle.NormalFocus)
                     End If
                     errMsg = "CLOSE"
                     Return False
