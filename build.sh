@@ -7,7 +7,7 @@ cd "$(dirname "$0")"
 B="dotnet build -c Release -nologo -v:q -clp:ErrorsOnly"
 step() {
   case "$1" in
-    stubs)     $B stubs/Stubs.csproj; $B stubs/SoftekBarcodeNet.csproj; $B stubs/CloudStandIn/CloudStandIn.csproj
+    stubs)     $B stubs/Stubs.csproj; $B stubs/SoftekBarcodeNet.csproj; $B stubs/ElvenixServer/ElvenixServer.csproj; $B stubs/CloudStandIn/CloudStandIn.csproj
                gcc -shared -fPIC -O2 -o out/bin/libtwaindsm.so stubs/twaindsm/twaindsm.c && cp out/bin/libtwaindsm.so out/bin/libtwain_32.so ;;  # stand-in TWAIN DSM
     # The DraviVo <-> Functions cycle (../shared/BUILD.md), four steps:
     skeleton)  python3 build/gen_skeleton.py 006_DraviVo/src out/skeleton-src/DraviVo.Skeleton.vb   # 1. types-only skeleton
@@ -28,7 +28,7 @@ step() {
 # Parts in the build so far (README.md, "Pending" names what is not in yet).
 ALL="stubs skeleton fref dravivo functions zalratec templates obdero scanworker prilabex tests"
 # Test projects in the build (tests/<name>/): net48 ones run by .ci/run with the xunit console on mono, *PrilaBex* with dotnet test.
-export TESTS="ZalraTec.Tests Functions.Tests Scripting.Tests DraviVo.Tests ScanWorker.Tests PrilaBex.Tests Recognition.Tests Login.Tests Cloud.Tests ScanEngines.Tests Forms.Tests Desktop.Tests Destinations.Tests"
+export TESTS="ZalraTec.Tests Functions.Tests Scripting.Tests DraviVo.Tests ScanWorker.Tests PrilaBex.Tests Recognition.Tests Login.Tests Cloud.Tests ScanEngines.Tests Forms.Tests Desktop.Tests Destinations.Tests Elvenix.Tests Robot.Tests PrilaBex.Robot.Tests"
 for s in ${@:-$ALL}; do
   # one build at a time on this machine (several shells may build at once)
   flock /tmp/dralanex-build.lock bash -c "set -euo pipefail; $(declare -f step); B='$B'; step $s"

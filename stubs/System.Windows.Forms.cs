@@ -10,6 +10,9 @@ namespace System.Windows.Forms
     /// <summary>Only named in signatures (an optional owner form, passed as null by the service).</summary>
     public class Form { }
 
+    /// <summary>Only a base class: the script engine's globals name DraviVo's ThDocumentViewer (a UserControl).</summary>
+    public class UserControl { }
+
     public static class Application
     {
         /// <summary>As in .NET's Windows Forms: the entry assembly's file, else the process file.</summary>

@@ -219,8 +219,8 @@ Partial Public Class ThBatch
                 End If
             End If
 
-            If Right(sDirectoryPath, 1) <> "\" Then
-                sDirectoryPath &= "\"
+            If Right(sDirectoryPath, 1) <> IO.Path.DirectorySeparatorChar Then
+                sDirectoryPath &= IO.Path.DirectorySeparatorChar
             End If
 
             Dim newPath As String = IO.Path.Combine(sDirectoryPath, BatchName)
@@ -257,7 +257,7 @@ Partial Public Class ThBatch
                 Return False
             End If
 
-            IO.File.WriteAllText(newPath & "\Ready.ok", "")
+            IO.File.WriteAllText(IO.Path.Combine(newPath, "Ready.ok"), "")
 
             Return True
 

@@ -60,7 +60,7 @@ Partial Public Class ThBatch
             End If
 
             '** Identifies the Workset definition file, uses the name of the workset as file name +.xml
-            Dim cfgFile As String = ckConfig.RootPathGet & "Batches\" & sWorksetName & ".xml"
+            Dim cfgFile As String = ckConfig.RootPathGet & "Batches" & Path.DirectorySeparatorChar & sWorksetName & ".xml"
             If Not File.Exists(cfgFile) Then
                 errMsg = "Workset XML Definition not found: " & cfgFile
                 Return False
@@ -86,7 +86,7 @@ Partial Public Class ThBatch
             '** Set Working Path.
             If sSpecificPath = "JobsTemp" Then
                 ' Under Option Compare Text, the JobsTemp and JobsApi keywords match in any case.
-                sSpecificPath = ckConfig.RootPathGet & "JobsTemp\"
+                sSpecificPath = ckConfig.RootPathGet & "JobsTemp" & Path.DirectorySeparatorChar
             End If
 
             If sSpecificPath = "JobsApi" Then
@@ -157,8 +157,8 @@ Partial Public Class ThBatch
 
 
             '** Step 3: Set batch path
-            If batchPath.Last <> "\" Then
-                batchPath = batchPath & "\"
+            If batchPath.Last <> Path.DirectorySeparatorChar Then
+                batchPath = batchPath & Path.DirectorySeparatorChar
             End If
 
             If Not Directory.Exists(batchPath) Then

@@ -744,17 +744,17 @@ Public Class ThUserCredentials
             Dim oDataSet As DataSet = Nothing
             ' create Right 1
             criteriaTh = "StoredProcedureName=(ISP_CK_CREATE_RIGHT) StoredProcedureParams=(RIGHT_NAME_PARAM,string,DRALANEX_ADM|RIGHT_DESC_PARAM,string,Administrar Dralanex)"
-            If Not SqlGenericConnectAndGetRecordSet("ElvenixExecSP", thPrefix, criteriaTh, oDataSet, errMsg) Then
+            If Not SqlGenericConnectAndGetRecordSet("ThubanExecSP", thPrefix, criteriaTh, oDataSet, errMsg) Then
                 Return False
             End If
             ' create Right 2
             criteriaTh = "StoredProcedureName=(ISP_CK_CREATE_RIGHT) StoredProcedureParams=(RIGHT_NAME_PARAM,string,DRALANEX_CONFIG_ADD|RIGHT_DESC_PARAM,string,Agregar Configuraciones)"
-            If Not SqlGenericConnectAndGetRecordSet("ElvenixExecSP", thPrefix, criteriaTh, oDataSet, errMsg) Then
+            If Not SqlGenericConnectAndGetRecordSet("ThubanExecSP", thPrefix, criteriaTh, oDataSet, errMsg) Then
                 Return False
             End If
             ' create Right 3
             criteriaTh = "StoredProcedureName=(ISP_CK_CREATE_RIGHT) StoredProcedureParams=(RIGHT_NAME_PARAM,string,DRALANEX_CONFIG_DEL|RIGHT_DESC_PARAM,string,Eliminar Configuraciones)"
-            If Not SqlGenericConnectAndGetRecordSet("ElvenixExecSP", thPrefix, criteriaTh, oDataSet, errMsg) Then
+            If Not SqlGenericConnectAndGetRecordSet("ThubanExecSP", thPrefix, criteriaTh, oDataSet, errMsg) Then
                 Return False
             End If
             Return True
@@ -774,10 +774,10 @@ Public Class ThUserCredentials
             Dim oDataSet As DataSet = Nothing
             Dim criteriaTh As New List(Of ThFieldValueDefinition)
             criteriaTh.Add(New ThFieldValueDefinition("IDUSER", UserName))
-            If Not ThubanHttpWebExecuteSpToDataset(sCapConfig.AuthenticationElvenixProxy, sCapConfig.AuthenticationElvenixPreviousURL, sCapConfig.AuthenticationElvenixEndPoint, UserName, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), "ISP_CK_GETUSERPROFILE", criteriaTh, oDataSet, 1, errMsg) Then
+            If Not ThubanHttpWebExecuteSpToDataset(sCapConfig.AuthenticationElvenixProxy, sCapConfig.AuthenticationElvenixPreviousURL, sCapConfig.AuthenticationElvenixEndPoint, UserName, ElvenixHTTPPasswordDecrypted, "ISP_CK_GETUSERPROFILE", criteriaTh, oDataSet, 1, errMsg) Then
                 ' Try PL/SQL (ORACLE integrated services for Elvenix - ISP_CK_GETUSERPROFILE v3 integrated with ElvenixAPI through oracle DB links)
                 criteriaTh.Add(New ThFieldValueDefinition("ResultSet", "", "ResultSet"))
-                If Not ThubanHttpWebExecuteSpToDataset(sCapConfig.AuthenticationElvenixProxy, sCapConfig.AuthenticationElvenixPreviousURL, sCapConfig.AuthenticationElvenixEndPoint, UserName, oUserCredential.oAddressBook.DecodeConfig(ElvenixHTTPPassword), "ISP_CK_GETUSERPROFILE", criteriaTh, oDataSet, 1, errMsg) Then
+                If Not ThubanHttpWebExecuteSpToDataset(sCapConfig.AuthenticationElvenixProxy, sCapConfig.AuthenticationElvenixPreviousURL, sCapConfig.AuthenticationElvenixEndPoint, UserName, ElvenixHTTPPasswordDecrypted, "ISP_CK_GETUSERPROFILE", criteriaTh, oDataSet, 1, errMsg) Then
                     Return False
                 End If
                 ElvenixHTTPSPUseOracleNotation = True
@@ -1926,7 +1926,7 @@ CheckThreads:
                 WorksetProcessError(errMsg, ckBatch, captureFilter, iddu, True, True, errMsg)
                 Return False
             End If
-            ckBatch.WorkingPath = RootPathGet() & "JobsTemp\" & ckBatch.BatchName & "\"
+            ckBatch.WorkingPath = Path.Combine(RootPathGet(), "JobsTemp", ckBatch.BatchName) & Path.DirectorySeparatorChar
             ckBatch.BatchState = "CAPTURING"
             ' Create a batch instance
 
@@ -2433,12 +2433,12 @@ CheckWorkingArray:
             If oBatch.oJobRequest Is Nothing Then
                 oBatch.BatchGetConfig(oBatch.WorksetName, "txtInputFSErrorDir", sErrPath, errMsg)
             Else
-                sErrPath = RootPathGet() & "JobsAPIError\"
+                sErrPath = RootPathGet() & "JobsAPIError" & Path.DirectorySeparatorChar
             End If
 
             If sErrPath = "" Then
                 If itemType <> "Elvenix" Then
-                    sErrPath = RootPathGet() & "Error\" & oBatch.BatchName & "\"
+                    sErrPath = Path.Combine(RootPathGet(), "Error", oBatch.BatchName) & Path.DirectorySeparatorChar
                 End If
             End If
 
@@ -2576,7 +2576,7 @@ CheckWorkingArray:
                         captureWholeBatch = True
                         sErrPath = sErrPath.Substring(Len("[DralanexBatch]"))
                     End If
-                    If Right(sErrPath, 1) <> "\" Then sErrPath = sErrPath & "\"
+                    If Right(sErrPath, 1) <> Path.DirectorySeparatorChar Then sErrPath = sErrPath & Path.DirectorySeparatorChar
                 End If
 
                 If Not Directory.Exists(sErrPath) Then Directory.CreateDirectory(sErrPath)
@@ -2607,7 +2607,7 @@ CheckWorkingArray:
                         End If
                     Loop
 
-                    My.Computer.FileSystem.MoveFile(filePath, err2, True)
+                    File.Move(filePath, err2)
                     Dim errFile As String = sErrPath & Path.GetFileNameWithoutExtension(err2) & ".err"
                     If errMsg <> "" Then File.WriteAllText(errFile, "FilePath:" & filePath & " Error:" & errMsg)
                     Return True

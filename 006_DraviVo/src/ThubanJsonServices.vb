@@ -151,7 +151,7 @@ Public Class ThubanJsonServices
                 thubanPrevAuth = ThGdip.oUserCredential.ElvenixHttpPreviousURL
                 thubanURL = ThGdip.oUserCredential.ElvenixHttpEndPoint
                 thubanUser = ThGdip.oUserCredential.ElvenixHttpUser
-                thubanPassword = ThGdip.oUserCredential.oAddressBook.DecodeConfig(ThGdip.oUserCredential.ElvenixHTTPPassword)
+                thubanPassword = ThGdip.oUserCredential.ElvenixHTTPPasswordDecrypted
             ElseIf ThGdip.ElvenixDetectSecFiles(thubanProxy, thubanPrevAuth, thubanURL, thubanUser, thubanPassword, errMsg) = False Then
                 Return False
             End If

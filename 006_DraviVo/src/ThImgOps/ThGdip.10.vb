@@ -322,7 +322,7 @@ Partial Public Class ThGdip
 
     Public Shared Function ThubanHttpWebItemUpdateOrCreate(sProxyServer As String, sWebSealPkmsLogin As String, ByVal sWebServiceEndPoint As String, thubanUser As String, thubanPass As String, queryClass As String, QueryCriteria As String, bFailIFMultipleMatches As Boolean, thubanItemName As String, thubanItemFields As String, thubanItemFieldsUpdatePrevious As String, tHubanItemFilePath As String, ByVal thubanItemExtension As String, Optional noOfRetries As Integer = 3, Optional ByRef errMsg As String = "") As Boolean
 
-        If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
+        If sWebServiceEndPoint = "[Integrated]" OrElse ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
             Return ThubanJsonServices.ThubanDocumentUpdateOrCreate(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, queryClass, QueryCriteria, bFailIFMultipleMatches, thubanItemName, thubanItemFields, thubanItemFieldsUpdatePrevious, tHubanItemFilePath, thubanItemExtension, noOfRetries, errMsg)
         End If
 
@@ -485,7 +485,7 @@ itemNotFoundCreateItem:
                 webStream = webResponse.GetResponseStream
 
                 reader = New System.IO.StreamReader(webStream)
-                result = reader.ReadToEnd
+                result = reader.ReadToEnd : webResponse.Close()
 
                 If result = "UPDATE_OK" Then
                     Return True
@@ -513,7 +513,7 @@ itemNotFoundCreateItem:
 
         Dim retry As Integer = 0
 
-        If ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
+        If sWebServiceEndPoint = "[Integrated]" OrElse ElvenixDetectSecFilesAndRedirections(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass) = "REDIRECT" Then
 
             Return ThubanJsonServices.thubanDocumentCreate(sProxyServer, sWebSealPkmsLogin, sWebServiceEndPoint, thubanUser, thubanPass, thubanItemClass, thubanItemFields, filePath, thubanItemExtension, "", noOfRetries, errMsg)
 
@@ -603,7 +603,7 @@ itemNotFoundCreateItem:
                 webStream = webResponse.GetResponseStream
 
                 reader = New System.IO.StreamReader(webStream)
-                result = reader.ReadToEnd
+                result = reader.ReadToEnd : webResponse.Close()
 
                 Return True
 

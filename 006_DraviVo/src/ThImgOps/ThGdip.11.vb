@@ -319,7 +319,7 @@ RetryRequest:
                 Dim point_output As IO.Stream = HttpResponse.GetResponseStream()
                 Dim readStream As New StreamReader(point_output)
                 Dim strXMLResult As String
-                strXMLResult = readStream.ReadToEnd
+                strXMLResult = readStream.ReadToEnd : HttpResponse.Close()
 
                 If strXMLResult > "" Then
                     oXMLResult = New System.Xml.XmlDocument()
@@ -505,7 +505,7 @@ RetryRequest:
                 oUserPass.Close()
 
                 'Doenst Need a Response, just the cookie
-                Dim oHttpResponse As HttpWebResponse = CType(HttpRequest.GetResponse, System.Net.HttpWebResponse)
+                Dim oHttpResponse As HttpWebResponse = CType(HttpRequest.GetResponse, System.Net.HttpWebResponse) : oHttpResponse.Close()
                 ' A missing Set-Cookie header throws here, and the Catch below reports that no
                 ' cookie was created.
                 cookie = oHttpResponse.Headers.Get("Set-Cookie").ToString()

@@ -96,7 +96,7 @@ Namespace ThImgOps
 
                     oResponseStreamReader = New System.IO.StreamReader(oResponseStream)
 
-                    sReply = oResponseStreamReader.ReadToEnd()
+                    sReply = oResponseStreamReader.ReadToEnd() : oReply.Close()
 
                     If Left(sReply, 5) = "ERROR" Then
                         Return True
@@ -187,7 +187,7 @@ Namespace ThImgOps
 
                     oResponseStreamReader = New System.IO.StreamReader(oResponseStream)
 
-                    sReply = oResponseStreamReader.ReadToEnd()
+                    sReply = oResponseStreamReader.ReadToEnd() : oResponseStream.Close()
 
                     If sReply > "" Then
                         oXMLResult = New System.Xml.XmlDocument

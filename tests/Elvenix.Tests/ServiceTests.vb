@@ -1,0 +1,127 @@
+' L5 (and D9's SecFile connection test), the Elvenix server calls besides capture and publish: stored procedures (JSON executeStoredProcedure
+' and the SOAP adminService of the older HTTP services), workflow trays, the test of the integrated connection, the older
+' HTTP login, and the renewal of an expired token.
+Public Class ServiceTests
+
+    Private Const ProfileSP = "StoredProcedureName=(ISP_CK_GETUSERPROFILE) StoredProcedureParams=(IDUSER,string,alice)"
+
+    <Fact>
+    Public Sub A_stored_procedure_runs_through_the_JSON_services_into_a_DataSet()
+        Using server As New StandIn()
+            NewRoot(server)
+            SaveSecFile("ELX", server.Url & "/jsonServices")
+            Dim ds As DataSet = Nothing
+            Dim err = ""
+            Assert.True(ThGdip.SqlGenericConnectAndGetRecordSet("ThubanExecSP", "[SecFile]:ELX", ProfileSP, ds, err), err)
+            Dim t = ds.Tables(0)
+            Assert.Equal({"RIGHT_NAME", "RIGHT_VALUE"}, t.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray())
+            Assert.Equal({"DRALANEX_ADM|Y", "WS1|Y"}, t.Rows.Cast(Of DataRow).Select(Function(r) r(0) & "|" & r(1)).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A_stored_procedure_runs_through_the_SOAP_service_of_the_older_HTTP_services()
+        Using server As New StandIn()
+            NewRoot(server)
+            SaveSecFile("ELXOLD", server.Url & "/http-services")
+            Dim ds As DataSet = Nothing
+            Dim err = ""
+            Assert.True(ThGdip.SqlGenericConnectAndGetRecordSet("ThubanExecSP", "[SecFile]:ELXOLD", ProfileSP, ds, err), err)
+            Assert.Equal({"DRALANEX_ADM|Y", "WS1|Y"}, ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("RIGHT_NAME") & "|" & r("RIGHT_VALUE")).ToArray())
+            ' a procedure the server lacks: its SQL error text comes back
+            Assert.False(ThGdip.SqlGenericConnectAndGetRecordSet("ThubanExecSP", "[SecFile]:ELXOLD", "StoredProcedureName=(NOPE) StoredProcedureParams=(A,string,1)", ds, err))
+            Assert.Contains("Stored procedure NOPE not found", err)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Trays_list_only_those_with_content_and_a_tray_reads_into_a_DataSet()
+        Using server As New StandIn(trays:="PENDING=INVOICES|STATUS=NEW" & vbLf & "EMPTY=INVOICES|STATUS=NONE")
+            NewRoot(server)
+            SaveSecFile("ELX", server.Url & "/jsonServices")
+            Dim id = server.Seed("{""tokenAuthentication"": ""[TOKEN]"", ""documentClass"": ""INVOICES"", ""fields"": [{""key"": ""Invoice"", ""value"": ""A-1""}, {""key"": ""STATUS"", ""value"": ""NEW""}]}")
+            Dim trays As List(Of String) = Nothing
+            Dim err = ""
+            Assert.True(ThubanJsonServices.ThubanTrayListGet("", "", "[SecFile]:ELX", "", "", "true", trays, 3, err), err)
+            Assert.Equal({"PENDING"}, trays.ToArray())
+            Dim ds As DataSet = Nothing
+            Assert.True(ThGdip.SqlGenericConnectAndGetRecordSet("ThubanTray", "ElvenixWebService=([SecFile]:ELX) ElvenixUser=()", "TrayToExecute=(PENDING)", ds, err), err)
+            Dim row = ds.Tables("RESULT").Rows(0)
+            Assert.Equal(id, row("ITEM_ID"))
+            Assert.Equal("INVOICES", row("ITEM_CLASS"))
+            Assert.Equal("A-1", row("Invoice"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub The_integrated_connection_test_lists_the_classes_of_the_logged_in_user()
+        Using server As New StandIn(classes:="INVOICES=Invoice:string" & vbLf & "ORDERS=Order:string")
+            NewRoot(server)
+            Dim user As New ThUserCredentials()
+            Dim err = ""
+            Assert.True(user.Login("alice", "s3cret", "", err), err)
+            Assert.True(user.ElvenixTestIntegratedConnection(err), err)
+            server.Stop()                                               ' the server goes away: the test reports it
+            Assert.False(user.ElvenixTestIntegratedConnection(err))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub The_SecFile_connection_test_logs_in_with_the_stored_user()
+        Using server As New StandIn()
+            Dim root = NewRoot(server)
+            Dim ctx = Functions.Security.SecFileTestContext.Default(root)
+            Dim sf As New Functions.Security.SecFileThuban()
+            SaveSecFile("BAD", server.Url & "/jsonServices", "alice", "wrong")
+            Assert.True(sf.getObject("BAD"))
+            Dim r = sf.TestAsync(ctx, Threading.CancellationToken.None).Result
+            Assert.False(r.Success)
+            Assert.Contains(r.Steps, Function(st) st.Message.Contains("User credentials are invalid"))
+            SaveSecFile("ELX", server.Url & "/jsonServices")
+            Assert.True(sf.getObject("ELX"))
+            r = sf.TestAsync(ctx, Threading.CancellationToken.None).Result
+            Assert.True(r.Success, r.Summary)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub An_expired_token_is_renewed_and_the_call_repeated()
+        Using server As New StandIn()
+            NewRoot(server)
+            SaveSecFile("ELX", server.Url & "/jsonServices")
+            Dim classes As List(Of String) = Nothing
+            Dim err = ""
+            Assert.True(ThubanJsonServices.ThubanUserGetClasses("", "", "[SecFile]:ELX", "", "", "search", classes, 3, err), err)
+            server.Stop() : server.Start()                              ' a restarted server knows no token issued before
+            Assert.True(ThubanJsonServices.ThubanUserGetClasses("", "", "[SecFile]:ELX", "", "", "search", classes, 3, err), err)
+            Assert.Equal({"INVOICES"}, classes.ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Elvenix_login_through_the_older_HTTP_services_uses_basic_authentication()
+        Using server As New StandIn()
+            NewRoot(server, "/http-services")
+            Dim user As New ThUserCredentials()
+            Dim err = ""
+            Assert.False(user.Login("alice", "wrong", "", err))
+            Assert.True(user.Login("alice", "s3cret", "", err), err)
+            Assert.True(user.bIsAdmin)                                  ' the profile came through the SOAP stored procedure
+            Assert.Contains("WS1", user.UserWorksetRights)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Elvenix_login_through_a_sign_in_page_uses_its_session_cookie()
+        Using server As New StandIn()
+            NewRoot(server, "/http-services")
+            ckConfig.oDralanexConfig.AuthenticationElvenixPreviousURL = server.Url & "/pkmslogin.form"
+            Dim user As New ThUserCredentials()
+            Dim err = ""
+            Assert.False(user.Login("alice", "wrong", "", err))
+            Assert.Contains("no Cookie created", err)
+            Assert.True(user.Login("alice", "s3cret", "", err), err)
+            Assert.True(user.bIsAdmin)                                  ' the profile came with the cookie of a new sign-in
+        End Using
+    End Sub
+End Class
