@@ -80,7 +80,7 @@ public class RobotTests : IDisposable
         Assert.Contains(MelnoRo.Localizations.ckLocalizations.LProcessingLimitCrossed, File.ReadAllText(Dir("JobsAPIError", id + ".err")));
         Assert.True(File.Exists(Dir("JobsAPIError", id + ".PNG")), Tree());
         Assert.Empty(Directory.GetFiles(Dir("JobsAPIQueue")));
-        Assert.False(Directory.Exists(Dir("JobsTemp", id)), Tree());
+        Assert.True(SpinWait.SpinUntil(() => !Directory.Exists(Dir("JobsTemp", id)), 10000), Tree());   // BatchDelete removes the folder in the background (ckConfig.DirectoryDeleteAsync)
         Assert.False(Directory.Exists(Dir("JobsAPIDone", id)));
     }
 
