@@ -587,7 +587,7 @@ UploadMetadata:
 
                 ' A new GUID in each temp name keeps library items with the same file name from
                 ' overwriting each other under temp.
-                FullPathDocument = ckConfig.RootPathGet & "\temp\" & Guid.NewGuid().ToString & sFileName
+                FullPathDocument = ckConfig.RootPathGet & "\Temp\" & Guid.NewGuid().ToString & sFileName
 
                 Dim FileURL As String = oItem("FileRef").ToString()
                 Dim FileObject As Microsoft.SharePoint.Client.File = ThSharepointClientContext.Web.GetFileByUrl(FileURL)

@@ -109,6 +109,79 @@ Public Class ConfigSyncTests
         Assert.Contains(root, IO.File.ReadAllText(Path.Combine(prog, "Dralanex.cfg")))
     End Sub
 
+    ''' <summary>The configuration zip (as the program packs it) of a Batches folder, for the Elvenix and SharePoint engines.</summary>
+    Private Sub ConfigZip(dir As String, name As String)
+        Put(Path.Combine(tmp, "src", "Batches", "WS1.xml"), "<ws/>")
+        Dim err = ""
+        Assert.True(ThGdip.DralanexCompressFiles(dir & "/", name, New List(Of String) From {Path.Combine(tmp, "src", "Batches", "WS1.xml")}, err), err)
+    End Sub
+
+    <Fact>
+    Public Sub Elvenix_item_zip_is_downloaded_and_uncompressed_into_the_root()
+        Dim root = NewRoot()
+        Dim data = Path.Combine(tmp, "elvenix")                                  ' the stand-in server's data: one CONFIGS item with the zip
+        Put(Path.Combine(data, "users.txt"), "alice:s3cret")
+        Put(Path.Combine(data, "classes.txt"), "CONFIGS=NAME:string")
+        ConfigZip(Path.Combine(data, "docs"), "1.zip")
+        Put(Path.Combine(data, "docs", "1.json"), "{id:'1',docClass:'CONFIGS',name:'cfg',fields:[{key:'NAME',value:'OFFICE',dataType:'string'}],extension:'zip'}")
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start() : Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        Dim srv = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(bin, "../ElvenixServer/ElvenixServer.exe") & """ " & port & " """ & data & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Try
+            srv.StandardOutput.ReadLine()                                        ' "listening"
+            With ckConfig.oDralanexConfig
+                .ConfigurationEngine = ConfigurationEngine.Elvenix
+                .ConfigurationEngineElvenixEndPoint = "http://127.0.0.1:" & port & "/elvenix/jsonServices"
+                .ConfigurationEngineElvenixUser = "alice"
+                .ConfigurationEngineElvenixPass = "s3cret"
+                .ConfigurationEngineElvenixItemClass = "CONFIGS"
+                .ConfigurationEngineElvenixItemFields = "NAME=OFFICE"
+            End With
+            Dim err = ""
+            Assert.True(ThGdip.DralanexConfigSyncronize(err), err)
+            Assert.Equal("<ws/>", IO.File.ReadAllText(root & "Batches/WS1.xml"))
+        Finally
+            srv.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SharePoint_library_zip_is_uncompressed_into_the_root()
+        Dim root = NewRoot()
+        Dim library = Path.Combine(tmp, "sp", "intranet.example", "sites", "it", "Configs")   ' site https://intranet.example/sites/it, library Configs
+        Directory.CreateDirectory(library)
+        ConfigZip(library, "office.zip")
+        Environment.SetEnvironmentVariable("SHAREPOINT_STANDIN_ROOT", Path.Combine(tmp, "sp"))
+        With ckConfig.oDralanexConfig
+            .ConfigurationEngine = ConfigurationEngine.SharePoint
+            .ConfigurationEngineSharepointSiteURL = "https://intranet.example/sites/it"
+            .ConfigurationEngineSharepointLoginSchema = "Network"
+            .ConfigurationEngineSharepointLibrary = "Configs"
+            .ConfigurationEngineSharepointCriteria = "<View><Query><Where><Eq><FieldRef Name='FileLeafRef'/><Value Type='Text'>office.zip</Value></Eq></Where></Query></View>"
+        End With
+        Dim err = ""
+        Assert.True(ThGdip.DralanexConfigSyncronize(err), err)
+        Assert.Equal("<ws/>", IO.File.ReadAllText(root & "Batches/WS1.xml"))
+    End Sub
+
+    <Fact>
+    Public Sub Dralanex_cloud_refuses_and_the_sync_fails_with_its_own_message()
+        Dim root = NewRoot()
+        ThGdip.oUserCredential = New ThUserCredentials()                         ' the session the desktop opens at start
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start() : Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        ThGdip.oUserCredential.oAddressBook.oElvenixLegacy.ElvenixEndPoint = "http://127.0.0.1:" & port & "/"   ' the vendor cloud: not rebuilt, refuses
+        With ckConfig.oDralanexConfig
+            .GeneralStartupConfigs = "|AllowCloudConfigurations|"
+            .ConfigurationEngine = ConfigurationEngine.DralanexCloud
+            .ConfigurationEngineDralanexCloudNames = New List(Of String) From {"OFFICE"}
+        End With
+        Dim err = ""
+        Assert.False(ThGdip.DralanexConfigSyncronize(err))
+        Assert.StartsWith(MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncCloudFailed & "OFFICE", err)
+        Assert.Empty(Directory.GetFiles(root & "Batches"))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Environment.GetEnvironmentVariable("DRAVIVO_SYNC_CHILD") <> "" OrElse Not Directory.Exists(tmp) Then Return
         ' A process of this test still running (an updater that did not end): stopped by its own id.

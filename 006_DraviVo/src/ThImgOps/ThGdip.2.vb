@@ -104,7 +104,7 @@ Namespace ThImgOps
                     Case ConfigurationEngine.DralanexCloud
                         For Each s As String In ckConfig.ConfigurationEngineDralanexCloudNames
                             sTempConfig = ""
-                            If DralanexConfigSyncronizeDralanexCloud("ElvenixCloud", s, sTempConfig, False, errMsg) = False Then
+                            If DralanexConfigSyncronizeDralanexCloud("ThubanCloud", s, sTempConfig, False, errMsg) = False Then
                                 errMsg = MelnoRo.Localizations.ckLocalizations.CaptikaConfigSyncCloudFailed & s & vbCrLf & vbCrLf & "Err: " & errMsg
                                 DralanexTrackLog("DRALANEX", "DralanexSyncronize", 3, 1, errMsg)
                                 Return False

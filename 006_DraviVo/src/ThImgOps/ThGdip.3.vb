@@ -166,7 +166,7 @@ Namespace ThImgOps
                         Case Else
                     End Select
 
-                    bConnected = DllLibSharepoint.ConnectSharepoint(SpConnectionMode, .ConfigurationEngineSharepointSiteURL, .ConfigurationEngineSharepointLoginUser, .ConfigurationEngineSharepointLoginPassword, oClientContext, errMsg, errMsg)
+                    bConnected = DllLibSharepoint.ConnectSharepoint(SpConnectionMode, .ConfigurationEngineSharepointSiteURL, .ConfigurationEngineSharepointLoginUser, .ConfigurationEngineSharepointLoginPassword, oClientContext, 1, errMsg)
                     If bConnected Then
 
                         Dim this_files As New List(Of String)
