@@ -7,7 +7,7 @@ cd "$(dirname "$0")"
 B="dotnet build -c Release -nologo -v:q -clp:ErrorsOnly"
 step() {
   case "$1" in
-    stubs)     $B stubs/Stubs.csproj; $B stubs/SoftekBarcodeNet.csproj; $B stubs/ElvenixServer/ElvenixServer.csproj; $B stubs/CloudStandIn/CloudStandIn.csproj
+    stubs)     $B stubs/Stubs.csproj; $B stubs/DralanexDynaScan/DralanexDynaScan.csproj; $B stubs/SoftekBarcodeNet.csproj; $B stubs/ElvenixServer/ElvenixServer.csproj; $B stubs/CloudStandIn/CloudStandIn.csproj
                gcc -shared -fPIC -O2 -o out/bin/libtwaindsm.so stubs/twaindsm/twaindsm.c && cp out/bin/libtwaindsm.so out/bin/libtwain_32.so ;;  # stand-in TWAIN DSM
     # The DraviVo <-> Functions cycle (../shared/BUILD.md), four steps:
     skeleton)  python3 build/gen_skeleton.py 006_DraviVo/src out/skeleton-src/DraviVo.Skeleton.vb   # 1. types-only skeleton
@@ -17,7 +17,11 @@ step() {
     functions) $B 007_Functions/src/Functions.csproj ;;                                           # 4. Functions in full
     zalratec)  $B 008_ZalraTec/src/ZalraTec.vbproj ;;
     scanworker) $B 004_ScanWorker/src/ScanWorker.csproj ;;
-    obdero)    $B 005_ObdeRo/src/ObdeRo.vbproj ;;
+    obdero)    $B 005_ObdeRo/src/ObdeRo.vbproj
+               # the OCR engine folder the program looks for beside it (ThOCRLib.TesseractGetNewstEngine): Debian's tesseract
+               if [ -x /usr/bin/tesseract ]; then t=out/bin/tesseract-ocr-5.50; mkdir -p $t
+                 printf '#!/bin/sh\nexec /usr/bin/tesseract "$@"\n' > $t/tesseract.exe; chmod +x $t/tesseract.exe
+                 ln -sfn "$(ls -d /usr/share/tesseract-ocr/*/tessdata | head -n1)" $t/tessdata; fi ;;
     templates) $B 001_ckScriptingVBCaptikaScripting/src/ckScriptingVBCaptikaScripting.vbproj
                $B 002_CaptikaScripting/src/CaptikaScripting.csproj ;;
     prilabex)  $B 003_PrilaBex/src/PrilaBex.csproj ;;

@@ -79,7 +79,7 @@ Partial Public Class ObdeRo
 
 #Region "Source: Desktop.Scanning.vb"
 
-    Private Sub DispatchScannedPage(ByVal bm As Bitmap, ByVal bIsNewScanJob As Boolean)
+    Private Sub DispatchScannedPage(ByVal bm As Bitmap, ByVal bIsNewScanJob As Boolean) Handles oThTwain.TwainPageScanned
         Try
             If bm Is Nothing Then
                 Functions.ckConfig.TrackLog("ckDesktop", CInt("1"), "ThreadTaskScanPage null bitmap, skipping")

@@ -177,6 +177,11 @@ Friend Class Desk
         Return c.Cast(Of ToolStripItem)().SelectMany(Function(i) {i}.Concat(If(TypeOf i Is ToolStripDropDownItem, Items(DirectCast(i, ToolStripDropDownItem).DropDownItems), {})))
     End Function
 
+    ''' <summary>Sets a field of the main window (its scan state), by reflection.</summary>
+    Public Sub SetMember(name As String, value As Object)
+        GetType(Global.ObdeRo.ObdeRo).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Main, value)
+    End Sub
+
     ''' <summary>A member of the main window (its controls are Friend WithEvents fields, seen from here by reflection).</summary>
     Public Function Member(name As String) As Object
         Dim p = GetType(Global.ObdeRo.ObdeRo).GetProperty(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)

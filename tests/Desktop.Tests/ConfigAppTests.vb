@@ -1,0 +1,33 @@
+''' <summary>
+''' frmConfigApp (btnConfigApp) with the OCR engine folder the build ships beside the program (out/bin/tesseract-ocr-5.50:
+''' tesseract.exe and tessdata, as ThOCRLib.TesseractGetNewstEngine finds it there on a plain install). Without an engine
+''' folder ThOCRLib.TesseractPath throws and the dialog leaves Apply disabled. (In this process the folder beside the
+''' program is the test runner's, so the configuration names the shipped folder.)
+''' </summary>
+Public Class ConfigAppTests
+    Public Sub New(output As Xunit.Abstractions.ITestOutputHelper)
+        Desk.Log = Sub(m) output.WriteLine("message: " & m)   ' (the output of an ended test refuses writes: the dialogs would go unanswered)
+    End Sub
+
+    <Fact>
+    Public Sub Apply_saves_with_the_shipped_OCR_engine_folder()
+        Dim engine = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin", "tesseract-ocr-5.50")) & "/"
+        Desk.Run(Sub(d)
+                     Dim applyEnabled = False, dictionaries As String() = Nothing
+                     d.OnDialog = Function(f)
+                                      If f.GetType().Name <> "frmConfigApp" Then Return False
+                                      f.BeginInvoke(New Action(Sub()
+                                                                   Dim apply = Desk.AllControls(f).OfType(Of Button).First(Function(b) b.Name = "btnApply")
+                                                                   applyEnabled = apply.Enabled
+                                                                   dictionaries = Desk.AllControls(f).OfType(Of ComboBox).First(Function(c) c.Name = "cmbOCRLibrary").Items.Cast(Of Object).Select(Function(x) CStr(x)).ToArray()
+                                                                   If apply.Enabled Then apply.PerformClick() Else f.Close()
+                                                               End Sub))
+                                      Return True
+                                  End Function
+                     d.Click("btnConfigApp")
+                     Assert.True(applyEnabled)
+                     Assert.Contains("eng", dictionaries)                  ' the engine's language data, through the tessdata link
+                     Assert.Contains("<OCREngine>" & engine, File.ReadAllText(d.Root & "Dralanex.cfg"))
+                 End Sub, Sub(d) ckConfig.oDralanexConfig.OCREngine = engine)
+    End Sub
+End Class
