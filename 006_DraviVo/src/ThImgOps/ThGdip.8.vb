@@ -180,7 +180,7 @@ SQLElvenixQuery:
 
                     ' Only the password is decoded here. The other session values are passed as
                     ' stored.
-                    If Not ElvenixHttpItemsQueryToDataSet(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), ThClass, FieldDefs, ClassFilter, oDataSet, ShowElvenixData, 1000, 3, errDes) Then
+                    If Not ElvenixHttpItemsQueryToDataSet(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.ElvenixHTTPPasswordDecrypted, ThClass, FieldDefs, ClassFilter, oDataSet, ShowElvenixData, 1000, 3, errDes) Then
                         Return False
                     Else
                         Return True
@@ -256,7 +256,7 @@ SQLElvenixExecSp:
                         End If
                         'Using current connection Exec...
                     ElseIf connectionString = "ElvenixIntegrated" Then
-                        If ThubanHttpWebExecuteSpToDataset(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), StoredProcedureName, oParams, oDataSet, 3, errDes) Then
+                        If ThubanHttpWebExecuteSpToDataset(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.ElvenixHTTPPasswordDecrypted, StoredProcedureName, oParams, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
@@ -271,7 +271,7 @@ SQLElvenixExecSp:
                     Else
 
                         'Just Attempting to execute ElvenixExecSP in another Elvenix Classses (not intended to be used in WF)
-                        If ThubanHttpWebExecuteSpToDataset(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), StoredProcedureName, oParams, oDataSet, 3, errDes) Then
+                        If ThubanHttpWebExecuteSpToDataset(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.ElvenixHTTPPasswordDecrypted, StoredProcedureName, oParams, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
@@ -303,7 +303,7 @@ SQLElvenixExecSp:
                         'Using current connection Exec...
                     ElseIf connectionString = "ElvenixIntegrated" Then
                         Dim elvenixClass As String = ""
-                        If ThubanJsonServices.ThubanTrayGet(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
+                        If ThubanJsonServices.ThubanTrayGet(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.ElvenixHTTPPasswordDecrypted, TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
@@ -357,7 +357,7 @@ SQLElvenixExecSp:
                     Else
                         'Using current connection Exec...
                         Dim elvenixClass As String = ""
-                        If ThubanJsonServices.ThubanTrayGet(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.oAddressBook.DecodeConfig(oUserCredential.ElvenixHTTPPassword), TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
+                        If ThubanJsonServices.ThubanTrayGet(oUserCredential.ElvenixHttpProxyServer, oUserCredential.ElvenixHttpPreviousURL, oUserCredential.ElvenixHttpEndPoint, oUserCredential.ElvenixHttpUser, oUserCredential.ElvenixHTTPPasswordDecrypted, TrayName, 0, 0, 0, "", "", elvenixClass, oDataSet, 3, errDes) Then
                             Return True
                         Else
                             Return False
