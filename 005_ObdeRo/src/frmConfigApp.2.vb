@@ -85,7 +85,7 @@ Partial Public Class frmConfigApp
                 SetClampedNumericValue(nupTimeOutPDFExtractImages, .TimeOutPDFExtractImages)
                 SetClampedNumericValue(nupTimeOutPDFExtractPages, .TimeOutPDFExtractPages)
                 'Registrar Bitacora en Thuban
-                cmbGeneralLog2Thuban.Text = .GeneralLog2Thuban
+                cmbGeneralLog2Thuban.Text = .GeneralLog2Elvenix
                 'Actualizar la aplicación
                 chkGeneralAppAutoUpgrade.Checked = .bGeneralAppAutoUpgrade
 
@@ -109,7 +109,7 @@ Partial Public Class frmConfigApp
                 'Usuarios Internos
                 lvAuthenticateInternalUsersList.Items.Clear()
 
-                For Each oUser In .AuthenticationCaptikaUsers
+                For Each oUser In .AuthenticationDralanexUsers
 
                     ' Users whose UserID is empty or Nothing are skipped, because Nothing = "" is
                     ' True in Visual Basic. The password goes into Tag as stored, without
@@ -147,18 +147,18 @@ Partial Public Class frmConfigApp
                 txtAuthenticateDomainAdminGroups.Text = .AuthenticationDomainAdminGroups
                 txtAuthenticateDomainUserGroups.Text = .AuthenticationDomainUserGroups
 
-                txtAuthenticateThubanProxyServer.Text = .AuthenticationThubanProxy
-                txtAuthenticateThubanTruPreviousPage.Text = .AuthenticationThubanPreviousURL
-                txtAuthenticateThubanEndPoint.Text = .AuthenticationThubanEndPoint
+                txtAuthenticateThubanProxyServer.Text = .AuthenticationElvenixProxy
+                txtAuthenticateThubanTruPreviousPage.Text = .AuthenticationElvenixPreviousURL
+                txtAuthenticateThubanEndPoint.Text = .AuthenticationElvenixEndPoint
                 txtAuthenticateThubanAdminUsers.Text = ""
-                If Not .AuthenticationThubanAdminUsers Is Nothing Then
-                    For Each sUser In .AuthenticationThubanAdminUsers
+                If Not .AuthenticationElvenixAdminUsers Is Nothing Then
+                    For Each sUser In .AuthenticationElvenixAdminUsers
                         ' Joins names with "|". Example: {"ana", "luis"} gives "ana|luis". An
                         ' empty first entry adds no separator, so {"", "luis"} gives "luis".
                         txtAuthenticateThubanAdminUsers.Text = txtAuthenticateThubanAdminUsers.Text & If(txtAuthenticateThubanAdminUsers.Text = "", "", "|") & sUser
                     Next
                 End If
-                chkAuthenticateThubanrRememberLogin.Checked = .AuthenticationThubanRememberLogin
+                chkAuthenticateThubanrRememberLogin.Checked = .AuthenticationElvenixRememberLogin
 
                 ' A value matching none of the engines selects None.
                 If .ConfigurationEngine = DraviVo.ConfigurationEngine.FileSystem Then
@@ -192,20 +192,20 @@ Partial Public Class frmConfigApp
                 txtConfigEngineFSMasterPath.Text = .ConfigurationEngineFSMasterPath
 
                 '---ConfigurationEngine= thEngineConfigEngine.Thuban
-                txtConfigEngineThubanTruPreviousPage.Text = .ConfigurationEngineThubanPreviousURL
-                txtConfigEngineThubanEndPoint.Text = .ConfigurationEngineThubanEndPoint
-                txtConfigEngineThubanUser.Text = .ConfigurationEngineThubanUser
+                txtConfigEngineThubanTruPreviousPage.Text = .ConfigurationEngineElvenixPreviousURL
+                txtConfigEngineThubanEndPoint.Text = .ConfigurationEngineElvenixEndPoint
+                txtConfigEngineThubanUser.Text = .ConfigurationEngineElvenixUser
                 ' Decrypted with the SecFileCbc origin, like the SharePoint credentials below and the
                 ' certificate password further down.
-                txtConfigEngineThubanPass.Text = Secrets.Decrypt(.ConfigurationEngineThubanPass, SecretOrigin.SecFileCbc, "CaptikaConfig.ConfigurationEngineThubanPass")
-                txtConfigEngineThubanItemClass.Text = .ConfigurationEngineThubanItemClass
-                txtConfigEngineThubanItemName.Text = .ConfigurationEngineThubanItemName
-                txtConfigEngineThubanItemFields.Text = .ConfigurationEngineThubanItemFields
-                txtConfigEngineThubanItemFieldsUpdatePrevious.Text = .ConfigurationEngineThubanItemFieldsUpdatePrevious
+                txtConfigEngineThubanPass.Text = Secrets.Decrypt(.ConfigurationEngineElvenixPass, SecretOrigin.SecFileCbc, "CaptikaConfig.ConfigurationEngineElvenixPass")
+                txtConfigEngineThubanItemClass.Text = .ConfigurationEngineElvenixItemClass
+                txtConfigEngineThubanItemName.Text = .ConfigurationEngineElvenixItemName
+                txtConfigEngineThubanItemFields.Text = .ConfigurationEngineElvenixItemFields
+                txtConfigEngineThubanItemFieldsUpdatePrevious.Text = .ConfigurationEngineElvenixItemFieldsUpdatePrevious
 
                 ' The checkbox is only ever ticked here, never cleared. With no fields to update
                 ' it keeps its current state.
-                If Not .ConfigurationEngineThubanItemFieldsUpdatePrevious = "" Then
+                If Not .ConfigurationEngineElvenixItemFieldsUpdatePrevious = "" Then
                     chkConfigEngineThubanVersionate.Checked = True
                 End If
 
@@ -226,10 +226,10 @@ Partial Public Class frmConfigApp
                 txtConfigEngineSharepointLoginUser.Text = Secrets.Decrypt(.ConfigurationEngineSharepointLoginUser, SecretOrigin.SecFileCbc, "CaptikaConfig.ConfigurationEngineSharepointLoginUser")
                 txtConfigEngineSharepointLoginPassword.Text = Secrets.Decrypt(.ConfigurationEngineSharepointLoginPassword, SecretOrigin.SecFileCbc, "CaptikaConfig.ConfigurationEngineSharepointLoginPassword")
                 ' Empty or Nothing shows the "Cloud" filter.
-                If .ConfigurationEngineCaptikaCloudServer = "" Then
+                If .ConfigurationEngineDralanexCloudServer = "" Then
                     cmbConfigEngineCaptikaCloudServerFilter.Text = "Cloud"
                 Else
-                    cmbConfigEngineCaptikaCloudServerFilter.Text = .ConfigurationEngineCaptikaCloudServer
+                    cmbConfigEngineCaptikaCloudServerFilter.Text = .ConfigurationEngineDralanexCloudServer
                 End If
                 txtConfigEngineSharepointLibrary.Text = .ConfigurationEngineSharepointLibrary
                 txtConfigEngineSharepointItemName.Text = .ConfigurationEngineSharepointItemName

@@ -120,7 +120,7 @@ Partial Public Class frmConfigApp
                 ' The user list is rebuilt from the list view on every save, so rows removed in
                 ' the dialog are dropped. The password is taken from the item Tag exactly as held
                 ' there.
-                .AuthenticationCaptikaUsers.Clear()
+                .AuthenticationDralanexUsers.Clear()
                 Dim oUser As DraviVo.ThDralanexUser
                 For g = 0 To lvAuthenticateInternalUsersList.Items.Count - 1
                     oUser = New DraviVo.ThDralanexUser
@@ -128,7 +128,7 @@ Partial Public Class frmConfigApp
                     oUser.UserPass = lvAuthenticateInternalUsersList.Items(g).Tag
                     oUser.UserName = lvAuthenticateInternalUsersList.Items(g).SubItems(1).Text
                     oUser.UserTokenAdmin = lvAuthenticateInternalUsersList.Items(g).SubItems(2).Text
-                    .AuthenticationCaptikaUsers.Add(oUser)
+                    .AuthenticationDralanexUsers.Add(oUser)
                 Next g
                 ' API clients are rebuilt the same way. The secret comes from the Tag, and the
                 ' other fields come from subitem columns 1 to 5 in this order.
@@ -217,7 +217,7 @@ Partial Public Class frmConfigApp
                 .ConfigurationEngineSharepointLibrary = txtConfigEngineSharepointLibrary.Text
                 .ConfigurationEngineSharepointItemName = txtConfigEngineSharepointItemName.Text
                 .ConfigurationEngineSharepointCriteria = rtConfigEngineSharepointCriteria.Text
-                .ConfigurationEngineCaptikaCloudServer = cmbConfigEngineCaptikaCloudServerFilter.Text
+                .ConfigurationEngineDralanexCloudServer = cmbConfigEngineCaptikaCloudServerFilter.Text
                 .VisualCustomizationWellcomeWorkbench = cmbVisualCustomizationWellcomeWorkbench.Text
                 .VisualCustomizationAllwaysOnTop = chkVisualCustomizationAllwaysOnTop.Checked
                 .VisualCustomizationFullScreen = chkVisualCustomizationFullScreen.Checked

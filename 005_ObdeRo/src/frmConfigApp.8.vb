@@ -18,7 +18,7 @@ Partial Public Class frmConfigApp
 #Region "CaptikaCloudConfigsConfig"
 
     ''' <summary>
-    ''' Mirrors a cloud row's check state into ConfigurationEngineCaptikaCloudNames, except while
+    ''' Mirrors a cloud row's check state into ConfigurationEngineDralanexCloudNames, except while
     ''' bCaptikaCloudListViewDrawing is set. With Option Compare Text the name match ignores case.
     ''' </summary>
     Private Sub OnCloudListItemChecked(sender As System.Object, e As System.Windows.Forms.ItemCheckedEventArgs) Handles oCaptikaCloudListView.ItemChecked
@@ -26,7 +26,7 @@ Partial Public Class frmConfigApp
             Dim ListItem As ListViewItem = e.Item
             If ListItem.Checked Then
                 Dim FoundOnNames As Boolean = False
-                For Each ConfigItem As String In Me.oCaptikaConfig.ConfigurationEngineCaptikaCloudNames
+                For Each ConfigItem As String In Me.oCaptikaConfig.ConfigurationEngineDralanexCloudNames
                     If ConfigItem = ListItem.Text Then
                         If Not ListItem.Checked Then
                             ListItem.Checked = True
@@ -37,15 +37,15 @@ Partial Public Class frmConfigApp
                 Next
                 ' Adding only when no entry matched keeps the names list free of duplicates.
                 If Not FoundOnNames Then
-                    Me.oCaptikaConfig.ConfigurationEngineCaptikaCloudNames.Add(ListItem.Text)
+                    Me.oCaptikaConfig.ConfigurationEngineDralanexCloudNames.Add(ListItem.Text)
                 End If
             Else        'UnChecked
-                For Each ConfigItem As String In Me.oCaptikaConfig.ConfigurationEngineCaptikaCloudNames
+                For Each ConfigItem As String In Me.oCaptikaConfig.ConfigurationEngineDralanexCloudNames
                     If ConfigItem = ListItem.Text Then
                         ' The stored entry is removed, not ListItem.Text, so an entry differing
                         ' only in case still goes. Exit For must follow at once, since a List
                         ' changed during For Each throws on the next step.
-                        Me.oCaptikaConfig.ConfigurationEngineCaptikaCloudNames.Remove(ConfigItem)
+                        Me.oCaptikaConfig.ConfigurationEngineDralanexCloudNames.Remove(ConfigItem)
                         Exit For
                     End If
                 Next
@@ -136,7 +136,7 @@ Partial Public Class frmConfigApp
             Me.oConfigEngineCaptikaCloudList.MonitorShowHideToolbar(False)
 
             'Locate seleted configs on CloudList
-            For Each ConfigEngineCaptikaCloudConfig As String In Me.oCaptikaConfig.ConfigurationEngineCaptikaCloudNames
+            For Each ConfigEngineCaptikaCloudConfig As String In Me.oCaptikaConfig.ConfigurationEngineDralanexCloudNames
                 For Each ListItem As System.Windows.Forms.ListViewItem In Me.oCaptikaCloudListView.Items
                     If ListItem.Text = ConfigEngineCaptikaCloudConfig Then
                         ListItem.Checked = True

@@ -144,7 +144,7 @@ Public Class frmLogin
                     DomainTextBox.Visible = False
                     DomainLabel.Visible = False
                     UsernameTextBox.Items.Clear()
-                    For Each oCaptikaUser As ThDralanexUser In oCaptikaConfig.AuthenticationCaptikaUsers
+                    For Each oCaptikaUser As ThDralanexUser In oCaptikaConfig.AuthenticationDralanexUsers
                         UsernameTextBox.Items.Add(oCaptikaUser.UserID)
                     Next
             End Select

@@ -18,16 +18,16 @@ namespace Functions.Tests
 
         private static string[] Lines(string app) => File.Exists(LogFile(app)) ? File.ReadAllLines(LogFile(app)) : new string[0];
 
-        /// <summary>Runs body with GeneralLog2Thuban set to setting, restoring it and the sinks afterwards.</summary>
+        /// <summary>Runs body with GeneralLog2Elvenix set to setting, restoring it and the sinks afterwards.</summary>
         private static void WithLogSetting(string setting, Action body)
         {
             var cfg = ckConfig.oDralanexConfig;
-            string before = cfg.GeneralLog2Thuban;
-            cfg.GeneralLog2Thuban = setting;
+            string before = cfg.GeneralLog2Elvenix;
+            cfg.GeneralLog2Elvenix = setting;
             try { body(); }
             finally
             {
-                cfg.GeneralLog2Thuban = before;
+                cfg.GeneralLog2Elvenix = before;
                 ckConfig.ThubanLogSink = null;
                 ckConfig.ThubanSpLogSink = null;
             }

@@ -1024,13 +1024,13 @@ public static class ckConfig
 
         #region Parse config log file
 
-        // Reads "<level>[-| ]<target>" from GeneralLog2Thuban (e.g. "5-DralanexDB"); level 3 and target "File" when absent.
+        // Reads "<level>[-| ]<target>" from GeneralLog2Elvenix (e.g. "5-DralanexDB"); level 3 and target "File" when absent.
         private static void ParseLogConfig(out int logLevel, out string logStackingLvl)
         {
             logStackingLvl = "File";
             logLevel       = DEFAULT_LOG_LEVEL;
 
-            var logConfig = oDralanexConfig?.GeneralLog2Thuban ?? "";
+            var logConfig = oDralanexConfig?.GeneralLog2Elvenix ?? "";
             if (logConfig.Length == 0) return;
 
             // Leading digits are the log level.
