@@ -504,7 +504,7 @@ Partial Public Class ObdeRo
 
             ' The processed counter is reset per run.
             _BitmapStresstesterPocessed = 0
-            _BitmapStresstester.Start("C:\Temp\ScanningSimulate.tif", "C:\Temp\ScanningSimulateAlternative.tif",
+            _BitmapStresstester.Start(IO.Path.Combine(IO.Path.GetTempPath(), "ScanningSimulate.tif"), IO.Path.Combine(IO.Path.GetTempPath(), "ScanningSimulateAlternative.tif"),
                                       Sub(bmp As Bitmap)
                                           ' Simulated pages go through the same
                                           ' DispatchScannedPage path as real pages, with the flag

@@ -15,8 +15,9 @@ Public Class ScanTests
         Environment.SetEnvironmentVariable("NTWAIN_STANDIN_SHEETS", "5")
     End Sub
 
-    Private Shared Sub ScanBehindTheCheck(setting As String, start As Func(Of Global.ObdeRo.ObdeRo, String, Boolean))
+    Private Shared Sub ScanBehindTheCheck(setting As String, start As Func(Of Global.ObdeRo.ObdeRo, String, Boolean), Optional answers As String() = Nothing)
         Desk.Run(Sub(d)
+                     If answers IsNot Nothing Then Array.ForEach(answers, AddressOf d.Answers.Enqueue)
                      ckConfig.oDralanexConfig.GeneralStartupConfigs = setting
                      d.Click("btnScanBatch")
                      Assert.Contains(d.Messages, Function(m) m.Contains("FrmLicenseUpdate"))
@@ -28,6 +29,7 @@ Public Class ScanTests
                      d.SetMember("_scanEnded", False)
                      d.SetMember("_scanQueueActive", True)
                      d.SetMember("_scanQueue", New Functions.Scanning.TwainOrderedPageReceiver(d.Root & "Scan", "CompressionBest", 200, 200, d.Main, insert, Sub(m) d.Problems.Add(m)))
+                     SynchronizationContext.SetSynchronizationContext(New FormContext(d.Main))
                      Assert.True(start(d.Main, err), engine & ": " & err)
                      Dim until = DateTime.Now.AddSeconds(60)
                      Do Until CBool(d.Member("_scanEnded")) OrElse DateTime.Now > until   ' the engine's close event ends the scan
@@ -40,6 +42,21 @@ Public Class ScanTests
                  End Sub, Sub(d) d.Batch("B1"))
     End Sub
 
+    ''' <summary>The window's UI thread as a context (Mono's WinForms context sends to the first UI thread of the process; each test has its own).</summary>
+    Private Class FormContext
+        Inherits SynchronizationContext
+        Private ReadOnly form As Form
+        Public Sub New(f As Form)
+            form = f
+        End Sub
+        Public Overrides Sub Send(d As SendOrPostCallback, state As Object)
+            form.Invoke(d, state)
+        End Sub
+        Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+            form.BeginInvoke(d, state)
+        End Sub
+    End Class
+
     <Fact>
     Public Sub ScanNative_ThTwain_pages_reach_the_batch_through_the_desktop_page_handler()
         ScanBehindTheCheck("|ScanNative|", Function(m, err) m.Scanning_NativeStart("", 999, "New", err))
@@ -48,5 +65,84 @@ Public Class ScanTests
     <Fact>
     Public Sub ScanDyna_module_pages_reach_the_batch_through_the_desktop_page_handler()
         ScanBehindTheCheck("|ScanDyna|", Function(m, err) m.Scanning_DynaStart(False, False, "", 999, -1, err))
+    End Sub
+
+    <Theory>
+    <InlineData("|ScanNTwain|")>
+    <InlineData("|ScanNTwain||ScanNTwainUseLegacy|")>
+    <InlineData("|ScanNTwain||ScanNTwainUse4|")>
+    Public Sub ScanNTwain_session_pages_reach_the_batch_through_the_desktop_page_handler(settings As String)
+        ScanBehindTheCheck(settings, Function(m, err) m.Scanning_NTwainStart(False, False, "", 999, -1, err))
+    End Sub
+
+    ''' <summary>
+    ''' Engines whose pages go straight to the page add (Scanning_PageScanned -> ThThumbs.BatchAddContent), not through the
+    ''' queue: each page reaches the add, whose licence page check refuses it (logged under the program's name).
+    ''' </summary>
+    Private Shared Sub ScanToThePageAdd(setting As String, start As Func(Of Global.ObdeRo.ObdeRo, String, Boolean), pages As Integer)
+        Desk.Run(Sub(d)
+                     ckConfig.oDralanexConfig.GeneralStartupConfigs = setting
+                     d.SetMember("sScanAction", "New")
+                     d.SetMember("_scanEngine", d.Main.Scanning_Engine())
+                     d.SetMember("_scanEnded", False)
+                     Dim err = ""
+                     Assert.True(start(d.Main, err), err)
+                     Dim refused = Function() Directory.GetFiles(d.Root & "Logs", "*.log").SelectMany(AddressOf File.ReadAllLines).Count(Function(l) l.Contains("ScanningPageScanned-AddContent: AddPageFromBitmap[availabilityCheck]"))
+                     Dim until = DateTime.Now.AddSeconds(60)
+                     Do Until (CBool(d.Member("_scanEnded")) AndAlso refused() = pages) OrElse DateTime.Now > until
+                         Application.DoEvents()
+                         Thread.Sleep(20)
+                     Loop
+                     Assert.True(CBool(d.Member("_scanEnded")), "the scan did not end")
+                     Assert.Equal(pages, refused())
+                 End Sub, Sub(d) d.Batch("B1"))
+    End Sub
+
+    <Fact>
+    Public Sub ScanCkTwain_pages_reach_the_batch_add_where_the_licence_page_check_refuses_them()
+        ScanToThePageAdd("|ScanCkTwain|", Function(m, err) m.Scanning_CkTwainStart(False, False, "", 999, -1, err), 5)
+    End Sub
+
+    ''' <summary>|ScanWorker| starts GarnoTor.exe beside the program: the test runs again from a program folder holding it and xunit's runner.</summary>
+    <Fact>
+    Public Sub ScanWorker_pages_of_GarnoTor_reach_the_batch_add_where_the_licence_page_check_refuses_them()
+        If Environment.GetEnvironmentVariable("DESKTOP_WORKER_CHILD") <> "" Then
+            ScanToThePageAdd("|ScanWorker|", Function(m, err) m.Scanning_WorkerStart(False, False, "", 999, 3, err), 3)
+            Return
+        End If
+        Dim prog = Path.Combine(Path.GetTempPath(), "desktop-worker-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(prog)
+        For Each f In Directory.GetFiles(Path.GetDirectoryName(Path.GetFullPath(Environment.GetCommandLineArgs()(0))), "xunit*")
+            File.Copy(f, Path.Combine(prog, Path.GetFileName(f)))
+        Next
+        Dim bin = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin"))
+        File.Copy(Path.Combine(bin, "GarnoTor.exe"), Path.Combine(prog, "GarnoTor.exe"))
+        Dim si As New ProcessStartInfo("mono", """" & Path.Combine(prog, "xunit.console.exe") & """ """ & GetType(ScanTests).Assembly.Location &
+            """ -noshadow -method Desktop.Tests.ScanTests.ScanWorker_pages_of_GarnoTor_reach_the_batch_add_where_the_licence_page_check_refuses_them") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        si.EnvironmentVariables("DESKTOP_WORKER_CHILD") = "1"
+        si.EnvironmentVariables("MONO_PATH") = bin   ' GarnoTor's libraries
+        Using child = Process.Start(si)
+            Dim output = child.StandardOutput.ReadToEndAsync()
+            Dim ended = child.WaitForExit(180000)
+            If Not ended Then child.Kill()
+            Assert.True(ended AndAlso child.ExitCode = 0 AndAlso output.Result.Contains("Total: 1, Errors: 0, Failed: 0"), output.Result)
+        End Using
+        Directory.Delete(prog, True)
+    End Sub
+
+    <Fact>
+    Public Sub ScanNaps2_pages_reach_the_batch_through_the_desktop_page_handler()
+        ScanBehindTheCheck("|ScanNaps2|", Function(m, err) m.Scanning_Naps2Start(False, False, "", 999, -1, err))
+    End Sub
+
+    <Fact>
+    Public Sub ScanSimulate_pages_from_the_temp_folder_reach_the_batch_through_the_desktop_page_handler()
+        For Each f In {"ScanningSimulate.tif", "ScanningSimulateAlternative.tif"}
+            Using bmp As New Drawing.Bitmap(60, 80)
+                bmp.Save(Path.Combine(Path.GetTempPath(), f), Drawing.Imaging.ImageFormat.Tiff)
+            End Using
+        Next
+        ScanBehindTheCheck("|ScanSimulate|", Function(m, err) m.Scanning_SimulateStart(), {"5", "2"})   ' No. images?, Paralelismo?
     End Sub
 End Class
