@@ -53,8 +53,9 @@ Public Class CkRecoPage
             End If
             ' Class values must be single-quoted, and case is ignored. Element 0 holds the text
             ' before the first line and is skipped. Lines are appended to PageLines, so loading
-            ' twice keeps the earlier lines.
-            Dim hOCRStringLines() As String = Split(hOCRString, "<span class='ocr_line", , CompareMethod.Text)
+            ' twice keeps the earlier lines. Every line span counts: Tesseract also writes lines as
+            ' ocr_caption, ocr_header and ocr_textfloat ("ocrx_word" does not start with "ocr_").
+            Dim hOCRStringLines() As String = Split(hOCRString, "<span class='ocr_", , CompareMethod.Text)
             For hOCRStringLine = 1 To hOCRStringLines.Count - 1
                 Try
                     Dim lineText As String = ""
@@ -157,7 +158,7 @@ Public Class CkRecoPage
     End Function
     Function LoadFromText(hocrString As String, offSetx As Integer, offsety As Integer, ByRef errMsg As String) As Boolean
         Try
-            Dim hOCRStringLines() As String = Split(hocrString, "<span class='ocr_line", , CompareMethod.Text)
+            Dim hOCRStringLines() As String = Split(hocrString, "<span class='ocr_", , CompareMethod.Text)
             For hOCRStringLine = 1 To hOCRStringLines.Count - 1
                 Try
                     Dim lineText As String = ""

@@ -1,0 +1,258 @@
+Imports System.Drawing
+Imports System.Drawing.Imaging
+Imports System.Threading
+
+' Job D6 (issue 12): a batch of sample pages is recognized with the workset's recognition library (templates saved
+' the way the editor saves them: ThImgRecognitionConfig.TemplateAddFromImage2 + AddFieldExtractionRules + ConfigSave
+' into <Root>\ImageTemplates\<ws>\) and its fields are extracted (zonal OCR through tesseract, a barcode rule through
+' the Softek reader, an extraction rule through Microsoft.Recognizers, field voting). Pages are added behind the
+' licence check, as in BatchTests.
+Public Class RecognitionBatchTests
+
+    Const ChildVar = "DRAVIVO_RECO_CHILD"
+    ReadOnly bin As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin"))
+    Private root As String
+
+#Region "Sample pages, library and batch"
+    Private Function Sample(name As String, draw As Action(Of Graphics)) As String
+        Dim f = root & name & ".png"
+        Using bmp As New Bitmap(1000, 1300, PixelFormat.Format24bppRgb)
+            Using g = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                g.TextRenderingHint = Text.TextRenderingHint.AntiAlias
+                draw(g)
+            End Using
+            bmp.Save(f, ImageFormat.Png)
+        End Using
+        Return f
+    End Function
+
+    Private Shared Sub Write(g As Graphics, s As String, x As Integer, y As Integer)
+        Using font As New Font(FontFamily.GenericSansSerif, 44, FontStyle.Regular, GraphicsUnit.Pixel)
+            g.DrawString(s, font, Brushes.Black, x, y)
+        End Using
+    End Sub
+
+    ''' <summary>Invoice layout: header band, number line, a Code128 barcode, a date line, a block at the lower right.</summary>
+    Private Function InvoicePage(name As String) As String
+        Return Sample(name, Sub(g)
+                                g.FillRectangle(Brushes.Black, 40, 40, 920, 120)
+                                Write(g, "INVOICE 4711", 60, 220)
+                                Dim writer As New ZXing.BarcodeWriter With {.Format = ZXing.BarcodeFormat.CODE_128,
+                                    .Options = New ZXing.Common.EncodingOptions With {.Width = 500, .Height = 140, .Margin = 20}}
+                                Using code = writer.Write("DRV-12345")
+                                    g.DrawImage(code, 60, 360)
+                                End Using
+                                Write(g, "Date: March 5, 2024", 60, 620)
+                                g.FillRectangle(Brushes.DimGray, 600, 1000, 340, 240)
+                            End Sub)
+    End Function
+
+    ''' <summary>Delivery note layout: a band down the left side and a wide block below.</summary>
+    Private Function DeliveryPage(name As String) As String
+        Return Sample(name, Sub(g)
+                                g.FillRectangle(Brushes.Black, 40, 40, 140, 1220)
+                                Write(g, "DELIVERY NOTE 88", 240, 200)
+                                g.FillRectangle(Brushes.DimGray, 240, 800, 700, 300)
+                            End Sub)
+    End Function
+
+    ''' <summary>A page like neither template.</summary>
+    Private Function OtherPage(name As String) As String
+        Return Sample(name, Sub(g) g.FillEllipse(Brushes.Black, 500, 500, 450, 700))
+    End Function
+
+    ''' <summary>
+    ''' A config of the recognition library saved as the editor saves it: templates made from sample page images
+    ''' (fingerprints), matching levels, one FIXVALUE DocType rule each, plus the given field rules.
+    ''' </summary>
+    Private Function SaveConfig(name As String, recognitionTime As String, templates As IEnumerable(Of String),
+                                Optional rules As Action(Of ThImgRecognitionConfig) = Nothing) As ThImgRecognitionConfig
+        Dim cfg As New ThImgRecognitionConfig With {.ConfigName = name, .ConfigXMLPath = root & "ImageTemplates/WSR/", .RecognitionTime = recognitionTime}
+        Directory.CreateDirectory(cfg.ConfigXMLPath)
+        For Each t In templates
+            Dim tName = t, tmpl As ThImgRecognitionTemplate = Nothing, err = ""
+            Dim image = If(t = "Invoice", InvoicePage("tmpl-" & t), DeliveryPage("tmpl-" & t))
+            Assert.True(cfg.TemplateAddFromImage2(tName, False, image, "", Nothing, tmpl, err), err)
+            tmpl.GlobalZonalMatchingLvl = 80
+            tmpl.ColorDistributionToleranceLevel = 10
+            Rule(cfg, t, "DocType", "FIXVALUE", fixValue:=t)
+        Next
+        If rules IsNot Nothing Then rules(cfg)
+        Assert.True(cfg.ConfigSave())
+        Assert.True(IO.File.Exists(cfg.ConfigXMLPath & name & ".xml"))
+        Return cfg
+    End Function
+
+    Private Shared Sub Rule(cfg As ThImgRecognitionConfig, template As String, field As String, type As String,
+                            Optional fixValue As String = "", Optional zone As String = "", Optional pageMode As String = "",
+                            Optional cleanUp As List(Of String) = Nothing)
+        cfg.AddFieldExtractionRules(template, field, type, fixValue, zone, New List(Of String), If(cleanUp, New List(Of String)), "",
+                                    "eng", pageMode, "", "", False, 0, "", "", "", "", "", "")
+    End Sub
+
+    ''' <summary>Workset WSR (document-scope fields); the batch loads the library from ImageTemplates\WSR\ at startup.</summary>
+    Private Function NewBatch(ParamArray fields As String()) As ThBatch
+        Dim xml = String.Concat(fields.Select(Function(f) "<Field txt_FieldName=""" & f & """ cmb_FieldScope=""Document"" cmb_FieldType=""Text"" cmb_FieldAction=""None""" &
+                                                          " cmb_FieldAccess=""Optional"" txt_FieldMask="""" txt_FieldMinSize=""0"" txt_FieldMaxSize=""0"" txt_FieldValueList="""" />"))
+        IO.File.WriteAllText(root & "Batches/WSR.xml", "<WorkSet><WorkSetFields>" & xml & "</WorkSetFields></WorkSet>")
+        Dim b As New ThBatch()
+        Dim err = ""
+        Assert.True(b.BatchStartup("WSR", "", "B1", err), err)
+        Return b
+    End Function
+
+    ''' <summary>Each page file becomes a document of its own (the document's insert of page images, behind the licence check).</summary>
+    Private Shared Sub AddDocuments(b As ThBatch, ParamArray files As String())
+        For Each f In files
+            Dim doc As ThDocument = Nothing, err = ""
+            Assert.True(b.DocumentAdd(doc, err), err)
+            Dim imgs As New List(Of Bitmap) From {New Bitmap(f)}
+            Assert.True(doc.PagesInsertFromImages(imgs, 1, err, True), err)
+            imgs(0).Dispose()
+        Next
+    End Sub
+
+    Private Shared Function Recognize(b As ThBatch, stage As String) As Boolean
+        Dim err = ""
+        Dim ok = b.BatchDocumentsRecognizeAndExtractData(stage, New CancellationTokenSource(), err)
+        Assert.True(ok, err)
+        Return ok
+    End Function
+#End Region
+
+    ''' <summary>
+    ''' The program reads barcodes only with SoftekBarcodeNet.dll beside the running program and finds its OCR engine
+    ''' folder (tesseract-ocr-5.50) there: the test runs again in a child process started from a copy of xunit's runner
+    ''' in a program folder that holds both. Returns True in the parent, after the child passed.
+    ''' </summary>
+    Private Function RanInProgramFolder(test As String) As Boolean
+        If Environment.GetEnvironmentVariable(ChildVar) <> "" Then Return False
+        Dim prog = Path.Combine(Path.GetTempPath(), "dravivo-reco-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(prog)
+        Try
+            Dim tools = Path.GetDirectoryName(Path.GetFullPath(Environment.GetCommandLineArgs()(0)))
+            For Each f In Directory.GetFiles(tools, "xunit*")
+                IO.File.Copy(f, Path.Combine(prog, Path.GetFileName(f)))
+            Next
+            IO.File.Copy(Path.Combine(bin, "SoftekBarcodeNet.dll"), Path.Combine(prog, "SoftekBarcodeNet.dll"))
+            Process.Start("ln", "-s """ & Path.Combine(bin, "tesseract-ocr-5.50") & """ """ & Path.Combine(prog, "tesseract-ocr-5.50") & """").WaitForExit()
+            Dim si As New ProcessStartInfo("mono", """" & Path.Combine(prog, "xunit.console.exe") & """ """ & GetType(RecognitionBatchTests).Assembly.Location &
+                """ -noshadow -method DraviVo.Tests.RecognitionBatchTests." & test) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+            si.EnvironmentVariables(ChildVar) = "1"
+            si.EnvironmentVariables("MONO_IOMAP") = "all"
+            Using child = Process.Start(si)
+                Dim output = child.StandardOutput.ReadToEndAsync()
+                Dim ended = child.WaitForExit(300000)
+                If Not ended Then child.Kill()
+                Assert.True(ended, "the child run did not end")
+                Assert.True(child.ExitCode = 0 AndAlso output.Result.Contains("Total: 1, Errors: 0, Failed: 0"), output.Result)
+            End Using
+        Finally
+            Directory.Delete(prog, True)
+        End Try
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The desktop's Recognize (ObdeRo.BatchRecognize -> ThThumbs.BatchRecognizeAsync): the batch is queued in the
+    ''' background releaser, recognized at stage OnBackground, made available again and saved.
+    ''' </summary>
+    <Fact>
+    Public Sub Sample_pages_are_recognized_in_the_background_and_their_fields_extracted()
+        If RanInProgramFolder(NameOf(Sample_pages_are_recognized_in_the_background_and_their_fields_extracted)) Then Return
+        root = NewRoot()
+        ' OnBackground: the stage ThBatchReleaser recognizes a queued batch at
+        SaveConfig("Forms", "OnBackground", {"Invoice", "Delivery"}, Sub(cfg)
+            ' zonal OCR of the number line; the barcode read by the clean-up rule; the date by the extraction engine
+            Rule(cfg, "Invoice", "Invoice", "ZONALOCR", zone:="Per,400,1538,6000,769", pageMode:="7")
+            Rule(cfg, "Invoice", "Code", "ZONALOCR", pageMode:="Extract with rules", cleanUp:=New List(Of String) From {"BarcodeRead(SOFT,CODE128)"})
+            Rule(cfg, "Invoice", "Date", "ZONALOCR", zone:="Per,400,4692,7000,769", pageMode:="7", cleanUp:=New List(Of String) From {"CaptureDate(en)"})
+            ' the delivery note is told by its words (bags of words on the OCR text) instead of its fingerprint
+            With cfg.TemplateGetByName("Delivery")
+                .GlobalZonalMatchingLvl = 0
+                .ColorDistributionToleranceLevel = 0
+                .BagsOfWordsMatchingLvl = 100
+                .BagsOfWordsMatchingExtractMode = "11-FullOCR"
+                .BagsOfWordsMatchingBag1 = "DELIVERY" & vbLf & "NOTE"
+                .BagsOfWordsMatchingBag1Value = 50
+            End With
+        End Sub)
+        Dim b = NewBatch("DocType", "Invoice", "Code", "Date")
+        AddDocuments(b, InvoicePage("scan1"), DeliveryPage("scan2"))
+
+        If ThGdip.oUserCredential Is Nothing Then ThGdip.oUserCredential = New ThUserCredentials()   ' the session the desktop opens at start
+        Dim thumbs As New ThThumbs With {.oThBatch = b}
+        Dim err = ""
+        Try
+            Assert.True(thumbs.BatchRecognizeAsync(err), err)
+            Assert.True(SpinWait.SpinUntil(Function() Not IO.File.Exists(b.WorkingPath & "AsyncProcessing.xml"), 240000), "recognition did not end: " & thumbs.oThBatchReleaser.CurrentStateMsg)
+        Finally
+            thumbs.oThBatchReleaser.BatchProcessHalt()
+        End Try
+
+        Dim saved As New ThBatch(b.WorkingPath)
+        Assert.Equal("AVAILABLE", saved.BatchState)
+        Dim invoice = saved.DocumentGet(1), delivery = saved.DocumentGet(2)
+        Assert.Equal("Forms", invoice.PageGet(1).PageRecognizedConfig)
+        Assert.Equal("Invoice", invoice.PageGet(1).PageRecognizedTemplate)
+        Assert.Equal("Delivery", delivery.PageGet(1).PageRecognizedTemplate)
+        Assert.Equal("Invoice", invoice.FieldGetValue("DocType", 1))
+        Assert.Equal("INVOICE 4711", invoice.FieldGetValue("Invoice", 1))
+        Assert.Equal("DRV-12345", invoice.FieldGetValue("Code", 1))
+        Assert.Equal("2024-03-05", invoice.FieldGetValue("Date", 1))
+        Assert.Equal("Delivery", delivery.FieldGetValue("DocType", 1))
+        Assert.Equal("", delivery.FieldGetValue("Invoice", 1))
+    End Sub
+
+    ''' <summary>
+    ''' A page that no template matches stays unrecognized with its fields empty; a config is applied only at its own
+    ''' recognition stage.
+    ''' </summary>
+    <Fact>
+    Public Sub Pages_no_template_matches_stay_unrecognized_and_configs_wait_for_their_stage()
+        root = NewRoot()
+        SaveConfig("Forms", "OnBackground", {"Invoice"})
+        SaveConfig("Later", "OnPublish", {"Delivery"})
+        Dim b = NewBatch("DocType")
+        AddDocuments(b, OtherPage("scan1"), DeliveryPage("scan2"))
+
+        Recognize(b, "OnBackground")
+        For Each d In b.Documents
+            Assert.True(d.PageGet(1).PageRecognizedAnalized)
+            Assert.Equal("", d.PageGet(1).PageRecognizedTemplate)
+            Assert.Equal("", d.FieldGetValue("DocType", 1))
+        Next
+
+        Recognize(b, "OnPublish")
+        Assert.Equal("", b.DocumentGet(1).PageGet(1).PageRecognizedTemplate)
+        Assert.Equal("Delivery", b.DocumentGet(2).PageGet(1).PageRecognizedTemplate)
+        Assert.Equal("Delivery", b.DocumentGet(2).FieldGetValue("DocType", 1))
+    End Sub
+
+    ''' <summary>
+    ''' Field voting in a template's rules: three sources propose a Total (FieldsProposeFromJson), the vote
+    ''' (FieldsResolveVotes, majority) sets the value two of them agree on, though the third is more confident.
+    ''' </summary>
+    <Fact>
+    Public Sub Field_voting_in_the_template_rules_sets_the_value_the_sources_agree_on()
+        root = NewRoot()
+        SaveConfig("Forms", "OnBackground", {"Invoice"}, Sub(cfg) Rule(cfg, "Invoice", "Votes", "ZONALOCR", pageMode:="Extract with rules",
+            cleanUp:=New List(Of String) From {
+                "TextStreamSet({""Total"":""56.10""})", "FieldsProposeFromJson(OCR,60)",
+                "TextStreamSet({""Total"":""56.70""})", "FieldsProposeFromJson(AI,90)",
+                "TextStreamSet({""Total"":""56.10""})", "FieldsProposeFromJson(Barcode,60)",
+                "FieldsResolveVotes(50,MajorityVote,true)"}))
+        Dim b = NewBatch("DocType", "Total", "Votes")
+        AddDocuments(b, InvoicePage("scan1"))
+
+        Recognize(b, "OnBackground")
+        Dim doc = b.DocumentGet(1)
+        Assert.Equal("Invoice", doc.PageGet(1).PageRecognizedTemplate)
+        Assert.Equal("56.10", doc.FieldGetValue("Total", 1))
+        Assert.Contains("Accepted", doc.FieldGetValue("Votes", 1))
+        Dim vote = doc.FieldVoteResults.Single()
+        Assert.Equal(3, vote.TotalProposals)
+        Assert.Equal({"OCR", "Barcode"}, vote.Contributors.ToArray())
+    End Sub
+End Class
