@@ -21,7 +21,9 @@ step() {
                # the OCR engine folder the program looks for beside it (ThOCRLib.TesseractGetNewstEngine): Debian's tesseract
                if [ -x /usr/bin/tesseract ]; then t=out/bin/tesseract-ocr-5.50; mkdir -p $t
                  printf '#!/bin/sh\nexec /usr/bin/tesseract "$@"\n' > $t/tesseract.exe; chmod +x $t/tesseract.exe
-                 ln -sfn "$(ls -d /usr/share/tesseract-ocr/*/tessdata | head -n1)" $t/tessdata; fi ;;
+                 ln -sfn "$(ls -d /usr/share/tesseract-ocr/*/tessdata | head -n1)" $t/tessdata; fi
+               # the PDFBox jar the program looks for beside it (DllLibPDFBox.PdfBoxPath): a manifest-only jar that starts Debian's PDFBox 2 tools
+               if [ -f /usr/share/java/pdfbox2-tools.jar ]; then python3 -c "import zipfile; zipfile.ZipFile('out/bin/pdfbox-app-Latest.jar', 'w').writestr('META-INF/MANIFEST.MF', 'Manifest-Version: 1.0\nMain-Class: org.apache.pdfbox.tools.PDFBox\nClass-Path: file:/usr/share/java/pdfbox2-tools.jar file:/usr/share/java/pdfbox2.jar file:/usr/share/java/fontbox2.jar file:/usr/share/java/commons-logging.jar\n\n')"; fi ;;
     templates) $B 001_ckScriptingVBCaptikaScripting/src/ckScriptingVBCaptikaScripting.vbproj
                $B 002_CaptikaScripting/src/CaptikaScripting.csproj ;;
     prilabex)  $B 003_PrilaBex/src/PrilaBex.csproj ;;

@@ -23,27 +23,27 @@ Public Class DllLibPDFBox
     Public Shared ReadOnly Property PdfBoxPath As String
         Get
             If File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-Latest.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-Latest.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-Latest.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.26.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.26.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.26.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\DralanexPDFSmart.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\DralanexPDFSmart.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "DralanexPDFSmart.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.22.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.22.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.22.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.21.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.21.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.21.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.19.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.19.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.19.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.15.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.15.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.15.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.13.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.13.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.13.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.11.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.11.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.11.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.8.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.8.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.8.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.6.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.6.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.6.jar"
             Else
                 Return ""
             End If
@@ -56,9 +56,9 @@ Public Class DllLibPDFBox
     Public Shared ReadOnly Property PDFBoxDralanexPath As String
         Get
             If File.Exists(Functions.ckConfig.DralanexPathExeGet & "\DralanexPDFSmart.jar") Then
-                Return Functions.ckConfig.DralanexPathExeGet & "\DralanexPDFSmart.jar"
+                Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "DralanexPDFSmart.jar"
             ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.21.jar") Then
-                Return "-cp pdfbox-app-2.0.22.jar;jai-imageio-core-1.4.0.jar org.apache.pdfbox.tools.PDFBox"
+                Return "-cp pdfbox-app-2.0.22.jar" & Path.PathSeparator & "jai-imageio-core-1.4.0.jar org.apache.pdfbox.tools.PDFBox"
             Else
                 ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "DRALANEX", 1, 1, "No pdfbox jar found to use!")
                 Return ""
@@ -78,7 +78,7 @@ Public Class DllLibPDFBox
 
         ' The GUID keeps parallel calls from sharing an output file. The Finally block deletes the
         ' file after its text is read.
-        Dim sTextLayerFilePath As String = Functions.ckConfig.RootPathGet & "Temp\" & sTextParserStrategy & "-" & Guid.NewGuid.ToString & ".txt"
+        Dim sTextLayerFilePath As String = Functions.ckConfig.RootPathGet & "Temp" & Path.DirectorySeparatorChar & sTextParserStrategy & "-" & Guid.NewGuid.ToString & ".txt"
         Dim iTypeExecutor As Integer = 3
         Dim sCommandProgram As String = ""
         Dim TimeOutSec As Integer
@@ -666,7 +666,7 @@ Public Class DllLibPDFBox
                 Return True
             End If
 
-            If Not ExtractPages(Path.GetDirectoryName(extractCPath) & "\" & Path.GetFileName(extractCPath), errMsg) Then
+            If Not ExtractPages(Path.GetDirectoryName(extractCPath) & Path.DirectorySeparatorChar & Path.GetFileName(extractCPath), errMsg) Then
                 Return False
             End If
 
@@ -747,7 +747,7 @@ StartsIteration:
     ''' </summary>
     Public Shared Function RenderizePageFromPDF(ByVal sRenderizationFormat As String, ByRef InputPDFPath As String, ByRef RenderizedFilePath As String, Optional ByRef sError As String = "") As Boolean
         ' A GUID folder keeps concurrent renders apart.
-        Dim sTmpPath As String = Functions.ckConfig.RootPathGet & "Temp\ImportPFD" & Guid.NewGuid.ToString & "\"
+        Dim sTmpPath As String = Functions.ckConfig.RootPathGet & "Temp" & Path.DirectorySeparatorChar & "ImportPFD" & Guid.NewGuid.ToString & Path.DirectorySeparatorChar
         Try
             If sRenderizationFormat.StartsWith("SMART|") OrElse sRenderizationFormat.StartsWith("ICONS|") Then
                 sRenderizationFormat = sRenderizationFormat.Substring(6)

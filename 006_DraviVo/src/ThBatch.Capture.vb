@@ -400,7 +400,7 @@ Partial Public Class ThBatch
 									 bCalculateImagefingerprints As Boolean, bRecognizeImages As Boolean, ByRef errMsg As String) As Boolean
 		Dim tempDir As String
 		Try
-			tempDir = ckConfig.RootPathGet & "Temp\ImportPFD" & Guid.NewGuid.ToString() & "\"
+			tempDir = ckConfig.RootPathGet & "Temp" & Path.DirectorySeparatorChar & "ImportPFD" & Guid.NewGuid.ToString() & Path.DirectorySeparatorChar
 			If Directory.Exists(tempDir) = True Then Directory.Delete(tempDir, True)
 			Directory.CreateDirectory(tempDir)
 

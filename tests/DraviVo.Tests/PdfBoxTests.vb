@@ -1,0 +1,121 @@
+Imports System.Text
+
+' Job L3 (issue 12): PDF work through PDFBox, started as `java -jar <jar beside the program> <tool> ...` (DllLibPDFBox).
+' Here the jar is build.sh's pdfbox-app-Latest.jar in out/bin, a manifest-only jar that starts Debian's PDFBox tools;
+' java is the one the setting GeneralJavaPath names (as Dralanex.cfg sets it).
+Public Class PdfBoxTests
+
+    Const ChildVar = "DRAVIVO_PDFBOX_CHILD"
+    ReadOnly bin As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin"))
+
+    ''' <summary>A PDF of one page per text (Helvetica, uncompressed), written as bytes with its cross-reference table.</summary>
+    Private Shared Function TextPdf(file As String, ParamArray texts As String()) As String
+        Dim objs As New List(Of String) From {"<< /Type /Catalog /Pages 2 0 R >>",
+            "<< /Type /Pages /Kids [" & String.Join(" ", texts.Select(Function(t, i) (4 + 2 * i) & " 0 R")) & "] /Count " & texts.Length & " >>",
+            "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>"}
+        For i = 0 To texts.Length - 1
+            Dim content = "BT /F1 24 Tf 72 700 Td (" & texts(i) & ") Tj ET"
+            objs.Add("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 612 792] /Resources << /Font << /F1 3 0 R >> >> /Contents " & (5 + 2 * i) & " 0 R >>")
+            objs.Add("<< /Length " & content.Length & " >>" & vbLf & "stream" & vbLf & content & vbLf & "endstream")
+        Next
+        Dim pdf As New StringBuilder("%PDF-1.4" & vbLf), offsets As New List(Of Integer)
+        For i = 0 To objs.Count - 1
+            offsets.Add(pdf.Length)
+            pdf.Append((i + 1) & " 0 obj" & vbLf & objs(i) & vbLf & "endobj" & vbLf)
+        Next
+        Dim xref = pdf.Length
+        pdf.Append("xref" & vbLf & "0 " & (objs.Count + 1) & vbLf & "0000000000 65535 f " & vbLf)
+        For Each o In offsets : pdf.Append(o.ToString("D10") & " 00000 n " & vbLf) : Next
+        pdf.Append("trailer" & vbLf & "<< /Size " & (objs.Count + 1) & " /Root 1 0 R >>" & vbLf & "startxref" & vbLf & xref & vbLf & "%%EOF" & vbLf)
+        IO.File.WriteAllText(file, pdf.ToString(), Encoding.ASCII)
+        Return file
+    End Function
+
+    ''' <summary>A fresh root, and java as the setting GeneralJavaPath names it.</summary>
+    Private Shared Function NewRootWithJava() As String
+        Dim root = NewRoot()
+        ckConfig.oDralanexConfig.GeneralJavaPath = "/usr/bin/java"
+        Return root
+    End Function
+
+    ''' <summary>
+    ''' The jar is looked for beside the running program: the test runs again in a child process started from a copy of
+    ''' xunit's runner in a program folder that holds out/bin's pdfbox-app-Latest.jar. Returns True in the parent.
+    ''' </summary>
+    Private Function RanInProgramFolder(test As String) As Boolean
+        If Environment.GetEnvironmentVariable(ChildVar) <> "" Then Return False
+        Dim prog = Path.Combine(Path.GetTempPath(), "dravivo-pdfbox-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(prog)
+        Try
+            Dim tools = Path.GetDirectoryName(Path.GetFullPath(Environment.GetCommandLineArgs()(0)))
+            For Each f In Directory.GetFiles(tools, "xunit*")
+                IO.File.Copy(f, Path.Combine(prog, Path.GetFileName(f)))
+            Next
+            IO.File.Copy(Path.Combine(bin, "pdfbox-app-Latest.jar"), Path.Combine(prog, "pdfbox-app-Latest.jar"))
+            Dim si As New ProcessStartInfo("mono", """" & Path.Combine(prog, "xunit.console.exe") & """ """ & GetType(PdfBoxTests).Assembly.Location &
+                """ -noshadow -method DraviVo.Tests.PdfBoxTests." & test) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+            si.EnvironmentVariables(ChildVar) = "1"
+            si.EnvironmentVariables("MONO_IOMAP") = "all"
+            Using child = Process.Start(si)
+                Dim output = child.StandardOutput.ReadToEndAsync()
+                Dim ended = child.WaitForExit(180000)
+                If Not ended Then child.Kill()
+                Assert.True(ended, "the child run did not end")
+                Assert.True(child.ExitCode = 0 AndAlso output.Result.Contains("Total: 1, Errors: 0, Failed: 0"), output.Result)
+            End Using
+        Finally
+            Directory.Delete(prog, True)
+        End Try
+        Return True
+    End Function
+
+    ''' <summary>The text layer of a PDF (strategy PDFSmartLayerSorted: PDFBox ExtractText -sort), as field extraction reads it.</summary>
+    <Fact>
+    Public Sub Text_layer_is_extracted_through_PDFBox()
+        If RanInProgramFolder(NameOf(Text_layer_is_extracted_through_PDFBox)) Then Return
+        Dim root = NewRootWithJava()
+        Dim text = "", err = ""
+        Assert.True(DllLibPDFBox.TextLayerGet(TextPdf(root & "in.pdf", "INVOICE 4711", "TOTAL 99.50"), "PDFSmartLayerSorted", Nothing, text, err), err)
+        Assert.Equal({"INVOICE 4711", "TOTAL 99.50"}, text.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        Assert.Empty(Directory.GetFiles(root & "Temp"))   ' the text file of the run is removed
+    End Sub
+
+    ''' <summary>
+    ''' The batch's PDF import (ThBatch.AddImagesFromPDF, setting cmbInputPDFRenderizationFormat PNG150): PDFSplit gives
+    ''' one PDF per page and PDFToImage one image per page, in the import's temp folder.
+    ''' </summary>
+    <Fact>
+    Public Sub PDF_is_split_into_its_pages_with_an_image_each()
+        If RanInProgramFolder(NameOf(PDF_is_split_into_its_pages_with_an_image_each)) Then Return
+        Dim root = NewRootWithJava()
+        Dim dir = root & "Temp" & Path.DirectorySeparatorChar & "ImportPFD1" & Path.DirectorySeparatorChar
+        Dim result As PDFExtractionResult = Nothing, err = ""
+        Assert.True(DllLibPDFBox.ExtractAllPagesAndThumbsFromPDF(TextPdf(root & "in.pdf", "PAGE ONE", "PAGE TWO"), dir, "PNG150", result, err), err)
+        Assert.Equal(2, result.PDFPages.Count)
+        For i = 1 To 2
+            Dim page = result.PDFPages(i - 1), text = ""
+            Assert.Equal(dir & "Extract-" & i & ".pdf", page.PagePath)
+            Assert.True(DllLibPDFBox.TextLayerGet(page.PagePath, "PDFSmartLayer", Nothing, text, err), err)
+            Assert.Equal(If(i = 1, "PAGE ONE", "PAGE TWO"), text.Trim())
+            Assert.Equal("RENDER_PNG150", page.ImageOrigin)
+            Using img As New Drawing.Bitmap(page.ImagePath)
+                Assert.Equal(1275, img.Width)   ' 8.5 in at 150 dpi
+            End Using
+        Next
+        ' The import itself gets as far: its first page then meets the licence check, which refuses here.
+        IO.File.WriteAllText(root & "Batches/WSP.xml", "<WorkSet><WorkSetFields /></WorkSet>")
+        Dim b As New ThBatch()
+        Assert.True(b.BatchStartup("WSP", "", "B1", err), err)
+        Assert.False(b.AddImagesFromPDF(root & "in.pdf", 1, "PNG150", True, Nothing, 0, False, 0, False, False, err))
+        Assert.Contains("availabilityCheck", err)
+    End Sub
+
+    ''' <summary>No PDFBox jar beside the program (the test runner's folder holds none): the code's own failure.</summary>
+    <Fact>
+    Public Sub Without_a_jar_beside_the_program_text_extraction_fails()
+        Dim root = NewRootWithJava()
+        Dim text = "", err = ""
+        Assert.False(DllLibPDFBox.TextLayerGet(TextPdf(root & "in.pdf", "X"), "PDFSmartLayerSorted", Nothing, text, err))
+        Assert.Equal("PDFb.TextLayerGet: Not valid .jar path", err)
+    End Sub
+End Class
