@@ -141,6 +141,36 @@ Friend Class Desk
         Assert.True(b.BatchSave(True))
     End Sub
 
+    ''' <summary>
+    ''' The program looks for some files beside its exe (GarnoTor.exe, SoftekBarcodeNet.dll): the test runs again in a child
+    ''' process started from a program folder holding a copy of xunit's runner and these files of out/bin. True in the
+    ''' parent, once the child passed; False in the child, which goes on with the test.
+    ''' </summary>
+    Public Shared Function RanInProgramFolder(test As String, ParamArray files As String()) As Boolean
+        If Environment.GetEnvironmentVariable("DESKTOP_TESTS_CHILD") <> "" Then Return False
+        Dim prog = Path.Combine(Path.GetTempPath(), "desktop-prog-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(prog)
+        For Each f In Directory.GetFiles(Path.GetDirectoryName(Path.GetFullPath(Environment.GetCommandLineArgs()(0))), "xunit*")
+            File.Copy(f, Path.Combine(prog, Path.GetFileName(f)))
+        Next
+        Dim bin = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin"))
+        For Each f In files
+            File.Copy(Path.Combine(bin, f), Path.Combine(prog, f))
+        Next
+        Dim si As New ProcessStartInfo("mono", """" & Path.Combine(prog, "xunit.console.exe") & """ """ & GetType(Desk).Assembly.Location & """ -noshadow -method " & test) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        si.EnvironmentVariables("DESKTOP_TESTS_CHILD") = "1"
+        si.EnvironmentVariables("MONO_PATH") = bin   ' the libraries of the files copied
+        Using child = Process.Start(si)
+            Dim output = child.StandardOutput.ReadToEndAsync()
+            Dim ended = child.WaitForExit(180000)
+            If Not ended Then child.Kill()
+            Assert.True(ended AndAlso child.ExitCode = 0 AndAlso output.Result.Contains("Total: 1, Errors: 0, Failed: 0"), output.Result)
+        End Using
+        Directory.Delete(prog, True)
+        Return True
+    End Function
+
     ''' <summary>A page image: white with a black bar.</summary>
     Public Shared Function Page() As Drawing.Bitmap
         Dim bmp As New Drawing.Bitmap(200, 300)

@@ -103,32 +103,11 @@ Public Class ScanTests
         ScanToThePageAdd("|ScanCkTwain|", Function(m, err) m.Scanning_CkTwainStart(False, False, "", 999, -1, err), 5)
     End Sub
 
-    ''' <summary>|ScanWorker| starts GarnoTor.exe beside the program: the test runs again from a program folder holding it and xunit's runner.</summary>
+    ''' <summary>|ScanWorker| starts GarnoTor.exe beside the program.</summary>
     <Fact>
     Public Sub ScanWorker_pages_of_GarnoTor_reach_the_batch_add_where_the_licence_page_check_refuses_them()
-        If Environment.GetEnvironmentVariable("DESKTOP_WORKER_CHILD") <> "" Then
-            ScanToThePageAdd("|ScanWorker|", Function(m, err) m.Scanning_WorkerStart(False, False, "", 999, 3, err), 3)
-            Return
-        End If
-        Dim prog = Path.Combine(Path.GetTempPath(), "desktop-worker-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(prog)
-        For Each f In Directory.GetFiles(Path.GetDirectoryName(Path.GetFullPath(Environment.GetCommandLineArgs()(0))), "xunit*")
-            File.Copy(f, Path.Combine(prog, Path.GetFileName(f)))
-        Next
-        Dim bin = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin"))
-        File.Copy(Path.Combine(bin, "GarnoTor.exe"), Path.Combine(prog, "GarnoTor.exe"))
-        Dim si As New ProcessStartInfo("mono", """" & Path.Combine(prog, "xunit.console.exe") & """ """ & GetType(ScanTests).Assembly.Location &
-            """ -noshadow -method Desktop.Tests.ScanTests.ScanWorker_pages_of_GarnoTor_reach_the_batch_add_where_the_licence_page_check_refuses_them") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True}
-        si.EnvironmentVariables("DESKTOP_WORKER_CHILD") = "1"
-        si.EnvironmentVariables("MONO_PATH") = bin   ' GarnoTor's libraries
-        Using child = Process.Start(si)
-            Dim output = child.StandardOutput.ReadToEndAsync()
-            Dim ended = child.WaitForExit(180000)
-            If Not ended Then child.Kill()
-            Assert.True(ended AndAlso child.ExitCode = 0 AndAlso output.Result.Contains("Total: 1, Errors: 0, Failed: 0"), output.Result)
-        End Using
-        Directory.Delete(prog, True)
+        If Desk.RanInProgramFolder("Desktop.Tests.ScanTests.ScanWorker_pages_of_GarnoTor_reach_the_batch_add_where_the_licence_page_check_refuses_them", "GarnoTor.exe") Then Return
+        ScanToThePageAdd("|ScanWorker|", Function(m, err) m.Scanning_WorkerStart(False, False, "", 999, 3, err), 3)
     End Sub
 
     <Fact>

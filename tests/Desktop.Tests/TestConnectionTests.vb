@@ -4,7 +4,7 @@ Imports System.Reflection
 
 ''' <summary>
 ''' The "test connection" buttons of the workset configuration panel (D9) and of frmConfigApp, each raised on its button
-''' as a click raises it, against a server or stand-in on this machine. Not here: SQL Server (no server on this machine)
+''' as a click raises it, against a server or stand-in on this machine. Not here: SQL Server (no server on this machine; the workset's SQL checks take SQL Server SecFiles)
 ''' and plain FTP (its check is the SFTP one's with another SecFile type).
 ''' </summary>
 Public Class TestConnectionTests
@@ -222,5 +222,30 @@ Public Class TestConnectionTests
                 sshd.Kill()
             End Try
         End Using
+    End Sub
+
+    ''' <summary>The barcode check reads the page in the viewer through the Softek reader, which sits beside the program.</summary>
+    <Fact>
+    Public Sub Barcode_check_reads_the_code_of_the_page_in_the_viewer()
+        If Desk.RanInProgramFolder("Desktop.Tests.TestConnectionTests.Barcode_check_reads_the_code_of_the_page_in_the_viewer", "SoftekBarcodeNet.dll") Then Return
+        Desk.Run(Sub(d)
+                     Dim err = ""
+                     Assert.True(d.Main.oThThumbs.DocumentViewerShow(1, 1, "", "", False, err), err)   ' the page the user opens in the viewer
+                     Assert.NotNull(d.Main.oThThumbs.oThDocumentViewer.oThCurrentPage)
+                     ClickOn(d, "btnCheckBarcodes")
+                     Assert.Contains(d.Messages, Function(m) m.Contains("1 Barcodes Detected!") AndAlso m.Contains("DRV-1"))
+                 End Sub, Sub(d)
+                              Dim b As New ThBatch(), doc As ThDocument = Nothing, err = ""
+                              Assert.True(b.BatchStartup("WS1", "", "B1", err), err)
+                              Assert.True(b.DocumentAdd(doc, err), err)
+                              Dim page As New Drawing.Bitmap(400, 200)
+                              Using g = Drawing.Graphics.FromImage(page), code = New ZXing.BarcodeWriter With {.Format = ZXing.BarcodeFormat.CODE_128,
+                                      .Options = New ZXing.Common.EncodingOptions With {.Width = 300, .Height = 100, .Margin = 20}}.Write("DRV-1")
+                                  g.Clear(Drawing.Color.White)
+                                  g.DrawImage(code, 50, 50)
+                              End Using
+                              Assert.True(doc.PagesInsertFromImages(New List(Of Drawing.Bitmap) From {page}, 1, err, True), err)
+                              Assert.True(b.BatchSave(True))
+                          End Sub)
     End Sub
 End Class
