@@ -255,4 +255,17 @@ Public Class RecognitionBatchTests
         Assert.Equal(3, vote.TotalProposals)
         Assert.Equal({"OCR", "Barcode"}, vote.Contributors.ToArray())
     End Sub
+
+    ''' <summary>The Vintasoft and Dynamsoft engines are loaded from the program folder by reflection: absent here, a read by them fails with the code's own message.</summary>
+    <Theory>
+    <InlineData("VINTA")>
+    <InlineData("DYNA")>
+    Public Sub A_barcode_engine_absent_from_the_program_folder_fails_the_read(engine As String)
+        root = NewRoot()
+        Dim b = NewBatch("DocType")
+        AddDocuments(b, InvoicePage("scan1"))
+        Dim result = "", err = ""
+        Assert.False(b.DocumentGet(1).PageGet(1).ExtractDataFromBarcodes(engine, "", "", result, err))
+        Assert.Equal("Dll not found", err)
+    End Sub
 End Class
