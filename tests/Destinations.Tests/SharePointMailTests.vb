@@ -222,22 +222,24 @@ Public Class SharePointMailTests
         End Using
     End Sub
 
-    Private Function MailCapture(folder As String) As ThBatch
+    Private Function MailCapture(folder As String, Optional action As String = "markRead") As ThBatch
         Directory.CreateDirectory(root & "mail")
         Return NewBatch("<chkEmailInput>True</chkEmailInput><cmbEmailInputSecFile>azure</cmbEmailInputSecFile><txtEmailInputMailboxName>" & box & "</txtEmailInputMailboxName>" &
                         "<cmbEmailInputFolderName>" & folder & "</cmbEmailInputFolderName><txtEmailInputDownloadPath>" & root & "mail</txtEmailInputDownloadPath>" &
-                        "<txtInputFSErrorDir>" & root & "Error</txtInputFSErrorDir><cmbEmailInputAction>markRead</cmbEmailInputAction><rtEmailInputAcceptedFormats>PNG</rtEmailInputAcceptedFormats><rtEmailInputFields>Invoice=[MAIL_SUBJECT]</rtEmailInputFields>")
+                        "<txtInputFSErrorDir>" & root & "Error</txtInputFSErrorDir><cmbEmailInputAction>" & action & "</cmbEmailInputAction><rtEmailInputAcceptedFormats>PNG</rtEmailInputAcceptedFormats><rtEmailInputFields>Invoice=[MAIL_SUBJECT]</rtEmailInputFields>")
     End Function
 
-    <Fact>
-    Public Sub Mail_import_through_Graph_marks_the_mail_read_and_stops_at_the_licence_check()
+    <Theory>
+    <InlineData("markRead", """displayName"":""Inbox"",""totalItemCount"":1,""unreadItemCount"":0")>
+    <InlineData("delete", """displayName"":""Inbox"",""totalItemCount"":0,""unreadItemCount"":0")>
+    Public Sub Mail_import_through_Graph_marks_the_mail_read_or_deletes_it_and_stops_at_the_licence_check(action As String, inbox As String)
         Dim resp = "", err = ""
         Assert.True(ckAzure.MailSend(cloud.Token(), "ana@example.test", "123-AB", "Invoice attached", box, "", "", PageFile(root & "scan.png"), "Text", resp, err), err)
-        Dim b = MailCapture("Inbox")
+        Dim b = MailCapture("Inbox", action)
         Assert.False(b.CaptureFromMail(err, True, 5))                            ' as the desktop's mail import calls it
         Assert.Contains("availabilityCheck", err)
         Assert.Empty(b.Documents)
-        Assert.Contains("""displayName"":""Inbox"",""totalItemCount"":1,""unreadItemCount"":0", cloud.GraphGet(box & "/mailFolders"))
+        Assert.Contains(inbox, cloud.GraphGet(box & "/mailFolders"))
         Dim kept = Directory.GetFiles(root & "Error", "*.eml").Single()          ' the mail is moved to the workset's error folder
         Assert.Contains("scan.png", System.IO.File.ReadAllText(kept))
         Assert.Empty(Directory.GetFiles(root & "mail"))

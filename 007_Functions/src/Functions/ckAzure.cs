@@ -420,11 +420,9 @@ namespace Functions
         {
             try
             {
-                ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}", "", token, "DELETE", null, "", "", 0, ref responseStr, ref errMsg);
-
-                // Success is recognised only by the literal response "No Content". Any other
-                // response text is reported as a failure.
-                if (responseStr == "No Content")
+                // Success is the call's own result: Graph answers 204 No Content, with an empty body. Any other
+                // answer is reported as a failure with its response text.
+                if (ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}", "", token, "DELETE", null, "", "", 0, ref responseStr, ref errMsg))
                     return true;
                 else
                 {
