@@ -174,7 +174,7 @@ Public Class frmCoordinatesConfig
 
         ' The field is late bound, so the caller must pass an object with a text property.
         oCoordinateField.text = skFileContent
-        Me.Dispose()
+        Me.Close()
     End Sub
 
 

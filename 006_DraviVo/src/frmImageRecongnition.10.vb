@@ -485,6 +485,13 @@ Partial Public Class frmImageRecongnition
     End Sub
 
     Private Sub btnTemplateNew_Click(sender As Object, e As EventArgs) Handles btnTemplateNew.Click
+        ' As a new configuration does, the template is made from the test image when one is loaded,
+        ' otherwise from an image file.
+        If oPictureBoxTestImageTh.ThPage IsNot Nothing Then
+            TemplateCreateFromViewer(oPictureBoxTestImageTh.ThPage, False)
+        Else
+            TemplateCreateFromImage("")
+        End If
     End Sub
 
     Private Sub btnTemplateNewFromFile_Click(sender As Object, e As EventArgs) Handles btnTemplateNewFromFile.Click

@@ -16,7 +16,7 @@ Partial Public Class frmImageRecongnition
     ''' config-file lists. Reloading the lists drops their checked state, so FieldExtractionLoad
     ''' re-applies the checks afterwards.
     ''' </summary>
-    Private Sub Image_ClearForm() Handles cmbRecognitionTime.SelectedIndexChanged
+    Private Sub Image_ClearForm()
         Me.cmbFieldOCRCleanUpRule.Text = ""
         Me.txtFieldZonalOCR.Text = ""
         Me.txtFieldFixValue.Text = "" 'Mantis 1828

@@ -359,7 +359,7 @@ salir:
         Return vRet
     End Function
 
-    Private Sub chkAutogenarateTemplates_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub chkAutogenarateTemplates_CheckedChanged(sender As Object, e As EventArgs) Handles chkAutogenarateTemplates.CheckedChanged
         CurrentConfig.AutoGenarateTemplates = chkAutogenarateTemplates.Checked
         ' Gold marks unsaved changes, and FormClosing checks for it.
         btnConfigSave.BackColor = Color.Gold

@@ -42,15 +42,16 @@ namespace Dralanex.RuleEditor
             return r;
         }
 
-        /// <summary>Emite el texto de la línea: argumentos vacíos al final se omiten; sin paréntesis si no quedan argumentos.</summary>
+        /// <summary>Emite el texto de la línea: argumentos vacíos al final se omiten más allá de los que la regla declara; sin paréntesis si no queda ninguno con valor.</summary>
         public string Format(string separator = ",")
         {
-            var def = Def; // tocarla, por si el ID no está en el catálogo y queda la genérica; no afecta el texto emitido
-            // Work on a copy so trimming trailing empties never changes Args; middle empties stay,
-            // e.g. ["a","","b",""] emits "ID (a,,b)".
+            var def = Def; // la del catálogo, o la genérica con tantos parámetros como argumentos
+            // Work on a copy so trimming trailing empties never changes Args; middle empties and the
+            // rule's declared parameters stay, e.g. Replace ["eur",""] emits "Replace (eur,)" (the
+            // clean-up engine reads both).
             var parts = new List<string>(Args);
-            while (parts.Count > 0 && string.IsNullOrEmpty(parts[parts.Count - 1])) parts.RemoveAt(parts.Count - 1);
-            if (parts.Count == 0) return RuleId;
+            while (parts.Count > def.Params.Count && string.IsNullOrEmpty(parts[parts.Count - 1])) parts.RemoveAt(parts.Count - 1);
+            if (parts.TrueForAll(string.IsNullOrEmpty)) return RuleId;
 
             var sb = new StringBuilder();
             sb.Append(RuleId).Append(" (");
