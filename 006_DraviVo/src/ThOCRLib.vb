@@ -35,9 +35,9 @@ Partial Public Class ThOCRLib
                 TesseractPath = ckConfig.oDralanexConfig.OCREngine
             End If
 
-            ' Callers append "tesseract.exe" directly, so the path always ends in "\". If no
+            ' Callers append "tesseract.exe" directly, so the path always ends in a separator. If no
             ' engine folder is found the path is empty or Nothing and Last throws.
-            If TesseractPath.Last <> "\" Then TesseractPath = TesseractPath & "\"
+            If TesseractPath.Last <> Path.DirectorySeparatorChar Then TesseractPath = TesseractPath & Path.DirectorySeparatorChar
         End Get
         Set(Value As String)
             ' A folder that does not exist is ignored and the configuration keeps its previous
@@ -475,7 +475,7 @@ Partial Public Class ThOCRLib
 
         'toma la pagina del ckDocumentPage y ejecuta el ocr seegun las especificaiones del ocrZone
 
-        Dim nameOCRFile As String = RootPathGet & "Temp\OCRs\" & Guid.NewGuid.ToString
+        Dim nameOCRFile As String = RootPathGet & "Temp" & Path.DirectorySeparatorChar & "OCRs" & Path.DirectorySeparatorChar & Guid.NewGuid.ToString
 
         ' The GUID name keeps concurrent calls from sharing a temp file.
         If Not Directory.Exists(RootPathGet & "Temp\OCRs\") Then

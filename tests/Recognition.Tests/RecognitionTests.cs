@@ -84,9 +84,13 @@ namespace Recognition.Tests
     {
         public OcrTests() => TestEnv.Init();
 
-        [Fact]
-        public void Zone_OCR_reads_the_text_of_a_page_image_through_tesseract()
+        /// <summary>Through the engine library, and with |TesseractUseCmd| through the tesseract program of the engine folder.</summary>
+        [Theory]
+        [InlineData("")]
+        [InlineData("|TesseractUseCmd|")]
+        public void Zone_OCR_reads_the_text_of_a_page_image_through_tesseract(string settings)
         {
+            ckConfig.oDralanexConfig.GeneralStartupConfigs = settings;
             string img = TestEnv.NewDir() + "page.tif";
             using (var bmp = TestEnv.TextImage("INVOICE 4711")) bmp.Save(img, ImageFormat.Tiff);
             ThOCRResults result = null; long ms = 0;
