@@ -346,9 +346,12 @@ namespace Recognition.Tests
             Assert.True(lvl > 80 && lvl > other + 30, $"{lvl} vs {other}");
         }
 
-        [Fact]
-        public void A_PDF_page_is_built_from_the_image_with_an_invisible_OCR_text_layer()
+        [Theory]
+        [InlineData("")]
+        [InlineData("|TesseractUseCmd|")]
+        public void A_PDF_page_is_built_from_the_image_with_an_invisible_OCR_text_layer(string settings)
         {
+            ckConfig.oDralanexConfig.GeneralStartupConfigs = settings;
             var page = TextPage("Shipping label 998877");
             string pdf = Path.GetDirectoryName(page.PagePath) + "/layer.pdf", img = page.PagePath, err = "";
             Assert.True(page.PdfPageGenerateWithLayerPdfSharp(ref img, pdf, "11-OCR", "eng", true, ref err), err);
