@@ -663,9 +663,10 @@ Public Class ThPageViewer
         Try
 
 
-            ' Element 0 holds the text before the first line marker, so both loops below start at
+            ' Element 0 holds the text before the first line marker (any line span: Tesseract also writes
+            ' ocr_caption, ocr_header and ocr_textfloat lines), so both loops below start at
             ' index 1.
-            Dim lines() As String = Split(input, "<span class='ocr_line")
+            Dim lines() As String = Split(input, "<span class='ocr_")
             Dim words(), coord(), text As String
 
             For i = 1 To lines.Count - 1
