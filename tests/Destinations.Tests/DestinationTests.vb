@@ -125,14 +125,23 @@ Public Class DestinationTests
         Assert.True(System.IO.File.Exists(doc.Pages.Single().PagePath))
     End Sub
 
-    ''' <summary>One mail in the POP3 mailbox, with the given attachment.</summary>
+    ''' <summary>The mails in Dovecot's maildir (new: not yet seen by a POP3 session; cur: seen).</summary>
+    Private Function Mails() As String()
+        Return Directory.GetFiles(srv.MailDir & "/new").Concat(Directory.GetFiles(srv.MailDir & "/cur")).ToArray()
+    End Function
+
+    ''' <summary>One mail in the POP3 mailbox (a file in the maildir's new folder, owned by the mail user), with the given attachment.</summary>
     Private Sub PutMail(name As String, content As Byte())
-        srv.Pop3.Messages.Clear()
-        srv.Pop3.Messages.Add(String.Join(vbCrLf, {"From: Ana <ana@example.test>", "To: in@example.test", "Subject: 123-AB",
+        For Each f In Mails()
+            System.IO.File.Delete(f)
+        Next
+        Dim mail = srv.MailDir & "/new/" & Guid.NewGuid().ToString("N")
+        System.IO.File.WriteAllText(mail, String.Join(vbCrLf, {"From: Ana <ana@example.test>", "To: in@example.test", "Subject: 123-AB",
             "Date: Tue, 15 Dec 2026 04:00:00 +0000", "Message-ID: <m1@example.test>", "MIME-Version: 1.0",
             "Content-Type: multipart/mixed; boundary=""XX""", "", "--XX", "Content-Type: text/plain", "", "Invoice attached", "--XX",
             "Content-Type: application/octet-stream", "Content-Disposition: attachment; filename=""" & name & """",
             "Content-Transfer-Encoding: base64", "", Convert.ToBase64String(content), "--XX--"}))
+        srv.Run("chown", "mail:mail " & mail)
     End Sub
 
     <Fact>
@@ -140,7 +149,7 @@ Public Class DestinationTests
         Dim pdf = "%PDF-1.4 scan"
         PutMail("scan.pdf", System.Text.Encoding.ASCII.GetBytes(pdf))
         Dim filesPath = "", err = ""
-        Assert.True(DllLibPopMail.ServerFetchMessages2FileSystem("127.0.0.1", srv.Pop3.Port, False, "in", "mailpw", 1, filesPath, "mail1",
+        Assert.True(DllLibPopMail.ServerFetchMessages2FileSystem("127.0.0.1", srv.Pop3Port, False, "in", "mailpw", 1, filesPath, "mail1",
                                                                 "Invoice=[MAIL_SUBJECT]|From=[MAIL_FROM_ADDRESS]", err), err)
         Assert.Equal(pdf, System.IO.File.ReadAllText(filesPath & "mail1_scan.pdf"))
         Assert.Equal("Invoice=123-AB|From=ana@example.test", System.IO.File.ReadAllText(filesPath & "mail1_scan.txt"))
@@ -152,12 +161,12 @@ Public Class DestinationTests
         PutMail("scan.png", System.IO.File.ReadAllBytes(PageFile(root & "p1.png")))
         Dim last = "", err = ""
         ckConfig.runningAsService = True                                        ' as the background workset processing runs it: no prompt
-        Assert.True(DllLibPopMail.ServerFetchMessages2Batch("127.0.0.1", srv.Pop3.Port, False, "in", "mailpw", 0, "Invoice=[MAIL_SUBJECT]", "TIF200",
+        Assert.True(DllLibPopMail.ServerFetchMessages2Batch("127.0.0.1", srv.Pop3Port, False, "in", "mailpw", 0, "Invoice=[MAIL_SUBJECT]", "TIF200",
                                                             New List(Of String) From {".PNG"}, False, True, True, False, b, False, last, err), err)
         Assert.Contains("ana@example.test> Subject: 123-AB]", last)
         Assert.Contains("availabilityCheck", err)
         Assert.Equal(0, b.BatchPagesCount(0))
-        Assert.Single(srv.Pop3.Messages)                                        ' deleted from the mailbox only once imported
+        Assert.Single(Mails())                                                  ' deleted from the mailbox only once imported
         Assert.Empty(Directory.GetDirectories(root & "Temp", "DownloadedMails_*"))
     End Sub
 
