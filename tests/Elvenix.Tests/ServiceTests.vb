@@ -19,6 +19,21 @@ Public Class ServiceTests
         End Using
     End Sub
 
+    ''' <summary>The monitor step (D12, as frmConfigApp's cloud list runs it): its stored procedure fills its list, a column per field.</summary>
+    <Fact>
+    Public Sub The_monitor_step_lists_the_rows_of_its_stored_procedure()
+        Using server As New StandIn(), monitor As New ThMonitorStep With {.sMonitorStepSQLConnectionType = "ThubanExecSp", .sMonitorStepSQLCommand = ProfileSP}
+            NewRoot(server)
+            SaveSecFile("ELX", server.Url & "/jsonServices")
+            monitor.sMonitorStepSQLConnectionString = "[SecFile]:ELX"
+            Dim err = ""
+            Assert.True(monitor.MonitorExec(err), err)
+            Dim list = monitor.GetSelectedListObject()
+            Assert.Equal({"RIGHT_NAME", "RIGHT_VALUE", ""}, list.Columns.Cast(Of Windows.Forms.ColumnHeader).Select(Function(c) c.Text).ToArray())
+            Assert.Equal({"DRALANEX_ADM|Y", "WS1|Y"}, list.Items.Cast(Of Windows.Forms.ListViewItem).Select(Function(i) i.Text & "|" & i.SubItems(1).Text).ToArray())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub A_stored_procedure_runs_through_the_SOAP_service_of_the_older_HTTP_services()
         Using server As New StandIn()
