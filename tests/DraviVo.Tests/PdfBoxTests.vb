@@ -5,9 +5,6 @@ Imports System.Text
 ' java is the one the setting GeneralJavaPath names (as Dralanex.cfg sets it).
 Public Class PdfBoxTests
 
-    Const ChildVar = "DRAVIVO_PDFBOX_CHILD"
-    ReadOnly bin As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin"))
-
     ''' <summary>A PDF of one page per text (Helvetica, uncompressed), written as bytes with its cross-reference table.</summary>
     Private Shared Function TextPdf(file As String, ParamArray texts As String()) As String
         Dim objs As New List(Of String) From {"<< /Type /Catalog /Pages 2 0 R >>",
@@ -38,41 +35,10 @@ Public Class PdfBoxTests
         Return root
     End Function
 
-    ''' <summary>
-    ''' The jar is looked for beside the running program: the test runs again in a child process started from a copy of
-    ''' xunit's runner in a program folder that holds out/bin's pdfbox-app-Latest.jar. Returns True in the parent.
-    ''' </summary>
-    Private Function RanInProgramFolder(test As String) As Boolean
-        If Environment.GetEnvironmentVariable(ChildVar) <> "" Then Return False
-        Dim prog = Path.Combine(Path.GetTempPath(), "dravivo-pdfbox-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(prog)
-        Try
-            Dim tools = Path.GetDirectoryName(Path.GetFullPath(Environment.GetCommandLineArgs()(0)))
-            For Each f In Directory.GetFiles(tools, "xunit*")
-                IO.File.Copy(f, Path.Combine(prog, Path.GetFileName(f)))
-            Next
-            IO.File.Copy(Path.Combine(bin, "pdfbox-app-Latest.jar"), Path.Combine(prog, "pdfbox-app-Latest.jar"))
-            Dim si As New ProcessStartInfo("mono", """" & Path.Combine(prog, "xunit.console.exe") & """ """ & GetType(PdfBoxTests).Assembly.Location &
-                """ -noshadow -method DraviVo.Tests.PdfBoxTests." & test) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-            si.EnvironmentVariables(ChildVar) = "1"
-            si.EnvironmentVariables("MONO_IOMAP") = "all"
-            Using child = Process.Start(si)
-                Dim output = child.StandardOutput.ReadToEndAsync()
-                Dim ended = child.WaitForExit(180000)
-                If Not ended Then child.Kill()
-                Assert.True(ended, "the child run did not end")
-                Assert.True(child.ExitCode = 0 AndAlso output.Result.Contains("Total: 1, Errors: 0, Failed: 0"), output.Result)
-            End Using
-        Finally
-            Directory.Delete(prog, True)
-        End Try
-        Return True
-    End Function
-
     ''' <summary>The text layer of a PDF (strategy PDFSmartLayerSorted: PDFBox ExtractText -sort), as field extraction reads it.</summary>
     <Fact>
     Public Sub Text_layer_is_extracted_through_PDFBox()
-        If RanInProgramFolder(NameOf(Text_layer_is_extracted_through_PDFBox)) Then Return
+        If RanInProgramFolder("DraviVo.Tests.PdfBoxTests.Text_layer_is_extracted_through_PDFBox", "pdfbox-app-Latest.jar") Then Return
         Dim root = NewRootWithJava()
         Dim text = "", err = ""
         Assert.True(DllLibPDFBox.TextLayerGet(TextPdf(root & "in.pdf", "INVOICE 4711", "TOTAL 99.50"), "PDFSmartLayerSorted", Nothing, text, err), err)
@@ -86,7 +52,7 @@ Public Class PdfBoxTests
     ''' </summary>
     <Fact>
     Public Sub PDF_is_split_into_its_pages_with_an_image_each()
-        If RanInProgramFolder(NameOf(PDF_is_split_into_its_pages_with_an_image_each)) Then Return
+        If RanInProgramFolder("DraviVo.Tests.PdfBoxTests.PDF_is_split_into_its_pages_with_an_image_each", "pdfbox-app-Latest.jar") Then Return
         Dim root = NewRootWithJava()
         Dim dir = root & "Temp" & Path.DirectorySeparatorChar & "ImportPFD1" & Path.DirectorySeparatorChar
         Dim result As PDFExtractionResult = Nothing, err = ""

@@ -9,8 +9,6 @@ Imports System.Threading
 ' licence check, as in BatchTests.
 Public Class RecognitionBatchTests
 
-    Const ChildVar = "DRAVIVO_RECO_CHILD"
-    ReadOnly bin As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin"))
     Private root As String
 
 #Region "Sample pages, library and batch"
@@ -122,45 +120,12 @@ Public Class RecognitionBatchTests
 #End Region
 
     ''' <summary>
-    ''' The program reads barcodes only with SoftekBarcodeNet.dll beside the running program and finds its OCR engine
-    ''' folder (tesseract-ocr-5.50) there: the test runs again in a child process started from a copy of xunit's runner
-    ''' in a program folder that holds both. Returns True in the parent, after the child passed.
-    ''' </summary>
-    Private Function RanInProgramFolder(test As String) As Boolean
-        If Environment.GetEnvironmentVariable(ChildVar) <> "" Then Return False
-        Dim prog = Path.Combine(Path.GetTempPath(), "dravivo-reco-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(prog)
-        Try
-            Dim tools = Path.GetDirectoryName(Path.GetFullPath(Environment.GetCommandLineArgs()(0)))
-            For Each f In Directory.GetFiles(tools, "xunit*")
-                IO.File.Copy(f, Path.Combine(prog, Path.GetFileName(f)))
-            Next
-            IO.File.Copy(Path.Combine(bin, "SoftekBarcodeNet.dll"), Path.Combine(prog, "SoftekBarcodeNet.dll"))
-            Process.Start("ln", "-s """ & Path.Combine(bin, "tesseract-ocr-5.50") & """ """ & Path.Combine(prog, "tesseract-ocr-5.50") & """").WaitForExit()
-            Dim si As New ProcessStartInfo("mono", """" & Path.Combine(prog, "xunit.console.exe") & """ """ & GetType(RecognitionBatchTests).Assembly.Location &
-                """ -noshadow -method DraviVo.Tests.RecognitionBatchTests." & test) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-            si.EnvironmentVariables(ChildVar) = "1"
-            si.EnvironmentVariables("MONO_IOMAP") = "all"
-            Using child = Process.Start(si)
-                Dim output = child.StandardOutput.ReadToEndAsync()
-                Dim ended = child.WaitForExit(300000)
-                If Not ended Then child.Kill()
-                Assert.True(ended, "the child run did not end")
-                Assert.True(child.ExitCode = 0 AndAlso output.Result.Contains("Total: 1, Errors: 0, Failed: 0"), output.Result)
-            End Using
-        Finally
-            Directory.Delete(prog, True)
-        End Try
-        Return True
-    End Function
-
-    ''' <summary>
     ''' The desktop's Recognize (ObdeRo.BatchRecognize -> ThThumbs.BatchRecognizeAsync): the batch is queued in the
     ''' background releaser, recognized at stage OnBackground, made available again and saved.
     ''' </summary>
     <Fact>
     Public Sub Sample_pages_are_recognized_in_the_background_and_their_fields_extracted()
-        If RanInProgramFolder(NameOf(Sample_pages_are_recognized_in_the_background_and_their_fields_extracted)) Then Return
+        If RanInProgramFolder("DraviVo.Tests.RecognitionBatchTests.Sample_pages_are_recognized_in_the_background_and_their_fields_extracted", "SoftekBarcodeNet.dll", "tesseract-ocr-5.50") Then Return
         root = NewRoot()
         ' OnBackground: the stage ThBatchReleaser recognizes a queued batch at
         SaveConfig("Forms", "OnBackground", {"Invoice", "Delivery"}, Sub(cfg)
