@@ -29,43 +29,6 @@ Public Class DestinationTests
         End Try
     End Sub
 
-    ''' <summary>Workset WS1 (an Invoice field, PDF output) with the given settings, and a new batch B1 of it.</summary>
-    Private Function NewBatch(settings As String) As ThBatch
-        System.IO.File.WriteAllText(root & "Batches/WS1.xml",
-            "<WorkSet><rb_SaveAsPDF>True</rb_SaveAsPDF>" & settings &
-            "<WorkSetFields><Field txt_FieldName=""Invoice"" cmb_FieldScope=""Document"" cmb_FieldType=""Text"" cmb_FieldAccess=""Optional""" &
-            " txt_FieldMask="""" txt_FieldMinSize=""0"" txt_FieldMaxSize=""0"" txt_FieldValueList="""" /></WorkSetFields></WorkSet>")
-        Dim b As New ThBatch()
-        Dim err = ""
-        Assert.True(b.BatchStartup("WS1", "", "B1", err), err)
-        Return b
-    End Function
-
-    ''' <summary>A page image (PNG) written to the given file.</summary>
-    Private Shared Function PageFile(file As String) As String
-        Directory.CreateDirectory(Path.GetDirectoryName(file))
-        Using bmp As New Bitmap(40, 60)
-            Using g = Graphics.FromImage(bmp)
-                g.Clear(Color.White)
-                g.FillRectangle(Brushes.Black, 5, 5, 30, 10)
-            End Using
-            bmp.Save(file, Imaging.ImageFormat.Png)
-        End Using
-        Return file
-    End Function
-
-    ''' <summary>Behind the licence check: a document with the page read from the file and its Invoice value.</summary>
-    Private Shared Function AddDocument(b As ThBatch, file As String, invoice As String) As ThDocument
-        Dim doc As ThDocument = Nothing
-        Dim err = ""
-        Assert.True(b.DocumentAdd(doc, err), err)
-        Dim imgs As New List(Of Bitmap) From {New Bitmap(file)}
-        Assert.True(doc.PagesInsertFromImages(imgs, doc.Pages.Count + 1, err, True), err)
-        imgs(0).Dispose()
-        doc.FieldSetValue("Invoice", invoice, 0, False, "", "")
-        Return doc
-    End Function
-
     ''' <summary>The SecFile of the loopback FTP or SSH server (FTP: user and password; SFTP/SCP: root with the key made by Servers).</summary>
     Private Sub SaveServerSecFile(name As String, type As String)
         Dim err = ""
@@ -86,7 +49,7 @@ Public Class DestinationTests
 
     <Fact>
     Public Sub A_ready_batch_folder_is_imported_into_the_workset()
-        Dim src = NewBatch("")
+        Dim src = NewBatch(root, "")
         AddDocument(src, PageFile(root & "p1.png"), "123-AB")
         Assert.True(src.BatchSave(True))
         Dim input = root & "in/"
@@ -111,7 +74,7 @@ Public Class DestinationTests
         Dim remote = RemoteDir(type)
         Dim page = PageFile(Local(type, remote) & "/scan1.png")
         PageFile(Local(type, remote) & "/notes.xyz")                            ' not an accepted type
-        Dim b = NewBatch("<chkFTPInput>True</chkFTPInput><cmbInputFtpSecFile>in1</cmbInputFtpSecFile><nupInputFTPTimeout>10</nupInputFTPTimeout>" &
+        Dim b = NewBatch(root, "<chkFTPInput>True</chkFTPInput><cmbInputFtpSecFile>in1</cmbInputFtpSecFile><nupInputFTPTimeout>10</nupInputFTPTimeout>" &
                          "<nupInputFTPFileCountLimit>5</nupInputFTPFileCountLimit><txtInputFTPSourcePath>" & remote & "</txtInputFTPSourcePath>" &
                          "<clbInputAcceptedFiles>.PNG</clbInputAcceptedFiles>")
         Dim err = ""
@@ -157,7 +120,7 @@ Public Class DestinationTests
 
     <Fact>
     Public Sub Mail_import_into_a_batch_stops_at_the_licence_check_and_keeps_the_mail()
-        Dim b = NewBatch("")
+        Dim b = NewBatch(root, "")
         PutMail("scan.png", System.IO.File.ReadAllBytes(PageFile(root & "p1.png")))
         Dim last = "", err = ""
         ckConfig.runningAsService = True                                        ' as the background workset processing runs it: no prompt
@@ -177,7 +140,7 @@ Public Class DestinationTests
     Public Sub Release_uploads_the_document_and_its_index_file(type As String)
         SaveServerSecFile("out1", type)
         Dim remote = RemoteDir(type)
-        Dim b = NewBatch("<cb_ReleaseFTPServer>True</cb_ReleaseFTPServer><cmbExportToFTPSecFile>out1</cmbExportToFTPSecFile>" &
+        Dim b = NewBatch(root, "<cb_ReleaseFTPServer>True</cb_ReleaseFTPServer><cmbExportToFTPSecFile>out1</cmbExportToFTPSecFile>" &
                          "<txt_FTPFileName>" & remote & "/inv/INV-[Invoice]</txt_FTPFileName><chk_FTPSerializeNames>True</chk_FTPSerializeNames>" &
                          "<chk_FTPIndexFile>True</chk_FTPIndexFile><txt_FTPIndexFile>Invoice=[Invoice]</txt_FTPIndexFile><nud_FtpTimeout>10</nud_FtpTimeout>")
         If ThGdip.oUserCredential Is Nothing Then ThGdip.oUserCredential = New ThUserCredentials()   ' the session the desktop opens at start
@@ -197,7 +160,7 @@ Public Class DestinationTests
         Dim err = ""
         Assert.True(New SecFileSftp().saveConfig("bad", "FTP", "127.0.0.1", "cap", "wrong", False, "", err), err)
         Dim remote = RemoteDir("FTP")
-        Dim b = NewBatch("<cb_ReleaseFTPServer>True</cb_ReleaseFTPServer><cmbExportToFTPSecFile>bad</cmbExportToFTPSecFile>" &
+        Dim b = NewBatch(root, "<cb_ReleaseFTPServer>True</cb_ReleaseFTPServer><cmbExportToFTPSecFile>bad</cmbExportToFTPSecFile>" &
                          "<txt_FTPFileName>" & remote & "/INV-[Invoice]</txt_FTPFileName>")
         If ThGdip.oUserCredential Is Nothing Then ThGdip.oUserCredential = New ThUserCredentials()
         Dim doc = AddDocument(b, PageFile(root & "p1.png"), "123-AB")
@@ -214,7 +177,7 @@ Public Class DestinationTests
         Dim bucket = "dralanex-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Using s3 As New AmazonS3Client("AKIDLOCALTEST", "local-secret", New AmazonS3Config With {.ServiceURL = srv.S3Url, .ForcePathStyle = True})
             s3.PutBucketAsync(bucket).GetAwaiter().GetResult()
-            Dim b = NewBatch("<cb_ReleaseAmazon>True</cb_ReleaseAmazon><cmbOutputAmazonSecFile>aws1</cmbOutputAmazonSecFile>" &
+            Dim b = NewBatch(root, "<cb_ReleaseAmazon>True</cb_ReleaseAmazon><cmbOutputAmazonSecFile>aws1</cmbOutputAmazonSecFile>" &
                              "<cmbOutputAmazonBucket>" & bucket & "</cmbOutputAmazonBucket><txtOutputAmazonDocName>in/INV-[Invoice].pdf</txtOutputAmazonDocName>")
             Dim doc = AddDocument(b, PageFile(root & "p1.png"), "123-AB")
             Assert.True(doc.DocumentPublish(b.oThBatchReleaseInstructions.Clone(), err), err)

@@ -99,44 +99,8 @@ Public Class SharePointMailTests
         End Try
     End Sub
 
-    ''' <summary>Workset WS1 (an Invoice field, PDF output) with the given settings, and a new batch B1 of it.</summary>
-    Private Function NewBatch(settings As String) As ThBatch
-        File.WriteAllText(root & "Batches/WS1.xml",
-            "<WorkSet><rb_SaveAsPDF>True</rb_SaveAsPDF>" & settings &
-            "<WorkSetFields><Field txt_FieldName=""Invoice"" cmb_FieldScope=""Document"" cmb_FieldType=""Text"" cmb_FieldAccess=""Optional""" &
-            " txt_FieldMask="""" txt_FieldMinSize=""0"" txt_FieldMaxSize=""0"" txt_FieldValueList="""" /></WorkSetFields></WorkSet>")
-        Dim b As New ThBatch()
-        Dim err = ""
-        Assert.True(b.BatchStartup("WS1", "", "B1", err), err)
-        Return b
-    End Function
-
-    Private Shared Function PageFile(file As String) As String
-        Directory.CreateDirectory(Path.GetDirectoryName(file))
-        Using bmp As New Bitmap(40, 60)
-            Using g = Graphics.FromImage(bmp)
-                g.Clear(Color.White)
-                g.FillRectangle(Brushes.Black, 5, 5, 30, 10)
-            End Using
-            bmp.Save(file, Imaging.ImageFormat.Png)
-        End Using
-        Return file
-    End Function
-
-    ''' <summary>Behind the licence check: a document with the page read from the file and its Invoice value.</summary>
-    Private Shared Function AddDocument(b As ThBatch, file As String, invoice As String) As ThDocument
-        Dim doc As ThDocument = Nothing
-        Dim err = ""
-        Assert.True(b.DocumentAdd(doc, err), err)
-        Dim imgs As New List(Of Bitmap) From {New Bitmap(file)}
-        Assert.True(doc.PagesInsertFromImages(imgs, doc.Pages.Count + 1, err, True), err)
-        imgs(0).Dispose()
-        doc.FieldSetValue("Invoice", invoice, 0, False, "", "")
-        Return doc
-    End Function
-
     Private Function SharePointRelease(library As String) As ThBatch
-        Return NewBatch("<cb_ReleaseSharepoint>True</cb_ReleaseSharepoint><cmbOutputSharepointSecFile>sp1</cmbOutputSharepointSecFile>" &
+        Return NewBatch(root, "<cb_ReleaseSharepoint>True</cb_ReleaseSharepoint><cmbOutputSharepointSecFile>sp1</cmbOutputSharepointSecFile>" &
                         "<txtOutputSharepointLibraryName>" & library & "</txtOutputSharepointLibraryName><txtOutputSharepointUploadName>INV-[Invoice]</txtOutputSharepointUploadName>")
     End Function
 
@@ -171,7 +135,7 @@ Public Class SharePointMailTests
         PageFile(site & "Inbox/scan1.png")
         System.IO.File.WriteAllText(site & "Inbox/scan1.png.fields.json", "{""Status"": ""Done""}")
         System.IO.File.WriteAllText(site & "Inbox/scan2.png.fields.json", "{""Status"": ""New""}")
-        Dim b = NewBatch("<chkSharepointInput>True</chkSharepointInput><cmbSharepointInputSecFile>sp1</cmbSharepointInputSecFile>" &
+        Dim b = NewBatch(root, "<chkSharepointInput>True</chkSharepointInput><cmbSharepointInputSecFile>sp1</cmbSharepointInputSecFile>" &
                          "<txtSharepointInputLibrary>Inbox</txtSharepointInputLibrary><rtSharepointInputCriteria>" &
                          SecurityElement.Escape("<View><Query><Where><Eq><FieldRef Name='Status'/><Value Type='Text'>New</Value></Eq></Where></Query></View>") &
                          "</rtSharepointInputCriteria>")
@@ -186,7 +150,7 @@ Public Class SharePointMailTests
     End Sub
 
     Private Function MailRelease() As ThBatch
-        Return NewBatch("<cbReleaseEmail>True</cbReleaseEmail><cmbOutputEmailSecFile>azure</cmbOutputEmailSecFile><txtOutputEmailMailbox>robot@example.test</txtOutputEmailMailbox>" &
+        Return NewBatch(root, "<cbReleaseEmail>True</cbReleaseEmail><cmbOutputEmailSecFile>azure</cmbOutputEmailSecFile><txtOutputEmailMailbox>robot@example.test</txtOutputEmailMailbox>" &
                         "<txtOutputEmailTo>" & box & "</txtOutputEmailTo><txtOutputEmailSubject>Invoice [Invoice]</txtOutputEmailSubject><rtOutputEmailBody>Released [Invoice]</rtOutputEmailBody>" &
                         "<cmbOutputEmailHtmlFormat>Text</cmbOutputEmailHtmlFormat><chkOutputEmailAddFile>True</chkOutputEmailAddFile>")
     End Function
@@ -224,7 +188,7 @@ Public Class SharePointMailTests
 
     Private Function MailCapture(folder As String, Optional action As String = "markRead") As ThBatch
         Directory.CreateDirectory(root & "mail")
-        Return NewBatch("<chkEmailInput>True</chkEmailInput><cmbEmailInputSecFile>azure</cmbEmailInputSecFile><txtEmailInputMailboxName>" & box & "</txtEmailInputMailboxName>" &
+        Return NewBatch(root, "<chkEmailInput>True</chkEmailInput><cmbEmailInputSecFile>azure</cmbEmailInputSecFile><txtEmailInputMailboxName>" & box & "</txtEmailInputMailboxName>" &
                         "<cmbEmailInputFolderName>" & folder & "</cmbEmailInputFolderName><txtEmailInputDownloadPath>" & root & "mail</txtEmailInputDownloadPath>" &
                         "<txtInputFSErrorDir>" & root & "Error</txtInputFSErrorDir><cmbEmailInputAction>" & action & "</cmbEmailInputAction><rtEmailInputAcceptedFormats>PNG</rtEmailInputAcceptedFormats><rtEmailInputFields>Invoice=[MAIL_SUBJECT]</rtEmailInputFields>")
     End Function
