@@ -287,10 +287,10 @@ Partial Public Class ThBatch
                 oDocFinish.Pages.Add(oDsPage)
                 oDsPage.DocumentParentSet(oDocFinish)
             Next
-            ' Later documents shift up one to make room, and the new document takes the order
-            ' right after the source. It is appended to the end of Documents, so its position
-            ' there differs from its DocumentOrder.
-            For i As Integer = oDocStart.DocumentOrder + 1 To Documents.Count
+            ' Later documents shift up one to make room (from the last down, so that each order is
+            ' found once), and the new document takes the order right after the source. It is
+            ' appended to the end of Documents, so its position there differs from its DocumentOrder.
+            For i As Integer = Documents.Count To oDocStart.DocumentOrder + 1 Step -1
                 DocumentGet(i).DocumentOrder = i + 1
             Next
             oDocFinish.DocumentOrder = oDocStart.DocumentOrder + 1

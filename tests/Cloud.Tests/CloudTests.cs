@@ -214,9 +214,13 @@ namespace Cloud.Tests
         public void Azure_Vision_reads_the_page_into_a_recognition_file()
         {
             string outFile = Path.Combine(env.Work, "azure.cap");
-            var r = ckAzure.CognitiveServiceComputerVision("azureVision", "", env.Page("Invoice: A-1734", "Total: 99.50 EUR"), true, outFile).GetAwaiter().GetResult();
+            var r = ckAzure.CognitiveServiceComputerVision("azureVision", "", env.Page("Parcel: 6021-XZ", "Weight: 12.5 kg"), true, outFile).GetAwaiter().GetResult();
             Assert.True(r.Success, r.Error);
-            Assert.Contains("A-1734", CloudEnv.Text(CloudEnv.Load(outFile)));
+            var page = CloudEnv.Load(outFile);
+            // each line once, in order, with its words' boxes
+            Assert.Equal("Parcel: 6021-XZ\nWeight: 12.5 kg", CloudEnv.Text(page));
+            Assert.True(page.PageLines[0].Top < page.PageLines[1].Top && page.PageLines[1].Width > 0);
+            Assert.All(page.PageLines.SelectMany(l => l.Words.Cast<CkRecoWord>()), w => Assert.True(w.Width > 0 && w.Height > 0));
         }
     }
 

@@ -101,6 +101,21 @@ Public Class BatchTests
     End Sub
 
     <Fact>
+    Public Sub DocumentCut_puts_the_new_document_after_the_source_and_keeps_the_later_ones_in_order()
+        Dim b = NewBatch()
+        Dim err = ""
+        For Each n In {3, 1, 2}
+            Dim doc As ThDocument = Nothing
+            Assert.True(b.DocumentAdd(doc, err), err)
+            For i = 1 To n
+                AddPage(b, doc, PageFile("d" & b.Documents.Count & "p" & i))
+            Next
+        Next
+        Assert.True(b.DocumentCut(1, 2, False, err), err)
+        Assert.Equal({1, 2, 1, 2}, Enumerable.Range(1, 4).Select(Function(i) b.DocumentGet(i).Pages.Count).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub Field_validation_applies_mandatory_mask_size_and_list()
         Dim b = NewBatch()
         Dim f = b.FieldsDefinition.Single()

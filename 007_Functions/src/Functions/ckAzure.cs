@@ -1258,11 +1258,9 @@ namespace Functions
                     int iWord = 0;
                     var myPage = new DraviVo.CkRecoPage();
                     var myLine = new DraviVo.CkRecoLine();
-                    // The first line is added to the page before it has any words or geometry.
-                    // Later lines are added only when an empty entry is reached, so the last line
-                    // of a page is never added.
+                    // A line is added to the page when an empty entry is reached, and the last
+                    // line after the word loop.
                     myLine.ReadString = words[0];
-                    myPage.PageLines.Add(myLine);
 
                     var mylines = page.SelectToken("words");
                     System.Globalization.CultureInfo enUs = new System.Globalization.CultureInfo("en-US");
@@ -1273,20 +1271,23 @@ namespace Functions
                     decimal pageHeight = decimal.Parse(page.SelectToken("height").ToString(), enUs);
                     decimal pageWidth = decimal.Parse(page.SelectToken("width").ToString(), enUs);
                     int iMaxHeight = 0;
+                    // The line's box runs from its first word's Left/Top to the right edge of its
+                    // last word. A break reached before any word was added throws on Words[0].
+                    void AddLine()
+                    {
+                        myLine.Left = myLine.Words[0].Left;
+                        myLine.Top = myLine.Words[0].Top;
+                        myLine.Height = iMaxHeight;
+                        myLine.Width = myLine.Words[myLine.Words.Count - 1].Left + myLine.Words[myLine.Words.Count - 1].Width - myLine.Left;
+
+                        myPage.PageLines.Add(myLine);
+                    }
 
                     foreach (var line in mylines)
                     {
-                        // On a line break the line's box runs from its first word's Left/Top to
-                        // the right edge of its last word. A break reached before any word was
-                        // added throws on Words[0].
                         if (words[iWord] == "")
                         {
-                            myLine.Left = myLine.Words[0].Left;
-                            myLine.Top = myLine.Words[0].Top;
-                            myLine.Height = iMaxHeight;
-                            myLine.Width = myLine.Words[myLine.Words.Count - 1].Left + myLine.Words[myLine.Words.Count - 1].Width - myLine.Left;
-
-                            myPage.PageLines.Add(myLine);
+                            AddLine();
                             iWord++;
                             myLine = new DraviVo.CkRecoLine();
                             myLine.ReadString = words[iWord];
@@ -1359,7 +1360,8 @@ namespace Functions
                             myLine.Words.Add(myWord);
                         }
                     }
-
+                    if (myLine.Words.Count > 0)
+                        AddLine();
 
                     // Write .cap file. Write first part of result:
                     if (generateFile)
