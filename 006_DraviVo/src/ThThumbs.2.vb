@@ -234,6 +234,7 @@ Partial Public Class ThThumbs
                     _WorkSet = value
 
                     RefreshTotalPending(value)
+                    UserPrefSplitter(value)
 
                     FramePrepare(False)
                     PrepareControlUi(Nothing, Nothing)

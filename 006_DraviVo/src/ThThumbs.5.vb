@@ -305,9 +305,10 @@ Partial Public Class ThThumbs
         Dim bVisibilityChanged As Boolean = False
         Me.SuspendLayout()
         Try
-            Dim NewFrameWidth As Integer = Math.Abs(scThumbsContainer.Panel1.Width - IIf(oVScrollBar.Visible, oVScrollBar.Width, 0)) / _NoFramesX
+            ' Size, not Width/Height: Mono's SplitterPanel gives Width and Height 0 while the form is not shown yet.
+            Dim NewFrameWidth As Integer = Math.Abs(scThumbsContainer.Panel1.Size.Width - IIf(oVScrollBar.Visible, oVScrollBar.Width, 0)) / _NoFramesX
             Dim NewMenuHeight As Integer = IIf(tsThumbsMenu.Visible, tsThumbsMenu.Height, 0)
-            Dim NewFrameHeight As Integer = (scThumbsContainer.Panel1.Height - NewMenuHeight) / _NoFramesY
+            Dim NewFrameHeight As Integer = (scThumbsContainer.Panel1.Size.Height - NewMenuHeight) / _NoFramesY
             Dim bProcessFrames As Boolean = True
             If NewFrameWidth = _FrameWidth AndAlso NewFrameHeight = _FrameHeight Then
                 bProcessFrames = False

@@ -32,6 +32,16 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub Loaded_batch_shows_its_thumbnails_beside_the_document()
+        Desk.Run(Sub(d)
+                     Dim frames = d.Main.oThThumbs.FramesGet()
+                     Assert.Equal(frames.Count, frames.Select(Function(f) f.Location).Distinct().Count())   ' a grid, not a pile at 0,0
+                     Assert.Equal(1, CType(frames(0).Tag, ThDocumentPage).DocumentParentGet().DocumentOrder)
+                     Assert.True(frames(0).Image.Width >= frames(0).Width / 2, "thumbnail " & frames(0).Image.Size.ToString() & " in " & frames(0).Size.ToString())
+                 End Sub, Sub(d) d.Batch("B1", "111-AA", "222-BB", "333-CC"))
+    End Sub
+
+    <Fact>
     Public Sub New_batch_asks_its_name_and_creates_its_folder()
         Desk.Run(Sub(d)
                      d.Answers.Enqueue("B7")
