@@ -296,7 +296,7 @@ Partial Public Class ObdeRo
                         ShowMsg("TRABAJO NO IMPORTADO!" & vbCrLf & "El trabajo " & fileName & " ya existe!", MessageBoxButtons.OK, "Dralanex Software", 0)
                         Exit Sub
                     End If
-                    My.Computer.FileSystem.CopyFile(dialog.FileName, Functions.ckConfig.RootPathGet() & "Batches\" & fileName, Microsoft.VisualBasic.FileIO.UIOption.AllDialogs, Microsoft.VisualBasic.FileIO.UICancelOption.DoNothing)
+                    My.Computer.FileSystem.CopyFile(dialog.FileName, Functions.ckConfig.RootPathGet() & "Batches\" & fileName)
 
                     ' The folder drops the extension, e.g. "Sales.xml" gets the folder "Sales".
                     fileName = Path.GetFileNameWithoutExtension(dialog.FileName)

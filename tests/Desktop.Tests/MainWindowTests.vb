@@ -144,6 +144,26 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub Workset_import_XML_adds_the_chosen_file_to_the_workset_list()
+        Desk.Run(Sub(d)
+                     Directory.CreateDirectory(d.Root & "in")
+                     File.Copy(d.Root & "WS1.xml", d.Root & "in/WS9.xml")
+                     ' the open-file dialog: the chosen file's path typed into its name box, then Open
+                     d.OnDialog = Function(f)
+                                      Dim open = Desk.AllControls(f).OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Open")
+                                      If open Is Nothing Then Return False
+                                      Desk.AllControls(f).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = d.Root & "in/WS9.xml"
+                                      open.PerformClick()
+                                      Return True
+                                  End Function
+                     d.Click("btnConfigWorkset")
+                     d.Click("btnWorkSetImportXML")
+                     Assert.Contains("WS9", CType(d.Member("cmbWorkSet").Items, IEnumerable).Cast(Of Object).Select(Function(x) CStr(x)))
+                     Assert.Equal(File.ReadAllText(d.Root & "in/WS9.xml"), File.ReadAllText(d.Root & "Batches/WS9.xml"))
+                 End Sub, Sub(d) File.Move(d.Root & "Batches/WS1.xml", d.Root & "WS1.xml"))   ' a first workset: the licence's limit (one here) lets it in
+    End Sub
+
+    <Fact>
     Public Sub Config_dialog_opens_the_SecFiles_manager_and_saves_the_configuration()
         Desk.Run(Sub(d)
                      Dim managerShown = False
