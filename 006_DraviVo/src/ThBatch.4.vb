@@ -293,23 +293,23 @@ Partial Public Class ThBatch
                 ' "C:\old\p1.tif" with the XML in "D:\b" becomes "D:\b\p1.tif". Option Compare
                 ' Text makes the folder check ignore case.
                 If Not oDoc.DocumentFilePath Is Nothing AndAlso oDoc.DocumentFilePath <> "" AndAlso System.IO.Path.GetDirectoryName(oDoc.DocumentFilePath) <> pathfolder Then
-                    oDoc.DocumentFilePath = pathfolder & "\" & System.IO.Path.GetFileName(oDoc.DocumentFilePath)
+                    oDoc.DocumentFilePath = pathfolder & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileName(oDoc.DocumentFilePath)
                 End If
                 If Not oDoc.DocumentOriginalFilePath Is Nothing AndAlso oDoc.DocumentOriginalFilePath <> "" AndAlso System.IO.Path.GetDirectoryName(oDoc.DocumentOriginalFilePath) <> pathfolder Then
-                    oDoc.DocumentOriginalFilePath = pathfolder & "\" & System.IO.Path.GetFileName(oDoc.DocumentOriginalFilePath)
+                    oDoc.DocumentOriginalFilePath = pathfolder & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileName(oDoc.DocumentOriginalFilePath)
                 End If
                 For Each oPag As ThDocumentPage In oDoc.Pages
                     oPag.DocumentParentSet(oDoc)
                     If System.IO.Path.GetDirectoryName(oPag.PagePath) <> pathfolder Then
-                        oPag.PagePath = pathfolder & "\" & System.IO.Path.GetFileName(oPag.PagePath)
+                        oPag.PagePath = pathfolder & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileName(oPag.PagePath)
                     End If
                     ' The dual-page path is rewritten whenever it has a directory part. If the
                     ' file is already in the batch folder, the rewritten path is unchanged.
                     If oPag.PagePathDualPage <> "" AndAlso System.IO.Path.GetDirectoryName(oPag.PagePathDualPage) <> "" Then
-                        oPag.PagePathDualPage = pathfolder & "\" & System.IO.Path.GetFileName(oPag.PagePathDualPage)
+                        oPag.PagePathDualPage = pathfolder & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileName(oPag.PagePathDualPage)
                     End If
                     If oPag.PagePDFPath <> "" AndAlso System.IO.Path.GetDirectoryName(oPag.PagePDFPath) <> pathfolder Then
-                        oPag.PagePDFPath = pathfolder & "\" & System.IO.Path.GetFileName(oPag.PagePDFPath)
+                        oPag.PagePDFPath = pathfolder & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileName(oPag.PagePDFPath)
                     End If
                 Next
             Next

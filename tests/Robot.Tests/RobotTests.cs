@@ -9,7 +9,7 @@ using Xunit;
 /// The licence gate at its top (IsServerModeEnabled) refuses here, so each test begins behind it: the per-file step
 /// the gated code starts on its own thread for each queued file, with the batch set up as it sets it up.
 /// </summary>
-public class RobotTests : IDisposable
+public partial class RobotTests : IDisposable
 {
     private readonly string root;
 
@@ -29,10 +29,10 @@ public class RobotTests : IDisposable
 
     private string Dir(params string[] parts) => Path.Combine(new[] { root }.Concat(parts).ToArray());
 
-    /// <summary>Workset WS1 with a Marker field and the given VB script in its code-script box (switched on).</summary>
-    private void Workset(string hooks) =>
+    /// <summary>Workset WS1 with a Marker field, the given settings and the given VB script in its code-script box (switched on).</summary>
+    private void Workset(string hooks, string settings = "") =>
         File.WriteAllText(Dir("Batches", "WS1.xml"),
-            "<WorkSet><chkActivateCodeScript>True</chkActivateCodeScript><txtCodeScript>" + SecurityElement.Escape(
+            "<WorkSet>" + settings + "<chkActivateCodeScript>True</chkActivateCodeScript><txtCodeScript>" + SecurityElement.Escape(
                 "Imports DraviVo\nNamespace DralanexScripting\nPublic Class DralanexScript\n" +
                 "    Public bHalt As Boolean\n    Public sHaltMsg As String\n    Public lHaltOnDoc As Long\n    Public lHaltOnPage As Long\n    Public sHaltOnField As String\n" +
                 hooks + "End Class\nEnd Namespace\n") + "</txtCodeScript>" +
@@ -117,19 +117,19 @@ public class RobotTests : IDisposable
 
     /// <summary>
     /// The same job behind the page-limit check: the batch started in JobsTemp as the per-file step starts it, its page
-    /// inserted by the document (the step behind the check), then validated and published with the job's release as the
-    /// per-file step does it.
+    /// (or the given page images) inserted by the document (the step behind the check), then validated and published
+    /// with the job's release as the per-file step does it.
     /// </summary>
-    private bool ProcessBehindThePageCheck(string id, out string err)
+    private bool ProcessBehindThePageCheck(string id, out string err, List<Bitmap> images = null)
     {
         err = "";
         var batch = new ThBatch { oJobRequest = new prireVia.Worksets.ckJobStartRequest() };
         Assert.True(batch.BatchStartup("WS1", "JobsTemp", id, ref err), err);
         ThDocument doc = null;
         Assert.True(batch.DocumentAdd(ref doc, ref err), err);
-        var images = new List<Bitmap> { new Bitmap(Dir("JobsAPIQueue", id + ".PNG")) };
+        images ??= new List<Bitmap> { new Bitmap(Dir("JobsAPIQueue", id + ".PNG")) };
         Assert.True(doc.PagesInsertFromImages(ref images, 1, ref err, true), err);
-        images[0].Dispose();
+        images.ForEach(i => i.Dispose());
         int noPages = 0, noImages = 0;
         string validationMsg = "";
         if (!batch.BatchValidate(0, ref err, ref noPages, ref noImages, ref validationMsg)) return false;
