@@ -26,7 +26,9 @@ step() {
                if [ -f /usr/share/java/pdfbox2-tools.jar ]; then python3 -c "import zipfile; zipfile.ZipFile('out/bin/pdfbox-app-Latest.jar', 'w').writestr('META-INF/MANIFEST.MF', 'Manifest-Version: 1.0\nMain-Class: org.apache.pdfbox.tools.PDFBox\nClass-Path: file:/usr/share/java/pdfbox2-tools.jar file:/usr/share/java/pdfbox2.jar file:/usr/share/java/fontbox2.jar file:/usr/share/java/commons-logging.jar\n\n')"; fi ;;
     templates) $B 001_ckScriptingVBCaptikaScripting/src/ckScriptingVBCaptikaScripting.vbproj
                $B 002_CaptikaScripting/src/CaptikaScripting.csproj ;;
-    prilabex)  $B 003_PrilaBex/src/PrilaBex.csproj ;;
+    prilabex)  $B 003_PrilaBex/src/PrilaBex.csproj
+               # the PDFBox jar beside it as well (DllLibPDFBox.PdfBoxPath): the one the obdero step made
+               if [ -f out/bin/pdfbox-app-Latest.jar ]; then cp out/bin/pdfbox-app-Latest.jar out/PrilaBex/; fi ;;
     tests)     for t in $TESTS; do $B tests/$t/$t.*proj; done ;;                                    # TESTS below
     *) echo "unknown step $1"; exit 2 ;;
   esac

@@ -22,27 +22,27 @@ Public Class DllLibPDFBox
     ''' </summary>
     Public Shared ReadOnly Property PdfBoxPath As String
         Get
-            If File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-Latest.jar") Then
+            If File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-Latest.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-Latest.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.26.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.26.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.26.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\DralanexPDFSmart.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "DralanexPDFSmart.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "DralanexPDFSmart.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.22.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.22.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.22.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.21.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.21.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.21.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.19.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.19.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.19.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.15.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.15.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.15.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.13.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.13.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.13.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.11.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.11.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.11.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.8.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.8.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.8.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.6.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.6.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.6.jar"
             Else
                 Return ""
@@ -55,9 +55,9 @@ Public Class DllLibPDFBox
     ''' </summary>
     Public Shared ReadOnly Property PDFBoxDralanexPath As String
         Get
-            If File.Exists(Functions.ckConfig.DralanexPathExeGet & "\DralanexPDFSmart.jar") Then
+            If File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "DralanexPDFSmart.jar") Then
                 Return Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "DralanexPDFSmart.jar"
-            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & "\pdfbox-app-2.0.21.jar") Then
+            ElseIf File.Exists(Functions.ckConfig.DralanexPathExeGet & Path.DirectorySeparatorChar & "pdfbox-app-2.0.21.jar") Then
                 Return "-cp pdfbox-app-2.0.22.jar" & Path.PathSeparator & "jai-imageio-core-1.4.0.jar org.apache.pdfbox.tools.PDFBox"
             Else
                 ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "DRALANEX", 1, 1, "No pdfbox jar found to use!")

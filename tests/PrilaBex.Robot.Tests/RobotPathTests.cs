@@ -5,7 +5,8 @@ using Functions;
 using Xunit;
 
 /// <summary>
-/// The robot's jobs on .NET 10 only, where "\" is no folder separator.
+/// The robot's jobs on .NET 10 only, where "\" is no folder separator (the program looks for PDFBox beside the running
+/// program: here the test host, beside which the project puts the jar build.sh puts beside PrilaBex).
 /// </summary>
 public partial class RobotTests
 {
@@ -32,5 +33,24 @@ public partial class RobotTests
             var docs = Assert.IsType<prireVia.Api.V1.JobDocumentsResponse>(jobs.GetJobDocuments(id, true, false));
             Assert.StartsWith("%PDF", Encoding.ASCII.GetString(Convert.FromBase64String(Assert.Single(docs.Documents).Content)));
         }
+    }
+
+    [Fact]
+    public void QueuedPdfJob_IsSplitIntoItsPagesByPDFBox_AndReachesJobsAPIDone()
+    {
+        Workset("");
+        string id = "WS1_" + Guid.NewGuid(), pdf = Dir("JobsAPIQueue", id + ".PDF");
+        File.Copy(Path.Combine(AppContext.BaseDirectory, "TwoPages.pdf"), pdf);
+        ckConfig.oDralanexConfig.GeneralJavaPath = "/usr/bin/java";   // as Dralanex.cfg names it
+
+        // The PDF import's first step (ThBatch.AddImagesFromPDF): PDFBox splits the PDF and renders each page.
+        string err = "", dir = Dir("Temp", "ImportPFD1") + Path.DirectorySeparatorChar;
+        Directory.CreateDirectory(dir);
+        PDFExtractionResult pages = null;
+        Assert.True(DllLibPDFBox.ExtractAllPagesAndThumbsFromPDF(pdf, dir, "PNG150", ref pages, ref err), err);
+        Assert.True(ProcessBehindThePageCheck(id, out err, pages.PDFPages.Select(p => new Bitmap(p.ImagePath)).ToList()), err);
+
+        Assert.True(File.Exists(Dir("JobsAPIDone", id, "Ready.ok")), Tree());
+        Assert.Equal(2, Directory.GetFiles(Dir("JobsAPIDone", id), "*_ORIGINAL.TIF").Length);
     }
 }
