@@ -1010,8 +1010,8 @@ Public Class ThDocument
                         Directory.CreateDirectory(oReleaseInstruction.ExportToFileSystemPath)
                     End If
 
-                    If oReleaseInstruction.ExportToFileSystemPath.Last <> "\" Then _
-                        oReleaseInstruction.ExportToFileSystemPath &= "\"
+                    If oReleaseInstruction.ExportToFileSystemPath.Last <> Path.DirectorySeparatorChar Then _
+                        oReleaseInstruction.ExportToFileSystemPath &= Path.DirectorySeparatorChar
                 Else
                     errMsg = Localizations.ckLocalizations.ThBatchText3
                     Return False

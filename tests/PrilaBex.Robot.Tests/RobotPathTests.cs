@@ -53,4 +53,12 @@ public partial class RobotTests
         Assert.True(File.Exists(Dir("JobsAPIDone", id, "Ready.ok")), Tree());
         Assert.Equal(2, Directory.GetFiles(Dir("JobsAPIDone", id), "*_ORIGINAL.TIF").Length);
     }
+
+    [Fact]
+    public void WorksetReleaseToTheFileSystem_LandsInItsFolder()
+    {
+        ReleasedJob();
+
+        Assert.True(File.Exists(Dir("out", "FAC-3.PDF")), Tree());
+    }
 }
