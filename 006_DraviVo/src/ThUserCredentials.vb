@@ -997,7 +997,7 @@ Public Class ThUserCredentials
                 errMsg = "WorksetGetConfig: Invalid (void) workset name"
                 Return False
             End If
-            Dim sXmlFn = RootPathGet() & "Batches\\" & worksetName & ".xml"
+            Dim sXmlFn = RootPathGet() & "Batches" & Path.DirectorySeparatorChar & worksetName & ".xml"
             If Not File.Exists(sXmlFn) Then
                 errMsg = "Workset XML Definition not found: " & sXmlFn
                 Return False

@@ -129,8 +129,8 @@ public class ckWorksetConfig : ICloneable
         string errMsg = "";
         this.WorksetName = worksetName ?? "";
         // The file name is the workset name plus ".xml" in the Batches folder under the configured
-        // root. A null name gives "Batches\.xml".
-        string worksetPath = ckConfig.RootPathGet() + @"Batches\" + worksetName + ".xml";
+        // root. A null name gives "Batches/.xml".
+        string worksetPath = ckConfig.RootPathGet() + "Batches" + Path.DirectorySeparatorChar + worksetName + ".xml";
         if (!File.Exists(worksetPath))
         {
             LastErrMsg = "Workset XML Definition not found: " + worksetPath;

@@ -61,4 +61,18 @@ public partial class RobotTests
 
         Assert.True(File.Exists(Dir("out", "FAC-3.PDF")), Tree());
     }
+
+    [Fact]
+    public void WorksetSettings_AreReadByTheWorksetsName()
+    {
+        Workset("", "<txtInputFolder>/srv/in</txtInputFolder><txt_RealeasePath>/srv/out</txt_RealeasePath>");
+
+        var settings = new ckWorksetConfig();
+        Assert.True(settings.GetInstructions("WS1"), settings.LastErrMsg);
+        Assert.Equal("/srv/out", settings.ExportToFileSystemPath);
+        // As the robot reads a workset's input folder (WorksetProcessAsyncFileSystem): a batch of no workset asks by name.
+        string folder = "", err = "";
+        Assert.True(new ThBatch().BatchGetConfig("WS1", "txtInputFolder", ref folder, ref err), err);
+        Assert.Equal("/srv/in", folder);
+    }
 }
