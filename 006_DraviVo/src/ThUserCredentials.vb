@@ -976,8 +976,8 @@ Public Class ThUserCredentials
                             If Not onlyInAgenda OrElse WorksetVerifyAgenda(worksetName, 0, sCriteriaValue) Then
                                 alOut.Add(worksetName)
                                 ' Create the working folder of a workset that only has its config (workset import)
-                                If Not Directory.Exists(DralanexRoot & "Batches\" & worksetName) Then
-                                    Directory.CreateDirectory(DralanexRoot & "Batches\" & worksetName)
+                                If Not Directory.Exists(DralanexRoot & "Batches" & Path.DirectorySeparatorChar & worksetName) Then
+                                    Directory.CreateDirectory(DralanexRoot & "Batches" & Path.DirectorySeparatorChar & worksetName)
                                 End If
                             End If
                         End If

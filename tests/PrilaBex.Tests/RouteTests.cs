@@ -57,6 +57,7 @@ public class RouteTests(ApiApp app)
         string token = app.Token();
         var list = AppHost.Json(app.Send(HttpMethod.Get, "api/v1/worksets", token));
         Assert.Equal("WS1", Assert.Single(list.EnumerateArray()).GetProperty("name").GetString());
+        Assert.True(Directory.Exists(app.Root + "Batches/WS1"));   // the listed workset's folder, made by the list
         Assert.Equal(HttpStatusCode.OK, app.Send(HttpMethod.Get, "api/v1/worksets/WS1", token).StatusCode);
         Assert.Equal(HttpStatusCode.NotFound, app.Send(HttpMethod.Get, "api/v1/worksets/WS2", token).StatusCode);
         Assert.Equal(new[] { "WS1" }, AppHost.Json(app.Send(HttpMethod.Get, "api/WorksetGetList", token)).EnumerateArray().Select(e => e.GetString()));
