@@ -256,7 +256,28 @@ Partial Public Class ThMonitorStep
         Dim Tags As New List(Of String)
     End Function
 
+    ''' <summary>
+    ''' Writes the list (column headers in row 1, then one row per item) to an Excel file the user chooses.
+    ''' Returns False when the dialog is cancelled or the file cannot be written.
+    ''' </summary>
     Public Function MonitorExportToExcel() As Boolean
+        Dim errMsg As String = ""
+        SaveFileDialog1.Filter = "Excel (*.xlsx)|*.xlsx"
+        SaveFileDialog1.FileName = ItemName & ".xlsx"
+        If SaveFileDialog1.ShowDialog() <> DialogResult.OK Then Return False
+        Dim cells As New Dictionary(Of String, String)
+        For c = 0 To oListView.Columns.Count - 1
+            ' The trailing header with empty text (UIUpdateInterface) holds no data.
+            If oListView.Columns(c).Text = "" Then Exit For
+            Dim col As String = If(c >= 26, Chr(64 + c \ 26), "") & Chr(65 + c Mod 26)
+            cells(col & "1") = oListView.Columns(c).Text
+            For r = 0 To oListView.Items.Count - 1
+                cells(col & (r + 2)) = oListView.Items(r).SubItems(c).Text
+            Next
+        Next
+        If ckOpenXML.ExcelCreateDocument(SaveFileDialog1.FileName, errMsg) AndAlso ckOpenXML.ExcelTextReplace(SaveFileDialog1.FileName, SaveFileDialog1.FileName, cells, errMsg) Then Return True
+        ShowMsg("MonitorExportToExcel: " & errMsg)
+        Return False
     End Function
 
     Public Function MonitorPlaceObjects() As Boolean

@@ -34,6 +34,30 @@ Public Class ServiceTests
         End Using
     End Sub
 
+    ''' <summary>The monitor's Export Excel button: its save dialog gets a file name, the file holds the list's headers and rows.</summary>
+    <Fact>
+    Public Sub The_monitor_step_exports_its_list_to_the_Excel_file_chosen()
+        Using server As New StandIn(), monitor As New ThMonitorStep With {.sMonitorStepSQLConnectionType = "ThubanExecSp", .sMonitorStepSQLCommand = ProfileSP}
+            Dim file = NewRoot(server) & "monitor.xlsx"
+            SaveSecFile("ELX", server.Url & "/jsonServices")
+            monitor.sMonitorStepSQLConnectionString = "[SecFile]:ELX"
+            Dim err = "", text = ""
+            Assert.True(monitor.MonitorExec(err), err)
+            Dim dialog As New Windows.Forms.Timer With {.Interval = 200}   ' Mono's save dialog: the file name typed, then Save
+            AddHandler dialog.Tick, Sub()
+                                        For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.GetType().Name = "DialogForm").ToList()
+                                            dialog.Stop()
+                                            f.Controls.OfType(Of Windows.Forms.ComboBox)().Single(Function(c) c.Text = "NewMonitorStep.xlsx").Text = file
+                                            f.Controls.OfType(Of Windows.Forms.Button)().Single(Function(b) b.Text = "Save").PerformClick()
+                                        Next
+                                    End Sub
+            dialog.Start()
+            CType(monitor.Controls.Find("tsMonitorToolbar", True)(0), Windows.Forms.ToolStrip).Items("btnExportExcel").PerformClick()
+            Assert.True(ckOpenXML.ExcelTextGet(file, text, err), err)
+            Assert.Equal({"RIGHT_NAME RIGHT_VALUE", "DRALANEX_ADM Y", "WS1 Y"}, text.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim()).ToArray())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub A_stored_procedure_runs_through_the_SOAP_service_of_the_older_HTTP_services()
         Using server As New StandIn()

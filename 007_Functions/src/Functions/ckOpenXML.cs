@@ -203,6 +203,34 @@ namespace Functions
         }
 
         /// <summary>
+        /// Create a new Excel file with one empty sheet ("Sheet1")
+        /// </summary>
+        /// <param name="filePath">path of the new Excel file (replaced when it exists)</param>
+        /// <param name="errMsg">error message (if any)</param>
+        /// <returns>true if it was possible to create the Excel file</returns>
+        public static bool ExcelCreateDocument(string filePath, ref string errMsg)
+        {
+            try
+            {
+                using (SpreadsheetDocument document = SpreadsheetDocument.Create(filePath, SpreadsheetDocumentType.Workbook))
+                {
+                    WorkbookPart workbookPart = document.AddWorkbookPart();
+                    workbookPart.Workbook = new Workbook();
+                    WorksheetPart worksheetPart = workbookPart.AddNewPart<WorksheetPart>();
+                    worksheetPart.Worksheet = new Worksheet(new SheetData());
+                    workbookPart.Workbook.AppendChild(new Sheets()).AppendChild(new Sheet { Id = workbookPart.GetIdOfPart(worksheetPart), SheetId = 1, Name = "Sheet1" });
+                    workbookPart.Workbook.Save();
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                errMsg = ex.Message;
+                return false;
+            }
+        }
+
+        /// <summary>
         /// Return the text of a Excel OpenXML file
         /// </summary>
         /// <param name="excelPath">path of the Excel OpenXML file</param>
