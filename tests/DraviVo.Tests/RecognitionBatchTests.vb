@@ -171,6 +171,59 @@ Public Class RecognitionBatchTests
     End Sub
 
     ''' <summary>
+    ''' The recognition library editor, opened as the workset panel opens it (ObdeRo.15.vb ConfigureDataExtractionDoubleClick),
+    ''' offers the clean-up rules beside the program without a message; one picked from its list and inserted into a
+    ''' field's rules (btnRuleInsert2), then saved, cleans that field when the template is recognized.
+    ''' </summary>
+    <Fact>
+    Public Sub A_clean_up_rule_inserted_from_the_editors_list_cleans_the_field_on_recognition()
+        If RanInProgramFolder("DraviVo.Tests.RecognitionBatchTests.A_clean_up_rule_inserted_from_the_editors_list_cleans_the_field_on_recognition", "DralanexCleanUpRules.es", "DralanexCleanUpRules.en", "tesseract-ocr-5.50") Then Return
+        root = NewRoot()
+        SaveConfig("Forms", "OnBackground", {"Invoice"}, Sub(cfg) Rule(cfg, "Invoice", "Invoice", "ZONALOCR", zone:="Per,400,1538,6000,769", pageMode:="7- Treat the image as a single text line."))
+        Dim rules As List(Of String) = Nothing, problems As New List(Of String), messages As New List(Of String)
+        Dim ui As New Thread(Sub()
+                                 Dim f As frmImageRecongnition = Nothing
+                                 Dim ctl = Function(name As String) f.GetType().GetProperty(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(f)
+                                 Dim steps As New Windows.Forms.Timer With {.Interval = 300}
+                                 AddHandler steps.Tick, Sub()
+                                                            For Each m In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.GetType().Name = "MessageBoxForm").ToList()
+                                                                messages.AddRange(m.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Where(Function(x) x.FieldType Is GetType(String)).Select(Function(x) CStr(x.GetValue(m))))
+                                                                m.DialogResult = Windows.Forms.DialogResult.Yes   ' the save's question: save the changes
+                                                            Next
+                                                            If f Is Nothing OrElse Not f.Visible OrElse rules IsNot Nothing Then Return
+                                                            rules = New List(Of String)
+                                                            f.BeginInvoke(New Action(Sub()   ' the user's steps, outside the timer that answers the questions
+                                                                                         Try
+                                                                                             ctl("cmbFieldList").SelectedItem = "Invoice"
+                                                                                             rules.AddRange(CType(ctl("cmbFieldOCRCleanUpRule").Items, IEnumerable).Cast(Of String)())
+                                                                                             ctl("cmbFieldOCRCleanUpRule").SelectedItem = "ConservarNumeros"
+                                                                                             ctl("btnRuleInsert2").PerformClick()
+                                                                                             ctl("btnConfigSave").PerformClick()
+                                                                                         Catch ex As Exception
+                                                                                             problems.Add(ex.ToString())
+                                                                                         End Try
+                                                                                         f.Close()
+                                                                                     End Sub))
+                                                        End Sub
+                                 steps.Start()
+                                 f = ThGdip.GetFormRecognition("WSR")
+                                 f.ShowForm(root & "ImageTemplates/WSR/", New List(Of ThField) From {New ThField With {.FieldName = "Invoice", .FieldScope = "Document"}}, "Forms", "Invoice")
+                                 steps.Stop()
+                                 f.Dispose()
+                             End Sub) With {.IsBackground = True}
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        Assert.True(ui.Join(120000), "the editor did not close")
+        Assert.Empty(problems)
+        Assert.DoesNotContain("Localization rules file not available!", messages)
+        Assert.Equal({"<--- Limpieza y transformación --->", "Capitalizar"}, rules.Take(2))
+        Dim b = NewBatch("DocType", "Invoice")   ' the batch loads the library saved by the editor
+        AddDocuments(b, InvoicePage("scan1"))
+        Recognize(b, "OnBackground")
+        Assert.Equal("4711", b.DocumentGet(1).FieldGetValue("Invoice", 1))   ' "INVOICE 4711" read by the zonal OCR, then ConservarNumeros
+    End Sub
+
+    ''' <summary>
     ''' A page that no template matches stays unrecognized with its fields empty; a config is applied only at its own
     ''' recognition stage.
     ''' </summary>
