@@ -94,7 +94,7 @@ Partial Public Class ThBatch
             End If
 
             If sSpecificPath = "" Then
-                WorkingPath = ckConfig.RootPathGet & "Batches\" & sWorksetName & "\"
+                WorkingPath = ckConfig.RootPathGet & "Batches" & Path.DirectorySeparatorChar & sWorksetName & Path.DirectorySeparatorChar
                 If sBatchName = "" Then
                     sBatchName = BatchGetNextDirName()
                 End If

@@ -113,6 +113,31 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub Release_as_TIF_in_the_background_writes_one_image_per_document()
+        Desk.Run(Sub(d)
+                     Dim err = "", releaser = d.Main.oThThumbs.oThBatchReleaser
+                     d.Main.oThThumbs.oThBatch.oThBatchReleaseInstructions = d.Main.WorksetConfigurationGetReleaseInstructions()
+                     Assert.True(d.Main.oThThumbs.BatchPublish(True, err), "err=" & err)
+                     Dim until = Now.AddSeconds(60)
+                     Do While releaser.Batches.Count > 0 AndAlso releaser.CurrentState <> "Error" AndAlso Now < until
+                         Threading.Thread.Sleep(100)
+                     Loop
+                     Dim state = releaser.CurrentState & " " & releaser.CurrentStateMsg
+                     releaser.BatchProcessHalt()
+                     Assert.True(releaser.Batches.Count = 0, state)
+                     For Each inv In {"111-AA", "222-BB"}
+                         Using img = Drawing.Image.FromFile(d.Root & "out/INV-" & inv & ".TIF")
+                             Assert.Equal(200, img.Width)
+                         End Using
+                     Next
+                 End Sub, Sub(d)
+                              File.WriteAllText(d.Root & "Batches/WS1.xml", File.ReadAllText(d.Root & "Batches/WS1.xml").
+                                  Replace("<rb_SaveAsPDF>True</rb_SaveAsPDF>", "<rb_SaveAsTIF>True</rb_SaveAsTIF><chk_ExportAsync>True</chk_ExportAsync>"))
+                              d.Batch("B1", "111-AA", "222-BB")
+                          End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Delete_batch_asks_and_removes_its_folder()
         Desk.Run(Sub(d)
                      d.Click("btnBatchDelete")

@@ -184,8 +184,9 @@ Namespace ThImgOps
                 End If
                 iEncoderParam = New EncoderParameter(iEncoder, Fix(EncoderValue.Flush))
                 iEncoderParams.Param(0) = iEncoderParam
-                ' Flush closes the multi-frame file; until it runs, the file is incomplete.
-                imgList(0).SaveAdd(iEncoderParams)
+                ' Flush closes the multi-frame file; until it runs, the file is incomplete. A one-page
+                ' file has no frame added (libgdiplus has no SaveAdd); disposing the page below closes it.
+                If imgList.Count > 1 Then imgList(0).SaveAdd(iEncoderParams)
                 Return True
             Catch ex As Exception
                 ' imgSaveProcess becomes nonzero only once adding the second or a later page has
