@@ -59,11 +59,11 @@ Partial Public Class frmConfigApp
 
             With oCaptikaConfig
                 .GeneralStartupConfigs = txtGeneralStartupConfigs.Text
-                ' The trailing backslash lets plain concatenation build child folders. For
+                ' The trailing separator lets plain concatenation build child folders. For
                 ' example, "D:\Work" becomes "D:\Work\" and the thumbs folder becomes
-                ' "D:\Work\Batches". An empty label becomes "\".
-                If Microsoft.VisualBasic.Right(lblGeneralRootPath.Text, 1) <> "\" Then
-                    lblGeneralRootPath.Text = lblGeneralRootPath.Text & "\"
+                ' "D:\Work\Batches". An empty label becomes the separator alone.
+                If Microsoft.VisualBasic.Right(lblGeneralRootPath.Text, 1) <> IO.Path.DirectorySeparatorChar Then
+                    lblGeneralRootPath.Text = lblGeneralRootPath.Text & IO.Path.DirectorySeparatorChar
                 End If
                 .GeneralWorkingPath = lblGeneralRootPath.Text
                 ' The work set list reloads only when the root really changed, so a save with the

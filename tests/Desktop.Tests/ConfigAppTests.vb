@@ -30,4 +30,24 @@ Public Class ConfigAppTests
                      Assert.Contains("<OCREngine>" & engine, File.ReadAllText(d.Root & "Dralanex.cfg"))
                  End Sub, Sub(d) ckConfig.oDralanexConfig.OCREngine = engine)
     End Sub
+
+    <Fact>
+    Public Sub Apply_keeps_the_root_folder_and_the_main_window_its_worksets()
+        Dim engine = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin", "tesseract-ocr-5.50")) & "/"
+        Desk.Run(Sub(d)
+                     d.OnDialog = Function(f)
+                                      If f.GetType().Name <> "frmConfigApp" Then Return False
+                                      f.BeginInvoke(New Action(Sub() Desk.AllControls(f).OfType(Of Button).First(Function(b) b.Name = "btnApply").PerformClick()))
+                                      Return True
+                                  End Function
+                     d.Click("btnConfigApp")
+                     Assert.Contains("<GeneralWorkingPath>" & d.Root & "</GeneralWorkingPath>", File.ReadAllText(d.Root & "Dralanex.cfg"))
+                     Assert.True(d.Main.Enabled)
+                     Assert.Equal("WS1", d.Member("cmbWorkSet").Text)
+                     Assert.Equal("B1", d.Member("cmbBatches").Text)
+                 End Sub, Sub(d)
+                              ckConfig.oDralanexConfig.OCREngine = engine
+                              d.Batch("B1", "111-AA")
+                          End Sub)
+    End Sub
 End Class
