@@ -199,9 +199,12 @@ namespace Cloud.Tests
         public void Google_Vision_reads_the_page_and_Gemini_answers()
         {
             string outFile = Path.Combine(env.Work, "google.cap");
-            var r = ckGoogle.readText(env.Page("Invoice: A-1734", "Total: 99.50 EUR"), "", true, outFile, "googleVision");
+            var r = ckGoogle.readText(env.Page("Parcel: 6021-XZ", "Weight: 12.5 kg"), "", true, outFile, "googleVision");
             Assert.True(r.Success, r.Error);
-            Assert.Contains("A-1734", CloudEnv.Text(CloudEnv.Load(outFile)));
+            var page = CloudEnv.Load(outFile);
+            // each line once, in order, with its box
+            Assert.Equal("Parcel: 6021-XZ\nWeight: 12.5 kg", CloudEnv.Text(page));
+            Assert.True(page.PageLines[0].Top < page.PageLines[1].Top && page.PageLines[1].Width > 0);
 
             var names = new List<string>(); string err = "";
             Assert.True(ckGoogle.GetGoogleAiModelNames("GoogleAi", ref names, ref err), err);

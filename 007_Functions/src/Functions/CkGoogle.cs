@@ -94,21 +94,25 @@ namespace Functions
                 CkRecoPage oRecoPage = new CkRecoPage();
                 CkRecoLine oRecoLine = new CkRecoLine();
                 oRecoLine.ReadString = lines[0];
-                oRecoPage.PageLines.Add(oRecoLine);
                 int maxLineHeight = 0;
+                // A line is added to the page once all its text has been consumed by matched words,
+                // and the last line after the word loop; its box spans its first word to the end of
+                // its last word.
+                void AddLine()
+                {
+                    oRecoLine.Left = oRecoLine.Words[0].Left;
+                    oRecoLine.Top = oRecoLine.Words[0].Top;
+                    oRecoLine.Height = maxLineHeight;
+                    oRecoLine.Width = oRecoLine.Words[oRecoLine.Words.Count - 1].Left + oRecoLine.Words[oRecoLine.Words.Count - 1].Width - oRecoLine.Left;
+                    oRecoPage.PageLines.Add(oRecoLine);
+                }
  
                 // Starts at 1 because entry 0 is the full-text block, not a word.
                 for (int i=1; i<jArray.Count; i++)
                 {
-                    // A line is finished once all its text has been consumed by matched words; its
-                    // box spans its first word to the end of its last word.
                     if (lines[nline].Trim() == "")
                     {
-                        oRecoLine.Left = oRecoLine.Words[0].Left;
-                        oRecoLine.Top = oRecoLine.Words[0].Top;
-                        oRecoLine.Height = maxLineHeight;
-                        oRecoLine.Width = oRecoLine.Words[oRecoLine.Words.Count - 1].Left + oRecoLine.Words[oRecoLine.Words.Count - 1].Width - oRecoLine.Left;
-                        oRecoPage.PageLines.Add(oRecoLine);
+                        AddLine();
                         nline++;
                         oRecoLine = new CkRecoLine();
                         oRecoLine.ReadString = lines[nline];
@@ -250,6 +254,8 @@ namespace Functions
                         }
                     }
                 }
+                if (oRecoLine.Words.Count > 0)
+                    AddLine();
                 if (generateFile) {
                     try {
                         // The raw Vision reply is kept beside the results only when this setting
