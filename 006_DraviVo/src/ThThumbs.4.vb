@@ -288,6 +288,7 @@ Partial Public Class ThThumbs
                         End If
                     Else
                         Me.MouseFrameClicked = sender.tag
+                        MouseLastClick = System.Environment.TickCount
                     End If
 
                     ' In multi-select mode a click clears the selection and flips NeedReview on

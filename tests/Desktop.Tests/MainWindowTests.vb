@@ -42,6 +42,35 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub Field_pane_shows_each_field_and_its_label_below_the_scope_header()
+        Desk.Run(Sub(d)
+                     Dim err = ""
+                     Assert.True(d.Main.oThThumbs.DocumentViewerShow(1, 1, "", "", False, err), err)   ' as a double-click on the page opens it
+                     Dim pane = d.Main.oThThumbs.oThDocumentViewer.oThFieldPane
+                     Assert.NotEmpty(pane.LabelFieldDict)
+                     For Each kv In pane.LabelFieldDict
+                         Dim field = CType(kv.Key, Control)
+                         Dim header = field.Parent.Controls.OfType(Of Label)().Single(Function(l) Not pane.LabelFieldDict.ContainsValue(l))
+                         Assert.True(field.Visible AndAlso kv.Value.Visible)
+                         Assert.False(header.Bounds.IntersectsWith(field.Bounds) OrElse header.Bounds.IntersectsWith(kv.Value.Bounds), header.Text & " " & header.Bounds.ToString() & " covers " & kv.Value.Text & " " & field.Bounds.ToString())
+                     Next
+                 End Sub, Sub(d) d.Batch("B1", "111-AA"))
+    End Sub
+
+    <Fact>
+    Public Sub Double_click_on_a_page_not_clicked_before_opens_it_in_the_viewer()
+        Desk.Run(Sub(d)
+                     Dim frame = d.Main.oThThumbs.FramesGet()(0)
+                     Dim mouseUp = GetType(Control).GetMethod("OnMouseUp", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                     For i = 1 To 2   ' the two releases of a double-click, as the frame raises them
+                         mouseUp.Invoke(frame, {New MouseEventArgs(MouseButtons.Left, i, 5, 5, 0)})
+                         Application.DoEvents()
+                     Next
+                     Assert.Same(frame.Tag, d.Main.oThThumbs.oThDocumentViewer.oThCurrentPage)
+                 End Sub, Sub(d) d.Batch("B1", "111-AA"))
+    End Sub
+
+    <Fact>
     Public Sub New_batch_asks_its_name_and_creates_its_folder()
         Desk.Run(Sub(d)
                      d.Answers.Enqueue("B7")
