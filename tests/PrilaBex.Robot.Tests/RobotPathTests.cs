@@ -65,7 +65,8 @@ public partial class RobotTests
     [Fact]
     public void WorksetSettings_AreReadByTheWorksetsName()
     {
-        Workset("", "<txtInputFolder>/srv/in</txtInputFolder><txt_RealeasePath>/srv/out</txt_RealeasePath>");
+        Workset("", "<txtInputFolder>/srv/in</txtInputFolder><txt_RealeasePath>/srv/out</txt_RealeasePath>" +
+                    "<chkThubanImport>True</chkThubanImport><cmbThubanInputMode>elvenix.sec</cmbThubanInputMode>");
 
         var settings = new ckWorksetConfig();
         Assert.True(settings.GetInstructions("WS1"), settings.LastErrMsg);
@@ -74,5 +75,31 @@ public partial class RobotTests
         string folder = "", err = "";
         Assert.True(new ThBatch().BatchGetConfig("WS1", "txtInputFolder", ref folder, ref err), err);
         Assert.Equal("/srv/in", folder);
+        // As the robot's Elvenix step reads its capture settings (WorksetProcessAsyncElvenixGetList).
+        var elvenix = new Dralanex.Capture.CaptureThubanSettings();
+        Assert.True(elvenix.GetInstructions("WS1"), elvenix.LastErrMsg);
+        Assert.Equal("elvenix.sec", elvenix.SecFile);
+    }
+
+    [Fact]
+    public void FileSystemServiceWorkset_ReleasesEachFileOfItsInputFolder()
+    {
+        Directory.CreateDirectory(Dir("in"));
+        Directory.CreateDirectory(Dir("out"));
+        Workset("    Function Batch_DocumentValidate(ByRef oDralanexDocument As ThDocument) As Object\n" +
+                "        oDralanexDocument.FieldSetValue(\"Marker\", \"scripted\", 0, False, \"\", \"\")\n        Return True\n    End Function\n",
+                "<txtInputFolder>" + Dir("in") + "</txtInputFolder><rb_SaveAsPDF>True</rb_SaveAsPDF><cb_ReleaseFileSystem>True</cb_ReleaseFileSystem>" +
+                "<txt_RealeasePath>" + Dir("out") + "</txt_RealeasePath><txt_ReleaseName>[Marker]</txt_ReleaseName>");
+        for (int i = 0; i < 2; i++) File.Move(Dir("JobsAPIQueue", QueueJob() + ".PNG"), Dir("in", i + ".PNG"));
+
+        // WorksetProcess behind its gate: the workset's settings by name, its release checked, then each file of its input folder.
+        Dictionary<string, string> config = null;
+        Assert.True(ckConfig.ConfigWorksetGet("WS1", ref config), Tree());
+        string err = "";
+        Assert.True(new ThUserCredentials().WorksetCheckDestination("File", "WS1", ref err), err);
+        foreach (string file in Directory.GetFiles(config["txtInputFolder"]))
+            Assert.True(ProcessBehindThePageCheck("WS1_" + Guid.NewGuid(), out err, new List<Bitmap> { new Bitmap(file) }, false), err);
+
+        Assert.Equal(new[] { "scripted.PDF", "scripted_0001.PDF" }, Directory.GetFiles(Dir("out")).Select(Path.GetFileName).Order(StringComparer.Ordinal));
     }
 }

@@ -118,12 +118,12 @@ public partial class RobotTests : IDisposable
     /// <summary>
     /// The same job behind the page-limit check: the batch started in JobsTemp as the per-file step starts it, its page
     /// (or the given page images) inserted by the document (the step behind the check), then validated and published
-    /// with the job's release as the per-file step does it.
+    /// with the job's release as the per-file step does it (a workset's own file, job false: with the workset's release alone).
     /// </summary>
-    private bool ProcessBehindThePageCheck(string id, out string err, List<Bitmap> images = null)
+    private bool ProcessBehindThePageCheck(string id, out string err, List<Bitmap> images = null, bool job = true)
     {
         err = "";
-        var batch = new ThBatch { oJobRequest = new prireVia.Worksets.ckJobStartRequest() };
+        var batch = new ThBatch { oJobRequest = job ? new prireVia.Worksets.ckJobStartRequest() : null };
         Assert.True(batch.BatchStartup("WS1", "JobsTemp", id, ref err), err);
         ThDocument doc = null;
         Assert.True(batch.DocumentAdd(ref doc, ref err), err);
@@ -133,8 +133,11 @@ public partial class RobotTests : IDisposable
         int noPages = 0, noImages = 0;
         string validationMsg = "";
         if (!batch.BatchValidate(0, ref err, ref noPages, ref noImages, ref validationMsg)) return false;
-        batch.oThBatchReleaseInstructions.ExportToFileSystemReleaseBatchComplete = true;
-        batch.oThBatchReleaseInstructions.ExportToFileSystemReleaseBatchCompletePath = ckConfig.RootPathGet() + "JobsAPIDone";
+        if (job)
+        {
+            batch.oThBatchReleaseInstructions.ExportToFileSystemReleaseBatchComplete = true;
+            batch.oThBatchReleaseInstructions.ExportToFileSystemReleaseBatchCompletePath = ckConfig.RootPathGet() + "JobsAPIDone";
+        }
         long docOrder = noPages, pageOrder = noImages;
         return batch.BatchPublish("", ref docOrder, ref pageOrder, ref validationMsg, ref err);
     }

@@ -1380,7 +1380,7 @@ public static class ckConfig
         {
             try
             {
-                var fullPath = RootPathGet() + "Batches\\" + worksetName + ".xml";
+                var fullPath = RootPathGet() + "Batches" + Path.DirectorySeparatorChar + worksetName + ".xml";
                 return ConfigXMLGet(fullPath, out configDictionary, out _);
             }
             catch (Exception ex)

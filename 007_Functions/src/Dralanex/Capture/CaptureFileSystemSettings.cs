@@ -84,10 +84,10 @@ namespace Dralanex.Capture
         // --------------------------------------------------------------------------------
         public bool GetInstructions(string worksetName)
         {
-            // The workset file is looked up as RootPathGet() + "Batches\" + name + ".xml", so the
+            // The workset file is looked up as RootPathGet() + "Batches/" + name + ".xml", so the
             // root path is expected to end with a separator.
             string error_msg = "";
-            string path = ckConfig.RootPathGet() + "Batches\\" + worksetName + ".xml";
+            string path = ckConfig.RootPathGet() + "Batches" + Path.DirectorySeparatorChar + worksetName + ".xml";
             if (!File.Exists(path))
             {
                 LastErrMsg = "Workset XML Definition not found: " + path;

@@ -49,7 +49,7 @@ namespace Dralanex.Capture
         public bool GetInstructions(string worksetName)
         {
             string error_msg = "";
-            string path = Functions.ckConfig.RootPathGet() + "Batches\\" + worksetName + ".xml";
+            string path = Functions.ckConfig.RootPathGet() + "Batches" + Path.DirectorySeparatorChar + worksetName + ".xml";
             if (!File.Exists(path))
             {
                 LastErrMsg = "Workset XML Definition not found: " + path;
