@@ -142,9 +142,10 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
-    Public Sub Release_as_TIF_in_the_background_writes_one_image_per_document()
+    Public Sub Release_as_TIF_in_the_background_writes_one_image_per_document_with_its_pages()
         Desk.Run(Sub(d)
                      Dim err = "", releaser = d.Main.oThThumbs.oThBatchReleaser
+                     Assert.True(d.Main.oThThumbs.oThBatch.DocumentGet(2).PagesInsertFromImages(New List(Of Drawing.Bitmap) From {Desk.Page()}, 2, err, True), err)
                      d.Main.oThThumbs.oThBatch.oThBatchReleaseInstructions = d.Main.WorksetConfigurationGetReleaseInstructions()
                      Assert.True(d.Main.oThThumbs.BatchPublish(True, err), "err=" & err)
                      Dim until = Now.AddSeconds(60)
@@ -157,6 +158,7 @@ Public Class MainWindowTests
                      For Each inv In {"111-AA", "222-BB"}
                          Using img = Drawing.Image.FromFile(d.Root & "out/INV-" & inv & ".TIF")
                              Assert.Equal(200, img.Width)
+                             Assert.Equal(If(inv = "111-AA", 1, 2), img.GetFrameCount(Drawing.Imaging.FrameDimension.Page))
                          End Using
                      Next
                  End Sub, Sub(d)

@@ -169,6 +169,10 @@ Namespace ThImgOps
                             ' reloaded from its path and added once more. A second failure reaches
                             ' the outer handler together with the page number.
                             imgList(0).SaveAdd(imgList(imgSaveProcess), iEncoderParams)
+                        Catch ex As NotImplementedException
+                            ' The platform has no SaveAdd (libgdiplus): LibTiff writes every page as a frame of the file.
+                            ImgOpsTifSaveFramesLibTiff(imgList, releasePath & fileName, sCompressionType)
+                            Return True
                         Catch ex As Exception
                             imgPathList(imgSaveProcess).PageConvertImage(iResolutionX, iResolutionY)
                             imgList(imgSaveProcess).Dispose()
@@ -201,6 +205,39 @@ Namespace ThImgOps
                 Next
             End Try
         End Function
+        ''' <summary>
+        ''' The pages as the frames of one TIF file, in order, through LibTiff, as RGB: LZW when named (CCITT and Rle code
+        ''' only 1-bit images, so with these the frames stay uncompressed).
+        ''' </summary>
+        Private Shared Sub ImgOpsTifSaveFramesLibTiff(imgList As List(Of Image), filePath As String, sCompressionType As String)
+            Using tif = LibTiff.Tiff.Open(filePath, "w")
+                For Each img As Bitmap In imgList
+                    Dim data = img.LockBits(New Rectangle(0, 0, img.Width, img.Height), ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb)
+                    tif.SetField(LibTiff.TiffTag.IMAGEWIDTH, img.Width)
+                    tif.SetField(LibTiff.TiffTag.IMAGELENGTH, img.Height)
+                    tif.SetField(LibTiff.TiffTag.BITSPERSAMPLE, 8)
+                    tif.SetField(LibTiff.TiffTag.SAMPLESPERPIXEL, 3)
+                    tif.SetField(LibTiff.TiffTag.PHOTOMETRIC, LibTiff.Photometric.RGB)
+                    tif.SetField(LibTiff.TiffTag.PLANARCONFIG, LibTiff.PlanarConfig.CONTIG)
+                    tif.SetField(LibTiff.TiffTag.ROWSPERSTRIP, img.Height)
+                    tif.SetField(LibTiff.TiffTag.XRESOLUTION, img.HorizontalResolution)
+                    tif.SetField(LibTiff.TiffTag.YRESOLUTION, img.VerticalResolution)
+                    tif.SetField(LibTiff.TiffTag.RESOLUTIONUNIT, LibTiff.ResUnit.INCH)
+                    If sCompressionType = "CompressionLZW" Then tif.SetField(LibTiff.TiffTag.COMPRESSION, LibTiff.Compression.LZW)
+                    Dim row(data.Stride - 1) As Byte
+                    For y = 0 To img.Height - 1
+                        Marshal.Copy(data.Scan0 + y * data.Stride, row, 0, data.Stride)
+                        ' GDI+ keeps 24-bit pixels as BGR; TIFF's RGB wants them as RGB.
+                        For x = 0 To img.Width * 3 - 1 Step 3
+                            Dim b = row(x) : row(x) = row(x + 2) : row(x + 2) = b
+                        Next
+                        tif.WriteScanline(row, y)
+                    Next
+                    img.UnlockBits(data)
+                    tif.WriteDirectory()
+                Next
+            End Using
+        End Sub
         Public Shared Function ImgOpsBase64ToFileSystem(base64file As String, filePath As String, ByRef errMsg As String) As Boolean
 
             Dim ms As MemoryStream = Nothing
