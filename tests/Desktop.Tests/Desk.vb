@@ -17,6 +17,8 @@ Friend Class Desk
     Public ReadOnly Problems As New List(Of String)
     ''' <summary>Answers a dialog other than a message box or prompt (True when it did).</summary>
     Public OnDialog As Func(Of Form, Boolean) = Function(f) False
+    ''' <summary>The pixel format of the pages Batch makes (a scanned colour page is 24-bit).</summary>
+    Public PageFormat As Drawing.Imaging.PixelFormat = Drawing.Imaging.PixelFormat.Format32bppArgb
     Private ReadOnly claimed As New HashSet(Of Form)
     Private Shared Current As Desk
     ''' <summary>Where the noted messages go as they come (the test's output).</summary>
@@ -134,7 +136,7 @@ Friend Class Desk
         For Each inv In invoices
             Dim doc As ThDocument = Nothing
             Assert.True(b.DocumentAdd(doc, err), err)
-            Dim imgs As New List(Of Drawing.Bitmap) From {Page()}
+            Dim imgs As New List(Of Drawing.Bitmap) From {Page(PageFormat)}
             Assert.True(doc.PagesInsertFromImages(imgs, 1, err, True), err)
             doc.FieldSetValue("Invoice", inv, 0, False, "", "")
         Next
@@ -172,8 +174,8 @@ Friend Class Desk
     End Function
 
     ''' <summary>A page image: white with a black bar.</summary>
-    Public Shared Function Page() As Drawing.Bitmap
-        Dim bmp As New Drawing.Bitmap(200, 300)
+    Public Shared Function Page(Optional format As Drawing.Imaging.PixelFormat = Drawing.Imaging.PixelFormat.Format32bppArgb) As Drawing.Bitmap
+        Dim bmp As New Drawing.Bitmap(200, 300, format)
         Using g = Drawing.Graphics.FromImage(bmp)
             g.Clear(Drawing.Color.White)
             g.FillRectangle(Drawing.Brushes.Black, 20, 20, 150, 30)

@@ -169,6 +169,25 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub Rotating_a_24_bit_page_in_the_viewer_turns_it_there_and_in_its_thumbnail()
+        Desk.Run(Sub(d)
+                     Dim err = "", thumbs = d.Main.oThThumbs
+                     Assert.True(thumbs.DocumentViewerShow(1, 1, "", "", False, err), err)   ' as the thumbnail's double click opens it
+                     thumbs.FrameSelect(0)
+                     For Each turn In {"btnRotateRight", "btnRotateLeft"}   ' the thumbnail's context menu
+                         CType(GetType(ThThumbs).GetProperty(turn, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(thumbs), ToolStripItem).PerformClick()
+                         Application.DoEvents()
+                         Dim shown = thumbs.oThDocumentViewer.oThPageViewer.oThPictureBox.Image, thumb = thumbs.FramesGet()(0).Image
+                         Assert.Equal(If(turn = "btnRotateRight", New Drawing.Size(300, 200), New Drawing.Size(200, 300)), shown.Size)
+                         Assert.Equal(turn = "btnRotateRight", thumb.Width > thumb.Height)
+                     Next
+                 End Sub, Sub(d)
+                              d.PageFormat = Drawing.Imaging.PixelFormat.Format24bppRgb
+                              d.Batch("B1", "111-AA")
+                          End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Delete_batch_asks_and_removes_its_folder()
         Desk.Run(Sub(d)
                      d.Click("btnBatchDelete")

@@ -72,9 +72,11 @@ namespace Functions
         private static EncoderParameters OneParam(System.Drawing.Imaging.Encoder encoder, long value) { var p = new EncoderParameters(1); p.Param[0] = new EncoderParameter(encoder, value); return p; }
         /// <summary>
         /// Indexed formats are copied byte by byte because GDI+ cannot create a Graphics object on
-        /// an indexed bitmap. Other formats are redrawn at the same pixel format and DPI.
+        /// an indexed bitmap. Other formats are redrawn at the same pixel format and DPI, and a copy of
+        /// the drawn bitmap is returned: libgdiplus keeps a drawing surface on a 24bpp or 32bpp RGB bitmap
+        /// once a Graphics has drawn on it, and frees it twice when that bitmap is rotated (RotateFlip).
         /// </summary>
-        public static Bitmap CloneBitmapSafe(Bitmap source) { if ((source.PixelFormat & PixelFormat.Indexed) == PixelFormat.Indexed) return CopyIndexedPreserve(source); var clone = new Bitmap(source.Width, source.Height, source.PixelFormat); if (source.HorizontalResolution > 0 && source.VerticalResolution > 0) clone.SetResolution(source.HorizontalResolution, source.VerticalResolution); using (Graphics gx = Graphics.FromImage(clone)) { gx.DrawImage(source, 0, 0, source.Width, source.Height); return clone; } }
+        public static Bitmap CloneBitmapSafe(Bitmap source) { if ((source.PixelFormat & PixelFormat.Indexed) == PixelFormat.Indexed) return CopyIndexedPreserve(source); var clone = new Bitmap(source.Width, source.Height, source.PixelFormat); if (source.HorizontalResolution > 0 && source.VerticalResolution > 0) clone.SetResolution(source.HorizontalResolution, source.VerticalResolution); using (Graphics gx = Graphics.FromImage(clone)) { gx.DrawImage(source, 0, 0, source.Width, source.Height); } using (clone) return (Bitmap)clone.Clone(); }
         /// <summary>
         /// The palette is assigned before the pixel indexes are copied so those indexes keep their
         /// meaning. Each row is copied separately because the two bitmaps' strides can differ, and
