@@ -196,7 +196,7 @@ Partial Public Class ThThumbs
         Return Functions.ckConfig.UiShowMsg(ParentForm, "ckThumbs", msg, button, title, logLvl)
     End Function
 
-    Private Sub oVScrollBar_Scroll(sender As Object, e As ScrollEventArgs) Handles oVScrollBar.Scroll, oVScrollBar.ValueChanged
+    Private Sub oVScrollBar_Scroll(sender As Object, e As EventArgs) Handles oVScrollBar.Scroll, oVScrollBar.ValueChanged
 
     End Sub
 

@@ -19,6 +19,8 @@ Friend Class Desk
     Public OnDialog As Func(Of Form, Boolean) = Function(f) False
     ''' <summary>The pixel format of the pages Batch makes (a scanned colour page is 24-bit).</summary>
     Public PageFormat As Drawing.Imaging.PixelFormat = Drawing.Imaging.PixelFormat.Format32bppArgb
+    ''' <summary>The pages of each document Batch makes.</summary>
+    Public PagesPerDocument As Integer = 1
     Private ReadOnly claimed As New HashSet(Of Form)
     Private Shared Current As Desk
     ''' <summary>Where the noted messages go as they come (the test's output).</summary>
@@ -127,7 +129,7 @@ Friend Class Desk
 
     ''' <summary>
     ''' Behind the licence check (which refuses adding pages from files here): batch name of workset WS1 with one
-    ''' document per value, each holding one page (the document's own insert of page images, as a scan inserts them)
+    ''' document per value, each holding PagesPerDocument pages (the document's own insert of page images, as a scan inserts them)
     ''' and that value as its Invoice field; saved as the program keeps it.
     ''' </summary>
     Public Sub Batch(name As String, ParamArray invoices As String())
@@ -136,7 +138,7 @@ Friend Class Desk
         For Each inv In invoices
             Dim doc As ThDocument = Nothing
             Assert.True(b.DocumentAdd(doc, err), err)
-            Dim imgs As New List(Of Drawing.Bitmap) From {Page(PageFormat)}
+            Dim imgs = Enumerable.Range(1, PagesPerDocument).Select(Function(i) Page(PageFormat)).ToList()
             Assert.True(doc.PagesInsertFromImages(imgs, 1, err, True), err)
             doc.FieldSetValue("Invoice", inv, 0, False, "", "")
         Next

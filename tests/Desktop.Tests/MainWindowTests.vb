@@ -188,6 +188,25 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub Scroll_bar_spans_the_screens_of_pages_and_its_down_arrow_shows_the_next_screen()
+        Desk.Run(Sub(d)
+                     Dim thumbs = d.Main.oThThumbs, frames = thumbs.FramesGet().Count
+                     Dim bar = CType(GetType(ThThumbs).GetProperty("oVScrollBar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(thumbs), ScrollBar)
+                     Assert.InRange(frames, 2, 14)
+                     Assert.Equal({1, CInt(Math.Ceiling(15 / frames))}, {bar.Minimum, bar.Maximum})
+                     ' the down arrow: the bar's Scroll event, then its Value
+                     GetType(ScrollBar).GetMethod("OnScroll", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+                         Invoke(bar, {New ScrollEventArgs(ScrollEventType.SmallIncrement, 1, 2)})
+                     bar.Value = 2
+                     Application.DoEvents()
+                     Assert.Equal(frames + 1, CType(thumbs.FramesGet()(0).Tag, ThDocumentPage).PageOrder)
+                 End Sub, Sub(d)
+                              d.PagesPerDocument = 15
+                              d.Batch("B1", "111-AA")
+                          End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Delete_batch_asks_and_removes_its_folder()
         Desk.Run(Sub(d)
                      d.Click("btnBatchDelete")
