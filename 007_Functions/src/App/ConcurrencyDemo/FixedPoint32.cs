@@ -23,8 +23,12 @@ namespace App.ConcurrencyDemo
 			if (frac >= 65536) { frac = 0; whole++; }
 			// Magnitudes above short.MaxValue are clamped to it.
 			short wholeShort = (short)Math.Min(whole, short.MaxValue);
-			// Only Whole is negated; -2.5 gives Whole -2 with Frac 32768.
-			if (negative) wholeShort = (short)-wholeShort;
+			// Negative values take the next lower Whole plus a positive Frac; -2.5 gives Whole -3 with Frac 32768.
+			if (negative)
+			{
+				wholeShort = (short)-wholeShort;
+				if (frac != 0) { wholeShort--; frac = 65536 - frac; }
+			}
 			return new FixedPoint32 { Whole = wholeShort, Frac = (ushort)frac };
 		}
 	}
