@@ -53,10 +53,7 @@ namespace App.ConcurrencyDemo
             }
 
             decimal l_number;
-            if ( decimal.TryParse ( l_trimmed , System.Globalization.NumberStyles.Any ,
-                    System.Globalization.CultureInfo.InvariantCulture , out l_number ) ||
-                decimal.TryParse ( l_trimmed , System.Globalization.NumberStyles.Any ,
-                    System.Globalization.CultureInfo.CurrentCulture , out l_number ) )
+            if ( TryParseDecimal ( l_trimmed , out l_number ) )
             {
                 // Banker's rounding: "2.5" gives 2 and "3.5" gives 4. A value outside the int
                 // range makes the decimal-to-int cast throw OverflowException rather than
@@ -120,8 +117,8 @@ namespace App.ConcurrencyDemo
             }
 
             decimal l_number;
-            // This goes through TryParseDecimal, so "2,5" becomes 2.5 and rounds to 2. That
-            // differs from ParseInt, which tries the text as given.
+            // This goes through TryParseDecimal, so "2,5" becomes 2.5 and rounds to 2. ParseInt
+            // does the same.
             if ( TryParseDecimal ( l_trimmed , out l_number ) )
             {
                 // The range is checked before rounding, so out-of-range values return false
