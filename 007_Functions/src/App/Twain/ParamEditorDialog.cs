@@ -183,7 +183,7 @@ internal class ParamEditorDialog : Form
             if (e.Control && e.KeyCode == Keys.Enter) {
                 if (_multiline) RunPreview();
                 else ok.PerformClick();
-                e.Handled = true;
+                e.SuppressKeyPress = true;
             }
         };
 
