@@ -35,7 +35,7 @@ namespace Dralanex.RuleEditor
             int close = l.LastIndexOf(')');
             string inner = close > open ? l.Substring(open + 1, close - open - 1) : l.Substring(open + 1);
 
-            foreach (var a in SplitRespectingEscape(inner, separator)) r.Args.Add(UnEscapeArg(a));
+            foreach (var a in SplitRespectingEscape(inner, separator)) r.Args.Add(UnEscapeArg(separator == "," ? a : a.Replace("/" + separator, separator)));
             // The splitter always returns at least one piece, so "ID ()" would otherwise become
             // one empty argument.
             if (r.Args.Count == 1 && r.Args[0].Length == 0) r.Args.Clear();   // "ID ()" = sin argumentos
@@ -110,8 +110,8 @@ namespace Dralanex.RuleEditor
         {
             if (s == null) return "";
             s = s.Trim();
-            // Only "/," is unescaped, so with a separator other than "," the escaped "/"+sep
-            // survives unescaping. Trimming happens first, so edge spaces of an argument are lost.
+            // Only "/," is unescaped here; with a separator other than "," Parse unescapes "/"+sep
+            // before calling this. Trimming happens first, so edge spaces of an argument are lost.
             s = s.Replace("/,", ",").Replace("%%comma%%", ",").Replace("%%bracketStart%%", "(").Replace("%%bracketEnd%%", ")");
             // A value wrapped in double quotes loses exactly one pair, e.g. "\"x\"" becomes "x".
             if (s.Length >= 2 && s.StartsWith("\"") && s.EndsWith("\"")) s = s.Substring(1, s.Length - 2);   // comillas de compatibilidad
