@@ -334,6 +334,7 @@ namespace Dralanex.RuleEditor
             _traceUpTo = upTo;
 
             int traceAt;
+            string runError = null;
             var lines = BuildLines(out traceAt, -1, -1, null, upTo);
             if (TraceRunner != null && lines.Count > 0)
             {
@@ -345,11 +346,10 @@ namespace Dralanex.RuleEditor
                 }
                 catch (Exception ex)
                 {
-                    // After an error _trace stays null, and UpdateFinalBar later shows "sin
-                    // ejecutar" in place of the error text, because RenderTrace runs right after.
+                    // After an error _trace stays null. The error text is shown after RenderTrace
+                    // has run, so UpdateFinalBar does not replace it.
                     _trace = null;
-                    _lblFinal.Text = "error al ejecutar: " + ex.Message;
-                    _lblFinal.ForeColor = Palette.Cut;
+                    runError = "error al ejecutar: " + ex.Message;
                 }
                 finally
                 {
@@ -359,6 +359,11 @@ namespace Dralanex.RuleEditor
             }
             _traceStale = false;
             RenderTrace();
+            if (runError != null)
+            {
+                _lblFinal.Text = runError;
+                _lblFinal.ForeColor = Palette.Cut;
+            }
         }
 
         private void MarkStale()
@@ -779,6 +784,11 @@ namespace Dralanex.RuleEditor
                 newLine.Args.Add(i < line.Args.Count ? line.Args[i] : (rule.Params[i].Default ?? ""));
             int at = (_sel >= 0 && _sel < _lines.Count) ? _sel + 1 : _lines.Count;
             _lines.Insert(at, newLine); _enabled.Insert(at, true); _sel = at;
+            if (rule.Flow == CkRuleFlow.BlockOpen)
+            {
+                _lines.Insert(at + 1, new CkRuleLine { RuleId = "SiFin" });
+                _enabled.Insert(at + 1, true);
+            }
             _txtAdd.Clear(); _lstAuto.Visible = false;
             MarkStale();
         }
@@ -844,12 +854,13 @@ namespace Dralanex.RuleEditor
             }
             else
             {
-                // Formatted text is compared before and after so that switching back without
-                // changes keeps the trace valid.
+                // Formatted text and enable flags are compared before and after so that switching
+                // back without changes keeps the trace valid.
                 string beforeValue = string.Join("\n", _lines.Select(Fmt).ToArray());
+                var beforeEnabled = _enabled.ToList();
                 ApplyRaw();
                 string afterValue = string.Join("\n", _lines.Select(Fmt).ToArray());
-                if (afterValue != beforeValue) MarkStale(); else RenderTrace();
+                if (afterValue != beforeValue || !_enabled.SequenceEqual(beforeEnabled)) MarkStale(); else RenderTrace();
             }
             _btnVisual.ForeColor = raw ? Palette.DimOnDark : Color.White;
             _btnRaw.ForeColor = raw ? Color.White : Palette.DimOnDark;
