@@ -48,6 +48,8 @@ namespace Functions
                 }
             }
 
+            textFound = blockText;
+
             return true;
         }
 
