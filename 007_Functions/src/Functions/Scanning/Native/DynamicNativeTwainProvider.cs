@@ -865,8 +865,8 @@ namespace Functions.Scanning.Native
 
             // Resolution is set as a fixed-point value on both axes, with the same dpi for X and
             // Y.
-            SetCapabilityFix32(c, CapabilityId2.XResolution, c.Request.ResolutionDpi, false, correlationId);
-            SetCapabilityFix32(c, CapabilityId2.YResolution, c.Request.ResolutionDpi, false, correlationId);
+            SetCapabilityFix32(c, CapabilityId2.XResolution, c.Request.ResolutionDpi, true, correlationId);
+            SetCapabilityFix32(c, CapabilityId2.YResolution, c.Request.ResolutionDpi, true, correlationId);
 
             // 0, 1 and 2 are the TWAIN pixel-type codes for black-and-white, gray and RGB. Any
             // other mode falls back to RGB.
@@ -876,7 +876,7 @@ namespace Functions.Scanning.Native
                 PixelMode.Gray => (short)1,
                 _ => (short)2
             };
-            SetCapabilityInt16(c, CapabilityId2.PixelType, pt, false, correlationId);
+            SetCapabilityInt16(c, CapabilityId2.PixelType, pt, true, correlationId);
 
             // The feeder is only ever switched on here, never off, so with UseFeeder false the
             // source keeps its own feeder setting.
@@ -1263,8 +1263,8 @@ namespace Functions.Scanning.Native
                     {
                         if (State >= TwainState.DsmOpen)
                         {
-                            IntPtr parent = IntPtr.Zero;
-                            DsmIntPtr(ref AppId, ref SourceId, DataGroup.Control, DataArgType.Parent, MessageId.CloseDSM, ref parent);
+                            IntPtr parent = OwnerHandle;
+                            DsmNullDestIntPtr(ref AppId, IntPtr.Zero, DataGroup.Control, DataArgType.Parent, MessageId.CloseDSM, ref parent);
                             State = TwainState.PreSession;
                             LogBridge.Info("DisposeNative: DSM closed.", null);
                         }
