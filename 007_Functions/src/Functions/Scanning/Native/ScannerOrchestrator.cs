@@ -71,9 +71,18 @@ namespace Functions.Scanning.Native
 				try
 				{
 					LogBridge.Verbose("Spawning dedicated STA thread for TWAIN.");
-					ScanResult result = ScanGatedAsync(request, ownerHandle, cancellationToken)
-						.GetAwaiter()
-						.GetResult();
+					_scanGate.Wait(cancellationToken);
+					ScanResult result;
+					try
+					{
+						result = ScanInternalAsync(request, ownerHandle, cancellationToken)
+							.GetAwaiter()
+							.GetResult();
+					}
+					finally
+					{
+						_scanGate.Release();
+					}
 
 					tcs.SetResult(result);
 				}
@@ -163,10 +172,8 @@ namespace Functions.Scanning.Native
 							continue;
 						}
 
-						using ProviderContext context = open.Context;
-
-						// The context is both disposed by the using and passed to CloseAsync in
-						// finally; close happens after dispose.
+						// The context is passed to CloseAsync in finally and disposed after
+						// close.
 						ScanResult result = await provider.AcquireAsync(
 							open.Context,
 							correlationId,
@@ -235,6 +242,13 @@ namespace Functions.Scanning.Native
 								"Provider close failed: " + provider.Name,
 								ex,
 								correlationId);
+						}
+						finally
+						{
+							if (open.Succeeded)
+							{
+								open.Context.Dispose();
+							}
 						}
 					}
 				}
