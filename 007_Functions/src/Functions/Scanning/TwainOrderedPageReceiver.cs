@@ -159,14 +159,21 @@ namespace Functions.Scanning
       {
         Log($"ReceivePage seq={seq} SAVE EXCEPCIÓN file='{filePath}' err={ex.Message} (página perdida)", (int)EnumLoggingLevel.Error);
         try { bitmap?.Dispose(); } catch { }
-        _uiControl.Invoke(new Action(() =>
+        try
         {
-          try
+          _uiControl.Invoke(new Action(() =>
           {
-            _onPageError?.Invoke($"ReceivePage seq={seq} SAVE FAILED file='{filePath}' err={ex.Message}");
-          }
-          catch (Exception ex_) { Log("Stop scanning failed '" + ex_.Message + "'"); }
-        }));
+            try
+            {
+              _onPageError?.Invoke($"ReceivePage seq={seq} SAVE FAILED file='{filePath}' err={ex.Message}");
+            }
+            catch (Exception ex_) { Log("Stop scanning failed '" + ex_.Message + "'"); }
+          }));
+        }
+        catch (Exception uiEx)
+        {
+          Log($"ReceivePage seq={seq} onPageError no entregado err={uiEx.Message}", (int)EnumLoggingLevel.Error);
+        }
 
         return;
       }
