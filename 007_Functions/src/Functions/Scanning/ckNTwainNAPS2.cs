@@ -90,6 +90,13 @@ namespace Functions.Scanning
 
                 lock (_sessionLock)
                 {
+                    if (IsScanning)
+                    {
+                        errMsg = "NAPS2.ScanStart: scan already active";
+                        ckDebugLog_Debug(errMsg, 1);
+                        return false;
+                    }
+
                     // Reset before the worker starts so that RequestStopScanning waits for this
                     // run and not a Set left over from the previous one.
                     _scanCompleted.Reset();
@@ -184,7 +191,6 @@ namespace Functions.Scanning
                         1
                     );
 
-                    RaiseTwainScannerClosed();
                     return;
                 }
 
@@ -223,9 +229,7 @@ namespace Functions.Scanning
                         1
                     );
 
-                    // TwainScannerClosed is raised here and again in the finally block. Handlers
-                    // therefore see it twice on this path and on the no-device path.
-                    RaiseTwainScannerClosed();
+                    // TwainScannerClosed is raised once, by the finally block.
                     return;
                 }
 
