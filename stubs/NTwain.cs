@@ -48,6 +48,7 @@ namespace NTwain
         public bool IsDsmOpen { get; private set; }
         public DataSource CurrentSource => _sources.FirstOrDefault(s => s.IsOpen);
         public bool IsSourceOpen => CurrentSource != null;
+        public bool IsSourceEnabled => CurrentSource?.IsEnabled == true;
         public DataSource DefaultSource => IsDsmOpen ? _sources[0] : null;
 
         public ReturnCode Open() { IsDsmOpen = true; return ReturnCode.Success; }
@@ -91,6 +92,7 @@ namespace NTwain
 
         public string Name { get; }
         public bool IsOpen { get; private set; }
+        internal bool IsEnabled => _enabled;
         public Capabilities Capabilities { get; }
         public DGControl DGControl { get; }
         public TWStatus GetStatus() => new TWStatus { ConditionCode = Capabilities.LastCondition };

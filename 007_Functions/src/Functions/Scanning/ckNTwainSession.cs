@@ -154,13 +154,12 @@ namespace Functions.Scanning
                         {
                             if (oNTwainSession.IsSourceOpen)
                             {
-                                // A source that is still open while the source manager is also
-                                // open is treated as a selector still on screen. In that case the
-                                // restart is refused rather than closing the selector underneath
-                                // the user.
-                                if (oNTwainSession.IsDsmOpen)
+                                // A source that is still enabled is treated as a scan still in
+                                // progress. In that case the restart is refused rather than closing
+                                // the source underneath the user.
+                                if (oNTwainSession.IsSourceEnabled)
                                 {
-                                    errMsg = "ScanStart: Scanner selector is still open — cannot restart";
+                                    errMsg = "ScanStart: Scanner is still active — cannot restart";
                                     Debug(errMsg, 1);
                                     return false;
                                 }
@@ -243,13 +242,13 @@ namespace Functions.Scanning
                         // Compression is applied before pixel type and then the custom
                         // capabilities. Custom entries are applied last, so they can overwrite
                         // either of the first two.
-                        if (!SetCompression(iCompression, ref errMsg)) return false;
-                        if (!SetPixelType(iPixelType, ref errMsg))     return false;
-                        if (!SetCustomCapabilities(capabilities, ref errMsg)) return false;
+                        if (!SetCompression(iCompression, ref errMsg)) { CloseSessionSafe(); return false; }
+                        if (!SetPixelType(iPixelType, ref errMsg))     { CloseSessionSafe(); return false; }
+                        if (!SetCustomCapabilities(capabilities, ref errMsg)) { CloseSessionSafe(); return false; }
                     }
 
                     // Set page count
-                    if (!SetXferCount(iPagesToScan, ref errMsg)) return false;
+                    if (!SetXferCount(iPagesToScan, ref errMsg)) { CloseSessionSafe(); return false; }
 
                     // Enable
                     var mode  = showGUI ? SourceEnableMode.ShowUI : SourceEnableMode.NoUI;
@@ -259,7 +258,14 @@ namespace Functions.Scanning
                     Debug($"ScanStart: enabling source Mode={mode} Modal={modal}");
                     // Enable only starts the job. Pages arrive later through OnDataTransferred, so
                     // a true result does not mean any page was received.
-                    oNTDataSource.Enable(mode, modal, windowHandle);
+                    var enableRc = oNTDataSource.Enable(mode, modal, windowHandle);
+                    if (enableRc != ReturnCode.Success)
+                    {
+                        errMsg = $"ScanStart: Failed to enable source '{oNTDataSource.Name}' rc={enableRc}";
+                        Debug(errMsg, 1);
+                        CloseSessionSafe();
+                        return false;
+                    }
                     Debug("ScanStart: OK — scanning started");
                 }
 
@@ -557,9 +563,9 @@ namespace Functions.Scanning
                         {
                             if (oNTwainSession.IsSourceOpen)
                             {
-                                if (oNTwainSession.IsDsmOpen)
+                                if (oNTwainSession.IsSourceEnabled)
                                 {
-                                    errMsg = "ScannersGetList: Scanner selector is still open — cannot list sources";
+                                    errMsg = "ScannersGetList: Scanner is still active — cannot list sources";
                                     Debug(errMsg, 1);
                                     return false;
                                 }
