@@ -303,6 +303,11 @@ public sealed class SecFileEditorPanel : UserControl
         else
         {
             r.Unreadable = true;
+            switch (input)
+            {
+                case ComboBox uc: uc.SelectedIndexChanged += (_, _) => { if (!_loading) r.Edited = true; }; break;
+                case CheckBox uk: uk.CheckedChanged += (_, _) => { if (!_loading) r.Edited = true; }; break;
+            }
             SetInputValue(input, "");
             if (note != null)
             {
@@ -467,8 +472,10 @@ public sealed class SecFileEditorPanel : UserControl
         foreach (var r in _rows)
         {
             // Unreadable lists are never written. Unreadable scalars are written only if the user
-            // typed something, so leaving them empty keeps the original encrypted value.
-            if (r.Unreadable && (r.Input is SecFileListEditor || string.IsNullOrEmpty(ReadInputText(r.Input))))
+            // typed something (or changed the combo or checkbox), so leaving them untouched keeps
+            // the original encrypted value.
+            if (r.Unreadable && (r.Input is SecFileListEditor || (r.Input is ComboBox or CheckBox && !r.Edited)
+                                 || string.IsNullOrEmpty(ReadInputText(r.Input))))
                 continue;             // ver comentario de la firma: no se degrada a nada
             if (r.Input is SecFileListEditor list)
             {
@@ -516,6 +523,7 @@ public sealed class SecFileEditorPanel : UserControl
         public required Control Input { get; init; }
         public Label? Note { get; init; }
         public bool Unreadable { get; set; }
+        public bool Edited { get; set; }
     }
 
     private sealed record ChoiceItem(string Value, string Label)
