@@ -48,6 +48,14 @@ public sealed class SecFileListEditor : System.Windows.Forms.UserControl
             // the real text.
             a.FormattingApplied = true;
         };
+        // A masked, non-empty secret value cannot be edited: the edit box would start with the
+        // bullet text. Show the values first to edit them.
+        _grid.CellBeginEdit    += (_, a) =>
+        {
+            if (_adapter.ValueIsSecret && _masked && a.ColumnIndex == 1
+                && !string.IsNullOrEmpty(System.Convert.ToString(_grid.Rows[a.RowIndex].Cells[1].Value)))
+                a.Cancel = true;
+        };
 
         _reveal.Text       = SecFileTxt.TextOrFallback(MelnoRo.Localizations.ckLocalizations.SecFiles_Editor_ShowValues,
                                           "Txt.SecFiles_Editor_ShowValues");
