@@ -266,6 +266,7 @@ namespace Functions.Security.UI
 
         private async Task AplicarAsync()
         {
+            string? lRevertirSiFalla = null;
             try
             {
                 string lNueva = SecFileKeyResolver.NormalizePassphrase(_nueva.Text);
@@ -312,6 +313,7 @@ namespace Functions.Security.UI
                     // the cancelled paths below leave a revert target. The measure pass has to run
                     // against the new shared key to report what would change.
                     SecFileKeyResolver.SetPassphrase(lNueva);
+                    lRevertirSiFalla = lHabiaPassphrase ? lAnterior : "";
                     MigrationReport lMigracion = lHabiaPassphrase
                         ? SecretMigrator.Rekey(DateTime.Now, lAnterior, dryRun: true)
                         : SecretMigrator.RekeyFromMasterKey(DateTime.Now, dryRun: true);
@@ -368,7 +370,10 @@ namespace Functions.Security.UI
                 }
 
                 // The real pass takes the same branch and the same previous passphrase as the dry
-                // run, so it writes what the operator just reviewed. Only measure changes.
+                // run, so it writes what the operator just reviewed. Only measure changes. From here
+                // files may be rewritten, so a failure offers no revert.
+                lRevertirSiFalla = null;
+                CambioAlgo = true;
                 MigrationReport lEjecutado = await Task.Run(() => lHabiaPassphrase
                     ? SecretMigrator.Rekey(DateTime.Now, lAnterior, dryRun: false)
                     : SecretMigrator.RekeyFromMasterKey(DateTime.Now, dryRun: false));
@@ -388,6 +393,12 @@ namespace Functions.Security.UI
             {
                 _salida.Text = "Falló la operación:\r\n" + lEx.Message;
                 SecFileHooks.Log.Invoke(1, "SecFiles/ABM: fallo configurando la passphrase: " + lEx);
+                if (lRevertirSiFalla != null)
+                {
+                    CambioAlgo = true;
+                    _revertirA = lRevertirSiFalla;
+                    _btnRevertir.Visible = true;
+                }
                 MessageBox.Show(lEx.Message, T_Titulo, MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
             finally
