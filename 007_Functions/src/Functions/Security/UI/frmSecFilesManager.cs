@@ -144,7 +144,7 @@ namespace Functions.Security.UI
             if (combo == null) return "";
             // SelectedItem wins over Text, so a DropDown combo with typed text that is not in the
             // list returns the typed text.
-            var t = Convert.ToString(combo.SelectedItem) ?? combo.Text ?? "";
+            var t = (combo.SelectedItem != null ? Convert.ToString(combo.SelectedItem) : combo.Text) ?? "";
             return IsManageItem(t) ? "" : t.Trim();
         }
 
