@@ -350,11 +350,11 @@ public sealed class ucSecFilesManager : UserControl
         _btnCancel.Click += (_, _) => _cts?.Cancel();
         _btnDuplicate.Click += (_, _) => OnDuplicate();
         _btnDelete.Click += (_, _) => OnDelete();
-        _btnRefresh.Click += (_, _) => RebuildTree();
+        _btnRefresh.Click += (_, _) => { if (PermitirReconstruir()) RebuildTree(); };
         _btnPassphrase.Click += (_, _) => OnPassphrase();
         _btnShare.Click += async (_, _) => await OnShare();
         _btnMigrate.Click += async (_, _) => await OnMigrate();
-        _txtFilter.TextChanged += (_, _) => RebuildTree();
+        _txtFilter.TextChanged += (_, _) => { if (PermitirReconstruir()) RebuildTree(); };
         _editor.DirtyChanged += (_, _) => UpdateState();
         // Only the field name and the path are logged, never the revealed value.
         _editor.SecretRevealed += (_, name) =>
@@ -473,6 +473,12 @@ public sealed class ucSecFilesManager : UserControl
             "SecFiles", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) == DialogResult.Yes;
 
     private SecFileEntry? CurrentNode() => _tree.SelectedNode?.Tag as SecFileEntry;
+
+    /// <summary>
+    /// Pide el descarte antes de rearmar el árbol si hay cambios o un archivo nuevo sin guardar.
+    /// </summary>
+    private bool PermitirReconstruir() =>
+        !(_editor.IsDirty || CurrentNode() is { IsNew: true }) || PermitirDescartar();
 
     /// <summary>
     /// Todas las hojas con archivo: las de la raíz y las que cuelgan de cada tipo.
@@ -705,6 +711,8 @@ public sealed class ucSecFilesManager : UserControl
     /// </summary>
     private void OnPassphrase()
     {
+        // A change reloads the open file, so pending edits are first confirmed as discarded.
+        if (_editor.IsDirty && !PermitirDescartar()) return;
         using var dialog = new frmSecFilePassphrase();
         dialog.ShowDialog(FindForm());
         // The reload happens only when the dialog reports a change. The custody text and the
@@ -1212,9 +1220,15 @@ public sealed class ucSecFilesManager : UserControl
         // The batch covers the whole catalog, ignoring both TypeFilter and the text filter.
         foreach (var type in SecFileCatalog.Types)
         {
-            // A null listing skips the type silently. A listing that throws is not caught here and
-            // ends the handler.
-            var names = type.List();
+            // A null listing skips the type silently. A listing that throws is logged and the type
+            // is skipped.
+            List<string>? names;
+            try { names = type.List(); }
+            catch (Exception ex)
+            {
+                SecFileHooks.Log(1, "SecFiles/ABM: fallo listando " + type.Folder + ": " + ex.Message);
+                continue;
+            }
             if (names is null) continue;
 
             foreach (var name in names)
