@@ -1057,9 +1057,8 @@ namespace Functions
             }
         }
         /// <summary>
-        /// Results are cached per text under the key "AWSDetectEntities". The cache ignores
-        /// language and customEndpoint, so a cached result from a different language or endpoint is
-        /// returned for the same text. A cache hit makes no service call and does not charge the
+        /// Results are cached per text, language and customEndpoint under the key
+        /// "AWSDetectEntities". A cache hit makes no service call and does not charge the
         /// guard.
         /// </summary>
         public static async Task<ckAWSResponse> ComprehendDetectEntities(string text, string language, string SecFile, string customEndpoint)
@@ -1067,7 +1066,8 @@ namespace Functions
             try
             {
                 List<alreTra.ExtractionResult> results = new List<alreTra.ExtractionResult>();
-                if (ckConfig.ExtractionCacheGet("AWSDetectEntities", text, ref results))
+                string cacheKey = language + "|" + customEndpoint + "|" + text;
+                if (ckConfig.ExtractionCacheGet("AWSDetectEntities", cacheKey, ref results))
                 {
                     return new ckAWSResponse
                     {
@@ -1126,7 +1126,7 @@ namespace Functions
 
                     // The cache is written before the guard is charged, so a result is cached even
                     // if the guard later refuses.
-                    ckConfig.ExtractionCacheSet("AWSDetectEntities", text, results);
+                    ckConfig.ExtractionCacheSet("AWSDetectEntities", cacheKey, results);
                     ckConfig.GuardianCheck("AWSDetectEntities", 1);
                     return new ckAWSResponse
                     {
@@ -1173,7 +1173,7 @@ namespace Functions
         }
         /// <summary>
         /// This uses the same caching and guard pattern as entity detection. The cache key is the
-        /// text alone under "AWSDetectKeyPhrases", and Type is left unset on each result.
+        /// text and language under "AWSDetectKeyPhrases", and Type is left unset on each result.
         /// </summary>
         public static async Task<ckAWSResponse> ComprehendDetectKeyPhrases(string text, string language, string SecFile)
         {
@@ -1181,7 +1181,8 @@ namespace Functions
             {
 
                 List<alreTra.ExtractionResult> results = new List<alreTra.ExtractionResult>();
-                if (ckConfig.ExtractionCacheGet("AWSDetectKeyPhrases", text, ref results))
+                string cacheKey = language + "|" + text;
+                if (ckConfig.ExtractionCacheGet("AWSDetectKeyPhrases", cacheKey, ref results))
                 {
                     return new ckAWSResponse
                     {
@@ -1228,7 +1229,7 @@ namespace Functions
                         output = output + Environment.NewLine + keyPhrase.Text;
                     }
 
-                    ckConfig.ExtractionCacheSet("AWSDetectKeyPhrases", text, results);
+                    ckConfig.ExtractionCacheSet("AWSDetectKeyPhrases", cacheKey, results);
                     ckConfig.GuardianCheck("AWSDetectKeyPhrases", 1);
                     return new ckAWSResponse
                     {
