@@ -55,6 +55,7 @@ namespace Functions {
 			}
 			// Reset to IDLE once bClose stops the loop, so a later threadRequest starts a new
 			// loop.
+			CPUUssage = 0;
 			state = "IDLE";
 			return true;
 		}
