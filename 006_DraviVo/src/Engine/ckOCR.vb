@@ -57,7 +57,7 @@ Public Class ckOCR
                 .UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardError = True, .RedirectStandardOutput = True}
             Using p As Process = Process.Start(psi)
                 Dim stdErr = p.StandardError.ReadToEndAsync()
-                p.StandardOutput.ReadToEnd()
+                p.StandardOutput.ReadToEndAsync()
                 If Not p.WaitForExit(timeOutSec * 1000) Then
                     Try : p.Kill() : Catch : End Try
                     errMsg = "ckOCR.ReadFromPath: time-out after " & timeOutSec & " s"

@@ -1943,7 +1943,7 @@ public static class ckConfig
         public static bool GuardianAPICheckState(string controlList, ref string errMsg)
     {
         // Convert delimiter to uniform standar, could be comma or pipe, as long as recognized cost name is pased in the control list
-        controlList = controlList.Replace(",", "|");
+        controlList = "|" + controlList.Replace(",", "|") + "|";
         if (controlList.Contains("|OpenAICredentialCost|"))
         {
             // in theory it does not check for token, because everything is using num of pages processor (as no tokens are passed now)
@@ -2314,6 +2314,10 @@ public static class ckConfig
                         continue;
                     }
 
+                    // Drain both redirected streams while waiting so the child never blocks on a full pipe
+                    Task<string> stdOutTask = process.StandardOutput.ReadToEndAsync();
+                    Task<string> stdErrTask = process.StandardError.ReadToEndAsync();
+
                     bool exited;
 
                     // ---- Primary wait mechanism
@@ -2331,16 +2335,6 @@ public static class ckConfig
                     // Si nos pasamos del tiempo limite aqui se mata el proceso 
                     if (!exited)
                     {
-                        //Add out put and error to msg
-
-                        string strStandardOutput = ReadStreamNoThrow(process.StandardError);
-                        string strStandardError = ReadStreamNoThrow(process.StandardOutput);
-
-                        errMsg = $"TextLayerGet timeout ({timeOutSeconds}s) on attempt {attempt}. {arguments}" +
-                                    AppendStreamDiagnostics(" StandardError: ", strStandardOutput) +
-                                    AppendStreamDiagnostics(" StandardOutput: ", strStandardError);
-                        TrackLog("ShellExec", ckConfig.LogWarn, errMsg);
-
                         try
                         {
                             if (!process.HasExited)
@@ -2350,6 +2344,16 @@ public static class ckConfig
                         {
                             /* ignore kill issues */
                         }
+
+                        //Add out put and error to msg
+
+                        string strStandardOutput = ReadTaskNoThrow(stdErrTask, timeoutMs);
+                        string strStandardError = ReadTaskNoThrow(stdOutTask, timeoutMs);
+
+                        errMsg = $"TextLayerGet timeout ({timeOutSeconds}s) on attempt {attempt}. {arguments}" +
+                                    AppendStreamDiagnostics(" StandardError: ", strStandardOutput) +
+                                    AppendStreamDiagnostics(" StandardOutput: ", strStandardError);
+                        TrackLog("ShellExec", ckConfig.LogWarn, errMsg);
 
                         if (attempt == maxAttempts)
                             return false;
@@ -2361,8 +2365,8 @@ public static class ckConfig
                         return true;
 
                     // If nonzero exit code, log the output
-                    string standardError = ReadStreamNoThrow(process.StandardError);
-                    string standardOutput = ReadStreamNoThrow(process.StandardOutput);
+                    string standardError = ReadTaskNoThrow(stdErrTask, timeoutMs);
+                    string standardOutput = ReadTaskNoThrow(stdOutTask, timeoutMs);
 
                     errMsg = $"Process exited with code {process.ExitCode}. Args: {arguments}" +
                              AppendStreamDiagnostics(" STDERR: ", standardError) +
@@ -2398,6 +2402,19 @@ public static class ckConfig
             try
             {
                 return reader.ReadToEnd();
+            }
+            catch
+            {
+                return string.Empty; // Never break the pipeline due to a read failure
+            }
+        }
+
+        // Collects the result of an asynchronous stream read without throwing or waiting forever
+        private static string ReadTaskNoThrow(Task<string> readTask, int waitMs)
+        {
+            try
+            {
+                return readTask.Wait(waitMs) ? readTask.Result : string.Empty;
             }
             catch
             {
