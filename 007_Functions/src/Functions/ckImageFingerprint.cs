@@ -296,7 +296,7 @@ namespace Functions
                 scaled = new Bitmap(w, h, PixelFormat.Format32bppArgb);
                 using (Graphics g = Graphics.FromImage(scaled))
                 {
-                    g.CompositingMode = System.Drawing.Drawing2D.CompositingMode.SourceCopy;
+                    g.CompositingMode = System.Drawing.Drawing2D.CompositingMode.SourceOver;
                     g.CompositingQuality = System.Drawing.Drawing2D.CompositingQuality.HighQuality;
                     g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic;
                     g.PixelOffsetMode = System.Drawing.Drawing2D.PixelOffsetMode.HighQuality;
