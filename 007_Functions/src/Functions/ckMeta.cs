@@ -23,7 +23,7 @@ namespace Functions
             string outputStr = "{ \"messaging_product\": \"whatsapp\", " +
                 "\"to\": \"" + whatsappTo + "\", " +
                 "\"type\": \"template\", " +
-                "\"template\": { \"name\": \"hello_world\", \"language\": { \"code\": \"en_US\" } } }";
+                "\"template\": { \"name\": " + JsonConvert.ToString(templateName ?? "") + ", \"language\": { \"code\": " + JsonConvert.ToString(language ?? "") + " } } }";
 
             return ckMeta.WhatsAppSendJson(apiSecFileName, outputStr);
 
