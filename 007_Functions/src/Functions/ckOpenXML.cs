@@ -60,9 +60,8 @@ namespace Functions
                     return false;
                 }
                 
-                // The file is opened for writing even though it is only read. A read-only or
-                // locked file therefore makes this throw.
-                using (WordprocessingDocument doc = WordprocessingDocument.Open(wordPath, true))
+                // The file is opened read-only, since it is only read.
+                using (WordprocessingDocument doc = WordprocessingDocument.Open(wordPath, false))
                 {
                     // InnerText joins all text nodes with no separators, so paragraphs and table
                     // cells run together.
@@ -87,11 +86,12 @@ namespace Functions
         /// <returns>true if it was possible to create a new Word file with a text</returns>
         public static bool WordCreateDocument(string filepath, string wordText, ref string errMsg)
         {
-            // WordFileCheck also requires that the file already exists. So this call only succeeds
-            // when something is already at filepath, and Create then overwrites it. When the file
-            // is missing, the method returns false and nothing is created.
-            if (!WordFileCheck(filepath, ref errMsg))
+            // WordFileCheck also requires that the file already exists. A missing file is accepted
+            // here as long as the extension is valid; an existing file is overwritten by Create.
+            string checkMsg = string.Empty;
+            if (!WordFileCheck(filepath, ref checkMsg) && Path.GetExtension(filepath).ToUpper().Replace(".DOCX", ".DOC") != ".DOC")
             {
+                errMsg = checkMsg;
                 return false;
             }
             
@@ -151,12 +151,11 @@ namespace Functions
                         // the key "NAME" is replaced only if some run's text is exactly "NAME".
                         if (docText.Contains(separatorStart+item.Key+separatorEnd))
                         {
-                            // Once the wrapped form "<w:t>Key</w:t>" is found, the bare Key is
-                            // replaced everywhere in the XML. That includes other runs, attribute
-                            // values and tag names that contain the same text. A placeholder that
+                            // Only the wrapped form "<w:t>Key</w:t>" is replaced, so other runs,
+                            // attribute values and tag names are left alone. A placeholder that
                             // Word has split across several runs is never matched and stays as it
                             // is.
-                            docText = docText.Replace(item.Key, item.Value);
+                            docText = docText.Replace(separatorStart+item.Key+separatorEnd, separatorStart+item.Value+separatorEnd);
                         }
                     }
 
@@ -544,11 +543,14 @@ namespace Functions
             
             if (row == null)
             {
-                // Rows created here are appended at the end of SheetData, not inserted in RowIndex
-                // order. Writing row 3 into a sheet whose last row is 10 puts row 3 after row 10.
-                // GetOrCreateCellByA1 keeps the order instead.
+                // Rows created here are inserted in RowIndex order, after the last row with a
+                // smaller index, as GetOrCreateCellByA1 does.
                 row = new Row { RowIndex = uint.Parse(rowIndex) };
-                sheetData.Append(row);
+                Row lastRow = sheetData.Elements<Row>().LastOrDefault(r => r.RowIndex < uint.Parse(rowIndex));
+                if (lastRow == null)
+                    sheetData.PrependChild(row);
+                else
+                    sheetData.InsertAfter(row, lastRow);
             }
 
             Cell cell = row.Elements<Cell>().FirstOrDefault(c => c.CellReference == cellReference);
@@ -556,9 +558,13 @@ namespace Functions
             if (cell == null)
             {
                 cell = new Cell { CellReference = cellReference };
-                // Cells are also appended at the end of the row. Writing "A5" into a row that
-                // already holds "C5" leaves A5 after C5.
-                row.Append(cell);
+                // Cells are also inserted in column order, after the last cell before the target
+                // column.
+                Cell refCell = row.Elements<Cell>().LastOrDefault(c => ColumnCompare(ParseCellReference(c.CellReference).col, ParseCellReference(cellReference).col) < 0);
+                if (refCell == null)
+                    row.PrependChild(cell);
+                else
+                    row.InsertAfter(cell, refCell);
             }
 
             return cell;
