@@ -57,10 +57,10 @@ public class ckPdfium
     [System.Runtime.InteropServices.DllImport(PdfiumDll, EntryPoint = "FPDF_DestroyLibrary", CallingConvention = System.Runtime.InteropServices.CallingConvention.Cdecl)]
     private static extern void FPDF_DestroyLibrary();
 
-    [System.Runtime.InteropServices.DllImport(PdfiumDll, EntryPoint = "FPDF_LoadDocument", CallingConvention = System.Runtime.InteropServices.CallingConvention.Cdecl)]
+    [System.Runtime.InteropServices.DllImport(PdfiumDll, EntryPoint = "FPDF_LoadDocument", CallingConvention = System.Runtime.InteropServices.CallingConvention.StdCall)]
     private static extern System.IntPtr FPDF_LoadDocument(string filePath, string password);
 
-    [System.Runtime.InteropServices.DllImport(PdfiumDll, EntryPoint = "FPDF_GetSignatureCount", CallingConvention = System.Runtime.InteropServices.CallingConvention.Cdecl)]
+    [System.Runtime.InteropServices.DllImport(PdfiumDll, EntryPoint = "FPDF_GetSignatureCount", CallingConvention = System.Runtime.InteropServices.CallingConvention.StdCall)]
     private static extern int FPDF_GetSignatureCount(System.IntPtr document);
 
     [System.Runtime.InteropServices.DllImport(PdfiumDll)]
