@@ -30,7 +30,7 @@ namespace Functions
 				bool lockTaken = false;
 				try
 				{
-					System.Threading.Monitor.Enter(WorksetProcessingLastRun, ref lockTaken);
+					System.Threading.Monitor.Enter(BlackListItems, ref lockTaken);
 					if (!WorksetProcessingLastRun.ContainsKey(worksetProcessName))
 						WorksetProcessingLastRun.Add(worksetProcessName, DateTime.Now);
 					else
@@ -38,7 +38,7 @@ namespace Functions
 				}
 				finally
 				{
-					if (lockTaken) System.Threading.Monitor.Exit(WorksetProcessingLastRun);
+					if (lockTaken) System.Threading.Monitor.Exit(BlackListItems);
 				}
 				return true;
 			}
