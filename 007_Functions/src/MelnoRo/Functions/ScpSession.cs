@@ -112,6 +112,11 @@ public sealed class ScpSession : IFtpSession
             // Names are rejoined from the seventh field on. Runs of spaces collapse to one, so "a
             // b" becomes "a b".
             string name = string.Join(" ", parts.Skip(6));
+            if (perms.Length > 0 && perms[0] == 'l')
+            {
+                int arrow = name.IndexOf(" -> ", StringComparison.Ordinal);
+                if (arrow >= 0) name = name.Substring(0, arrow);
+            }
             if (name == "." || name == "..") continue;
             // An unparsed size gives 0. An unparsed time gives the 1970 epoch in local time.
             long.TryParse(parts[4], out long size);
