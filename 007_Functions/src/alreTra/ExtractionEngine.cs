@@ -44,8 +44,8 @@ namespace alreTra
                     foreach (ExtractionResult extractionResult in oExtractionList)
                     {
                         // Start is moved from a chunk-relative position to a position based on the
-                        // chunk's index, its length and the overlap.
-                        extractionResult.Start = extractionResult.Start + (segment * textSegment.Length) - chunkOffSet;
+                        // chunk's index, the chunk size and the overlap.
+                        extractionResult.Start = extractionResult.Start + Math.Max(((segment - 1) * chunkSize) - chunkOffSet, 0);
                         if (!extractionResultMergedList.Contains(extractionResult))
                         {
                             extractionResultMergedList.Add(extractionResult);
@@ -364,9 +364,9 @@ namespace alreTra
                             }
                             else if (filterValue1.StartsWith("%%REGEX%%"))
                             {
-                                // The pattern is upper-cased here, and RegEx matching also ignores
+                                // The pattern keeps its case here, and RegEx matching ignores
                                 // case.
-                                filterValue1 = Regex.Replace(candidate, "%%REGEX%%", string.Empty, RegexOptions.IgnoreCase, TimeSpan.FromSeconds(5)).ToUpper().Trim();
+                                filterValue1 = Regex.Replace(candidate, "%%REGEX%%", string.Empty, RegexOptions.IgnoreCase, TimeSpan.FromSeconds(5)).Trim();
                                 List<ExtractionResult> extractionResultList = FilterData(oExtractionListIn, "RegEx", filterValue1, ref errMsg);
                                 if (extractionResultList.Count > 0) { oExtractionList.Add(extractionResultList[0]); break; }
                             }
