@@ -1775,7 +1775,12 @@ namespace alreTra
             // With no thread to close the step fails without setting errMsg.
             if (threadId == null || threadId == "") return false;
 
-            return ckOpenAI.ThreadDelete(threadId, secFile, ref errMsg);
+            bool closed = ckOpenAI.ThreadDelete(threadId, secFile, ref errMsg);
+            if (closed && threadId == rulesContext.OpenAiThread)
+            {
+                rulesContext.OpenAiThread = "";
+            }
+            return closed;
         }
 
         public bool OpenAiAssitantThreadGetCurrent(string[] parameters, ref string textStream, rulesContext rulesContext, ref string errMsg)
