@@ -2,7 +2,7 @@
 // with the members 007 Functions and 006 DraviVo use. Reading is handed on to ZXing.Net: images (every frame of a
 // multi-page TIFF) and bitmaps are scanned for the symbologies switched on; results are read back 1-based with
 // GetBarString*. PDF pages are rendered at pdfdpi with pdfium (Docnet.Core, served) and scanned, or, with ConvertPDFToTIF,
-// written beside the PDF as <TifSplitPath's name><page>.tif.
+// written in TifSplitPath's folder (beside the PDF when it names none) as <TifSplitPath's name><page>.tif.
 using System.Drawing;
 using System.Drawing.Imaging;
 using ZXing;
@@ -98,7 +98,7 @@ namespace SoftekBarcodeNet
                             raw.UnlockBits(data);
                             using (var g = Graphics.FromImage(bmp)) { g.Clear(Color.White); g.DrawImageUnscaled(raw, 0, 0); }
                             if (ConvertPDFToTIF)
-                                bmp.Save(Path.Combine(Path.GetDirectoryName(fileName), Path.GetFileNameWithoutExtension(TifSplitPath) + (i + 1) + ".tif"), ImageFormat.Tiff);
+                                bmp.Save(Path.Combine(string.IsNullOrEmpty(Path.GetDirectoryName(TifSplitPath)) ? Path.GetDirectoryName(fileName) : Path.GetDirectoryName(TifSplitPath), Path.GetFileNameWithoutExtension(TifSplitPath) + (i + 1) + ".tif"), ImageFormat.Tiff);
                             else
                                 Scan(bmp, i + 1);
                         }

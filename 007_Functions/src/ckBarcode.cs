@@ -392,10 +392,10 @@ public class ckBarcode
                     }
             }
             oBarcode.ScanBarCode(PDFPath);
-            // Success is judged only by a first page file named after TIFPath plus "1.tif" in the
-            // PDF's folder; e.g. PDFPath "C:\in\a.pdf" and TIFPath "out.tif" checks
-            // "C:\in\out1.tif". PNG output or a different output folder would not match this name.
-            return File.Exists(Path.GetDirectoryName(PDFPath) + "\\" + Path.GetFileNameWithoutExtension(TIFPath) + "1.tif");
+            // Success is judged only by a first page file named after TIFPath plus "1.tif" in
+            // TIFPath's folder, or the PDF's folder when TIFPath has none; e.g. PDFPath
+            // "C:\in\a.pdf" and TIFPath "out.tif" checks "C:\in\out1.tif". PNG output would not match this name.
+            return File.Exists((string.IsNullOrEmpty(Path.GetDirectoryName(TIFPath)) ? Path.GetDirectoryName(PDFPath) : Path.GetDirectoryName(TIFPath)) + "\\" + Path.GetFileNameWithoutExtension(TIFPath) + "1.tif");
         }
         catch (Exception exc)
         {
