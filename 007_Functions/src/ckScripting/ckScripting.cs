@@ -149,20 +149,23 @@ namespace ckScripting
                 {
                     // The cache is keyed by generated class name and searched by value, so reuse
                     // only happens when the source text is identical character for character; any
-                    // whitespace change compiles a new library. This read is not under the lock
+                    // whitespace change compiles a new library. This read is under the same lock
                     // taken for writes.
-                    foreach (KeyValuePair<string, string> kp in scriptingDictionary)
+                    lock (scriptingDictionary)
                     {
-                        if (kp.Value == scriptCode)
+                        foreach (KeyValuePair<string, string> kp in scriptingDictionary)
                         {
-                            scriptClassName = kp.Key;
-                            // A cache hit assumes the library emitted earlier is still on disk
-                            // under Customize; nothing re-checks that the file exists before
-                            // loading it.
-                            assemblyScriptFqn = Path.Combine(Functions.ckConfig.RootPathGet(), "Customize", kp.Key + ".dll");
-                            break;
-                        }
-                    };
+                            if (kp.Value == scriptCode)
+                            {
+                                scriptClassName = kp.Key;
+                                // A cache hit assumes the library emitted earlier is still on disk
+                                // under Customize; nothing re-checks that the file exists before
+                                // loading it.
+                                assemblyScriptFqn = Path.Combine(Functions.ckConfig.RootPathGet(), "Customize", kp.Key + ".dll");
+                                break;
+                            }
+                        };
+                    }
                 }
 
                 // An empty path means neither a descriptor nor a cache hit, so the source is
@@ -345,10 +348,9 @@ namespace ckScripting
                         // makes Invoke fail.
                         switch (pInfo.Name)
                         {
-                            // Only the old unprefixed name is bound here, so a script parameter
-                            // named "oObdeRo" receives null even though that input name
-                            // is accepted above.
+                            // Both the old unprefixed name and the prefixed name are bound here.
                             case "ObdeRo":
+                            case "oObdeRo":
                                 parameters[i] = globals.oObdeRo;
                                 break;
                             case "oDralanexBatch":
@@ -544,10 +546,16 @@ namespace ckScripting
                         return false;
                     }
                 }
-                // Halt location and error details from the inner call stay in locals and are not
-                // copied to this method's ref parameters.
-                if (!ExecuteScripting(scriptingModule, functionName, ref inputObjectNames, ref inputObjects, ref bHalt, ref sHaltMsg, ref lngHaltOnDoc, ref lngHaltOnPage, ref strHaltOnField, ref complMsg, ref complLn))
+                // Halt location and error details from the inner call are copied to this method's
+                // ref parameters.
+                bool bOk = ExecuteScripting(scriptingModule, functionName, ref inputObjectNames, ref inputObjects, ref bHalt, ref sHaltMsg, ref lngHaltOnDoc, ref lngHaltOnPage, ref strHaltOnField, ref complMsg, ref complLn);
+                lHaltOnDoc = lngHaltOnDoc;
+                lHaltOnPage = lngHaltOnPage;
+                sHaltOnField = strHaltOnField;
+                if (!bOk)
                 {
+                    errMsg = complMsg;
+                    iErrLineNumber = complLn;
                     if (String.IsNullOrEmpty(sHaltMsg)) sHaltMsg = complMsg;
                     return false;
                 }
