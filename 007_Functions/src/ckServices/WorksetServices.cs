@@ -347,7 +347,7 @@ namespace ckServices
         {
             // Empty page fields are kept, matching the legacy response shape; pages are read even
             // when not requested, because the default payload below needs the first page's fields.
-            JobDocumentsResponse batch = ReadBatchDefinition(BatchDefinitionPath, JobGetRequest.BringBase64, true, !JobGetRequest.BringPagesInfo);
+            JobDocumentsResponse batch = ReadBatchDefinition(BatchDefinitionPath, JobGetRequest.BringBase64, true, true);
 
             var response = new ckJobGetResponse
             {
