@@ -965,14 +965,13 @@ namespace talvaTia
                 {
                     if (File.Exists(currentDoc.DocumentOriginalFilePath))
                     {
-                        // The extension check is case sensitive, so only ".PDF" in upper case
-                        // matches; in any other case the list stays empty and true is still
-                        // returned.
-                        if ((Path.GetExtension(currentDoc.DocumentOriginalFilePath) == ".PDF") && filters.Contains("PreferPDF"))
+                        // The extension check ignores case; for any other extension the list
+                        // stays empty and true is still returned.
+                        if (string.Equals(Path.GetExtension(currentDoc.DocumentOriginalFilePath), ".PDF", StringComparison.OrdinalIgnoreCase) && filters.Contains("PreferPDF"))
                         {
                             tempPathList.Add(currentDoc.DocumentOriginalFilePath);
                         }
-                        else if ((Path.GetExtension(currentDoc.DocumentOriginalFilePath) == ".PDF") && filters.Contains("PreferImage"))
+                        else if (string.Equals(Path.GetExtension(currentDoc.DocumentOriginalFilePath), ".PDF", StringComparison.OrdinalIgnoreCase) && filters.Contains("PreferImage"))
                         {
                             foreach (ThDocumentPage p in currentDoc.Pages)
                             {
@@ -1003,11 +1002,11 @@ namespace talvaTia
 
                     if (File.Exists(sAssembledDocPath))
                     {
-                        if ((Path.GetExtension(sAssembledDocPath) == ".PDF") && filters.Contains("PreferPDF"))
+                        if (string.Equals(Path.GetExtension(sAssembledDocPath), ".PDF", StringComparison.OrdinalIgnoreCase) && filters.Contains("PreferPDF"))
                         {
                             tempPathList.Add(sAssembledDocPath);
                         }
-                        else if ((Path.GetExtension(sAssembledDocPath) == ".PDF") && filters.Contains("PreferImage"))
+                        else if (string.Equals(Path.GetExtension(sAssembledDocPath), ".PDF", StringComparison.OrdinalIgnoreCase) && filters.Contains("PreferImage"))
                         {
                             foreach (ThDocumentPage p in currentDoc.Pages)
                             {
