@@ -58,6 +58,34 @@ namespace Functions.Tests
             }
             finally { cfg.GeneralStartupConfigs = before; }
         }
+
+        [Fact]
+        public void A_workset_run_restriction_naming_one_cost_stops_at_its_daily_limit()
+        {
+            var cfg = ckConfig.oDralanexConfig;
+            int before = cfg.AmazonLimit;
+            try
+            {
+                cfg.AmazonLimit = 1;
+                Assert.True(ckConfig.GuardianCheck("AWSCredential", 1));   // the day's one use
+                string err = "";
+                Assert.False(ckConfig.GuardianAPICheckState("AWSCredentialCost", ref err));
+            }
+            finally { cfg.AmazonLimit = before; }
+        }
+
+        [Fact]
+        public void A_program_run_ends_within_its_timeout_whatever_it_writes()
+        {
+            bool Run(string command, int timeOutSeconds)
+            {
+                var run = System.Threading.Tasks.Task.Run(() => ckConfig.ShellSafeExecute(1, "/bin/sh", "-c \"" + command + "\"", timeOutSeconds, "", out _));
+                Assert.True(run.Wait(20000), command + ": the call did not return");
+                return run.Result;
+            }
+            Assert.True(Run("seq 1 200000", 10));   // more output than a pipe holds: the run ends with the program
+            Assert.False(Run("sleep 30", 2));       // still running at its timeout: stopped, and the call fails
+        }
     }
 
     public class SecretsTests
@@ -216,6 +244,26 @@ namespace Functions.Tests
             Assert.Contains(found, r => r.TextOriginal == "1234");
             string all = alreTra.ExtractionEngine.SelectData(found, "", "All", "", "", ref err);
             Assert.Contains("1234", all);
+
+            // A text longer than one chunk (2000 characters): each start is a position in the whole text.
+            string text = "Invoice 1234 " + new string('x', 2487) + " total 5670 " + new string('y', 600);
+            found = alreTra.ExtractionEngine.ExtractData("en", text, "number", ref err);
+            Assert.Equal(text.IndexOf("1234"), Assert.Single(found, r => r.TextOriginal == "1234").Start);
+            Assert.Equal(text.IndexOf("5670"), Assert.Single(found, r => r.TextOriginal == "5670").Start);
+        }
+
+        [Fact]
+        public void The_rules_file_selection_takes_the_original_pdf_whatever_the_case_of_its_extension()
+        {
+            TestEnv.Init();
+            string pdf = Path.Combine(TestEnv.Root, "original.pdf");
+            File.WriteAllText(pdf, "%PDF-1.4");
+            var batch = new ThBatch();
+            var doc = new ThDocument { DocumentOriginalFilePath = pdf };
+            var files = new List<string>();
+            string err = "";
+            Assert.True(batch.FilterPagesPath("ThisDocOriginal", "PreferPDF", doc, new ThDocumentPage(), ref files, ref err), err);
+            Assert.Equal(new[] { pdf }, files);
         }
 
         [Fact]

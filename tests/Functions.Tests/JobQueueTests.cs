@@ -217,6 +217,7 @@ namespace Functions.Tests
             Assert.Equal(new[] { "BatchRef", "InvoiceNo", "Total", "Notes" }, ldoc.Fields.Select(f => f.FieldName));
             var withPages = Assert.IsType<ckJobGetResponse>(ws.JobGet(new ckJobGetRequest { JobID = id, BringPagesInfo = true, BringBase64 = true }));
             Assert.Equal(2, withPages.Documents[0].Pages.Count);
+            Assert.Equal(new[] { "Total", "Notes" }, withPages.Documents[0].Pages[0].Fields.Select(f => f.FieldName));   // empty ones too
             Assert.Equal(Pdf, withPages.Documents[0].Base64);
         }
 
