@@ -667,13 +667,13 @@ public class ckWorksetConfig : ICloneable
     {
         // Un parámetro queda como desconocido solo si ninguna de las capas de captura lo reconoce:
         // se intersectan los desconocidos de los objetos de cada capa.
-        HashSet<string> known = new(unknown, StringComparer.OrdinalIgnoreCase);
-        known.IntersectWith(CaptureFileSystem.UnknownParams);
-        known.IntersectWith(CaptureSftp.UnknownParams);
-        known.IntersectWith(CaptureMail.UnknownParams);
-        known.IntersectWith(CaptureThuban.UnknownParams);
-        known.IntersectWith(CaptureSharepoint.UnknownParams);
-        return new List<string>(known);
+        HashSet<string> stillUnknown = new(unknown, StringComparer.OrdinalIgnoreCase);
+        stillUnknown.IntersectWith(CaptureFileSystem.UnknownParams);
+        stillUnknown.IntersectWith(CaptureSftp.UnknownParams);
+        stillUnknown.IntersectWith(CaptureMail.UnknownParams);
+        stillUnknown.IntersectWith(CaptureThuban.UnknownParams);
+        stillUnknown.IntersectWith(CaptureSharepoint.UnknownParams);
+        return new List<string>(stillUnknown);
     }
     /// <summary>
     /// Carga FieldsList desde la sección de campos, donde cada valor es un objeto JSON con los atributos del campo.

@@ -159,10 +159,10 @@ namespace Functions
             basicProfile.Region = RegionEndpoint.USWest1;
 
             // Set up a new SharedCredentialsFile.
-            var netSDKFile = new SharedCredentialsFile();
+            var credentialsFile = new SharedCredentialsFile();
 
             // Save the profile (adds the new profile to the shared credentials file).
-            netSDKFile.RegisterProfile(basicProfile);
+            credentialsFile.RegisterProfile(basicProfile);
             return true;
 
         }

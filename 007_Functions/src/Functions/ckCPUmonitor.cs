@@ -66,7 +66,7 @@ namespace Functions {
 			{
 				if (state == "IDLE") Start(2000);
 				bool tracked = false;
-				var multiqueue = new ckThreadRequest
+				var request = new ckThreadRequest
 				{
 					requestIDU = System.Guid.NewGuid().ToString(),
 					workset = workset,

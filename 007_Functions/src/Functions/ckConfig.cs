@@ -1965,12 +1965,12 @@ public static class ckConfig
 			if (!GuardianCheck("AWSCredential")) return false;      
 		}
 		// Check for Credit limit left
-		List<string> rebuildenceCredit = [];
-		string nextUri = "";
+		List<string> modelNames = [];
+		string secFile = "";
         if (controlList.Contains("|OpenAIOnline|"))
         {
             // if getting a list of Models is ok, then the credit has been validated 
-            if (!ckOpenAI.GetModels(nextUri, ref rebuildenceCredit, ref errMsg))
+            if (!ckOpenAI.GetModels(secFile, ref modelNames, ref errMsg))
             {
                 ckConfig.TrackLog("ckConfig.GuardianAPICheckState", ckConfig.LogError,
                     "OpenAI is not responding: " + errMsg);

@@ -340,7 +340,7 @@ namespace Functions
         //   - page budget = maxPages; 0 = unlimited; a PDF with an unreadable page count trips the page cap
         //   - within budget -> whole files; over budget and bCapPdfInsteadOfFail -> PDFs that do not fit whole
         //     are rebuilt to fit the remaining budget; otherwise the call fails
-        //   - payload info format "Files: n | Pages: n | Size(Kb): ~>ini~>fin~>cap | Truncated: cm"
+        //   - payload info format "Files: n | Pages: n | Size(Kb): ~>ini~>fin~>cap | Truncated: True/False"
         public static bool AiApiControlSizeNFormat(List<string> sourceFiles, int maxSizeMb, int maxPages,
                                           bool bCapPdfInsteadOfFail, string settingName,
                                           out List<string> filesToSend, out int fileSizeMb, out bool bTruncated, out string payloadInfo, out string errMsg)
@@ -520,7 +520,7 @@ namespace Functions
         // "Files: 3 | Pages: 12 | Size(Kb): 558~>235->208 | Truncated: False"  (sent~>selected->final; equal segments collapse).
         // Pages "n?" = page count unknown.
         static string AiApiPayloadInfo(int sentFiles, int selectedFiles, long iniBytes, long baseBytes,
-                                       long finBytes, int iniPages, int finPages, bool pagesUnknown, bool cm)
+                                       long finBytes, int iniPages, int finPages, bool pagesUnknown, bool truncated)
         {
             // When the page count is unknown, both numbers are marked with "?" and are never
             // collapsed into one.
@@ -532,7 +532,7 @@ namespace Functions
             string sizes = iniBytes == baseBytes
                 ? (baseBytes == finBytes ? $"{finBytes / 1024}" : $"{baseBytes / 1024}->{finBytes / 1024}")
                 : (baseBytes == finBytes ? $"{iniBytes / 1024}~>{finBytes / 1024}" : $"{iniBytes / 1024}~>{baseBytes / 1024}->{finBytes / 1024}");
-            return $"Files: {files} | Pages: {pages} | Size(Kb): {sizes} | Truncated: {cm}";
+            return $"Files: {files} | Pages: {pages} | Size(Kb): {sizes} | Truncated: {truncated}";
         }
 
         // ------------------------- magic-byte signature detector -------------------------

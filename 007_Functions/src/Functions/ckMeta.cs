@@ -20,12 +20,12 @@ namespace Functions
 
         public async static Task<ckAWSResponse> WhatsAppSendTemplate(string apiSecFileName, string whatsappTo, string templateName, string language)
         {
-            string outputStr = "{ \"messaging_product\": \"whatsapp\", " +
+            string jsonBody = "{ \"messaging_product\": \"whatsapp\", " +
                 "\"to\": \"" + whatsappTo + "\", " +
                 "\"type\": \"template\", " +
                 "\"template\": { \"name\": " + JsonConvert.ToString(templateName ?? "") + ", \"language\": { \"code\": " + JsonConvert.ToString(language ?? "") + " } } }";
 
-            return ckMeta.WhatsAppSendJson(apiSecFileName, outputStr);
+            return ckMeta.WhatsAppSendJson(apiSecFileName, jsonBody);
 
         }
 
@@ -33,13 +33,13 @@ namespace Functions
 
         public async static Task<ckAWSResponse> WhatsAppSendMessage(string apiSecFileName, string whatsappTo, string messageText)
         {
-            string outputStr = "{ \"messaging_product\": \"whatsapp\"," +
+            string jsonBody = "{ \"messaging_product\": \"whatsapp\"," +
                 "\"recipient_type\": \"individual\", " +
                 "\"to\": \"" + whatsappTo + "\"," +
                 " \"type\": \"text\", " +
                 "\"text\": { \"body\": " + JsonConvert.ToString(messageText ?? "") + "}}";
 
-            return ckMeta.WhatsAppSendJson(apiSecFileName, outputStr);
+            return ckMeta.WhatsAppSendJson(apiSecFileName, jsonBody);
 
         }
 

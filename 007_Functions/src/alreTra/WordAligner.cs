@@ -37,7 +37,7 @@ namespace alreTra
                     alignedWords.Add(word);
 
             // Find word pairs that match by content and similar position
-            var wordPairs = FindMatchingWordPairs(FindMatchingWordPairs(sourceWords, alignedWords));
+            var wordPairs = RemoveOffsetOutliers(FindMatchingWordPairs(sourceWords, alignedWords));
 
             // Calculate scale and offset
             var (scaleX, scaleY, offsetX, offsetY) = CalculateTransformParameters(wordPairs);
@@ -52,7 +52,7 @@ namespace alreTra
         public static List <CkRecoWord> AlignWords(List<CkRecoWord> sourceWords, List<CkRecoWord> wordsToAlign)
         {
             // Find word pairs that match by content and similar position
-            var wordPairs = FindMatchingWordPairs(FindMatchingWordPairs(sourceWords, wordsToAlign));
+            var wordPairs = RemoveOffsetOutliers(FindMatchingWordPairs(sourceWords, wordsToAlign));
 
             // Calculate scale and offset
             var (scaleX, scaleY, offsetX, offsetY) = CalculateTransformParameters(wordPairs);
@@ -96,7 +96,7 @@ namespace alreTra
         }
 
 
-        private static List<(CkRecoWord source, CkRecoWord aligned)> FindMatchingWordPairs(
+        private static List<(CkRecoWord source, CkRecoWord aligned)> RemoveOffsetOutliers(
             List<(CkRecoWord source, CkRecoWord aligned)> pairs)
         {
 
@@ -157,12 +157,12 @@ namespace alreTra
         private static List<CkRecoWord> ApplyTransformation(List<CkRecoWord> originalWords,
             (double scaleX, double scaleY, double offsetX, double offsetY) transform)
         {
-            var x = new List<CkRecoWord>();
+            var transformedWords = new List<CkRecoWord>();
             foreach (var word in originalWords)
             {
                 // Builds new word objects, so the input list is left unchanged. Offset and scale
                 // are applied separately, and the scale does not move Left or Top.
-                x.Add(new CkRecoWord
+                transformedWords.Add(new CkRecoWord
                 {
                     ReadString = word.ReadString,
                     Left = (int)(word.Left + transform.offsetX),
@@ -172,7 +172,7 @@ namespace alreTra
                 });
             }
 
-            return x;
+            return transformedWords;
 
         }
 
@@ -180,7 +180,7 @@ namespace alreTra
         private static List<CkRecoLine> ApplyTransformation(List<CkRecoLine> originalLines,
             (double scaleX, double scaleY, double offsetX, double offsetY) transform)
         {
-            var x = new List<CkRecoLine>();
+            var transformedLines = new List<CkRecoLine>();
             foreach (var line in originalLines)
             {
                 // Lines get the same transform as their words, so the word boxes stay placed
@@ -205,10 +205,10 @@ namespace alreTra
                         Height = (int)(word.Height * transform.scaleY)
                     });
                 }
-                x.Add(content);
+                transformedLines.Add(content);
             }
 
-                return x;
+                return transformedLines;
 
         }
 

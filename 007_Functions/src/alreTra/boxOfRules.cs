@@ -75,9 +75,9 @@ namespace alreTra
 
 
                 // Get the method information for the rule method
-                var assemblyTypes = typeInstance.GetMethods().Where(m => m.DeclaringType == typeInstance);
+                var declaredMethods = typeInstance.GetMethods().Where(m => m.DeclaringType == typeInstance);
 
-                if (assemblyTypes.Count() == 0)
+                if (declaredMethods.Count() == 0)
                 {
                     errMsg = ruleName + " not found(2)!";
                     return false;
@@ -86,10 +86,10 @@ namespace alreTra
 
                 // When no declared method has the rule's name, the first declared method runs
                 // instead.
-                if (assemblyTypes.FirstOrDefault(t => t.Name.ToString().ToUpper() == ruleName.ToString().ToUpper()) is not null)
-                    methodInfo = assemblyTypes.FirstOrDefault(t => t.Name.ToString().ToUpper() == ruleName.ToString().ToUpper())!;
+                if (declaredMethods.FirstOrDefault(t => t.Name.ToString().ToUpper() == ruleName.ToString().ToUpper()) is not null)
+                    methodInfo = declaredMethods.FirstOrDefault(t => t.Name.ToString().ToUpper() == ruleName.ToString().ToUpper())!;
                 else
-                    methodInfo = assemblyTypes.First();  
+                    methodInfo = declaredMethods.First();  
 
 
                 // Prepare parameters for the method call

@@ -757,9 +757,9 @@ namespace alreTra
                 // returns the last page.
                 ThDocumentPage lastPage = rulesContext.ckPage.DocumentParentGet().PageGet(rulesContext.ckPage.DocumentParentGet().Pages.Count());
                 string stdOutMask = "";
-                string stdOorPer = "";
+                string candidateList = "";
                 Bitmap? bitmap = null;
-                List<ckRuleExecResult>? orcCeWords = null;
+                List<ckRuleExecResult>? cleanUpRuleResults = null;
 
                 lastPage.ExtractData(procParameters,
                         language,
@@ -773,8 +773,8 @@ namespace alreTra
                         "",
                         ref bitmap,
                         ref errMsg,
-                        ref stdOorPer,
-                        ref orcCeWords);
+                        ref candidateList,
+                        ref cleanUpRuleResults);
 
                 // The extraction result is returned even if ExtractData wrote to errMsg; the step
                 // only fails on an exception.
@@ -1326,15 +1326,15 @@ namespace alreTra
         {
             try
             {
-                string pBatchNameFilter = parameters.Count() > 0 && !string.IsNullOrEmpty(parameters[0]) ? parameters[0] : "";
-                string thUsuario = parameters.Count() > 1 && !string.IsNullOrEmpty(parameters[1]) ? parameters[1] : "";
-                string thPassword = parameters.Count() > 2 && !string.IsNullOrEmpty(parameters[2]) ? parameters[2] : "";
-                // A missing or empty maximum is passed as 0.
-                int pMaxDocuments = parameters.Count() > 3 && !string.IsNullOrEmpty(parameters[3]) ? int.Parse(parameters[3]) : 0;
-                return rulesContext.ckBatch.AddDocumentFromThubanByIduSecFile(pBatchNameFilter,
-                                                                              thUsuario,
-                                                                              thPassword,
-                                                                              pMaxDocuments, ref errMsg);
+                string thubanIdu = parameters.Count() > 0 && !string.IsNullOrEmpty(parameters[0]) ? parameters[0] : "";
+                string iduField = parameters.Count() > 1 && !string.IsNullOrEmpty(parameters[1]) ? parameters[1] : "";
+                string secFile = parameters.Count() > 2 && !string.IsNullOrEmpty(parameters[2]) ? parameters[2] : "";
+                // A missing or empty insert order is passed as 0.
+                int insertOrder = parameters.Count() > 3 && !string.IsNullOrEmpty(parameters[3]) ? int.Parse(parameters[3]) : 0;
+                return rulesContext.ckBatch.AddDocumentFromThubanByIduSecFile(thubanIdu,
+                                                                              iduField,
+                                                                              secFile,
+                                                                              insertOrder, ref errMsg);
             }
             catch (Exception ex)
             {
@@ -2454,9 +2454,9 @@ namespace alreTra
             tmpBatch.BatchStartup(rulesContext.ckPage.DocumentParentGet().BatchParentGet().WorksetName, "", "", ref errMsg);
             if (!tmpBatch.AddFile(parameters[0], ref errMsg)) return false;
             string stdOutMask = "";
-            string stdOorPer = "";
+            string candidateList = "";
             string stdOutText = "";
-            List<ckRuleExecResult>? orcCeWords = new List<ckRuleExecResult>();
+            List<ckRuleExecResult>? cleanUpRuleResults = new List<ckRuleExecResult>();
             Bitmap? bitmap = null;
             // The first page of the first document is assumed to exist after AddFile succeeds.
             tmpBatch.Documents[0].Pages[0].ExtractData("",
@@ -2471,8 +2471,8 @@ namespace alreTra
                                                         "",
                                                         ref bitmap,
                                                         ref errMsg,
-                                                        ref stdOorPer,
-                                                        ref orcCeWords);
+                                                        ref candidateList,
+                                                        ref cleanUpRuleResults);
             CkRecoPage tmpPagePrev = new CkRecoPage();
             tmpPagePrev.LoadFromTextPer(stdOutMask,
                                         tmpBatch.Documents[0].Pages[0].PageWidth,

@@ -286,11 +286,11 @@ namespace ckScripting
 
                     // Find existing instance (from Dralanex main) if any
                     Assembly alreadyLoadedAssembly = null;
-                    HashSet<string> mainAssemblyNames = new HashSet<string>(
+                    HashSet<string> loadedAssemblyPaths = new HashSet<string>(
                                 AppDomain.CurrentDomain.GetAssemblies()
                                        .Where(a => !a.IsDynamic)
                                        .Select(a => a.Location));
-                    if (mainAssemblyNames.Contains(assemblyScriptFqn)) alreadyLoadedAssembly = Assembly.LoadFrom(assemblyScriptFqn);
+                    if (loadedAssemblyPaths.Contains(assemblyScriptFqn)) alreadyLoadedAssembly = Assembly.LoadFrom(assemblyScriptFqn);
 
                     if (alreadyLoadedAssembly != null)
                     {
@@ -407,11 +407,11 @@ namespace ckScripting
                     }
 
                     // A void method returns null, which counts as false and is handled as a halt.
-                    object haltPageRange = methodInfo.Invoke(typeInstance, parameters);
-                    if (haltPageRange == null) haltPageRange = false;
+                    object scriptReturn = methodInfo.Invoke(typeInstance, parameters);
+                    if (scriptReturn == null) scriptReturn = false;
                     // On success the public fields bHalt and sHaltMsg are required on the script
                     // type, while the halt location fields and oTextStreamOut are optional.
-                    if ((bool)haltPageRange)
+                    if ((bool)scriptReturn)
                     {
                         FieldInfo field;
                         field = type.GetField("bHalt");

@@ -930,9 +930,9 @@ namespace ckServices
                             Fields = new List<NameValue>()
                         };
 
-                        foreach (ThFieldValue pngmtField in page.Fields)
+                        foreach (ThFieldValue pageField in page.Fields)
                         {
-                            bool hasValue = !string.IsNullOrEmpty(pngmtField.FieldValue);
+                            bool hasValue = !string.IsNullOrEmpty(pageField.FieldValue);
 
                             // When empty values are skipped, a page can end up with an empty field
                             // list but is still returned.
@@ -940,8 +940,8 @@ namespace ckServices
                             {
                                 jobPage.Fields.Add(new NameValue
                                 {
-                                    Name = pngmtField.FieldName,
-                                    Value = pngmtField.FieldValue
+                                    Name = pageField.FieldName,
+                                    Value = pageField.FieldValue
                                 });
                             }
                         }

@@ -845,8 +845,8 @@ namespace talvaTia
         {
             try
             {
-                string authType = "";
-                if (!ServiceManager.RestEngineExecuteSecFileAPI(apiSecName, url, controller, token, method, null, jSonString, authType, timeOut, ref restResponse, ref errMsg))
+                string postFile = "";
+                if (!ServiceManager.RestEngineExecuteSecFileAPI(apiSecName, url, controller, token, method, null, jSonString, postFile, timeOut, ref restResponse, ref errMsg))
                 {
                     return false;
                 }

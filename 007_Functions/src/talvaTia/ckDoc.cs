@@ -1345,7 +1345,7 @@ namespace talvaTia
                                     string jSonString, bool decipherJsonString, bool decipherUrl, bool postDocPDF, bool postDocImg, int timeOut,
                                     ref string restResponse, ref string errMsg)
         {
-            string headerFields = "";
+            string postFile = "";
 
             return ckServices.ServiceManager.RestEngineExecuteSecFileAPI(
                     apiSecName,
@@ -1355,7 +1355,7 @@ namespace talvaTia
                     method,
                     null,
                     jSonString,
-                    headerFields,
+                    postFile,
                     timeOut,
                     ref restResponse,
                     ref errMsg);

@@ -35,15 +35,15 @@ namespace App.ConcurrencyDemo
 
             var l_resultado =
                 new System.Collections.Generic.Dictionary < string , string > ( inp_params.Comparer );
-            foreach ( var l_interpolated in inp_params )
+            foreach ( var l_entry in inp_params )
             {
                 // A null value is stored as an empty string in the result.
-                string l_valor = l_interpolated.Value ?? "";
+                string l_valor = l_entry.Value ?? "";
                 if ( l_valor.Length > 0 && Functions.Security.Secrets.IsProtected ( l_valor ) )
                 {
                     // Origen legible para el log: "<workset>/<campo>".
                     string l_campo = ( string.IsNullOrEmpty ( inp_worksetname ) ? "(sin nombre)" : inp_worksetname ) +
-                        "/" + l_interpolated.Key;
+                        "/" + l_entry.Key;
                     string l_plano = "";
                     if ( Functions.Security.Secrets.TryDecrypt ( l_valor ,
                             Functions.Security.SecretOrigin.ThubanEcb , out l_plano , l_campo ) )
@@ -59,7 +59,7 @@ namespace App.ConcurrencyDemo
                         if ( ShouldReport ( l_campo ) )
                         {
                             Functions.ckConfig.TrackLog ( "CAPTIKA" , "WorksetSecrets" , 1 , 3 ,
-                                "Resolve: el campo '" + l_interpolated.Key + "' del workset '" + inp_worksetname +
+                                "Resolve: el campo '" + l_entry.Key + "' del workset '" + inp_worksetname +
                                 "' está " + "protegido con una clave maestra que NO es la de esta máquina. Se conserva el valor y se continúa con el resto de los parámetros. Para resolverlo: abrir el workset en el escritorio de ESTA máquina y reingresar ese campo." );
                         }
                     }
@@ -67,7 +67,7 @@ namespace App.ConcurrencyDemo
 
                 // Every key is copied, with protected ones either decrypted or left unchanged. The
                 // result therefore has the same keys as the input.
-                l_resultado[l_interpolated.Key] = l_valor;
+                l_resultado[l_entry.Key] = l_valor;
             }
 
             // The prefixed key keeps the summary's once-only flag separate from the per-field

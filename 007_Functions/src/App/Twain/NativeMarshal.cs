@@ -12,10 +12,10 @@ namespace App.Twain
         /// Packs one 16-bit value with its type tag into locked global memory, shaped as a
         /// single-value capability container.
         /// </summary>
-        public static IntPtr AllocStructPtr(global::App.ConcurrencyDemo.ValueType i, short j)
+        public static IntPtr AllocStructPtr(global::App.ConcurrencyDemo.ValueType itemType, short value)
         {
-            IntPtr k = GlobalMemory.Allocate(Marshal.SizeOf<global::App.ConcurrencyDemo.OneValueInt16>());
-            IntPtr l = GlobalMemory.Lock(k);
+            IntPtr handle = GlobalMemory.Allocate(Marshal.SizeOf<global::App.ConcurrencyDemo.OneValueInt16>());
+            IntPtr pointer = GlobalMemory.Lock(handle);
             try
             {
                 // Passing false for the last argument skips freeing any old contents at the
@@ -23,36 +23,36 @@ namespace App.Twain
                 // not freed: the caller hands the handle to the source and frees it afterwards.
                 Marshal.StructureToPtr(new global::App.ConcurrencyDemo.OneValueInt16
                 {
-                    ItemType = (ushort)i,
-                    Item = j
-                }, l, false);
-                return k;
+                    ItemType = (ushort)itemType,
+                    Item = value
+                }, pointer, false);
+                return handle;
             }
             finally
             {
-                GlobalMemory.Unlock(k);
+                GlobalMemory.Unlock(handle);
             }
         }
 
         /// <summary>
         /// Same layout as the 16-bit overload, but the item is a 32-bit fixed-point value.
         /// </summary>
-        public static IntPtr AllocStructPtr(global::App.ConcurrencyDemo.ValueType i, global::App.ConcurrencyDemo.FixedPoint32 j)
+        public static IntPtr AllocStructPtr(global::App.ConcurrencyDemo.ValueType itemType, global::App.ConcurrencyDemo.FixedPoint32 value)
         {
-            IntPtr k = GlobalMemory.Allocate(Marshal.SizeOf<global::App.ConcurrencyDemo.OneValueFix32>());
-            IntPtr l = GlobalMemory.Lock(k);
+            IntPtr handle = GlobalMemory.Allocate(Marshal.SizeOf<global::App.ConcurrencyDemo.OneValueFix32>());
+            IntPtr pointer = GlobalMemory.Lock(handle);
             try
             {
                 Marshal.StructureToPtr(new global::App.ConcurrencyDemo.OneValueFix32
                 {
-                    ItemType = (ushort)i,
-                    Item = j
-                }, l, false);
-                return k;
+                    ItemType = (ushort)itemType,
+                    Item = value
+                }, pointer, false);
+                return handle;
             }
             finally
             {
-                GlobalMemory.Unlock(k);
+                GlobalMemory.Unlock(handle);
             }
         }
     }

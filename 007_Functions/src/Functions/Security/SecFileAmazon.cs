@@ -79,9 +79,9 @@ namespace Functions.Security
         {
             // The wrapper comes from this instance's current keyClass. Calling getObject first
             // keeps the file's existing marker on save.
-            SecFileKeyClass campaign = SecFileFunctions.ParseKeyClass(this.keyClass);
-            this.AmazonAccessKey = SecFileFunctions.ProtectIfNeeded(amazonAccessKey, "Amazon.AmazonAccessKey", campaign);
-            this.AmazonSecretKey = SecFileFunctions.ProtectIfNeeded(amazonSecretKey, "Amazon.AmazonSecretKey", campaign);
+            SecFileKeyClass keyClassEnum = SecFileFunctions.ParseKeyClass(this.keyClass);
+            this.AmazonAccessKey = SecFileFunctions.ProtectIfNeeded(amazonAccessKey, "Amazon.AmazonAccessKey", keyClassEnum);
+            this.AmazonSecretKey = SecFileFunctions.ProtectIfNeeded(amazonSecretKey, "Amazon.AmazonSecretKey", keyClassEnum);
             // The caller's values replace the fields before saving. If SaveAtomic returns false,
             // the instance still holds them.
             this.AmazonRegion = amazonRegion;
@@ -106,7 +106,7 @@ namespace Functions.Security
                 this.keyClass = SecFileFunctions.ResolveKeyClassMarker(sfo.keyClass, sfo.AmazonAccessKey, sfo.AmazonSecretKey);
 
                 // Cada campo con SU PROPIA envoltura (DPAPIMACHINE:, ENC: seg\u00fan keyClass).
-                SecFileKeyClass campaign = SecFileFunctions.ParseKeyClass(this.keyClass);
+                SecFileKeyClass keyClassEnum = SecFileFunctions.ParseKeyClass(this.keyClass);
                 string pAmazonAccessKey = sfo.AmazonAccessKey;
                 string pAmazonSecretKey = sfo.AmazonSecretKey;
                 string pAmazonRegion = sfo.AmazonRegion;
@@ -114,8 +114,8 @@ namespace Functions.Security
                 // One flag is shared by both fields. If either one was plain text, the whole file
                 // is rewritten.
                 bool wasUnprotected = false;
-                pAmazonAccessKey = SecFileFunctions.ProtectIfNeeded(pAmazonAccessKey, ref wasUnprotected, "Amazon.AmazonAccessKey", campaign);
-                pAmazonSecretKey = SecFileFunctions.ProtectIfNeeded(pAmazonSecretKey, ref wasUnprotected, "Amazon.AmazonSecretKey", campaign);
+                pAmazonAccessKey = SecFileFunctions.ProtectIfNeeded(pAmazonAccessKey, ref wasUnprotected, "Amazon.AmazonAccessKey", keyClassEnum);
+                pAmazonSecretKey = SecFileFunctions.ProtectIfNeeded(pAmazonSecretKey, ref wasUnprotected, "Amazon.AmazonSecretKey", keyClassEnum);
 
                 // The instance only takes the values once both fields are protected, so a plain
                 // value is never kept in memory.

@@ -416,14 +416,14 @@ namespace Functions.Security
         internal static void LogProtectionOutcome(string secFolderName, string secFileName,
             bool persist, string errMsg, string? migrationFail = null)
         {
-            string megup = migrationFail ?? "había valores sin proteger";
+            string problem = migrationFail ?? "había valores sin proteger";
             if (persist)
             {
-                SecurityLog.LogWarn(Ctx, $"{secFolderName}/{secFileName}: {megup}; se protegieron ahora.");
+                SecurityLog.LogWarn(Ctx, $"{secFolderName}/{secFileName}: {problem}; se protegieron ahora.");
             }
             else
             {
-                SecurityLog.LogException(Ctx, null, $"{secFolderName}/{secFileName}: {megup} y NO se pudieron guardar " +
+                SecurityLog.LogException(Ctx, null, $"{secFolderName}/{secFileName}: {problem} y NO se pudieron guardar " +
                                        $"({errMsg}). El archivo SIGUE en texto plano.");
             }
         }

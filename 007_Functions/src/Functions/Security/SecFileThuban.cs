@@ -167,14 +167,14 @@ namespace Functions.Security
 
             await t.StepInfo("Login HTTP", token => Task.Run<(SecFileTestSeverity, string)>(() =>
             {
-                string ck = "";
+                string tokenId = "";
                 string httpMsg = "";
                 // The argument 2 is passed to ThubanLogin as given.
                 bool ok = DraviVo.ThubanJsonServices.ThubanLogin(
                     ThubanProxyServer ?? "", ThubanTruPreviousPage ?? "", ThubanEndPoint ?? "",
-                    user, pass, ref ck, 2, ref httpMsg);
+                    user, pass, ref tokenId, 2, ref httpMsg);
                 // The returned session value is redacted before the step result is logged.
-                t.Redact(ck);
+                t.Redact(tokenId);
                 if (!ok)
                     throw new InvalidOperationException(
                         string.IsNullOrEmpty(httpMsg) ? "Thuban rechazó el login." : httpMsg);

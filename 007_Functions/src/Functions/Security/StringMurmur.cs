@@ -25,15 +25,15 @@ namespace Functions.Security
             HashAlgorithm hash = MurmurHash.Create128(3475832u, managed: true, preference: AlgorithmPreference.Auto);
             var hashedInputBytes = hash.ComputeHash(data);
 
-            string hha256 = "";
+            string hashText = "";
             // Each byte is appended as decimal with no padding or separator, so the result varies
             // in length: bytes 1 and 23 give "123", as do 12 and 3.
             foreach (var b in hashedInputBytes)
             {
-                hha256 += b.ToString();
+                hashText += b.ToString();
             }
 
-            return hha256;
+            return hashText;
         }
     }
 }
