@@ -292,7 +292,7 @@ Partial Public Class ObdeRo
 
 
             Else
-                sEndPoint = $"[SecFile]:{cmbThubanInputMode.Text}"
+                sEndPoint = SQL_SECFILE_PREFIX & cmbThubanInputMode.Text
             End If
             ' Both lists are cleared before querying, so a failed check leaves them empty.
             cmbThubanInputFieldsCriteriaClass.Items.Clear()

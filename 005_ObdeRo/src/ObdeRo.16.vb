@@ -358,7 +358,7 @@ Caso_ThubanExecSp:
             End If
 
             Dim sHttpProxyServer As String = ""
-            Dim sHerePrevHTTPURL As String = ""
+            Dim sHttpPreviousURL As String = ""
             Dim sHttpEndPoint As String = ""
             Dim sThubanHttpUser As String = ""
             Dim sThubanHTTPPassword As String = ""
@@ -375,14 +375,14 @@ Caso_ThubanExecSp:
                 End If
 
                 sHttpProxyServer = oUserCredentials.ElvenixHttpProxyServer
-                sHerePrevHTTPURL = oUserCredentials.ElvenixHttpPreviousURL
+                sHttpPreviousURL = oUserCredentials.ElvenixHttpPreviousURL
                 sHttpEndPoint = oUserCredentials.ElvenixHttpEndPoint
                 sThubanHttpUser = oUserCredentials.ElvenixHttpUser
                 sThubanHTTPPassword = oUserCredential.oAddressBook.DecodeConfig(oUserCredentials.ElvenixHTTPPassword)
 
             Else
                 sHttpProxyServer = ""
-                sHerePrevHTTPURL = ""
+                sHttpPreviousURL = ""
                 sHttpEndPoint = SQL_SECFILE_PREFIX & cmbThubanPublishMode.Text
                 sThubanHttpUser = ""
                 sThubanHTTPPassword = ""
@@ -391,7 +391,7 @@ Caso_ThubanExecSp:
 
             Dim oThDoc As ThDocument
 
-            If Not ThubanJsonServices.thubanDocumentNew(sHttpProxyServer, sHerePrevHTTPURL, sHttpEndPoint, sThubanHttpUser, sThubanHTTPPassword, txt_Thuban_Class.Text, oThDoc, 3, sErr) Then
+            If Not ThubanJsonServices.thubanDocumentNew(sHttpProxyServer, sHttpPreviousURL, sHttpEndPoint, sThubanHttpUser, sThubanHTTPPassword, txt_Thuban_Class.Text, oThDoc, 3, sErr) Then
                 ShowMsg("No es posible conectarse al servidor de Thuban para recuperar configuración de la clase: " & txt_Thuban_Class.Text & vbNewLine & "ErrDetail: " & sErr, MessageBoxButtons.OK, "Dralanex Software", False)
                 Exit Sub
             End If

@@ -517,7 +517,7 @@ Partial Public Class ObdeRo
 
             ' Obtener los Idu de las lsitas seleccionadas
             For Each oItem As Object In oListView.SelectedItems
-                Dim sIdu = CStr(CType(oItem, ListViewItem).SubItems(iColumnIDU).Text)
+                Dim sIdu = CType(oItem, ListViewItem).SubItems(iColumnIDU).Text
                 ' Import stops at the first failure. Documents already added stay in the batch.
                 If Not Me.oThThumbs.oThBatch.AddDocumentFromThubanByIdu("", sIdu, oCaptureThubanSettings.FieldsBringThis, oCaptureThubanSettings.FieldIDU, "", "", SQL_SECFILE_PREFIX & oCaptureThubanSettings.SecFile, "", "", 0, 1, sMsg) Then ShowMsg(sMsg, MessageBoxButtons.OK, "Dralanex Software", 0) : Exit For
             Next

@@ -190,8 +190,8 @@ Partial Public Class ObdeRo
                     ' The FTP input tab stays only when WinSCP.exe sits in the same folder as the
                     ' running executable.
                     Dim winScpPath = String.Concat(My.Computer.FileSystem.GetDirectoryInfo(Application.ExecutablePath).Parent.FullName, "\WinSCP.exe")
-                    Dim fileInfoObject = My.Computer.FileSystem.FileExists(winScpPath)
-                    If fileInfoObject = False Then
+                    Dim bWinScpExists = My.Computer.FileSystem.FileExists(winScpPath)
+                    If bWinScpExists = False Then
                         TabConfigWorksetConfig.TabPages.Remove(Page)
                     End If
                 End If

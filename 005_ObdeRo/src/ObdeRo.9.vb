@@ -82,7 +82,7 @@ Partial Public Class ObdeRo
     Private Sub DispatchScannedPage(ByVal bm As Bitmap, ByVal bIsNewScanJob As Boolean) Handles oThTwain.TwainPageScanned
         Try
             If bm Is Nothing Then
-                Functions.ckConfig.TrackLog("ckDesktop", CInt("1"), "ThreadTaskScanPage null bitmap, skipping")
+                Functions.ckConfig.TrackLog("ckDesktop", 1, "ThreadTaskScanPage null bitmap, skipping")
                 Return
             End If
             ' An active scan queue takes precedence over both invoke modes, so _scanForceInvoke
@@ -103,7 +103,7 @@ Partial Public Class ObdeRo
         Catch ex As Exception
             ' Failures are logged and not rethrown, so one bad page never ends the scanning
             ' thread.
-            Functions.ckConfig.TrackLog("ckDesktop", CInt("1"), $"ThreadTaskScanPage: {ex.Message}")
+            Functions.ckConfig.TrackLog("ckDesktop", 1, $"ThreadTaskScanPage: {ex.Message}")
         End Try
     End Sub
 
@@ -115,11 +115,11 @@ Partial Public Class ObdeRo
                                Try
                                    Scanning_End()
                                Catch ex As Exception
-                                   Functions.ckConfig.TrackLog("ckDesktop", CInt("1"), $"ThreadTaskScanClose.Scanning_End err: {ex.Message}")
+                                   Functions.ckConfig.TrackLog("ckDesktop", 1, $"ThreadTaskScanClose.Scanning_End err: {ex.Message}")
                                End Try
                            End Sub)
         Catch ex As Exception
-            Functions.ckConfig.TrackLog("ckDesktop", CInt("1"), $"ThreadTaskScanClose.Outer err: {ex.Message}")
+            Functions.ckConfig.TrackLog("ckDesktop", 1, $"ThreadTaskScanClose.Outer err: {ex.Message}")
         End Try
     End Sub
 

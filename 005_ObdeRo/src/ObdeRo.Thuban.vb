@@ -418,7 +418,7 @@ LoadMonitor:
             ' AndAlso binds tighter than OrElse. Publishing is refused when there are no
             ' documents, or when there are no pages and documents without pages are not allowed.
             ' Example: 3 documents with 0 pages are refused unless that box is checked.
-            If CStr(oThThumbs.BatchDocumentsCount) = 0 OrElse pagesCount = 0 AndAlso Not chk_OutputAllowDocsWithoutPages.Checked Then
+            If oThThumbs.BatchDocumentsCount = 0 OrElse pagesCount = 0 AndAlso Not chk_OutputAllowDocsWithoutPages.Checked Then
                 ShowMsg(ckLocalizations.BatchRelease_BatchNotReleased & vbNewLine & ckLocalizations.TelmerenScanDesktopText18, MessageBoxButtons.OK, "Dralanex Software", 0)
                 Return False
             End If

@@ -143,7 +143,7 @@ Partial Public Class ObdeRo
     ''' </summary>
     Public oThubanWorksetCacheRobot As System.Collections.Generic.Dictionary(Of String, System.Threading.Tasks.Task)
 
-    '#131 New Cancel method with threading 
+    ' Cancel method with threading
     ''' <summary>
     ''' Kept separate from _scanCts, so cancelling one source does not cancel the other.
     ''' </summary>

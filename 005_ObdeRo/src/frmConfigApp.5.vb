@@ -317,41 +317,41 @@ Partial Public Class frmConfigApp
                 ' RootPathGet is joined to the folder name without a separator, so it must end
                 ' with a backslash. Missing folders are created so the directory listings below do
                 ' not throw.
-                If Not My.Computer.FileSystem.DirectoryExists(ckConfig.RootPathGet() + CType(Folder, System.Windows.Forms.TreeNode).Text) Then
-                    My.Computer.FileSystem.CreateDirectory(ckConfig.RootPathGet() + CType(Folder, System.Windows.Forms.TreeNode).Text)
+                If Not My.Computer.FileSystem.DirectoryExists(ckConfig.RootPathGet() + Folder.Text) Then
+                    My.Computer.FileSystem.CreateDirectory(ckConfig.RootPathGet() + Folder.Text)
                 End If
-                strInstancePath = CType(Folder, Windows.Forms.TreeNode).Text
+                strInstancePath = Folder.Text
                 Select Case strInstancePath
                     Case Is = "ImageTemplates"
-                        For Each foundDirectory As String In My.Computer.FileSystem.GetDirectories(ckConfig.RootPathGet() + CType(Folder, Windows.Forms.TreeNode).Text)
+                        For Each foundDirectory As String In My.Computer.FileSystem.GetDirectories(ckConfig.RootPathGet() + Folder.Text)
                             ' Text is the folder name shown in the tree; Tag keeps the full path
                             ' that ConfigTreeCheck compares against.
-                            CType(Folder, Windows.Forms.TreeNode).Nodes.Add(My.Computer.FileSystem.GetFileInfo(foundDirectory).Name).Tag = foundDirectory.ToString
+                            Folder.Nodes.Add(My.Computer.FileSystem.GetFileInfo(foundDirectory).Name).Tag = foundDirectory.ToString
                         Next
                     Case Is = "SecFiles"
-                        For Each SiteDirectory As String In My.Computer.FileSystem.GetDirectories(ckConfig.RootPathGet() + CType(Folder, Windows.Forms.TreeNode).Text)
+                        For Each SiteDirectory As String In My.Computer.FileSystem.GetDirectories(ckConfig.RootPathGet() + Folder.Text)
                             For Each ClientDirectory As String In System.IO.Directory.GetFiles(SiteDirectory)
-                                CType(Folder, Windows.Forms.TreeNode).Nodes.Add(My.Computer.FileSystem.GetFileInfo(SiteDirectory).Name + "\" + My.Computer.FileSystem.GetFileInfo(ClientDirectory).Name).Tag = ClientDirectory.ToString
+                                Folder.Nodes.Add(My.Computer.FileSystem.GetFileInfo(SiteDirectory).Name + "\" + My.Computer.FileSystem.GetFileInfo(ClientDirectory).Name).Tag = ClientDirectory.ToString
                             Next ' ClientDirectory
                         Next 'SiteDirectory
                     Case Is = "Demos"
-                        For Each foundDirectory As String In My.Computer.FileSystem.GetDirectories(ckConfig.RootPathGet() + CType(Folder, Windows.Forms.TreeNode).Text)
-                            CType(Folder, Windows.Forms.TreeNode).Nodes.Add(My.Computer.FileSystem.GetFileInfo(foundDirectory).Name).Tag = foundDirectory.ToString
+                        For Each foundDirectory As String In My.Computer.FileSystem.GetDirectories(ckConfig.RootPathGet() + Folder.Text)
+                            Folder.Nodes.Add(My.Computer.FileSystem.GetFileInfo(foundDirectory).Name).Tag = foundDirectory.ToString
                         Next
                     Case Is = "AppUpdate"
                         ' This node lists the files next to the running executable, not the
                         ' AppUpdate folder created above, and tags each node with the file's full
                         ' path.
                         For Each foundFile As String In My.Computer.FileSystem.GetFiles(My.Computer.FileSystem.GetFileInfo(Application.ExecutablePath).DirectoryName)
-                            CType(Folder, Windows.Forms.TreeNode).Nodes.Add(My.Computer.FileSystem.GetFileInfo(foundFile).Name).Tag = foundFile.ToString
+                            Folder.Nodes.Add(My.Computer.FileSystem.GetFileInfo(foundFile).Name).Tag = foundFile.ToString
                         Next
                     Case Else
-                        For Each foundFile As String In My.Computer.FileSystem.GetFiles(ckConfig.RootPathGet() + CType(Folder, Windows.Forms.TreeNode).Text)
+                        For Each foundFile As String In My.Computer.FileSystem.GetFiles(ckConfig.RootPathGet() + Folder.Text)
                             ' Case Else covers Batches, Workbenches, Customize and
                             ' DigitalSignatures. Only .XML files are listed, and ToUpper lets
                             ' "a.xml" match too.
                             If My.Computer.FileSystem.GetFileInfo(foundFile).Extension.ToUpper = ".XML" Then 'accepting only string "XML"
-                                CType(Folder, Windows.Forms.TreeNode).Nodes.Add(My.Computer.FileSystem.GetFileInfo(foundFile).Name).Tag = foundFile.ToString
+                                Folder.Nodes.Add(My.Computer.FileSystem.GetFileInfo(foundFile).Name).Tag = foundFile.ToString
                             End If
                         Next
                 End Select

@@ -520,12 +520,12 @@ Partial Public Class frmConfigApp
             txtAPIClientId.Text = oItem.Text
             txtAPIClientDescription.Text = oItem.SubItems(1).Text
 
-            Dim sWorksets As String = CStr(oItem.SubItems(2).Text)
+            Dim sWorksets As String = oItem.SubItems(2).Text
             ' An empty worksets column is the "all worksets" state.
             chkAPIClientAllWorksets.Checked = (sWorksets.Trim() = "")
             FillApiClientWorksets(sWorksets)
 
-            Dim sExpires As String = CStr(oItem.SubItems(3).Text)
+            Dim sExpires As String = oItem.SubItems(3).Text
             chkAPIClientNoExpiry.Checked = (sExpires.Trim() = "")
             Dim dtExpires As Date
             ' The stored instant is the last second of the picked day, so parsing it and taking

@@ -235,12 +235,12 @@ Public Class frmLogin
             Dim iLenI As Integer = filterSring.Properties("memberOf").Count - 1
             For iI = 0 To iLenI
                 Dim temp As String = filterSring.Properties("memberOf")(iI)
-                Dim matchString As Object = temp.IndexOf("=", 1)
-                Dim matchChar = temp.IndexOf(",", 1)
-                If matchString = -1 Then
+                Dim equalsPos As Object = temp.IndexOf("=", 1)
+                Dim commaPos = temp.IndexOf(",", 1)
+                If equalsPos = -1 Then
                     Return Nothing
                 Else
-                    groupNames.Append(temp.Substring(matchString + 1, (matchChar - matchString) - 1))
+                    groupNames.Append(temp.Substring(equalsPos + 1, (commaPos - equalsPos) - 1))
                     groupNames.Append("|")
                 End If
             Next

@@ -40,14 +40,14 @@ Public Class frmWelcomePage
     End Sub
 
     Private Sub btnDemoPrimary_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnDemoPrimary.Click
-        Dim der As String = ""
+        Dim sErrMsg As String = ""
         Try
             ' The form stays disabled while the cloud sync runs, and Finally re-enables it after
             ' an early Return or an exception.
             Me.Enabled = False
-            If (Not (ThImgOps.ThGdip.DralanexConfigSyncronizeDralanexCloud("ElvenixCloudDemos", "ARG-FACT-AFIP", "", True, der))) Then
+            If (Not (ThImgOps.ThGdip.DralanexConfigSyncronizeDralanexCloud("ElvenixCloudDemos", "ARG-FACT-AFIP", "", True, sErrMsg))) Then
                 ' A failed sync with an empty message returns without telling the user.
-                If (Not (der = "")) Then Functions.ckConfig.UiShowMsg(der, System.Windows.Forms.MessageBoxButtons.OK, "Captika Software", 0)
+                If (Not (sErrMsg = "")) Then Functions.ckConfig.UiShowMsg(sErrMsg, System.Windows.Forms.MessageBoxButtons.OK, "Captika Software", 0)
                 Return
             End If
 
@@ -73,8 +73,8 @@ Public Class frmWelcomePage
         Try
 
             ' Modal, unlike btnViewAllDemos, which opens the same screen modeless.
-            Dim sender2 As New frmConfigApp(CType(Me.Owner, ObdeRo)) With {.bShowDemosDownload = True}
-            sender2.ShowDialog(Me.Owner)
+            Dim frmDemos As New frmConfigApp(CType(Me.Owner, ObdeRo)) With {.bShowDemosDownload = True}
+            frmDemos.ShowDialog(Me.Owner)
         Catch ex As Exception
 
         End Try

@@ -20,8 +20,7 @@ Public Class frmUpdateMain
             Dim oFile As System.IO.FileInfo
             Dim currentfileName As String = ""
             Dim currentPathName As String = ""
-            Dim errorMsg As String = ""
-            Dim pid As Long = 0
+            Dim waitCount As Long = 0
 
             Dim counter As Integer
             Refresh()
@@ -29,10 +28,10 @@ Public Class frmUpdateMain
 
             lblUpdateData.Text = "Esperando cerrar Dralanex..."
             While ProcessRunning("Dralanex")
-                pid += 1
+                waitCount += 1
                 System.Threading.Thread.Sleep(1000)
                 Application.DoEvents()
-                If pid > 10 Then
+                If waitCount > 10 Then
                     ShowMsg("Debe cerrar el programa Dralanex para poder completar la actualizacion!", MsgBoxStyle.Information, "Dralanex Update")
                     End
                 End If
@@ -42,10 +41,10 @@ Public Class frmUpdateMain
             While ProcessRunning("PrilaBex")
                 ' The counter carries over from the first wait, so both waits together give up
                 ' after about 11 one-second checks.
-                pid += 1
+                waitCount += 1
                 System.Threading.Thread.Sleep(1000)
                 Application.DoEvents()
-                If pid > 10 Then
+                If waitCount > 10 Then
                     ShowMsg("Debe cerrar el servicio DralanexService para poder completar la actualizacion!", MsgBoxStyle.Information, "Dralanex Update")
                     End
                 End If
@@ -96,8 +95,7 @@ Public Class frmUpdateMain
                         oFile = Nothing
                     End If
                 Catch ex As Exception
-                    errorMsg = ex.Message
-                    ShowMsg("ZalraTec: Error actualizando: " & foundFile & " Err: " & errorMsg, MsgBoxStyle.Information, "Dralanex Update")
+                    ShowMsg("ZalraTec: Error actualizando: " & foundFile & " Err: " & ex.Message, MsgBoxStyle.Information, "Dralanex Update")
                     End
                 End Try
             Next
@@ -105,9 +103,7 @@ Public Class frmUpdateMain
             lblUpdateData.Text = "Software actualizado con exito!"
             Shell(My.Computer.FileSystem.GetFileInfo(Application.ExecutablePath).DirectoryName & IO.Path.DirectorySeparatorChar & "Dralanex.exe", AppWinStyle.MinimizedFocus, False)
         Catch ex As Exception
-            Dim err As String
-            err = ex.Message
-            ShowMsg("Error al intentar actualizar " & currentPath & " : " & err, MsgBoxStyle.Information, "Dralanex Update")
+            ShowMsg("Error al intentar actualizar " & currentPath & " : " & ex.Message, MsgBoxStyle.Information, "Dralanex Update")
         Finally
             End
         End Try
