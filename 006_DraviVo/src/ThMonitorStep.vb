@@ -14,10 +14,10 @@ Partial Public Class ThMonitorStep
     Public bIsUpdating As Boolean = False
     Public ReadOnly Property sDataColumns As List(Of String)
         Get
-            Dim lol As ColumnHeader
+            Dim colHeader As ColumnHeader
             Dim vc As New List(Of String)
-            For Each lol In oListView.Columns
-                vc.Add(lol.Text)
+            For Each colHeader In oListView.Columns
+                vc.Add(colHeader.Text)
             Next
             Return vc
         End Get

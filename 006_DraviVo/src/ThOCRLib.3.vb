@@ -362,12 +362,11 @@ Partial Public Class ThOCRLib
                             Return False
                         End If
                     Case "CandidatosAgregarPorMascaraRegEx", "CandidatesAddByMaskRegEx"
-                        Dim mStrm As String = txtParms
                         ' Each match is added as a candidate and the stream itself is not changed;
                         ' the pattern is txtParms. A match that runs past five seconds throws
                         ' RegexMatchTimeoutException, which ends the whole run through the outer
                         ' Catch.
-                        For Each itemRegex As Match In Regex.Matches(textStream, mStrm, RegexOptions.None, TimeSpan.FromSeconds(5))
+                        For Each itemRegex As Match In Regex.Matches(textStream, txtParms, RegexOptions.None, TimeSpan.FromSeconds(5))
                             If itemRegex.Success AndAlso itemRegex.Value <> "" Then IncrementFieldCounter(ruleContext.candidates, itemRegex.Value)
                         Next
                     Case "CandidatosListar", "CandidateGetList"

@@ -795,9 +795,7 @@ Public Class ThPageViewer
     End Sub
 
     Private Sub btnSelectionGoto_Click(sender As Object, e As EventArgs) Handles btnSelectionGoto.Click
-        Dim dimenssions As Rectangle
-        dimenssions = New Rectangle(oThPictureBox.SelectionBoxObj.X, oThPictureBox.SelectionBoxObj.Y, oThPictureBox.SelectionBoxObj.Width, oThPictureBox.SelectionBoxObj.Height)
-        ImageZoomToRectangle(dimenssions)
+        ImageZoomToRectangle(New Rectangle(oThPictureBox.SelectionBoxObj.X, oThPictureBox.SelectionBoxObj.Y, oThPictureBox.SelectionBoxObj.Width, oThPictureBox.SelectionBoxObj.Height))
     End Sub
     Private Sub btnOCR_Click(sender As Object, e As EventArgs) Handles btnSelectionOCR.Click
         ' A Nothing language fails the = "" test as empty and becomes the default library. Neither

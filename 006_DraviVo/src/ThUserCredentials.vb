@@ -644,7 +644,7 @@ Public Class ThUserCredentials
                         End If
 
                         Dim directoryEntry2 As DirectoryEntry = result.GetDirectoryEntry
-                        Dim NumGroups As Integer = CType(result.Properties((CType(("memberOf"), String))), ResultPropertyValueCollection).Count
+                        Dim NumGroups As Integer = result.Properties("memberOf").Count
                         Dim fGroup As String = ""
                         Dim comma As Int32 = -1
                         Dim equal As Int32 = -1
@@ -652,7 +652,7 @@ Public Class ThUserCredentials
                         Dim bGrpAllowed As Boolean = False
                         ' Try to find groups for domain or local computer
                         For grp = 0 To NumGroups - 1
-                            fGroup = CType(result.Properties((CType(("memberOf"), String)))(grp), String)
+                            fGroup = CType(result.Properties("memberOf")(grp), String)
                             equal = fGroup.IndexOf("=", 1)
                             comma = fGroup.IndexOf(",", 1)
                             If equal = -1 Then Exit For
@@ -1911,7 +1911,7 @@ CheckThreads:
     Public Function WorksetProcessAsyncFileSystemBase(ByRef ckBatch As ThBatch, ByRef toStage As String, ByRef errMsg As String) As Boolean
         Try
             Dim sBatchName As String
-            Dim iddu As String = ckBatch.WorkingPath
+            Dim inputFilePath As String = ckBatch.WorkingPath
             Dim worksetName As String = ckBatch.WorksetName
             Dim captureFilter As String = "File"
             If ckBatch.BatchName = "" Then
@@ -1923,7 +1923,7 @@ CheckThreads:
 
             If Not ckBatch.BatchStartup(worksetName, "JobsTemp", sBatchName, errMsg) Then
                 errMsg = "WorksetProcess.Startup: " & errMsg
-                WorksetProcessError(errMsg, ckBatch, captureFilter, iddu, True, True, errMsg)
+                WorksetProcessError(errMsg, ckBatch, captureFilter, inputFilePath, True, True, errMsg)
                 Return False
             End If
             ckBatch.WorkingPath = Path.Combine(RootPathGet(), "JobsTemp", ckBatch.BatchName) & Path.DirectorySeparatorChar
@@ -1932,7 +1932,7 @@ CheckThreads:
 
             Dim sReprocessTimer As String = ""
             ckBatch.BatchGetConfig(worksetName, "nupServiceReprocessTimer", sReprocessTimer, errMsg)
-            If Not ckWorksetProcess.BlackListCheck(worksetName, iddu, ckBatch.BatchName, ParseReprocessTimer(sReprocessTimer), False, errMsg) Then
+            If Not ckWorksetProcess.BlackListCheck(worksetName, inputFilePath, ckBatch.BatchName, ParseReprocessTimer(sReprocessTimer), False, errMsg) Then
                 ckBatch.BatchDelete(True, errMsg)
                 Return False
             End If
@@ -1942,23 +1942,23 @@ CheckThreads:
             oFileSystemSettings.bInputDeleteOnImport = False
 
 
-            Dim captureResult As Boolean = ckBatch.AddFile(iddu, oFileSystemSettings, errMsg) 'Add to a batch a file
+            Dim captureResult As Boolean = ckBatch.AddFile(inputFilePath, oFileSystemSettings, errMsg) 'Add to a batch a file
             If captureResult AndAlso ckBatch.Documents.Count = 0 Then
                 ' Empty media file
                 If ckBatch.BatchDelete(True, errMsg) Then
                     ckBatch = Nothing
                 Else
                     errMsg = "WorksetProcess.Capture: " & errMsg
-                    DralanexTrackLog("DRALANEX", "WorksetProcess.Capture", 1, 1, "Workset: " & worksetName & " Batch: " & sBatchName & " FileName: " & iddu & " Error: " & errMsg)
+                    DralanexTrackLog("DRALANEX", "WorksetProcess.Capture", 1, 1, "Workset: " & worksetName & " Batch: " & sBatchName & " FileName: " & inputFilePath & " Error: " & errMsg)
                 End If
                 Return True
             End If
-            If captureResult AndAlso iddu = "" Then
+            If captureResult AndAlso inputFilePath = "" Then
                 captureResult = False
                 errMsg = "WorksetProcess.Capture: Unable to captured ItemID"
             End If
             If Not captureResult Then
-                WorksetProcessError(errMsg, ckBatch, captureFilter, iddu, True, True, errMsg)
+                WorksetProcessError(errMsg, ckBatch, captureFilter, inputFilePath, True, True, errMsg)
                 Return False
             End If
             If toStage = "CAPTURE" Then
@@ -1970,7 +1970,7 @@ CheckThreads:
             Dim iNoImages As Integer = 0
             Dim sValidationMsg As String = ""
             If Not ckBatch.BatchValidate(0, errMsg, iNoPages, iNoImages, sValidationMsg) Then
-                WorksetProcessError(errMsg, ckBatch, captureFilter, iddu, True, True)
+                WorksetProcessError(errMsg, ckBatch, captureFilter, inputFilePath, True, True)
                 Return False
             End If
             If toStage = "VALIDATE" Then
@@ -1983,18 +1983,18 @@ CheckThreads:
             End If
 
             If Not ckBatch.BatchPublish("", iNoPages, iNoImages, sValidationMsg, errMsg) Then
-                WorksetProcessError(errMsg, ckBatch, captureFilter, iddu, True, True, errMsg)
+                WorksetProcessError(errMsg, ckBatch, captureFilter, inputFilePath, True, True, errMsg)
                 Return False
             End If
 
             'Manejo de la persistencia
-            If File.Exists(iddu) Then
-                File.Delete(iddu)
-                If File.Exists(iddu) Then
-                    DralanexTrackLog("DRALANEX", NameOf(WorksetProcess), 5, 1, "Workset: " & worksetName & " Batch: " & sBatchName & " FileName: " & iddu & " Error: procesed file deletion failed")
+            If File.Exists(inputFilePath) Then
+                File.Delete(inputFilePath)
+                If File.Exists(inputFilePath) Then
+                    DralanexTrackLog("DRALANEX", NameOf(WorksetProcess), 5, 1, "Workset: " & worksetName & " Batch: " & sBatchName & " FileName: " & inputFilePath & " Error: procesed file deletion failed")
                 End If
             Else
-                DralanexTrackLog("DRALANEX", "WorksetProces", 5, 5, "Workset: " & worksetName & " Batch: " & sBatchName & " FileName: " & iddu & " Error: procesed file don't exists to be deleted")
+                DralanexTrackLog("DRALANEX", "WorksetProces", 5, 5, "Workset: " & worksetName & " Batch: " & sBatchName & " FileName: " & inputFilePath & " Error: procesed file don't exists to be deleted")
 
             End If
             'Eliminar batch
@@ -2002,7 +2002,7 @@ CheckThreads:
                 ckBatch = Nothing
             Else
                 errMsg = "WorksetProcess.Delete: " & errMsg
-                DralanexTrackLog("DRALANEX", NameOf(WorksetProcess), 1, 1, "Workset: " & worksetName & " Batch: " & sBatchName & " FileName: " & iddu & " Error: " & errMsg)
+                DralanexTrackLog("DRALANEX", NameOf(WorksetProcess), 1, 1, "Workset: " & worksetName & " Batch: " & sBatchName & " FileName: " & inputFilePath & " Error: " & errMsg)
             End If
 
             Return True

@@ -1080,8 +1080,7 @@ Public Class ThubanJsonServices
             Dim oDataTable As New DataTable("RESULT")
             Dim oTFV As New ThFieldValue
 
-            Dim sToken As Guid = Guid.NewGuid()
-            Dim sTokenID As String = sToken.ToString()
+            Dim sTokenID As String = Guid.NewGuid().ToString()
 
             For Each oJResult In oResult.Children()
                 oTFV.FieldName = oJResult.SelectToken("key")

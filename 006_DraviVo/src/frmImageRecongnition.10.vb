@@ -464,7 +464,7 @@ Partial Public Class frmImageRecongnition
     Private Sub cmbFieldList_DrawItem(sender As Object, e As System.Windows.Forms.DrawItemEventArgs) Handles cmbFieldList.DrawItem
         ' DrawItem can arrive with Index -1 when there is no item to draw. Nothing is drawn then.
         If e.Index >= 0 Then
-            Dim sCmbItemText = CType(cmbFieldList.Items(e.Index).ToString, String)
+            Dim sCmbItemText = cmbFieldList.Items(e.Index).ToString
             Dim BackColorItem As Color = Color.Black
             ' Under Option Compare Text, field names match without regard to case. If several
             ' rules share a name, only the first one decides the colour.

@@ -202,7 +202,7 @@ Partial Public Class frmImageRecongnition
 
         Dim errMsg As String = ""
         Dim warningMsg As String = ""
-        Dim trearray As List(Of alreTra.ckRuleExecResult) = Nothing
+        Dim ruleExecResults As List(Of alreTra.ckRuleExecResult) = Nothing
         Dim textOCRCleanUpCleanLocal As String = fieldText
 
         ' A copy is passed, so the caller's list stays as it was.
@@ -216,12 +216,12 @@ Partial Public Class frmImageRecongnition
             cViewer.ThPage.RecoHalt = False
             cViewer.ThPage.RecoHaltMsg = ""
         End If
-        StringCleanUp(textOCRCleanUpCleanLocal, "", txtFieldZonalOCR.Text, useRules, rtbRuleScripting.Text, cViewer.ThPage, errMsg, warningMsg, trearray)
+        StringCleanUp(textOCRCleanUpCleanLocal, "", txtFieldZonalOCR.Text, useRules, rtbRuleScripting.Text, cViewer.ThPage, errMsg, warningMsg, ruleExecResults)
 
         ' No result from the clean-up yields an empty trace, as does having no viewer.
-        If trearray Is Nothing Then Return trace
+        If ruleExecResults Is Nothing Then Return trace
 
-        For Each item In trearray
+        For Each item In ruleExecResults
             Dim res As New CkTraceStep
             ' Finalized takes precedence over Status. "NoExec" maps to Disabled, "Err" to Err with
             ' its message, and anything else to Executed.

@@ -19,7 +19,7 @@ Partial Public Class frmImageRecongnition
     Private Sub Image_ClearForm()
         Me.cmbFieldOCRCleanUpRule.Text = ""
         Me.txtFieldZonalOCR.Text = ""
-        Me.txtFieldFixValue.Text = "" 'Mantis 1828
+        Me.txtFieldFixValue.Text = ""
         Me.chkFieldZonalOCR_UseInPageRecognition.Checked = False
         ' 100 is the default incidence, and it stays when a loaded rule has incidence 0.
         Me.nRecognitionRulesOCR_Incidence.Value = 100
@@ -68,7 +68,6 @@ Partial Public Class frmImageRecongnition
         Me.lvFieldOCRCleanUp.Items.Clear()
         Me.rtFieldOCRCleanUp.Text = ""
 
-        'mantis 1445
         'If returns COULD not be saved and were automatically cancelled the dictionary might be damaged (e.g. app was closed or crashed in previous execution)
         RuleDefinitionStopEditing()
 

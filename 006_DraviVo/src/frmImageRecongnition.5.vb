@@ -60,9 +60,9 @@ Partial Public Class frmImageRecongnition
                 lblTestNavigatePages.Text = "1/1 Imgs"
                 lblTestNavigateDocs.Text = "1/1 Docs"
                 If oTestPage.DocumentParentGet IsNot Nothing Then
-                    lblTestNavigatePages.Text = CStr(oTestPage.PageOrder & "/" & oTestPage.DocumentParentGet.Pages.Count & " Imgs")
+                    lblTestNavigatePages.Text = oTestPage.PageOrder & "/" & oTestPage.DocumentParentGet.Pages.Count & " Imgs"
                     If oTestPage.DocumentParentGet.BatchParentGet IsNot Nothing Then
-                        lblTestNavigateDocs.Text = CStr(oTestPage.DocumentParentGet.DocumentOrder & "/" & oTestPage.DocumentParentGet.BatchParentGet.Documents.Count & " Docs")
+                        lblTestNavigateDocs.Text = oTestPage.DocumentParentGet.DocumentOrder & "/" & oTestPage.DocumentParentGet.BatchParentGet.Documents.Count & " Docs"
                     End If
                 End If
 

@@ -355,9 +355,9 @@ Namespace ThImgOps
             Try
                 If Not useDotNetThumbMode Then
                     ' The caller owns the returned 24bpp bitmap; any alpha channel is dropped.
-                    Dim strakImg As New Bitmap(iImgWidth, iImgHeight, PixelFormat.Format24bppRgb)
+                    Dim thumbImg As New Bitmap(iImgWidth, iImgHeight, PixelFormat.Format24bppRgb)
                     Try
-                        Using g = Graphics.FromImage(strakImg)
+                        Using g = Graphics.FromImage(thumbImg)
                             g.InterpolationMode = InterpolationMode.Bilinear
                             g.CompositingMode = CompositingMode.SourceCopy
                             g.CompositingQuality = CompositingQuality.HighSpeed
@@ -374,9 +374,9 @@ Namespace ThImgOps
                                             GraphicsUnit.Pixel, ia)
                             End Using
                         End Using
-                        Return strakImg
+                        Return thumbImg
                     Catch
-                        strakImg.Dispose()
+                        thumbImg.Dispose()
                         Throw
                     End Try
                 Else

@@ -195,26 +195,26 @@ Namespace ThImgOps
             Dim invalidZone As Boolean = True
             Dim CPD(2) As Decimal
             Dim CWT(2) As Decimal
-            Dim totalZones, totalInvalidZones, totalWeightInitialZones As Long
+            Dim totalZones, threshold1, threshold2 As Long
             If (Not fingerPrint1 Is Nothing AndAlso Not fingerPrint2 Is Nothing) Then
-                Dim firstValue As Integer = CInt(totalInvalidZones)
-                Dim secondValue As Integer = CInt(totalWeightInitialZones)
+                Dim firstValue As Integer = CInt(threshold1)
+                Dim secondValue As Integer = CInt(threshold2)
                 ' After this call the two values act as the thresholds for fingerprint1 and
                 ' fingerprint2. A value equal to its threshold matches on neither side.
                 ImgOpsCompareRegionDistribution(fingerPrint1, fingerPrint2, templateFingerprintsZones, firstValue, secondValue)
-                totalWeightInitialZones = secondValue
-                totalInvalidZones = firstValue
+                threshold2 = secondValue
+                threshold1 = firstValue
                 ' With invalidZone True, the outer ring of the grid is left out.
                 For i = 0 + IIf(invalidZone, 1, 0) To fingerPrint1.GetUpperBound(0) - 1 - IIf(invalidZone, 1, 0)
                     For j = 0 + IIf(invalidZone, 1, 0) To fingerPrint1.GetUpperBound(1) - 1 - IIf(invalidZone, 1, 0)
                         If templateFingerprintsZones(i, j) = 1 Then
-                            If (i > 1 AndAlso fingerPrint1(i, j) > totalInvalidZones And fingerPrint2(i - 1, j) > totalWeightInitialZones) Or (fingerPrint1(i, j) < totalInvalidZones And fingerPrint2(i - 1, j) < totalWeightInitialZones) Then
+                            If (i > 1 AndAlso fingerPrint1(i, j) > threshold1 And fingerPrint2(i - 1, j) > threshold2) Or (fingerPrint1(i, j) < threshold1 And fingerPrint2(i - 1, j) < threshold2) Then
                                 CPD(0) += 1
                             End If
-                            If (fingerPrint1(i, j) > totalInvalidZones And fingerPrint2(i, j) > totalWeightInitialZones) Or (fingerPrint1(i, j) < totalInvalidZones And fingerPrint2(i, j) < totalWeightInitialZones) Then
+                            If (fingerPrint1(i, j) > threshold1 And fingerPrint2(i, j) > threshold2) Or (fingerPrint1(i, j) < threshold1 And fingerPrint2(i, j) < threshold2) Then
                                 CPD(1) += 1
                             End If
-                            If (i < fingerPrint1.GetUpperBound(1) AndAlso fingerPrint1(i, j) > totalInvalidZones And fingerPrint2(i + 1, j) > totalWeightInitialZones) Or (fingerPrint1(i, j) < totalInvalidZones And fingerPrint2(i + 1, j) < totalWeightInitialZones) Then
+                            If (i < fingerPrint1.GetUpperBound(1) AndAlso fingerPrint1(i, j) > threshold1 And fingerPrint2(i + 1, j) > threshold2) Or (fingerPrint1(i, j) < threshold1 And fingerPrint2(i + 1, j) < threshold2) Then
                                 CPD(2) += 1
                             End If
                             totalZones += 1

@@ -421,7 +421,7 @@ Partial Public Class ThTwain
             ' Pixel type, compression and the extra capabilities are sent only when this flag is
             ' set.
             If (bUseCustomCapabilities) Then
-                Dim cap As TwCapability = New TwCapability(CType(CType(257, Short), TwCap), CShort(iPixelType))
+                Dim cap As TwCapability = New TwCapability(TwCap.ICapPixelType, CShort(iPixelType))
                 Dim rc1 As TwRC = DsmEntryApp(appid, srcds, TwDG.Control, TwDAT.Capability, TwMSG.[Set], cap)
                 If rc1 <> TwRC.Success Then
                     CloseSrc()
@@ -429,7 +429,7 @@ Partial Public Class ThTwain
                     Return False
                 End If
 
-                cap = New TwCapability(CType(CType(256, Short), TwCap), CShort(iCompression))
+                cap = New TwCapability(TwCap.ICapCompression, CShort(iCompression))
                 rc1 = DsmEntryApp(appid, srcds, TwDG.Control, TwDAT.Capability, TwMSG.[Set], cap)
                 If Not rc1 = TwRC.Success Then
                     CloseSrc()
@@ -573,17 +573,17 @@ errhand:
             If Not rc = TwRC.NotDSEvent Then
                 If (rc = TwRC.Failure) Then
                     cmd = TwainCommand.Failure
-                ElseIf (evtmsg.Message = CType(257, Short)) Then
+                ElseIf (evtmsg.Message = TwMSG.XFerReady) Then
                     TransferPictures()
                     cmd = TwainCommand.TransferReady
                 Else
-                    If (evtmsg.Message = CType(258, Short)) Then
+                    If (evtmsg.Message = TwMSG.CloseDSReq) Then
                         cmd = TwainCommand.CloseRequest
                     Else
-                        If (evtmsg.Message = CType(259, Short)) Then
+                        If (evtmsg.Message = TwMSG.CloseDSOK) Then
                             cmd = TwainCommand.CloseRequest
                         Else
-                            If (evtmsg.Message = CType(260, Short)) Then
+                            If (evtmsg.Message = TwMSG.DeviceEvent) Then
                                 cmd = TwainCommand.CloseRequest
                             Else
                                 Try
