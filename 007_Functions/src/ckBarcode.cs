@@ -95,7 +95,7 @@ public class ckBarcode
             oBarcode.ReadQRCode = barcodeConfig._BarcodeQR;
             oBarcode.ReadPatchCodes = barcodeConfig._PatchCodes;
             // The reader takes an int here rather than a bool, so true maps to 1 and false to 0.
-            oBarcode.ReportUnreadBarcodes = barcodeConfig._BarcodeUnread == true ? (int)1 : 0;
+            oBarcode.ReportUnreadBarcodes = barcodeConfig._BarcodeUnread == true ? 1 : 0;
 
             // initialiting special features of barcode components
             oBarcode.ConvertPDFToTIF = false;

@@ -215,8 +215,8 @@ namespace Functions
 
                             // Scaled to 0..10000 of the page height; e.g. y 300 on a 1200 px page
                             // gives Top 2500.
-                            oRecoWord.Top = System.Convert.ToInt32(((decimal)iTop*10000/ height));
-                            oRecoWord.Height = System.Convert.ToInt32((((decimal)iBottom - (decimal)iTop)*10000/ height));
+                            oRecoWord.Top = System.Convert.ToInt32((iTop*10000/ height));
+                            oRecoWord.Height = System.Convert.ToInt32(((iBottom - iTop)*10000/ height));
 
                             if (maxLineHeight < oRecoWord.Height)
                             {
@@ -235,8 +235,8 @@ namespace Functions
 
                             // Same scaling on width; e.g. left 150 and right 450 on a 1500 px page
                             // give Left 1000 and Width 2000.
-                            oRecoWord.Left = System.Convert.ToInt32(((decimal)iLeft*10000/ width));
-                            oRecoWord.Width = System.Convert.ToInt32(((decimal)iRight - (decimal)iLeft)*10000/ width);
+                            oRecoWord.Left = System.Convert.ToInt32((iLeft*10000/ width));
+                            oRecoWord.Width = System.Convert.ToInt32((iRight - iLeft)*10000/ width);
 
                             oRecoLine.Words.Add(oRecoWord);
                         }

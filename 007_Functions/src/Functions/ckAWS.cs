@@ -1322,7 +1322,7 @@ namespace Functions
                             res.Score = new Dictionary<string, float>();
                         // Dictionary.Add throws if the same class name appears twice in one
                         // response.
-                        res.Score.Add(docClass.Name, (float)docClass.Score.Value);
+                        res.Score.Add(docClass.Name, docClass.Score.Value);
                     }
 
                     ckConfig.GuardianCheck("AWSComprehendClassify", 1);

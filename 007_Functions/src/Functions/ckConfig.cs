@@ -470,7 +470,7 @@ public static class ckConfig
         private static bool _remoteCfgRead;
         private static readonly Dictionary<string, DateTime> _remoteLastSent = new Dictionary<string, DateTime>();
         private static readonly object _remoteInitLock = new object();
-        private static int _remoteDedupMin = 10;
+        private static int _remoteDedupMin = DEFAULT_REMOTE_DEDUP_MINUTES;
         private static readonly Regex _remoteDigits = new Regex(@"\d+", RegexOptions.Compiled);
 
         private sealed class RemoteLogEntry
@@ -1186,9 +1186,7 @@ public static class ckConfig
 
         public static bool DirectoryCopy(string source, string destination)
         {
-            DirectoryInfo source2 = new DirectoryInfo(source);
-            DirectoryInfo destination2 = new DirectoryInfo(destination);
-            return DirectoryCopy(source2, destination2);
+            return DirectoryCopy(new DirectoryInfo(source), new DirectoryInfo(destination));
         }
 
         public static bool DirectoryCopy(DirectoryInfo source, DirectoryInfo destination)

@@ -634,7 +634,7 @@ namespace ckServices
                     return current; // error response
                 }
 
-                if (status.State != "queued" && status.State != "processing")
+                if (status.State != JobStates.Queued && status.State != JobStates.Processing)
                 {
                     return status; // completed | failed
                 }
@@ -698,16 +698,16 @@ namespace ckServices
             switch (location)
             {
                 case JobLocation.Queued:
-                    return "queued";
+                    return JobStates.Queued;
 
                 case JobLocation.Processing:
-                    return "processing";
+                    return JobStates.Processing;
 
                 case JobLocation.Completed:
-                    return "completed";
+                    return JobStates.Completed;
 
                 case JobLocation.Failed:
-                    return "failed";
+                    return JobStates.Failed;
 
                 default:
                     return "unknown";

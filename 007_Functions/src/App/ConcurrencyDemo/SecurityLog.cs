@@ -23,18 +23,17 @@ namespace App.ConcurrencyDemo
 
         internal static void LogError(string context, string message)
         {
-            // Passes literal levels that match the LevelError, LevelWarn and LevelInfo constants.
-            Write(1, context, message);
+            Write(LevelError, context, message);
         }
 
         internal static void LogWarn(string context, string message)
         {
-            Write(3, context, message);
+            Write(LevelWarn, context, message);
         }
 
         internal static void LogInfo(string context, string message)
         {
-            Write(5, context, message);
+            Write(LevelInfo, context, message);
         }
 
         /// <summary>

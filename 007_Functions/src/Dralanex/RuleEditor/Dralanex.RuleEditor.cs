@@ -186,7 +186,7 @@ namespace Dralanex.RuleEditor
                     famNode.Nodes.Add(child);
                 }
                 _tvCatalog.Nodes.Add(famNode);
-                if (filtering || fam == "Limpieza y transformación") famNode.Expand();
+                if (filtering || fam == CkRuleCatalog.FamLimpieza) famNode.Expand();
             }
             _tvCatalog.EndUpdate();
         }
@@ -512,7 +512,6 @@ namespace Dralanex.RuleEditor
                 {
                     for (int i = 0; i < _lines.Count; i++)
                     {
-                        int captured = i;
                         var line = _lines[i];
                         var def = line.Def;
                         // A block closer is outdented before it is drawn, so it lines up with its
@@ -535,7 +534,7 @@ namespace Dralanex.RuleEditor
                         }
                         step.Top = y;
                         step.Height = step.GetPreferredHeight(g);
-                        int cap = captured;
+                        int cap = i;
                         step.ChipClicked += (s, idx) => OnChipClicked(cap, idx);
                         step.StepClicked += (s, e) => SelectStep(cap);
                         step.ContextMenuStrip = StepMenu(cap);

@@ -49,7 +49,7 @@ public class JobsController : CaptikaApiControllerBase
             if (result is ckWorksetError error) return FromError(error);
             var status = (JobStatusResponse)result;
             // For a completed job, also surface the canonical follow-up route.
-            if (status.State == "completed")
+            if (status.State == JobStates.Completed)
                 status.DocumentsUrl = Url.RouteUrl("GetJobDocuments", new { id }) ?? $"/api/v1/jobs/{id}/documents";
             return Ok(status);
         }
