@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Reflection
 
 ''' <summary>
-''' The "test connection" buttons of the workset configuration panel (D9) and of frmConfigApp, each raised on its button
+''' The "test connection" buttons of the workset configuration panel and of frmConfigApp, each raised on its button
 ''' as a click raises it, against a server or stand-in on this machine. Not here: SQL Server (no server on this machine; the workset's SQL checks take SQL Server SecFiles)
 ''' and plain FTP (its check is the SFTP one's with another SecFile type).
 ''' </summary>

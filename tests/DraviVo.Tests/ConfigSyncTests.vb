@@ -1,5 +1,5 @@
 ' Config synchronisation at start (ThGdip.DralanexConfigSyncronize) from a FileSystem master folder, and the
-' update hand-off to ZalraTec.exe (issue 8).
+' update hand-off to ZalraTec.exe.
 Public Class ConfigSyncTests
     Implements IDisposable
 

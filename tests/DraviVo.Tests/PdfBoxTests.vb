@@ -1,6 +1,6 @@
 Imports System.Text
 
-' Job L3 (issue 12): PDF work through PDFBox, started as `java -jar <jar beside the program> <tool> ...` (DllLibPDFBox).
+' PDF work through PDFBox, started as `java -jar <jar beside the program> <tool> ...` (DllLibPDFBox).
 ' Here the jar is build.sh's pdfbox-app-Latest.jar in out/bin, a manifest-only jar that starts Debian's PDFBox tools;
 ' java is the one the setting GeneralJavaPath names (as Dralanex.cfg sets it).
 Public Class PdfBoxTests

@@ -2,7 +2,7 @@ Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.Threading
 
-' Job D6 (issue 12): a batch of sample pages is recognized with the workset's recognition library (templates saved
+' A batch of sample pages is recognized with the workset's recognition library (templates saved
 ' the way the editor saves them: ThImgRecognitionConfig.TemplateAddFromImage2 + AddFieldExtractionRules + ConfigSave
 ' into <Root>\ImageTemplates\<ws>\) and its fields are extracted (zonal OCR through tesseract, a barcode rule through
 ' the Softek reader, an extraction rule through Microsoft.Recognizers, field voting). Pages are added behind the

@@ -1,4 +1,4 @@
-' D5, capture into a batch from Elvenix: the workset's Thuban input (chkThubanImport, SecFile in cmbThubanInputMode, a workflow
+' Capture into a batch from Elvenix: the workset's Thuban input (chkThubanImport, SecFile in cmbThubanInputMode, a workflow
 ' tray) as ThBatch.CaptureFromElvenix runs it: executeTray lists the queue, getDocument/getResource bring each item.
 Public Class CaptureTests
 

@@ -1,4 +1,4 @@
-' D3, Elvenix login mode: ThUserCredentials.Login with AuthenticationMode.Elvenix (the desktop's frmLogin calls it).
+' Elvenix login mode: ThUserCredentials.Login with AuthenticationMode.Elvenix (the desktop's frmLogin calls it).
 ' The endpoint ends in /jsonServices: the login goes to the JSON service thubanLogin, the profile to ISP_CK_GETUSERPROFILE.
 Public Class LoginTests
 

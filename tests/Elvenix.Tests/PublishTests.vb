@@ -1,6 +1,6 @@
 Imports System.Drawing
 
-' D8, publish a batch to Elvenix: the workset's Thuban release (cb_ReleaseThuban, SecFile in cmbThubanPublishMode, class, item
+' Publish a batch to Elvenix: the workset's Thuban release (cb_ReleaseThuban, SecFile in cmbThubanPublishMode, class, item
 ' name and fields) as ThBatch.BatchPublish runs it: each document is assembled as PDF and created on the server (createDocument),
 ' or, with an update criterion, the item found by it is updated (searchDocuments + updateDocument).
 Public Class PublishTests

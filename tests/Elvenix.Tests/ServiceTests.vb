@@ -1,4 +1,4 @@
-' L5 (and D9's SecFile connection test), the Elvenix server calls besides capture and publish: stored procedures (JSON executeStoredProcedure
+' The Elvenix server calls (and the SecFile connection test) besides capture and publish: stored procedures (JSON executeStoredProcedure
 ' and the SOAP adminService of the older HTTP services), workflow trays, the test of the integrated connection, the older
 ' HTTP login, and the renewal of an expired token.
 Public Class ServiceTests
@@ -19,7 +19,7 @@ Public Class ServiceTests
         End Using
     End Sub
 
-    ''' <summary>The monitor step (D12, as frmConfigApp's cloud list runs it): its stored procedure fills its list, a column per field.</summary>
+    ''' <summary>The monitor step (as frmConfigApp's cloud list runs it): its stored procedure fills its list, a column per field.</summary>
     <Fact>
     Public Sub The_monitor_step_lists_the_rows_of_its_stored_procedure()
         Using server As New StandIn(), monitor As New ThMonitorStep With {.sMonitorStepSQLConnectionType = "ThubanExecSp", .sMonitorStepSQLCommand = ProfileSP}

@@ -4,7 +4,7 @@ Imports DraviVo
 Imports Functions
 
 ''' <summary>
-''' The recognition library editor (frmImageRecongnition, job D11), opened as the workset panel opens it
+''' The recognition library editor (frmImageRecongnition), opened as the workset panel opens it
 ''' (ObdeRo.15.vb:468: GetFormRecognition + ShowForm on RootPath\ImageTemplates\workset\ with the page in view as test
 ''' page), and worked through its own buttons. Its name prompts get the given names in turn
 ''' (Nothing cancels one), its message boxes get Yes.

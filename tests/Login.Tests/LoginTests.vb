@@ -1,6 +1,6 @@
 Imports Functions.Security
 
-' D3: the login modes of ThUserCredentials.Login, as the desktop's frmLogin calls it (OK_Click: user, password, domain box).
+' The login modes of ThUserCredentials.Login, as the desktop's frmLogin calls it (OK_Click: user, password, domain box).
 Public Class InternalLoginTests
 
     Private Shared Function ConfigWithUser(stored As String) As ThDralanexConfig

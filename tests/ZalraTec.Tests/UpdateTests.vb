@@ -1,4 +1,4 @@
-' U1: ZalraTec.exe (out/bin) copied into a fake program folder whose Dralanex.cfg points at a temp root,
+' ZalraTec.exe (out/bin) copied into a fake program folder whose Dralanex.cfg points at a temp root,
 ' started with mono as a user starts it (DISPLAY from .ci/run: Xvfb with a window manager).
 Public Class UpdateTests
     Implements IDisposable

@@ -21,7 +21,7 @@ public sealed class SecFileEditorPanel : UserControl
     /// </summary>
     private const int InputLeft = 196;
 
-    /// <summary>Si se supera, se reenmascaran TODOS los campos revelados (decisión nº7).</summary>
+    /// <summary>Si se supera, se reenmascaran TODOS los campos revelados.</summary>
     private const int ReMaskSeconds = 20;
 
     private const string ReenterOrKeepHint = "Si lo dejás vacío se conserva el valor original; si escribís algo, se reemplaza.";
@@ -64,7 +64,7 @@ public sealed class SecFileEditorPanel : UserControl
             Padding = new Padding(12, 8, 12, 12),
         };
         Controls.Add(_flow);
-        // Reenmascarado por tiempo (decisión nº7): sólo corre mientras hay algo destapado.
+        // Reenmascarado por tiempo: sólo corre mientras hay algo destapado.
         _reMaskTimer.Interval = ReMaskSeconds * 1000;
         // The timer is one-shot. It stops itself before re-masking, so it only runs again after
         // the next reveal rearms it.
@@ -80,7 +80,7 @@ public sealed class SecFileEditorPanel : UserControl
         _reMaskTimer.Start();
     }
 
-    /// <summary>Reenmascara todos los campos revelados (decisión nº7): punto único tanto para el
+    /// <summary>Reenmascara todos los campos revelados: punto único tanto para el
     /// tiempo de espera como para quien lo pida desde fuera.</summary>
     public void ReMaskAll()
     {
@@ -197,7 +197,7 @@ public sealed class SecFileEditorPanel : UserControl
             };
             // The list editor joins the same re-mask list as the password boxes, so one timeout or
             // ReMaskAll call hides both.
-            _reMaskers.Add(editor.ReMask);       // va detrás del ojo global (decisión nº7)
+            _reMaskers.Add(editor.ReMask);       // va detrás del ojo global
 
             var r2 = new EditorRow { Field = f, Input = editor };
             // The note is placed from editor.Bottom before the editor is added to the row. Its
@@ -260,7 +260,7 @@ public sealed class SecFileEditorPanel : UserControl
                     _revealTip.SetToolTip(reveal, SecFileTxt.TextOrFallback(ckLocalizations.SecFiles_Editor_RevealDisabled,
                                                                "Txt.SecFiles_Editor_RevealDisabled"));
 
-                // TextBox único con la máscara por tiempo (decisión nº7).
+                // TextBox único con la máscara por tiempo.
                 void ReMask()
                 {
                     // The check skips disposed boxes and boxes already masked, so calling this
@@ -270,7 +270,7 @@ public sealed class SecFileEditorPanel : UserControl
                     reveal.Text = SecFileTxt.TextOrFallback(ckLocalizations.SecFiles_Editor_Show, "Txt.SecFiles_Editor_Show");
                 }
 
-                _reMaskers.Add(ReMask); // queda suscrito al reenmascarado global (decisión nº7)
+                _reMaskers.Add(ReMask); // queda suscrito al reenmascarado global
                 reveal.Click += (_, _) =>
                 {
                     // A click while revealed hides at once without touching the timer. Any timer
@@ -439,7 +439,7 @@ public sealed class SecFileEditorPanel : UserControl
 
     // ------------------------------------------------------------------ validación
 
-    /// <summary>Validación per-campo (decisión nº8): requeridos y longitud mínima, con rótulo del campo.</summary>
+    /// <summary>Validación per-campo: requeridos y longitud mínima, con rótulo del campo.</summary>
     public IReadOnlyList<string> Validate()
     {
         var issues = new List<string>();

@@ -86,7 +86,7 @@ public sealed class SecFileListEditor : System.Windows.Forms.UserControl
         Controls.Add(_grid);
     }
 
-    /// <summary>Reenmascara toda la lista (decisión nº7): botón y pintado de bullets del secreto.</summary>
+    /// <summary>Reenmascara toda la lista: botón y pintado de bullets del secreto.</summary>
     public void ReMask()
     {
         // The early return makes repeated calls cheap and safe after disposal, as the global
