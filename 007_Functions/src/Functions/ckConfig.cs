@@ -2394,19 +2394,6 @@ public static class ckConfig
 
         #endregion
 
-        // Read stream could trigger an exception and stop program, this is the emergency exit
-        private static string ReadStreamNoThrow(StreamReader reader)
-        {
-            try
-            {
-                return reader.ReadToEnd();
-            }
-            catch
-            {
-                return string.Empty; // Never break the pipeline due to a read failure
-            }
-        }
-
         // Collects the result of an asynchronous stream read without throwing or waiting forever
         private static string ReadTaskNoThrow(Task<string> readTask, int waitMs)
         {
