@@ -106,10 +106,14 @@ Partial Public Class ObdeRo
                                 recContainer = False
                             End If
                             If Not recContainer Then
-                                WorksetConfigurationSaveObj(w, c, clearTabs)
+                                If Not WorksetConfigurationSaveObj(w, c, clearTabs) Then
+                                    Throw New InvalidOperationException($"Control '{c.Name}' could not be written.")
+                                End If
                             Else
                                 For Each oItemObjeto As Object In c.Controls
-                                    WorksetConfigurationSaveObj(w, oItemObjeto, clearTabs)
+                                    If Not WorksetConfigurationSaveObj(w, oItemObjeto, clearTabs) Then
+                                        Throw New InvalidOperationException($"Control '{oItemObjeto.Name}' could not be written.")
+                                    End If
                                 Next
                             End If
                         Next
@@ -130,6 +134,7 @@ Partial Public Class ObdeRo
 
             ' On failure the earlier version text is put back into the control.
             If previousVersion <> "" Then txtWorkstepVersion.Text = previousVersion
+            rtWorkstepChangeLog.Text = previousChangeLog
             If Not stagingCommitted Then
                 Try
                     If IO.File.Exists(stagePath) Then IO.File.Delete(stagePath)
