@@ -449,7 +449,7 @@ Partial Public Class ObdeRo
                                                         reader.Read()
 
                                                         If reader.Value = "" Then
-                                                            Exit For
+                                                            Continue While
                                                         End If
 
                                                         Dim arValues As String()
