@@ -70,8 +70,7 @@ Partial Public Class ObdeRo
                     Case "[Integrated]" 'No secfile required!
                     Case Else
                         Dim oSecFile As New Functions.Security.SecFileThuban
-                        oSecFile.getObject(cmbThubanPublishMode.Text, True)
-                        If oSecFile Is Nothing Then
+                        If Not oSecFile.getObject(cmbThubanPublishMode.Text, True) Then
                             ShowMsg("SecFile could not be opened!")
                             Return False
                         End If
