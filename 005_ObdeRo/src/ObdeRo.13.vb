@@ -60,10 +60,6 @@ Partial Public Class ObdeRo
             ' another case edits that row instead of adding a second one.
             For Each xItem In lv_DataFields.Items
                 If xItem.Text = txt_FieldName.Text Then
-                    ' Clearing the sub-items also drops the row's text, so the name is set again
-                    ' right after; the column values are rebuilt by the loop below.
-                    xItem.SubItems.Clear()
-                    xItem.Text = txt_FieldName.Text
                     bExists = True
                     Exit For
                 End If
@@ -75,6 +71,11 @@ Partial Public Class ObdeRo
                     ' Dependent lists are rebuilt only when a new name appears; editing an
                     ' existing row does not change any name.
                     WorksetConfigurationFieldChanged(True)
+                Else
+                    ' Clearing the sub-items also drops the row's text, so the name is set again
+                    ' right after; the column values are rebuilt by the loop below.
+                    xItem.SubItems.Clear()
+                    xItem.Text = txt_FieldName.Text
                 End If
 
                 Dim oSelectedCtrl
@@ -199,7 +200,8 @@ Partial Public Class ObdeRo
 
             Return True
         Catch ex As Exception
-            ' Any exception yields False and errMsg stays as passed in.
+            ' Any exception yields False with its message in errMsg.
+            errMsg = ex.Message
             Return False
         End Try
     End Function
@@ -256,7 +258,7 @@ Partial Public Class ObdeRo
                                 Case "NumericUpDown"
                                     oSelectedCtrl = Ctrl
                                     If xItem.SubItems(J).Text = "" Then
-                                        xItem.SubItems(J).Text = 0
+                                        oSelectedCtrl.value = 0
                                     Else
                                         oSelectedCtrl.value = xItem.SubItems(J).Text
                                     End If
@@ -378,7 +380,7 @@ Partial Public Class ObdeRo
                         End If
 
                         Dim sFieldList As String = ""
-                        If oAllExtractors.Count > 1 Then
+                        If oAllExtractors.Count > 0 Then
                             For Each extractorData As KeyValuePair(Of String, String) In oAllExtractors
                                 ' Each value reads "configuration|fields". A value of
                                 ' "Invoices|Total" under key "F1" gives name "Invoices" and text
