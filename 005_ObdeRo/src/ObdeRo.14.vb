@@ -77,6 +77,7 @@ Partial Public Class ObdeRo
 
         Next
         ShowMsg("Configuraciones de templates guardadas con éxito")
+        Return True
 
     End Function
     ''' <summary>
@@ -373,11 +374,11 @@ Partial Public Class ObdeRo
 
     Private Sub OnSharepointListsLoadClick(sender As Object, e As EventArgs) Handles btnSharepointInputCheckLibrary.Click
         Dim sMsg As String
+        Dim ctx As ClientContext = Nothing
 
         Try
             Dim client = New Functions.ckSharepoint
 
-            Dim ctx As ClientContext = Nothing
             ' The list view is cleared only after a successful connect, so a failed attempt leaves
             ' the previous rows in place.
             If client.Connect(cmbSharepointInputSecFile.Text, ctx, 1, sMsg) Then
@@ -402,6 +403,8 @@ Partial Public Class ObdeRo
         Catch ex As Exception
             ShowMsg(ex.Message)
 
+        Finally
+            If ctx IsNot Nothing Then ctx.Dispose()
         End Try
     End Sub
 
@@ -424,9 +427,9 @@ Partial Public Class ObdeRo
 
     Private Sub OnSharepointCheckConnectionClick(sender As Object, e As EventArgs) Handles btnSharepointInputCheckSite.Click
         Dim sMsg As String
+        Dim ctx As ClientContext = Nothing
         Try
             Dim client = New Functions.ckSharepoint
-            Dim ctx As ClientContext = Nothing
             If client.Connect(cmbSharepointInputSecFile.Text, ctx, 1, sMsg) Then
                 ShowMsg(ckLocalizations.Sharepoint_ConnectionOK & vbNewLine & vbNewLine & "SecFile: " & cmbSharepointInputSecFile.Text)
             Else
@@ -434,6 +437,8 @@ Partial Public Class ObdeRo
             End If
         Catch ex As Exception
             ShowMsg(ckLocalizations.Sharepoint_ConnectionFailed & ex.Message & vbNewLine & vbNewLine & "SecFile: " & cmbSharepointInputSecFile.Text)
+        Finally
+            If ctx IsNot Nothing Then ctx.Dispose()
         End Try
 
 
