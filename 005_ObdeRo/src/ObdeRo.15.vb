@@ -47,6 +47,7 @@ Partial Public Class ObdeRo
             Return True
         Catch ex As Exception
             errMsg = "ObdeRo.BatchImportFromFTP: " & ex.Message
+            Call Me.ShowMsg(errMsg, MessageBoxButtons.OK, "Dralanex Software", MessageBoxIcon.None)
         Finally
             Me.Enabled = True
         End Try
@@ -203,12 +204,14 @@ Partial Public Class ObdeRo
                 If ThImgOps.ThGdip.DralanexGetFieldsListFromListview(Me.lv_DataFields, oFields, txt) = False Then
                     Me.ShowMsg("WorksetConfigurationApply: Unable to create list of fields")
                 End If
-                If frm.Startup(obj, oThCurrentPage, Me.oThThumbs.oThBatch.oThBatchReleaseInstructions.FieldsList) Then
+                If frm.Startup(obj, oThCurrentPage, oFields) Then
                     result = frm.ShowDialog()
                 End If
             End If
         Catch ex As System.Exception
-
+            Me.ShowMsg("OpenCoordinatesConfig: " & ex.Message)
+        Finally
+            frm.Dispose()
         End Try
     End Sub
     Private Sub OpenBarcodeCoordinatesConfigClick(sender As System.Object, e As System.EventArgs) Handles btn_ConfigZoneBarcodeAdv.Click
@@ -228,7 +231,9 @@ Partial Public Class ObdeRo
                 End If
             End If
         Catch ex As System.Exception
-
+            Me.ShowMsg("OpenBarcodeCoordinatesConfig: " & ex.Message)
+        Finally
+            frm.Dispose()
         End Try
     End Sub
     Private Sub UpdateSharepointMetadataButtonVisibility(sender As System.Object, e As System.EventArgs) Handles txt_FieldValueList.TextChanged
@@ -343,7 +348,7 @@ Partial Public Class ObdeRo
                 Dim cfg As New ckBarcodeConfig
                 Dim LoadedImage As System.Drawing.Image
                 ' The cast to talvaTia.ckPage is needed to reach PagePath. A page of another type
-                ' throws, and the handler then ends without any message.
+                ' throws, and the handler then shows the error message.
                 LoadedImage = ThImgOps.ThGdip.ImgOpsGetReadOnlyBitmapFromFile(CType(Me.oThThumbs.oThDocumentViewer.oThCurrentPage, talvaTia.ckPage).PagePath, "FromStream")
 
                 cfg._DatabarOptions = 1
@@ -363,13 +368,14 @@ Partial Public Class ObdeRo
                 cfg._PatchCodes = True
 
                 Call oCKD.BarcodeSoftekReadFromImage(LoadedImage, cfg)
+                LoadedImage.Dispose()
 
                 Me.ShowMsg(oCKD._ResultNumBarcodes & " Barcodes Detected!" & vbCrLf & oCKD._ResultMsg)
             Else
                 Me.ShowMsg("Debe estar visualizando una pagina en el Visor de imagenes para poder leer sus codigos de barra!")
             End If
         Catch ex As Exception
-
+            Me.ShowMsg("ReadBarcodes: " & ex.Message)
         End Try
     End Sub
 
@@ -410,6 +416,7 @@ Partial Public Class ObdeRo
                 cfg._PatchCodes = True
                 cfg._BarcodeUnread = True
                 Call oCKD.BarcodeSoftekReadFromImage(LoadedImage, cfg)
+                LoadedImage.Dispose()
 
                 Me.ShowMsg(oCKD._ResultNumBarcodes & " Barcodes Detected!" & vbCrLf & oCKD._ResultMsg)
 
@@ -531,7 +538,7 @@ Partial Public Class ObdeRo
             Me.ShowMsg(sRes.InnerXml.ToString)
 
         Catch ex As Exception
-
+            Me.ShowMsg("Error consumiendo WebService:  " & ex.Message)
         End Try
     End Sub
 
@@ -541,7 +548,7 @@ Partial Public Class ObdeRo
         Dim sres As System.Xml.XmlDocument
         Try
             ' The string from InputBox is converted implicitly to Integer. Cancel or non-numeric
-            ' input raises an exception in the conversion, and the empty Catch then shows nothing.
+            ' input raises an exception in the conversion, and the Catch then shows its message.
             pn = InputBox("PageNumber: ")
             ' Unlike the plain test, this call sends the current document and the script text, and
             ' receives iEV.
@@ -559,7 +566,7 @@ Partial Public Class ObdeRo
             Me.ShowMsg(sres.InnerXml.ToString)
 
         Catch ex As Exception
-
+            Me.ShowMsg("Error consumiendo WebService: " & ex.Message)
         End Try
     End Sub
 
