@@ -213,6 +213,7 @@ Caso_ThubanExecSp:
             FetchSqlTestData(txt_SQLSeverType.Text, "", sSqlStringCommand)
 
         Catch ex As Exception
+            ShowMsg("SQLExecute: " & ex.Message, MessageBoxButtons.OK, "Dralanex Software", False)
 
         End Try
 
@@ -417,6 +418,7 @@ Caso_ThubanExecSp:
             txtThubanHttpFields.Text = sTextCaptureFieldListValuesInstruction
 
         Catch ex As Exception
+            ShowMsg("ThubanFieldsCreate: " & ex.Message, MessageBoxButtons.OK, "Dralanex Software", False)
 
         End Try
     End Sub
