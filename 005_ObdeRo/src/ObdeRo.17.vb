@@ -47,15 +47,16 @@ Partial Public Class ObdeRo
 
     ''' <summary>
     ''' One dialog serves every path box. An empty box does not reset it, so the dialog opens at the
-    ''' last folder picked for any box. Its SelectedPath is written back even when the dialog is
-    ''' cancelled.
+    ''' last folder picked for any box. Its SelectedPath is written back only when the dialog is
+    ''' confirmed.
     ''' </summary>
     Public Function DirectorySelect(oTargetTextbox As TextBox) As Object
         If oTargetTextbox.Text <> "" Then
             FolderBrowserDialog1.SelectedPath = oTargetTextbox.Text
         End If
-        FolderBrowserDialog1.ShowDialog()
-        oTargetTextbox.Text = FolderBrowserDialog1.SelectedPath
+        If FolderBrowserDialog1.ShowDialog() = DialogResult.OK Then
+            oTargetTextbox.Text = FolderBrowserDialog1.SelectedPath
+        End If
     End Function
 
     ''' <summary>
@@ -77,10 +78,12 @@ Partial Public Class ObdeRo
             txt_ReleaseIndexFile.Enabled = True
             cmbReleaseIndexFileFormat.Enabled = True
             chk_ReleaseIndexFileName.Enabled = True
+            txt_ReleaseIndexFilePath.Enabled = chk_ReleaseIndexFileName.Checked
         Else
             txt_ReleaseIndexFile.Enabled = False
             cmbReleaseIndexFileFormat.Enabled = False
             chk_ReleaseIndexFileName.Enabled = False
+            txt_ReleaseIndexFilePath.Enabled = False
         End If
     End Sub
 
@@ -310,6 +313,7 @@ Partial Public Class ObdeRo
         Try
             If Process.GetProcessesByName("PrilaBex").Length > 0 Then
                 ShowMsg("Detenga el servicio de Windows de Dralanex antes de ejecutarlo en el aplicativo cliente", MessageBoxButtons.OK, "Dralanex Software", 0)
+                Exit Sub
             End If
         Catch ex As Exception
         End Try

@@ -320,13 +320,13 @@ Partial Public Class frmConfigApp
     End Function
 
     Private Sub OnBrowseFolderClick(sender As Object, e As EventArgs) Handles btnThubanConfigEngineFSMasterPath.Click
-        ' Starts the browser at the current path. On cancel, SelectedPath keeps that value, so the
-        ' textbox does not change.
+        ' Starts the browser at the current path. Only a confirmed pick changes the textbox.
         If txtConfigEngineFSMasterPath.Text <> "" Then
             FolderBrowserDialog1.SelectedPath = txtConfigEngineFSMasterPath.Text
         End If
-        FolderBrowserDialog1.ShowDialog
-        txtConfigEngineFSMasterPath.Text = FolderBrowserDialog1.SelectedPath
+        If FolderBrowserDialog1.ShowDialog = DialogResult.OK Then
+            txtConfigEngineFSMasterPath.Text = FolderBrowserDialog1.SelectedPath
+        End If
     End Sub
 
     Private Sub OnDralanexCloudRefreshClick(sender As Object, e As EventArgs) Handles cmbConfigEngineCaptikaCloudFilter.SelectedIndexChanged
