@@ -135,7 +135,7 @@ Partial Public Class ObdeRo
                             ' Buscar en los campos de página
                             If oPage.FieldGetValue(oField.FieldName, False) Like "*" & txtDocSearchCriteria.Text & "*" Then
                                 ' Agregar vía a la lista de resultados
-                                lvDocSearchResult.Items.Add("Doc: " & oDocument.DocumentOrder.ToString & " Page: " & CType(oPage, ThDocumentPage).PageOrder & " [" & oField.FieldName & "=" & oDocument.FieldGetValue(oField.FieldName, 1) & "]").Tag = oPage
+                                lvDocSearchResult.Items.Add("Doc: " & oDocument.DocumentOrder.ToString & " Page: " & CType(oPage, ThDocumentPage).PageOrder & " [" & oField.FieldName & "=" & oPage.FieldGetValue(oField.FieldName, False) & "]").Tag = oPage
                                 ' This leaves the page loop, so for each field only the first
                                 ' matching page is listed. The same page can still appear again
                                 ' under another field.
