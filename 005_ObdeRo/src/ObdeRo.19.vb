@@ -184,7 +184,7 @@ Partial Public Class ObdeRo
                     If oCancelButton IsNot Nothing Then
                         ' Places the button 20 px in from the form's right edge, just under the
                         ' toolbar. Example: form width 1000, button width 100 gives Left 880.
-                        oCancelButton.Left = Math.Abs(Me.Width - btnBatchInputFilesystemCancel.Width - 20)
+                        oCancelButton.Left = Math.Abs(Me.Width - oCancelButton.Width - 20)
                         oCancelButton.Top = Math.Abs(tsScanDocuments.Height)
                         oCancelButton.BringToFront()
                         oCancelButton.Visible = True
@@ -228,6 +228,7 @@ Partial Public Class ObdeRo
         Try
             Dim oOwnerRect As New WindowRect
             cancelTokenSource = New CancellationTokenSource()
+            Dim oCts As CancellationTokenSource = cancelTokenSource
             ' Read the owner's screen rectangle here on the UI thread, before the worker starts,
             ' because the form's Handle must not be touched from the worker thread.
             GetWindowRect(Me.Handle, oOwnerRect)
@@ -257,6 +258,11 @@ Partial Public Class ObdeRo
                                                   AddHandler oCancelForm.FormClosed, Sub()
                                                                                          If ReferenceEquals(Me.cancelForm, oCancelForm) Then Me.cancelForm = Nothing
                                                                                      End Sub
+                                                  ' The action may already have ended before this
+                                                  ' window was shown. In that case it closes at once.
+                                                  AddHandler oCancelForm.Shown, Sub()
+                                                                                    If oCts.IsCancellationRequested Then oCancelForm.Close()
+                                                                                End Sub
                                                   oCancelForm.ShowDialog()
                                               Catch ex As Exception
                                                   Functions.ckConfig.TrackLog("ckDesktop", 1, String.Format("ScanActionWindows.Start: {0}", ex.Message))
