@@ -44,13 +44,15 @@ Partial Public Class ObdeRo
             End If
 
             ' A batch name is typed but no batch is loaded in the thumbnail view, so the batch
-            ' folder is removed recursively without asking. The name is then cleared and the list
-            ' reloaded before the confirmation below runs.
+            ' folder is removed recursively once the user confirms. The name is then cleared and the list
+            ' reloaded, and the delete ends there.
             If oThThumbs.BatchName = "" AndAlso Trim(cmbBatches.Text) <> "" Then
                 If Directory.Exists(Functions.ckConfig.RootPathGet & "\Batches\" & cmbWorkSet.Text & "\" & cmbBatches.Text) Then
+                    If ShowMsg(Localizations.ckLocalizations.TelmerenScanDesktopText1 & cmbBatches.Text & "?" & vbCrLf & Localizations.ckLocalizations.TelmerenScanDesktopText2, 3, "Dralanex Software", 0) <> MsgBoxResult.Yes Then Return False
                     Directory.Delete(Functions.ckConfig.RootPathGet & "\Batches\" & cmbWorkSet.Text & "\" & cmbBatches.Text, True)
                     cmbBatches.Text = ""
                     RefreshBatchList(True)
+                    Return True
                 End If
             End If
 
@@ -224,7 +226,6 @@ Noneed2Check:
             Next
             For Each sName As String In aSecFileNames
                 txt_SQLSeverType.Items.Add(SQL_SECFILE_PREFIX & sName)
-                txt_SQLSeverType.Items.Add(SQL_SECFILE_PREFIX & sName)
             Next
             txt_SQLSeverType.Text = sOldData
 
@@ -239,7 +240,6 @@ Noneed2Check:
                 cmbOutputSQLCommand.Items.Add("ThubanExecSp " & sName)
             Next
             For Each sName As String In aSecFileNames
-                cmbOutputSQLCommand.Items.Add(SQL_SECFILE_PREFIX & sName)
                 cmbOutputSQLCommand.Items.Add(SQL_SECFILE_PREFIX & sName)
             Next
             cmbOutputSQLCommand.Text = sOldData
