@@ -128,6 +128,8 @@ Partial Public Class ObdeRo
             Return True
         Catch ex As Exception
             errMsg = "Scanning_ToBatch: " & ex.Message
+            TrackLog(errMsg, 1)
+            Return False
         End Try
     End Function
     Public Function Scanning_Start(scanAction As String) As Boolean
@@ -239,11 +241,14 @@ Partial Public Class ObdeRo
                     ' Lets the restored controls repaint before the modal message box appears.
                     Application.DoEvents()
                     ShowMsg($"{errEvent}-{_scanEngine}-{errMsg}", MessageBoxButtons.OK, "Dralanex Software", 1)
+                    Return False
                 End If
             Catch ex As Exception
                 ShowMsg($"{errEvent}-{_scanEngine}-ErrFallback: {ex.Message}", MessageBoxButtons.OK, "Dralanex Software", 1)
                 If checkAddContent Then oThThumbs.BatchAddContentAllPagesPostprocessing("")
+                Scanning_End()
                 RestoreControlsAfterAction("Scan")
+                Return False
             End Try
 
             Return True
@@ -303,7 +308,7 @@ Partial Public Class ObdeRo
             If sScanAction = "Append" Then
                 oThThumbs.ShowRefresh("")
                 oThThumbs.BatchAddContentAllPagesPostprocessing("")
-            ElseIf sScanAction = "Rescaned" Then
+            ElseIf sScanAction = "Rescan" OrElse sScanAction = "Rescaned" Then
                 oThThumbs.BatchAddContentAllPagesPostprocessing("")
                 oThThumbs.ScrollBarRefresh()
             End If
