@@ -60,6 +60,7 @@ Partial Public Class ObdeRo
         Try
             'cal directly from the container when in capture
             DynamoForm.RequestStopScanning()
+            Return True
 
         Catch ex As Exception
             DralanexTrackLog("DRALANEX", "DynaScan", 1, 1, $"StopRequest.Err: {ex.Message}")
@@ -96,6 +97,7 @@ Partial Public Class ObdeRo
             Catch ex As Exception
                 errMsg = ex.Message
                 DralanexTrackLog("DRALANEX", "NTwainB", 1, 1, $"Init.Create: {ex.Message}")
+                Return False
             End Try
         ElseIf useLegacyScan Then
             If oNTwain IsNot Nothing Then
@@ -113,6 +115,7 @@ Partial Public Class ObdeRo
             Catch ex As Exception
                 errMsg = ex.Message
                 DralanexTrackLog("DRALANEX", "NTwainLegacy", 1, 1, $"Init.Create: {ex.Message}")
+                Return False
             End Try
         Else
             If oNTwainNew IsNot Nothing Then
@@ -133,9 +136,10 @@ Partial Public Class ObdeRo
             Catch ex As Exception
                 errMsg = ex.Message
                 DralanexTrackLog("DRALANEX", "NTwain", 1, 1, $"Init.Create: {ex.Message}")
+                Return False
             End Try
         End If
-        ' Returns True even when creation fails; the failure shows only in errMsg and the log.
+        ' Returns False when creation fails; the failure also shows in errMsg and the log.
         Return True
 
     End Function
@@ -539,6 +543,7 @@ Partial Public Class ObdeRo
             ' 2000 ms gives 2 s and 250 img/s.
             Dim scanPerSec = If(elapsedTimeS > 0, scanned / elapsedTimeS, 0)
             DralanexTrackLog("DRALANEX", "SimulateStop", 1, 1, $"Emitted: {scanned} in {elapsedTimeMs} ms  ({scanPerSec:F2} img/s)")
+            Return True
 
         Catch ex As Exception
             DralanexTrackLog("DRALANEX", "SimulateStop", 1, 1, $"Scan.Err: {ex.Message}")
