@@ -104,7 +104,8 @@ Partial Public Class ObdeRo
 
             Return True
         Catch e As Exception
-
+            errMsg = "KodakConfigSyncronize: " & e.Message
+            Return False
         End Try
 
     End Function
@@ -119,6 +120,11 @@ Partial Public Class ObdeRo
     End Sub
 
     Public Sub Scanning_FileScanned(filePath As String)
+        ' The whole handler runs on the UI thread, so the stream below outlives the page handler.
+        If Me.InvokeRequired Then
+            Me.BeginInvoke(Sub() Scanning_FileScanned(filePath))
+            Exit Sub
+        End If
         Dim msTwain As MemoryStream = Nothing
         Dim imgTwain As Bitmap = Nothing
 
@@ -193,13 +199,15 @@ Partial Public Class ObdeRo
 
                 Case "Rescaned"
                     ' Falls back to the selection when the previous Rescan found no following
-                    ' page.
+                    ' page, and then inserts after it.
+                    Dim bAfterSelected As Boolean = False
                     If oLastScannedPage Is Nothing Then
                         oLastScannedPage = oThThumbs.GetSelectedPage
+                        bAfterSelected = True
                     End If
                     Dim oImgList As New List(Of Bitmap)
                     oImgList.Add(image)
-                    If Not oThThumbs.oThCurrentDocument.PagesInsertFromImages(oImgList, oLastScannedPage.PageOrder, sResult, True) Then
+                    If Not oThThumbs.oThCurrentDocument.PagesInsertFromImages(oImgList, If(bAfterSelected, oLastScannedPage.PageOrder + 1, oLastScannedPage.PageOrder), sResult, True) Then
                         DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "ckDesktop", 1, 1, String.Format(".ScanningPageScanned-Insert: {0}", sResult))
                         If cancelTokenSource IsNot Nothing AndAlso Not cancelTokenSource.IsCancellationRequested Then Scanning_RequestCancel("Scanning_PageScanned (Append): " & sResult)
                     End If
