@@ -195,6 +195,7 @@ LoadMonitor:
                                                         oCaptureInstructionsThuban.FieldsBringThis,
                                                         oCaptureInstructionsThuban.FieldIDU,
                                                         "", "", SQL_SECFILE_PREFIX & oCaptureInstructionsThuban.SecFile, "", "", 0, 1, errMsg) Then
+                oDralanexBatch.BatchDelete(True, "")
                 Return False
             End If
             oDralanexBatch.BatchSave(True)
@@ -204,6 +205,7 @@ LoadMonitor:
 
         Catch ex As Exception
             ThGdip.DralanexTrackLog("DRALANEX", "ckDesktop.ImportTh2Batch.Err", 2, 2, ex.Message)
+            errMsg = "BatchImportFromThuban2NewBatch: " & ex.Message
             If Not oDralanexBatch Is Nothing Then oDralanexBatch.BatchDelete(True, "")
         End Try
 
@@ -483,8 +485,11 @@ LoadMonitor:
             End If
 
             ProcessingShow(Me, ckLocalizations.BatchPublishPublishing, ckLocalizations.PleaseWait, 0, 0)
-            bPublished = oThThumbs.BatchPublish(True, errMsg)
-            ProcessingEnd(Me)
+            Try
+                bPublished = oThThumbs.BatchPublish(True, errMsg)
+            Finally
+                ProcessingEnd(Me)
+            End Try
 
             If bPublished Then
                 RefreshBatchList(True)
