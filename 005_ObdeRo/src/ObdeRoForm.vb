@@ -41,7 +41,7 @@ Partial Public Class ObdeRo
       Try
         If oAsyncWorksetProcessing IsNot Nothing Then
           oAsyncWorksetProcessing.WorksetProcessStop("Stop requested by user")
-          While oAsyncWorksetProcessing Is Nothing OrElse (oAsyncWorksetProcessing.WorksetProcessingState = "Stopped" OrElse oAsyncWorksetProcessing.WorksetProcessingState = "Idle")
+          While oAsyncWorksetProcessing IsNot Nothing AndAlso Not (oAsyncWorksetProcessing.WorksetProcessingState = "Stopped" OrElse oAsyncWorksetProcessing.WorksetProcessingState = "Idle")
             Threading.Thread.Sleep(2000)
           End While
         End If
