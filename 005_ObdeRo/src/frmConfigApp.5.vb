@@ -49,8 +49,8 @@ Partial Public Class frmConfigApp
                 End If
                 .SectionBackImage = IIf(picVisualCustomizationSection.Image Is Nothing, False, True)
                 If bNewImageToolbar Then
-                    If My.Computer.FileSystem.FileExists(ckConfig.RootPathGet() + "Customize\" + TemplateName + "-ToolbarBackground.jpg") Then
-                        My.Computer.FileSystem.DeleteFile(ckConfig.RootPathGet() + "Customize\" + TemplateName + "-ToolbarBackground.jpg")
+                    If My.Computer.FileSystem.FileExists(ckConfig.RootPathGet() + "Customize\" + TemplateName + "-ToolbarBackground.png") Then
+                        My.Computer.FileSystem.DeleteFile(ckConfig.RootPathGet() + "Customize\" + TemplateName + "-ToolbarBackground.png")
                     End If
                     If Not tsVisualCustomizationToolbarExample.BackgroundImage Is Nothing Then
                         ImgOpsSaveBitmapAs(tsVisualCustomizationToolbarExample.BackgroundImage, ckConfig.RootPathGet() + "\Customize\" + TemplateName + "-ToolbarBackground.png", System.Drawing.Imaging.ImageFormat.Png, errMsg)
@@ -238,10 +238,10 @@ Partial Public Class frmConfigApp
                             Select Case ChildNode.Parent.FullPath 'Treeview does not have tags, so get value from text, because tags contain full path to compare!
                                 Case "ImageTemplates", "Demos"
                                     ' The node's tag is a folder path, so an entry matches when it
-                                    ' starts with that path, and an XML file inside the folder
+                                    ' equals that path or starts with it plus a separator, and an XML file inside the folder
                                     ' checks the folder node; tag "C:\R\Demos\A" matches
                                     ' "C:\R\Demos\A\x.xml".
-                                    If ChildNode.Tag.ToString() = Mid(strChildNodeName, 1, Len(ChildNode.Tag)) Then ' we have checked the folder name on the TreeView in opposite to the XML File in the ImageTemplate Folder
+                                    If ChildNode.Tag.ToString() = strChildNodeName OrElse ChildNode.Tag.ToString() & IO.Path.DirectorySeparatorChar = Mid(strChildNodeName, 1, Len(ChildNode.Tag) + 1) Then ' we have checked the folder name on the TreeView in opposite to the XML File in the ImageTemplate Folder
                                         ChildNode.Checked = True
                                         ' Stop at the first matching entry, since the node is
                                         ' already checked.
