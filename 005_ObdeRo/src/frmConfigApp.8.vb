@@ -126,9 +126,9 @@ Partial Public Class frmConfigApp
                 Return False
             End If
 
-            ' No rows, or fewer than six columns, counts as an empty listing rather than an error:
+            ' No rows, or fewer than seven columns, counts as an empty listing rather than an error:
             ' the list is hidden and True returned.
-            If Me.oCaptikaCloudListView.Items.Count = 0 OrElse Me.oCaptikaCloudListView.Columns.Count < 6 Then
+            If Me.oCaptikaCloudListView.Items.Count = 0 OrElse Me.oCaptikaCloudListView.Columns.Count < 7 Then
                 Me.oConfigEngineCaptikaCloudList.Visible = False
                 Return True
             End If
@@ -244,7 +244,7 @@ Partial Public Class frmConfigApp
                 Return False
             End If
 
-            If Len(Me.txtConfigEngineCaptikaCloudName.Text) > 100 Then
+            If Len(Me.txtConfigEngineCaptikaCloudDesc.Text) > 100 Then
                 errMsg = MelnoRo.Localizations.ckLocalizations.ThCaptikaConfigThubanConfigMissingFields
                 Return False
             End If
@@ -352,9 +352,10 @@ Partial Public Class frmConfigApp
             If oHttpListItem Is Nothing Then Return False
             ' Column 3 of the row holds the server item ID.
             Dim oHttpID As String = oHttpListItem.SubItems(3).Text
-            ' Only "Cloud" and blank use the address-book settings. Every other text, "CloudDemos"
-            ' included, uses the user's on-premise HTTP settings.
-            If Me.cmbConfigEngineCaptikaCloudServerFilter.Text = "Cloud" OrElse Me.cmbConfigEngineCaptikaCloudServerFilter.Text = "" Then
+            ' Only "Cloud", blank and "CloudDemos" use the address-book settings. Every other text
+            ' uses the user's on-premise HTTP settings.
+            If Me.cmbConfigEngineCaptikaCloudServerFilter.Text = "Cloud" OrElse Me.cmbConfigEngineCaptikaCloudServerFilter.Text = "" OrElse
+            Me.cmbConfigEngineCaptikaCloudServerFilter.Text = "CloudDemos" Then
                 _Credentials = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oThubanLegacy.ThubanProxy)
                 _CloudHTTPServerURL = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oThubanLegacy.ThubanPreviousURL)
                 _CloudHTTPEndPointServerURL = oUserCredential.oAddressBook.DecodeConfig(oUserCredential.oAddressBook.oThubanLegacy.ThubanEndPoint)
@@ -437,9 +438,12 @@ Partial Public Class frmConfigApp
 
     Private Sub OnLogoImageResetClick(sender As Object, e As System.EventArgs) Handles cmbVisualCustomizationLogoClear.Click
         Try
-            ' If Image is Nothing, Dispose throws and the Catch skips the rest, so the reset and
-            ' flag do not happen.
-            Me.picVisualCustomizationLogo.Image.Dispose()
+            ' The shared stats image is never disposed here. If Image is Nothing while the stats
+            ' image is set, Dispose throws and the Catch skips the rest, so the reset and flag do
+            ' not happen.
+            If Me.picVisualCustomizationLogo.Image IsNot Me.oMainDesk.oThStats.BackgroundImage Then
+                Me.picVisualCustomizationLogo.Image.Dispose()
+            End If
             Me.picVisualCustomizationLogo.Image = Me.oMainDesk.oThStats.BackgroundImage
             Me.picVisualCustomizationLogo.BackgroundImageLayout = ImageLayout.Stretch
             bNewImageLogo = True
@@ -495,6 +499,9 @@ Partial Public Class frmConfigApp
 
     Private Sub OnToolbarImageClearClick(sender As Object, e As System.EventArgs) Handles btnVisualCustomizationToolbarBackImageClear.Click
         Me.tsVisualCustomizationToolbarExample.BackgroundImage = Nothing
+        Me.tsVisualCustomizationToolbarExampleDocs.BackgroundImage = Nothing
+        Me.tsVisualCustomizationToolbarExampleMain.BackgroundImage = Nothing
+        Me.tsVisualCustomizationToolbarExampleThumbs.BackgroundImage = Nothing
         bNewImageToolbar = True
     End Sub
 
