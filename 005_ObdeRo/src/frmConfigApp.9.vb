@@ -45,6 +45,7 @@ Partial Public Class frmConfigApp
     End Sub
 
     Private Sub SelectTitleImage(sender As Object, e As EventArgs) Handles btnVisualCustomizationTitleBackImage.Click
+        Me.OpenFileDialog1.FileName = "*.png"
         Me.OpenFileDialog1.Filter = "Imagenes png (*.png)|*.png|Imagenes jpg (*.jpg)|*.jpg|Imagenes bmp (*.bmp)|*.bmp"
         Me.OpenFileDialog1.ShowDialog()
         ' Only a path to an existing file replaces the title image.
@@ -121,9 +122,9 @@ Partial Public Class frmConfigApp
             ' failed.
             oMainDesk.Dralanex_VisualCustomization("DralanexDefaultGenerated", oMainDesk, oDralanexConfigVisualTemplate, Nothing, Nothing, Nothing, "")
         Catch ex As Exception
-            ' Only the text ConfigTemplateGet left in strMsg is shown. It is empty if the
-            ' exception came before that call.
-            ShowMsg(strMsg)
+            ' The text ConfigTemplateGet left in strMsg is shown together with the exception
+            ' message.
+            ShowMsg(strMsg & System.Environment.NewLine & ex.Message, , , 1)
         End Try
     End Sub
 
@@ -206,6 +207,7 @@ Partial Public Class frmConfigApp
 
     Private Sub TestSharepointConnection(sender As Object, e As EventArgs) Handles btnConfigEngineSharepointCheckSite.Click
         Dim strMsg As String
+        Dim oClient As ClientContext = Nothing
         Try
             strMsg = ""
             Dim eSharepointAuthMode As ThSharepointConnectionMode
@@ -219,7 +221,6 @@ Partial Public Class frmConfigApp
             Else
                 eSharepointAuthMode = ThSharepointConnectionMode.Integrated
             End If
-            Dim oClient As ClientContext = Nothing
             If DllLibSharepoint.ConnectSharepoint(eSharepointAuthMode, Me.txtConfigEngineSharepointSiteURL.Text, Me.txtConfigEngineSharepointLoginUser.Text, Me.txtConfigEngineSharepointLoginPassword.Text, oClient, 2, strMsg) Then
                 ShowMsg(ckLocalizations.Sharepoint_ConnectionOK & System.Environment.NewLine & System.Environment.NewLine & "URL: " & Me.txtConfigEngineSharepointSiteURL.Text & System.Environment.NewLine & "Title: " & oClient.Web.Title & System.Environment.NewLine & " Description: " & oClient.Web.Description)
             Else
@@ -227,11 +228,14 @@ Partial Public Class frmConfigApp
             End If
         Catch ex As Exception
             ShowMsg(ckLocalizations.Sharepoint_ConnectionFailed & ex.Message & System.Environment.NewLine & System.Environment.NewLine & "URL: " & Me.txtConfigEngineSharepointSiteURL.Text, , , 1)
+        Finally
+            If oClient IsNot Nothing Then oClient.Dispose()
         End Try
     End Sub
 
     Private Sub LoadSharepointLists(sender As Object, e As EventArgs) Handles btnConfigEngineSharepointCheckLibrary.Click
         Dim strMsg As String
+        Dim oClient As ClientContext = Nothing
         Try
             strMsg = ""
             Dim eSharepointAuthMode As ThSharepointConnectionMode
@@ -242,7 +246,6 @@ Partial Public Class frmConfigApp
             Else
                 eSharepointAuthMode = ThSharepointConnectionMode.Integrated
             End If
-            Dim oClient As ClientContext = Nothing
             If DllLibSharepoint.ConnectSharepoint(eSharepointAuthMode, Me.txtConfigEngineSharepointSiteURL.Text, Me.txtConfigEngineSharepointLoginUser.Text, Me.txtConfigEngineSharepointLoginPassword.Text, oClient, 2, strMsg) Then
                 Me.lvConfigEngineSharepointLists.Items.Clear()
                 Dim lists As ListCollection = oClient.Web.Lists
@@ -266,6 +269,8 @@ Partial Public Class frmConfigApp
             End If
         Catch ex As Exception
             ShowMsg(ex.Message, , , 1)
+        Finally
+            If oClient IsNot Nothing Then oClient.Dispose()
         End Try
     End Sub
 
@@ -302,6 +307,7 @@ Partial Public Class frmConfigApp
 
     Private Sub LoadSharepointFields(sender As Object, e As EventArgs) Handles btnConfigEngineSharepointCheckFields.Click
         Dim strMsg As String
+        Dim oClient As ClientContext = Nothing
         Try
             strMsg = ""
             Dim eSharepointAuthMode As ThSharepointConnectionMode
@@ -312,7 +318,6 @@ Partial Public Class frmConfigApp
             Else
                 eSharepointAuthMode = ThSharepointConnectionMode.Integrated
             End If
-            Dim oClient As ClientContext = Nothing
             If DllLibSharepoint.ConnectSharepoint(eSharepointAuthMode, Me.txtConfigEngineSharepointSiteURL.Text, Me.txtConfigEngineSharepointLoginUser.Text, Me.txtConfigEngineSharepointLoginPassword.Text, oClient, 2, strMsg) Then
                 Me.lvConfigEngineSharepointFields.Items.Clear()
                 ' GetByTitle does not contact the server. An unknown library name only fails at
@@ -335,6 +340,8 @@ Partial Public Class frmConfigApp
             End If
         Catch ex As Exception
             ShowMsg(ex.Message)
+        Finally
+            If oClient IsNot Nothing Then oClient.Dispose()
         End Try
     End Sub
 
@@ -368,6 +375,7 @@ Partial Public Class frmConfigApp
                 ShowMsg(ckLocalizations.Sharepoint_ConnectionFailed & strMsg)
             End If
         End If
+        If oClient IsNot Nothing Then oClient.Dispose()
 
     End Sub
 
