@@ -132,11 +132,11 @@ Partial Public Class frmConfigApp
             Me.cmbOCREngine.Items.Clear()
             Dim sFolders As String() = System.IO.Directory.GetDirectories(Functions.ckConfig.DralanexPathExeGet)
             For Each sTmpFolder In sFolders
-                ' String.Contains is case-sensitive even under Option Compare Text, so a folder
-                ' named "\Tesseract-OCR" is not listed. Only direct subfolders of the program
+                ' The match ignores case, so a folder named "\Tesseract-OCR" is also listed.
+                ' Only direct subfolders of the program
                 ' folder are checked.
-                If sTmpFolder.ToString.Contains("\tesseract-ocr") Then
-                    Me.cmbOCREngine.Items.Add(sTmpFolder & "\")
+                If sTmpFolder.ToString.IndexOf(IO.Path.DirectorySeparatorChar & "tesseract-ocr", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                    Me.cmbOCREngine.Items.Add(sTmpFolder & IO.Path.DirectorySeparatorChar)
                 End If
             Next
 
