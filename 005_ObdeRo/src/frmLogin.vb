@@ -346,6 +346,7 @@ Public Class frmLogin
                     btnEnterWithoutLogin.Text = "Ingresar"
                     lblCopyRights.Text = "Captika Software es propiedad de Fabrikam (Nordwell SRL). Todos los derechos se encuentran reservados. Este programa se encuentra protegido por las leyes de autor y otros tratados internacionales. La reproducción y/o distribución total o parcial de este programa esta penada por la ley con severas sanciones penales y civiles"
                     btnUpdateSoftware.Text = "Actualizar"
+                    lblElvenixCloudUserAdmin.Text = "Desea registrarse?"
             End Select
             Try
 
