@@ -67,7 +67,8 @@ Module PDFGeneric
                         oPDFResults.PDFPages.Clear()
                     End If
                 Catch ex As Exception
-                    DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "PDFGeneric_ExtractAllPagesAndThumbsFromPDF.CleanTmp", 1, 1, oMessage)
+                    DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "PDFGeneric_ExtractAllPagesAndThumbsFromPDF.CleanTmp", 1, 1, ex.Message)
+                    If Not oPDFResults Is Nothing AndAlso Not oPDFResults.PDFPages Is Nothing Then oPDFResults.PDFPages.Clear()
                 End Try
             Next
             If Not iProcessed Then
