@@ -37,9 +37,10 @@ Public Class CkRecoLine
 
     Public Function CompareTo(ByVal other As CkRecoLine) As Integer _
     Implements System.IComparable(Of CkRecoLine).CompareTo
-        ' CInt(True) is -1 in VB, so this returns 0 only for the same instance and -1 for any
-        ' other line.
-        Return CInt(Me IsNot other)
+        ' Lines order top to bottom, then left to right; a missing line sorts first.
+        If other Is Nothing Then Return 1
+        If Me.Top <> other.Top Then Return Me.Top.CompareTo(other.Top)
+        Return Me.Left.CompareTo(other.Left)
     End Function
 
 End Class
