@@ -221,10 +221,10 @@ Public Class CkRecoPage
             ' hocrString is ByRef, so the caller's variable also receives the decoded text.
             hocrString = Replace(hocrString, "&lt;", "<")
             hocrString = Replace(hocrString, "&gt;", ">")
-            hocrString = Replace(hocrString, "&amp;", "&")
             hocrString = Replace(hocrString, "&quot;", """")
             hocrString = Replace(hocrString, "&nbsp;", " ")
             hocrString = Replace(hocrString, "&apos;", "'")
+            hocrString = Replace(hocrString, "&amp;", "&")
 
             Return hocrString
         Catch ex As Exception
@@ -340,6 +340,8 @@ Public Class CkRecoPage
     Function SavePage(pathFileName As String, pageOrigin As String, reorderLines As Boolean, ByRef errMsg As String) As Boolean
         Dim oXmlSerializer As New System.Xml.Serialization.XmlSerializer(Me.GetType)
         Try
+            Me.PageOrigin = pageOrigin
+            If reorderLines Then LinesOrderTop2Bottom()
             ' Overwrites pathFileName, and the file can be read back with LoadFromTextPer.
             Using oStringWriter As New System.IO.StreamWriter(pathFileName)
                 oXmlSerializer.Serialize(oStringWriter, Me)
@@ -633,7 +635,7 @@ Public Class CkRecoPage
         End Try
     End Function
     Public Function CompareTo(other As CkRecoPage) As Integer Implements IComparable(Of CkRecoPage).CompareTo
-        ' Not (Me Is other) converts to 0 for the same instance and to -1 for any other page.
-        Return Not Me Is other
+        ' A page has no ordering key, so every pair of pages compares as equal.
+        Return 0
     End Function
 End Class
