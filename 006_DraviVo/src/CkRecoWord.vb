@@ -14,8 +14,11 @@ Public Class CkRecoWord
 
     Public Function CompareTo(ByVal other As CkRecoWord) As Integer _
        Implements System.IComparable(Of CkRecoWord).CompareTo
-        ' CInt(True) is -1, so any other word compares as -1; only the same instance gives 0.
-        Return CInt(Me IsNot other)
+        ' Words are ordered by their position on the page: top first, then left.
+        If other Is Nothing Then Return 1
+        Dim result As Integer = Me.Top.CompareTo(other.Top)
+        If result <> 0 Then Return result
+        Return Me.Left.CompareTo(other.Left)
     End Function
 
 End Class
