@@ -642,7 +642,7 @@ Redo:
                     ' under number j + 1.
                     img.SelectActiveFrame(objDimension, pageNum)
 
-                    img.Save(PdfDirPath & IO.Path.GetFileNameWithoutExtension(PdfFilePath) & (j + 1) & ".jpg")
+                    img.Save(PdfDirPath & IO.Path.GetFileNameWithoutExtension(PdfFilePath) & (j + 1) & ".jpg", ImageFormat.Jpeg)
 
                     pageNum += 1
                 Next
@@ -751,7 +751,12 @@ Redo:
                     oBarcode.pdfbpp = 8
             End Select
 
-            oBarcode.ScanBarCode(PDFPath)
+            Try
+                oBarcode.ScanBarCode(PDFPath)
+            Finally
+                oBarcode.convertPDFToTIF = False
+                oBarcode.TifSplitPath = ""
+            End Try
 
             GC.Collect()
 
@@ -803,7 +808,7 @@ Redo:
             oBarcode.ReadUPCE = False
             oBarcode.ReadQRCode = False
 
-            oBarcode.oBarcode.ScanBarCode(PDFPath)
+            oBarcode.ScanBarCode(PDFPath)
 
             GC.Collect()
 

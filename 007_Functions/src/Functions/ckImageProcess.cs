@@ -824,11 +824,9 @@ namespace Functions
                     iFrame = gif.GetFrameCount(oFrameDimension);
                     for (int iPos = 0; iPos <= iFrame - 1; iPos++)
                     {
-                        // Each page is saved as "<name><n>.jpg" with n starting at 1. Save is
-                        // called without a format, so the file extension does not choose the
-                        // encoder.
+                        // Each page is saved as JPEG "<name><n>.jpg" with n starting at 1.
                         gif.SelectActiveFrame(oFrameDimension, frame);
-                        gif.Save(path + Path.GetFileNameWithoutExtension(PdfFilePath) + (iPos + 1).ToString() + ".jpg");
+                        gif.Save(path + Path.GetFileNameWithoutExtension(PdfFilePath) + (iPos + 1).ToString() + ".jpg", ImageFormat.Jpeg);
                         frame += 1;
                     }
 
