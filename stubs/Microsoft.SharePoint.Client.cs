@@ -37,6 +37,12 @@ namespace Microsoft.SharePoint.Client
 
     public class ClientResult<T> { public T Value { get; internal set; } }
 
+    // Load's retrievals name what to fetch; here every object is read whole, so Include hands the items on.
+    public static class ClientObjectQueryableExtension
+    {
+        public static IEnumerable<T> Include<T>(this IEnumerable<T> clientObjects, params Expression<Func<T, object>>[] retrievals) where T : ClientObject => clientObjects;
+    }
+
     public class ClientContext : IDisposable
     {
         public ClientContext(string webFullUrl)

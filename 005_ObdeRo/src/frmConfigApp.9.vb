@@ -380,9 +380,9 @@ Partial Public Class frmConfigApp
     End Sub
 
     Private Sub BuildSharepointCriteria(sender As Object, e As EventArgs) Handles btnConfigEngineSharepointCriteriaCreate.Click
-        ' The item name goes into the CAML query exactly as typed. Unlike the lookup above, no
-        ' ".zip" is added here.
-        Me.rtConfigEngineSharepointCriteria.Text = "<View><Query><Where><Eq><FieldRef Name='FileLeafRef'/><Value Type='File'>" & Me.txtConfigEngineSharepointItemName.Text & "</Value></Eq></Where></Query></View>"
+        ' The item name goes into the CAML query XML-escaped. Unlike the lookup above, no ".zip"
+        ' is added here.
+        Me.rtConfigEngineSharepointCriteria.Text = "<View><Query><Where><Eq><FieldRef Name='FileLeafRef'/><Value Type='File'>" & System.Security.SecurityElement.Escape(Me.txtConfigEngineSharepointItemName.Text) & "</Value></Eq></Where></Query></View>"
     End Sub
 
     ''' <summary>

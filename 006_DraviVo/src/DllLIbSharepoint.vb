@@ -541,7 +541,7 @@ UploadMetadata:
         Dim sQuery As String
         sQuery = "<View><Query><Where><Eq><FieldRef Name='Name'/><Value Type='Text'>" & sItemName & "</Value></Eq></Where></Query></View>"
         ' Matches the item whose FileLeafRef equals sItemName, with at most one document returned.
-        sQuery = "<View><Query><Where><Eq><FieldRef Name='FileLeafRef'/><Value Type='File'>" & sItemName & "</Value></Eq></Where></Query></View>"
+        sQuery = "<View><Query><Where><Eq><FieldRef Name='FileLeafRef'/><Value Type='File'>" & System.Security.SecurityElement.Escape(sItemName) & "</Value></Eq></Where></Query></View>"
         Return DocumentsGet(ThSharepointClientContext, sListName, sQuery, 1, IncludeInBatch, ListOfFiles, , errMsg)
     End Function
 
@@ -768,7 +768,7 @@ UploadMetadata:
             oClientContext.ExecuteQueryAsync.Wait()
 
             Dim oTermCol As TermCollection = taxonomySession.GetTermsById(oGuidList)
-            oClientContext.Load(oTermCol)
+            oClientContext.Load(oTermCol, Function(c) c.Include(Function(t) t.Terms.Include(Function(x) x.Name, Function(x) x.Id)))
 
             oClientContext.ExecuteQueryAsync.Wait()
 
@@ -808,7 +808,7 @@ UploadMetadata:
             oClientContext.ExecuteQueryAsync.Wait()
 
             Dim oTermCol As TermCollection = taxonomySession.GetTermsById(oGuidList)
-            oClientContext.Load(oTermCol)
+            oClientContext.Load(oTermCol, Function(c) c.Include(Function(t) t.Terms.Include(Function(x) x.Name, Function(x) x.Id)))
 
             oClientContext.ExecuteQueryAsync.Wait()
 
