@@ -16,7 +16,7 @@ Public Class DllLibPopMail
     ''' </summary>
     Public Shared Function ServerConnect(ByVal HostName As String, ByVal Port As Integer, ByVal useSsl As Boolean, ByVal Username As String, ByVal Password As String, ByRef errMsg As String) As Boolean
         Try
-            Dim client As New OpenPop.Pop3.Pop3Client()
+            Using client As New OpenPop.Pop3.Pop3Client()
 
             ' Connect to the server
             client.Connect(HostName, Port, useSsl)
@@ -28,6 +28,7 @@ Public Class DllLibPopMail
             Dim countMail As Integer = client.GetMessageCount()
             errMsg = "Conection to email successfull " & (countMail & " mails in inbox!")
             Return True
+            End Using
         Catch ex As Exception
             errMsg = "MailPop.FetchAllMessages: " & ex.Message
         End Try
@@ -73,7 +74,7 @@ Public Class DllLibPopMail
                         fieldsText = Replace(fieldsText, "[MAIL_FROM_DISPLAYNAME]", oMessage.Headers.From.DisplayName, , , CompareMethod.Text)
                         fieldsText = Replace(fieldsText, "[MAIL_FROM]", oMessage.Headers.From.Raw, , , CompareMethod.Text)
                         fieldsText = Replace(fieldsText, "[MAIL_TO]", oMessage.Headers.To.ToString(), , , CompareMethod.Text)
-                        fieldsText = Replace(fieldsText, "[MAIL_TO]", oMessage.Headers.Cc.ToString(), , , CompareMethod.Text)
+                        fieldsText = Replace(fieldsText, "[MAIL_CC]", oMessage.Headers.Cc.ToString(), , , CompareMethod.Text)
                         fieldsText = Replace(fieldsText, "[MAIL_SUBJECT]", oMessage.Headers.Subject, , , CompareMethod.Text)
                         fieldsText = Replace(fieldsText, "[MAIL_DATE]", oMessage.Headers.[Date], , , CompareMethod.Text)
                         ' If the body cannot be read it is skipped, msgBody stays empty and
@@ -94,7 +95,7 @@ Public Class DllLibPopMail
                             msgId = Replace(msgId, "[MAIL_FROM_DISPLAYNAME]", oMessage.Headers.From.DisplayName, , , CompareMethod.Text)
                             msgId = Replace(msgId, "[MAIL_FROM]", oMessage.Headers.From.Raw, , , CompareMethod.Text)
                             msgId = Replace(msgId, "[MAIL_TO]", oMessage.Headers.To.ToString(), , , CompareMethod.Text)
-                            msgId = Replace(msgId, "[MAIL_TO]", oMessage.Headers.Cc.ToString(), , , CompareMethod.Text)
+                            msgId = Replace(msgId, "[MAIL_CC]", oMessage.Headers.Cc.ToString(), , , CompareMethod.Text)
                             msgId = Replace(msgId, "[MAIL_SUBJECT]", oMessage.Headers.Subject, , , CompareMethod.Text)
                             msgId = Replace(msgId, "[MAIL_DATE]", oMessage.Headers.[Date], , , CompareMethod.Text)
                             msgId = Replace(msgId, "[MAIL_BODY]", msgBody, , , CompareMethod.Text)
@@ -219,7 +220,7 @@ Public Class DllLibPopMail
                         msgFieldsText = Replace(msgFieldsText, "[MAIL_FROM_DISPLAYNAME]", oMessage.Headers.From.DisplayName, , , CompareMethod.Text)
                         msgFieldsText = Replace(msgFieldsText, "[MAIL_FROM]", oMessage.Headers.From.Raw, , , CompareMethod.Text)
                         msgFieldsText = Replace(msgFieldsText, "[MAIL_TO]", oMessage.Headers.To.ToString(), , , CompareMethod.Text)
-                        msgFieldsText = Replace(msgFieldsText, "[MAIL_TO]", oMessage.Headers.Cc.ToString(), , , CompareMethod.Text)
+                        msgFieldsText = Replace(msgFieldsText, "[MAIL_CC]", oMessage.Headers.Cc.ToString(), , , CompareMethod.Text)
                         msgFieldsText = Replace(msgFieldsText, "[MAIL_SUBJECT]", oMessage.Headers.Subject, , , CompareMethod.Text)
                         msgFieldsText = Replace(msgFieldsText, "[MAIL_DATE]", oMessage.Headers.[Date], , , CompareMethod.Text)
                         'Obtiene el Body del Email
@@ -254,8 +255,8 @@ Public Class DllLibPopMail
 
                     'Contains a List of the Mail Attachments Files
                     Try
-                        ' Errors while saving attachments are swallowed, and attachments written
-                        ' before the error are still imported below.
+                        ' Errors while saving attachments end the whole run with False, and the
+                        ' Finally block still disconnects.
                         For Each MsgPart As MessagePart In oMessage.FindAllAttachments
                             'Descarga los Attachs del Mail si son de los Formatos Especificados
                             methodId = "POPMAIL.GetAttach"
@@ -282,6 +283,9 @@ Public Class DllLibPopMail
                             End If
                         Next
                     Catch ex As Exception
+                        errMsg = "POPMAIL.Stage: " & methodId & ": " & ex.Message
+                        DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "POPMAIL", 1, 1, errMsg)
+                        Return False
                     End Try
                     If msgHasAttach Then
                         methodId = "POPMAIL.ImportDocs2Batch"
@@ -374,8 +378,7 @@ ExistsGoto_CleanTempFiles:
                             End If
                         End If
                     Else
-                        ' This covers messages with no accepted attachment, including those whose
-                        ' saving failed before the first write.
+                        ' This covers messages with no accepted attachment.
                         If bDeleteMailsWithoutAttachs Then client.DeleteMessage(MsgOffset)
                     End If
 
@@ -407,7 +410,7 @@ ExistsGoto_CleanTempFiles:
                 'Disconnect the client
                 client.Disconnect()
             Catch ex As Exception
-                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", methodId, 1, 1, errMsg)
+                DraviVo.ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", methodId, 1, 1, "Err:" & ex.Message)
             End Try
             ' Drops a trailing document left without pages, such as the empty one added before an
             ' import.
@@ -432,7 +435,7 @@ ExistsGoto_CleanTempFiles:
     ''' </summary>
     Public Shared Function MessageExport(ByVal HostName As String, ByVal Port As Integer, ByVal useSsl As Boolean, ByVal Username As String, ByVal Password As String, ByVal MessageId As String, ByVal ExportToPath As String, ByRef errMsg As String) As Boolean
         Try
-            Dim client As New OpenPop.Pop3.Pop3Client
+            Using client As New OpenPop.Pop3.Pop3Client
             Dim oMessage As Message = Nothing
             If MessageId = "" Then
                 errMsg = "No MsgId provided"
@@ -460,6 +463,7 @@ ExistsGoto_CleanTempFiles:
                 Return True
             End If
             Return False
+            End Using
 
         Catch ex As Exception
             errMsg = "MailPop.MessageExport: Message:" & MessageId & " Err: " & ex.Message
@@ -480,7 +484,7 @@ ExistsGoto_CleanTempFiles:
                 Return False
             End If
 
-            Dim client As New OpenPop.Pop3.Pop3Client
+            Using client As New OpenPop.Pop3.Pop3Client
 
             ' Connect to the server
             client.Connect(HostName, Port, useSsl)
@@ -492,6 +496,7 @@ ExistsGoto_CleanTempFiles:
             ' The server applies the deletion only when the session is closed here.
             client.Disconnect()
             Return True
+            End Using
 
         Catch ex As Exception
             errMsg = "MailPop.MessageDelete: Message:" & MessageId & " Err: " & ex.Message
