@@ -366,11 +366,14 @@ Public Class ThBatch
         'Check file extensions
         sFileExtension = UCase(Path.GetExtension(filePath))
         ' With no extension in the name, sFileExtension gets the type detected from the content,
-        ' but the call still fails.
+        ' and the call fails only when no type is detected.
         If sFileExtension = "" Then
             sFileExtension = ImgOpsFileIsPdforTif(filePath)
-            errMsg = "Extension not found in file name or within file!"
-            Return False
+            If sFileExtension = "" Then
+                errMsg = "Extension not found in file name or within file!"
+                Return False
+            End If
+            sFileExtension = "." & sFileExtension
         End If
 
         ' An empty list accepts any extension.
