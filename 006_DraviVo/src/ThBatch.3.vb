@@ -147,11 +147,13 @@ Partial Public Class ThBatch
             Dim newDocPath As String
             Dim extDoc As String
 
-            Using oImage As Bitmap = Icon.ExtractAssociatedIcon(filePath).ToBitmap
-                Dim oThDocumentPage As ThDocumentPage = Nothing
-                If AddPageFromBitmapParams("ICON", oImage, "", Nothing, True, False, 0, False, WorksetName, FieldsDefinition, 0, 0, 0, False, False, False, oThDocumentPage, errMsg) = False Then
-                    Return False
-                End If
+            Using oIcon As Icon = Icon.ExtractAssociatedIcon(filePath)
+                Using oImage As Bitmap = oIcon.ToBitmap
+                    Dim oThDocumentPage As ThDocumentPage = Nothing
+                    If AddPageFromBitmapParams("ICON", oImage, "", Nothing, True, False, 0, False, WorksetName, FieldsDefinition, 0, 0, 0, False, False, False, oThDocumentPage, errMsg) = False Then
+                        Return False
+                    End If
+                End Using
             End Using
 
             newDocPath = WorkingPath + "Original-" + CType(Me.DocumentsCount(), String) + "-" + Guid.NewGuid().ToString() + Path.GetExtension(filePath)
