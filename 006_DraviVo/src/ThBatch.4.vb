@@ -71,7 +71,9 @@ Partial Public Class ThBatch
                         oBarCodeConfig._Barcode39 = True
                         oBarCodeConfig._Barcode128 = True
                         oBarCodeConfig._Barcode25 = True
-                        oBarCodeConfig._Barcode39 = True
+                        oBarCodeConfig._BarcodeUPCA = True
+                        oBarCodeConfig._BarcodePDF417a = True
+                        oBarCodeConfig._PatchCodes = True
                         oBarCodeConfig._BarcodeCodabar = True
                         oBarCodeConfig._BarcodeDatabar = True
                         oBarCodeConfig._BarcodeDataMatrix = True
@@ -163,6 +165,7 @@ Partial Public Class ThBatch
                 Next
             Next
         End If
+        Return True
     End Function
 
     ''' <summary>
@@ -236,8 +239,8 @@ Partial Public Class ThBatch
     Public Function BatchXmlExport(ByVal pathFileName As String) As Boolean
         Try
             Dim oThbatch As New ThBatch
-            ' Documents is the same collection as this batch's, so clearing image zones and
-            ' fingerprints below also removes them from the live pages.
+            ' Documents is the same collection as this batch's, so image zones and fingerprints
+            ' cleared below are put back on the live pages after writing.
             oThbatch.Documents = Me.Documents
             oThbatch.WorksetName = WorksetName
             oThbatch.BatchName = BatchName
@@ -245,19 +248,30 @@ Partial Public Class ThBatch
             oThbatch.oThBatchReleaseInstructions = oThBatchReleaseInstructions
             oThbatch.Fields = Fields
             oThbatch.FieldsDefinition = FieldsDefinition
+            Dim savedPageData As New List(Of Object())
             For Each oDoc As ThDocument In oThbatch.Documents
                 For Each oPag As ThDocumentPage In oDoc.Pages
+                    savedPageData.Add(New Object() {oPag, oPag.oImageZones, oPag.oPageFingerPrint, oPag.oPageFingerPrintColorDist})
                     oPag.oImageZones = Nothing
                     oPag.oPageFingerPrint = Nothing
                     oPag.oPageFingerPrintColorDist = Nothing
                 Next
             Next
             ' An existing file at this path is overwritten.
-            Using writer As New System.IO.StreamWriter(pathFileName)
-                Dim oXmlser As New Xml.Serialization.XmlSerializer(oThbatch.GetType)
-                oXmlser.Serialize(writer, oThbatch)
-                writer.Close()
-            End Using
+            Try
+                Using writer As New System.IO.StreamWriter(pathFileName)
+                    Dim oXmlser As New Xml.Serialization.XmlSerializer(oThbatch.GetType)
+                    oXmlser.Serialize(writer, oThbatch)
+                    writer.Close()
+                End Using
+            Finally
+                For Each saved As Object() In savedPageData
+                    Dim oSavedPag As ThDocumentPage = CType(saved(0), ThDocumentPage)
+                    oSavedPag.oImageZones = saved(1)
+                    oSavedPag.oPageFingerPrint = saved(2)
+                    oSavedPag.oPageFingerPrintColorDist = saved(3)
+                Next
+            End Try
             Return (True)
         Catch ex As Exception
             TrackLog("DRALANEX", "ckBatch.XMLExport", 1, 1, ex.Message & " File: " & pathFileName)
