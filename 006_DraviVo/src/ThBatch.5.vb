@@ -491,7 +491,9 @@ Partial Public Class ThBatch
 
                     Dim exportFullTempPath As String = ""
 
-                    oThDocument.DocumentAssemble(oThDocument.BatchParentGet().oThBatchReleaseInstructions, exportFullTempPath, errMsg)
+                    If Not oThDocument.DocumentAssemble(oThDocument.BatchParentGet().oThBatchReleaseInstructions, exportFullTempPath, errMsg) Then
+                        Return False
+                    End If
                 End If
 
                 ckDoc.Base64 = ThGdip.ConversionsFileToBase64(oThDocument.DocumentFilePath)
@@ -507,8 +509,8 @@ Partial Public Class ThBatch
                     ckDoc.Fields.Add(ckFlds)
                 Next
 
-                If oThDocument.Pages.Count > 0 Then
-                    Dim oThDocumentPages As List(Of ThDocumentPage) = oThDocument.PagesGetForward(oThBatchReleaseInstructions.ExportDeleteBlankPagesByBytePerPixel, 1, 1)
+                Dim oThDocumentPages As List(Of ThDocumentPage) = oThDocument.PagesGetForward(oThBatchReleaseInstructions.ExportDeleteBlankPagesByBytePerPixel, 1, 1)
+                If oThDocumentPages.Count > 0 Then
 
                     For Each oThFld In oThDocumentPages(0).Fields
 
