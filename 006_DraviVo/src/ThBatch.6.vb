@@ -102,9 +102,12 @@ Partial Public Class ThBatch
             Me.RecoHaltProtection = True
             RecoStateClean()
             Dim thePagesList As List(Of ThDocumentPage) = Nothing
-            If Not Me.BatchPagesGetFilter("", "", "", thePagesList, errMsg) Then
-                errMsg = "List of pages could not be created: " & errMsg
-                Return True
+            Dim sFilterErr As String = ""
+            If Not Me.BatchPagesGetFilter("", "", "", thePagesList, sFilterErr) Then
+                ' No visible page leaves nothing to recognize; only a failed filter is an error.
+                If sFilterErr = "" Then Return True
+                errMsg = "List of pages could not be created: " & sFilterErr
+                Return False
             End If
             Dim RecognitionThreads As Integer = Me.oThBatchReleaseInstructions.RecognitionThreads
             ' A zero or negative setting falls back to sequential recognition.
@@ -444,21 +447,20 @@ Partial Public Class ThBatch
                                     errMsg = "Batch_SeparateDocuments : Field " & oField.FieldName & "Definition not found"
                                     Return False
                                 End If
-
-
-                                If discrepancy Then
-                                    If ((accumSize / 1024)) >= kbSizeLimit Then
-                                        lErrorDocOrder = oDoc.DocumentOrder
-                                        errMsg = "Doc: " & oDoc.DocumentOrder & " Parte " & partesDoc & vbNewLine & ckLocalizations.ThDocumentReleaseSizeLimitExceded & " " & CInt(accumSize / 1024) & "/" & kbSizeLimit
-                                        Return False
-                                    End If
-                                    accumSize = oPage.PageSize * 1.1 'We add 1.1 to leave a 10% margin for file format overhead
-                                    partesDoc += 1
-                                Else
-                                    accumSize = accumSize + (oPage.PageSize * 1.1) 'We add 1.1 to leave a 10% margin for file format overhead
-                                End If
-
                             Next
+
+
+                            If discrepancy Then
+                                If ((accumSize / 1024)) >= kbSizeLimit Then
+                                    lErrorDocOrder = oDoc.DocumentOrder
+                                    errMsg = "Doc: " & oDoc.DocumentOrder & " Parte " & partesDoc & vbNewLine & ckLocalizations.ThDocumentReleaseSizeLimitExceded & " " & CInt(accumSize / 1024) & "/" & kbSizeLimit
+                                    Return False
+                                End If
+                                accumSize = oPage.PageSize * 1.1 'We add 1.1 to leave a 10% margin for file format overhead
+                                partesDoc += 1
+                            Else
+                                accumSize = accumSize + (oPage.PageSize * 1.1) 'We add 1.1 to leave a 10% margin for file format overhead
+                            End If
 
 
                         End If
