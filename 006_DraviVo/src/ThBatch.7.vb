@@ -270,6 +270,7 @@ Partial Public Class ThBatch
             ' index 1. Fields with no definition are skipped.
             If cloneFields Then
                 For Each oFieldValue In oDocStart.Fields
+                    oField = Nothing
                     FieldGetDefinition(oFieldValue.FieldName, oField)
                     If Not oField Is Nothing Then
                         If oField.FieldScope = "Document" OrElse oField.FieldScope = "" Then
@@ -351,7 +352,7 @@ Partial Public Class ThBatch
                         End If
                         ' After each merge the scan restarts recursively, because the document
                         ' numbering has changed.
-                        DocumentMergeRepeated(mergeCriteria, errMsg)
+                        Return DocumentMergeRepeated(mergeCriteria, errMsg)
                     End If
                 Next
             Next
@@ -478,6 +479,7 @@ Partial Public Class ThBatch
             End If
             field.FieldValue = fieldValue
             RaiseEvent FieldChanged(fieldName, fieldValue)
+            FieldSetValue = True
         Catch er As Exception
             TrackEx(er)
         End Try
