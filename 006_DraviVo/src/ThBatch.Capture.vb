@@ -11,6 +11,8 @@ Imports Functions
 Partial Public Class ThBatch
 	Inherits talvaTia.ckBatch
 
+	<NonSerialized> Private iAddDirDepth As Integer
+
 	''' <summary>
 	''' Capture ckBatch from file in file system
 	''' </summary>
@@ -248,6 +250,7 @@ Partial Public Class ThBatch
 		Dim sExtension As String = ""
 		Dim fileContinue As Boolean = False
 		Dim sFilePath As String = ""
+		iAddDirDepth += 1
 		Try
 			' %DralanexBatches% in the configured path is expanded to the root path.
 			sDirectory = Replace(sDirectory, "%DralanexBatches%", ckConfig.RootPathGet())
@@ -321,6 +324,9 @@ Partial Public Class ThBatch
 						iInputFSCriteriaSize, iInputFSCriteriaAging, sInputFSCriteriaFlag, capturedFilePath, errMsg) = False Then
 						Return False
 					End If
+					If Me.bCaptureHalt Then
+						Return True
+					End If
 					' In single-file mode, the search stops after the first subdirectory that
 					' yields a captured path.
 					If iNoFiles = 1 AndAlso capturedFilePath <> "" Then
@@ -334,7 +340,10 @@ Partial Public Class ThBatch
 			TrackLog("DRALANEX", "ckBatch.AddFileFromDir", 1, 1, errMsg)
 			Return False
 		Finally
-			Me.bCaptureHalt = False
+			iAddDirDepth -= 1
+			If iAddDirDepth = 0 Then
+				Me.bCaptureHalt = False
+			End If
 		End Try
 	End Function
 
@@ -380,6 +389,7 @@ Partial Public Class ThBatch
 		Catch ex As Exception
 			errMsg = "Error adding PDF: " & ex.Message
 			Me.TrackLog("DRALANEX", "ckBatch.AddPDF", 1, 1, "AddImagesFromPDF:" & errMsg)
+			Return False
 
 		Finally
 			' The extraction folder is removed whatever the outcome.
