@@ -452,7 +452,7 @@ Partial Public Class ObdeRo
             If chkInputDralanexBatches.Checked Then
                 ' Captika batch input skips the file rules below and handles existing batch names
                 ' with "Rename".
-                Return oThThumbs.oThBatch.CaptureBatchFromFileSystem(directory, Functions.ckConfig.RootPathGet() & "Batches\" & cmbWorkSet.Text, "Rename", errMsg)
+                Return oThThumbs.oThBatch.CaptureBatchFromFileSystem(directory, Functions.ckConfig.RootPathGet() & "Batches" & IO.Path.DirectorySeparatorChar & cmbWorkSet.Text, "Rename", errMsg)
             End If
 
             ' Controls stay disabled for the whole import; Finally restores them.

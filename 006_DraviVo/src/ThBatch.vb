@@ -280,8 +280,8 @@ Partial Public Class ThBatch
                 targetDirectory = target.Parent.ToString
             End If
 
-            If Right(targetDirectory, 1) <> "\" Then
-                targetDirectory = targetDirectory & "\"
+            If Right(targetDirectory, 1) <> Path.DirectorySeparatorChar Then
+                targetDirectory = targetDirectory & Path.DirectorySeparatorChar
             End If
 
             Dim batchName As String
@@ -328,7 +328,7 @@ Partial Public Class ThBatch
 
                     '** Adds the batch to the batch list
 
-                    If BatchStartup(WorksetName, "", batchName, errMsg) Then
+                    If BatchStartup(WorksetName, targetDirectory, batchName, errMsg) Then
                         ' The source is deleted only after startup succeeds. With the default
                         ' Rename strategy the locked source stays in place as the marker that it
                         ' was taken.
