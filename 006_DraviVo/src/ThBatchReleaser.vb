@@ -12,6 +12,16 @@ End Class
 Public Class ThBatchReleaser
     Public SleepTimeIfError As Integer = 10000
     Public Batches As New List(Of ThBatch)
+    Private Function BatchesSnapshot() As ThBatch()
+        SyncLock Me.Batches
+            Return Me.Batches.ToArray()
+        End SyncLock
+    End Function
+    Private Sub BatchesRemove(ByVal oThBatch As ThBatch)
+        SyncLock Me.Batches
+            Me.Batches.Remove(oThBatch)
+        End SyncLock
+    End Sub
     Private _WorkingPath As String
     ''' <summary>
     ''' Always stored with a trailing backslash so file names can be appended directly, and the
@@ -88,7 +98,9 @@ Public Class ThBatchReleaser
                     oThBatch.BatchState = "RECOGNIZING_ONPUBLISH"
 
             End Select
-            Me.Batches.Add(oThBatch)
+            SyncLock Me.Batches
+                Me.Batches.Add(oThBatch)
+            End SyncLock
             Return True
         Catch ex As Exception
             ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "BatchReleaser", 1, 1, ex.Message)
@@ -106,10 +118,10 @@ Public Class ThBatchReleaser
                 If IO.File.Exists(oThBatch.WorkingPath & "AsyncProcessing.xml") Then
                     IO.File.Delete(oThBatch.WorkingPath & "AsyncProcessing.xml")
                 End If
-                Me.Batches.Remove(oThBatch)
+                BatchesRemove(oThBatch)
                 Return True
             Else
-                Me.Batches.Remove(oThBatch)
+                BatchesRemove(oThBatch)
             End If
 
         Catch ex As Exception
@@ -120,9 +132,9 @@ Public Class ThBatchReleaser
     Public Function BatchRecoverBatch(ByVal worksetName As String, ByVal batchName As String) As Boolean
         Try
             ' Skips the batch the worker is on now, unless the worker has stopped. Returning right
-            ' after the removal keeps the loop from enumerating the changed list.
+            ' after the removal ends the search.
             If _CurrentState = "Stopped" OrElse _CurrentWorksetBatch <> (worksetName & batchName) Then
-                For Each oThBatch As ThBatch In Me.Batches
+                For Each oThBatch As ThBatch In BatchesSnapshot()
                     If oThBatch.BatchName = batchName AndAlso oThBatch.WorksetName = worksetName Then
                         BatchMakeAvailable(oThBatch)
                         Return True
@@ -149,6 +161,11 @@ Public Class ThBatchReleaser
     ''' Always returns True, even when a worker is already running.
     ''' </summary>
     Public Function BatchProcessStart(ByRef errMsg As String) As Boolean
+        If cancelationToken.IsCancellationRequested Then
+            While Working
+                System.Threading.Thread.Sleep(100)
+            End While
+        End If
         If Working = False Then
 
             If cancelationToken.IsCancellationRequested Then
@@ -191,9 +208,9 @@ Public Class ThBatchReleaser
                 CurrentStateMsg = ""
                 _CurrentWorksetBatch = ""
                 System.Windows.Forms.Application.DoEvents()
-                ' Any removal from Batches must be followed at once by leaving this loop, because
-                ' enumerating a List after it changed throws.
-                For Each oThBatch As ThBatch In Me.Batches
+                ' The loop walks a copy of Batches, so batches added or removed meanwhile are only
+                ' seen on the next pass.
+                For Each oThBatch As ThBatch In BatchesSnapshot()
                     CurrentState = "Idle"
                     CurrentStateMsg = ""
                     _CurrentWorksetBatch = ""
@@ -202,7 +219,7 @@ Public Class ThBatchReleaser
                     ' Stopped.
                     If cancelationToken.IsCancellationRequested Then Return False
                     If Not (IO.File.Exists(oThBatch.WorkingPath & "BatchDefinition.xml") AndAlso IO.File.Exists(oThBatch.WorkingPath & "AsyncProcessing.xml")) Then
-                        Batches.Remove(oThBatch)
+                        BatchesRemove(oThBatch)
                         Exit For
                     End If
                     System.Windows.Forms.Application.DoEvents()
@@ -236,12 +253,12 @@ Public Class ThBatchReleaser
                             ' Removed before deleting, so it leaves the queue even if the delete
                             ' fails. A DELETING batch below stays queued until its delete
                             ' succeeds.
-                            Batches.Remove(oThBatch)
+                            BatchesRemove(oThBatch)
                             oThBatch.BatchDelete(True, "")
                             Exit For
                         Case "DELETING"
                             If oThBatch.BatchDelete(True, "") Then
-                                Batches.Remove(oThBatch)
+                                BatchesRemove(oThBatch)
                                 Exit For
                             End If
                     End Select
