@@ -72,7 +72,7 @@ Public Class ThDocument
                     If page.PageisVisible(filterPagesByBytePerPixelRatio) = True Then
                         pagesFound.Add(page)
                         visibleCount += 1
-                        If visibleCount >= numberOfPagesToGet Then
+                        If numberOfPagesToGet > 0 AndAlso visibleCount >= numberOfPagesToGet Then
                             Exit For
                         End If
                     End If
@@ -146,7 +146,7 @@ Public Class ThDocument
     End Function
 
     Public Function PageGetVisibleOrder(ByVal pageOrder As Integer) As Integer
-        PageGetVisibleOrder = 1
+        PageGetVisibleOrder = 0
         For i As Integer = 1 To pageOrder
             If PageGet(i).PageisVisible() Then
                 PageGetVisibleOrder += 1
@@ -173,7 +173,7 @@ Public Class ThDocument
 
                 Pages.Remove(oThPage)
 
-                If keepInheritFieldValues = True AndAlso pageOrder < Pages.Count Then
+                If keepInheritFieldValues = True AndAlso pageOrder <= Pages.Count Then
 
                     Dim fields As List(Of ThField) = FieldsGetDefinitions()
                     Dim field As ThField
@@ -273,7 +273,7 @@ Public Class ThDocument
             Dim addPageCount As Integer = oImages.Count
 
             'Move down pages
-            For i As Integer = iAddInPosition To Pages.Count
+            For i As Integer = Pages.Count To iAddInPosition Step -1
                 PageGet(i).PageOrder = i + addPageCount
             Next
 
@@ -325,7 +325,7 @@ Public Class ThDocument
             Dim addPageCount As Integer = oThPages.Count
 
             'Move down pages
-            For i As Integer = iAddInPosition To Pages.Count
+            For i As Integer = Pages.Count To iAddInPosition Step -1
                 PageGet(i).PageOrder = i + addPageCount
             Next
 
@@ -1526,6 +1526,7 @@ Public Class ThDocument
 
             Do
                 lowestValue = ""
+                pageReorderCurrentPageTarget = Nothing
 
                 For i As Integer = currentOrderedPage To PagesAllCount()
                     pageToCheck = PageGet(i)
@@ -1541,13 +1542,13 @@ Public Class ThDocument
                     End If
                 Next
 
-                If pageReorderCurrentPageTarget.PageOrder <> currentOrderedPage Then
+                If Not pageReorderCurrentPageTarget Is Nothing AndAlso pageReorderCurrentPageTarget.PageOrder <> currentOrderedPage Then
                     PageMove(pageReorderCurrentPageTarget.PageOrder, currentOrderedPage)
                 End If
 
                 currentOrderedPage += 1
 
-            Loop While Not PageGet(currentOrderedPage).PageGetNext() Is Nothing
+            Loop While currentOrderedPage <= PagesAllCount() AndAlso Not PageGet(currentOrderedPage).PageGetNext() Is Nothing
 
             Return True
 
