@@ -59,9 +59,9 @@ Public Class ThDocumentPage
                     Select Case coord(0)
                         Case "Fix"
                             rPercentages.X = CInt(coord(1)) * PageWidth / 10000
-                            rPercentages.Y = CInt(coord(2)) * PageWidth / 10000
+                            rPercentages.Y = CInt(coord(2)) * PageHeight / 10000
                             rPercentages.Width = CInt(coord(3)) * PageWidth / 10000
-                            rPercentages.Height = CInt(coord(4)) * PageWidth / 10000
+                            rPercentages.Height = CInt(coord(4)) * PageHeight / 10000
                             Return rPercentages
                         Case "Per"
                             ' Per values are taken as-is, with no scaling. Non-numeric text
@@ -125,11 +125,10 @@ Public Class ThDocumentPage
                                     Return rPercentages
                                 Else
                                     'New Perspective (adjustments)
-                                    rPercentages.X = rPercentages.X * refRectangle.X / nonSearchableRect.X
-                                    ' A zero expected X or Y gives an infinite or NaN result here,
-                                    ' and converting that to Integer throws. The inner catch then
-                                    ' returns the unanchored rectangle.
-                                    rPercentages.Y = rPercentages.Y * refRectangle.Y / nonSearchableRect.Y
+                                    If nonSearchableRect.X <> 0 Then rPercentages.X = rPercentages.X * refRectangle.X / nonSearchableRect.X
+                                    ' A zero expected X or Y skips this ratio step, since the final
+                                    ' position below does not depend on it.
+                                    If nonSearchableRect.Y <> 0 Then rPercentages.Y = rPercentages.Y * refRectangle.Y / nonSearchableRect.Y
                                     ' The final position is the instruction offset shifted by how
                                     ' far the found reference sits from its expected position,
                                     ' still in per-ten-thousand units, then scaled to the page.
@@ -271,17 +270,17 @@ Public Class ThDocumentPage
                         gap += 1
                         If gap > maxGapInLine Then
                             If depth > minLengthLine Then
-                                rectas.Add(New Rectangle(start.X, start.Y, CInt(i - gap), 1))
+                                rectas.Add(New Rectangle(start.X, start.Y, 1, CInt(j - gap - start.Y + 1)))
                             End If
                             inLine = False
                             depth = 0
                             gap = 0
                         End If
                     End If
-                    If i >= oUseThisImage.Width - 1 Then
+                    If j >= oUseThisImage.Height - 1 Then
                         If depth > minLengthLine Then
                             If inLine Then
-                                rectas.Add(New Rectangle(start.X, start.Y, CInt(i - gap - start.X), 1))
+                                rectas.Add(New Rectangle(start.X, start.Y, 1, CInt(j - gap - start.Y + 1)))
                             End If
                         End If
                     End If
