@@ -77,6 +77,7 @@ Partial Public Class ThDocumentPage
     ByVal iResoly As Integer) As Boolean
 
         Dim pageBmpOriginal As Bitmap = Nothing
+        Dim newImage As Bitmap = Nothing
 
         Dim percent_x As Double = 1
         Dim percent_y As Double = 1
@@ -109,7 +110,7 @@ Partial Public Class ThDocumentPage
                 newWidth = pageBmpOriginal.Width
                 newHeight = pageBmpOriginal.Height
             End If
-            Dim newImage As New Bitmap(newWidth, newHeight)
+            newImage = New Bitmap(newWidth, newHeight)
             newImage.SetResolution(iResolx, iResoly)
             ' Creates the graphic
             Using oGraphics As Graphics = System.Drawing.Graphics.FromImage(newImage)
@@ -132,8 +133,8 @@ Partial Public Class ThDocumentPage
                 ' If the old resolution image already exists, 
                 ' erase the original and rename the temporary image as the original
                 If File.Exists(PagePath & ".bckp") Then
-                    FileIO.FileSystem.RenameFile(PagePath & ".temp", FileIO.FileSystem.GetFileInfo(PagePath).Name)
                     File.Delete(PagePath)
+                    FileIO.FileSystem.RenameFile(PagePath & ".temp", FileIO.FileSystem.GetFileInfo(PagePath).Name)
                 Else
                     ' Backs up the original, and rename the temporary image as the original
                     FileIO.FileSystem.RenameFile(PagePath, FileIO.FileSystem.GetFileInfo(PagePath).Name & ".bckp")
@@ -155,6 +156,9 @@ Partial Public Class ThDocumentPage
             ' an Image are allowed.
             If Not pageBmpOriginal Is Nothing Then
                 pageBmpOriginal.Dispose()
+            End If
+            If Not newImage Is Nothing Then
+                newImage.Dispose()
             End If
 
         End Try
@@ -645,7 +649,7 @@ Partial Public Class ThDocumentPage
                         Dim sPdfLayerStamped As String = PathGetRoot(PagePath) & "_OCRLAYERED"
                         If ThOCRLib.ReadOcrToPdfTextLayer(sLayerSourceFile,
                                                     sPdfLayerStamped,
-                                                    PDFTextLanguage,
+                                                    sLang,
                                                     "11-OCR", "", iTimeOutSec, False, Nothing, "", 0, errMsg) Then
                             ' We got the file, we save it 
                             PagePDFPath = sPdfLayerStamped
