@@ -409,7 +409,8 @@ Partial Public Class ThDocumentPage
     Public Function DualStreamPageSet(ByVal oImage As Bitmap, Optional ByRef errMsg As String = "") As Boolean
         Try
             ' After a switch, PagePathDualPage points at the former main image, so a later
-            ' call deletes and overwrites that file.
+            ' call switches back before writing the dual file.
+            If PagePathDualPage <> "" AndAlso PagePath = PagePathDualPage & "_DUAL.TIF" Then DualStreamPageSwitch()
             If PagePathDualPage = "" Then PagePathDualPage = PagePath & "_DUAL.TIF"
             If File.Exists(PagePathDualPage) Then IO.File.Delete(PagePathDualPage)
             oImage.Save(PagePathDualPage)
