@@ -324,6 +324,7 @@ Partial Public Class ThDocumentPage
             'Similarity Matching
             If oThImgRecognitionRules.SimilarityMatchingLvl > 0 Then
                 Dim detailResult = ""
+                tmpDec = 0
                 RecognizePageWithTextSimilarity(oThImgRecognitionRules.SimilarityMatchingExtractMode, oThImgRecognitionRules.SimilarityMatchingExtractLanguage, oThImgRecognitionRules.SimilarityMatchingWords, tmpDec, detailResult, oUseThisImage, errMsg)
                 sDetailedResult = sDetailedResult & detailResult & vbCrLf
                 If tmpDec < oThImgRecognitionRules.SimilarityMatchingLvl Then
