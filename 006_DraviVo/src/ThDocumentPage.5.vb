@@ -48,24 +48,24 @@ Partial Public Class ThDocumentPage
                     End If
                 End If
 
-                Dim bagset1Lvl As Integer = 0
-                Dim bagSet2Lvl As Integer = 0
-                Dim bagSet3Lvl As Integer = 0
+                Dim bagset1Lvl As Decimal = 0
+                Dim bagSet2Lvl As Decimal = 0
+                Dim bagSet3Lvl As Decimal = 0
                 If Not doAllWords Then
                     If Not String.IsNullOrEmpty(.BagsOfWordsMatchingBag1) Then
                         Dim words() As String = .BagsOfWordsMatchingBag1.Split(vbLf)
-                        bagset1Lvl = CInt(words.Where(Function(w) w.Trim <> "").ToList.Count * .BagsOfWordsMatchingBag1Value)
+                        bagset1Lvl = CDec(words.Where(Function(w) w.Trim <> "").ToList.Count * .BagsOfWordsMatchingBag1Value)
                     End If
                     If Not String.IsNullOrEmpty(.BagsOfWordsMatchingBag2) Then
                         Dim words() As String = .BagsOfWordsMatchingBag2.Split(vbLf)
-                        bagSet2Lvl = CInt(words.Where(Function(w) w.Trim <> "").ToList.Count * .BagsOfWordsMatchingBag2Value)
+                        bagSet2Lvl = CDec(words.Where(Function(w) w.Trim <> "").ToList.Count * .BagsOfWordsMatchingBag2Value)
                     End If
                     If Not String.IsNullOrEmpty(.BagsOfWordsMatchingBag3) Then
                         Dim words() As String = .BagsOfWordsMatchingBag3.Split(vbLf)
-                        bagSet3Lvl = CInt(words.Where(Function(w) w.Trim <> "").ToList.Count * .BagsOfWordsMatchingBag3Value)
+                        bagSet3Lvl = CDec(words.Where(Function(w) w.Trim <> "").ToList.Count * .BagsOfWordsMatchingBag3Value)
                     End If
                 End If
-                Dim bagsetTotalLvl As Integer = bagset1Lvl + bagSet2Lvl + bagSet3Lvl
+                Dim bagsetTotalLvl As Decimal = bagset1Lvl + bagSet2Lvl + bagSet3Lvl
 
                 Call RecognizePageWithBagsOfWords(IIf(.BagsOfWordsMatchingBag1Criteria <> "First n Lines" AndAlso .BagsOfWordsMatchingBag1Criteria <> "Last n Lines", text2Analyze, text2AnalyzeByLayer),
                                                        .BagsOfWordsMatchingBag1Criteria, .BagsOfWordsMatchingBag1CriteriaParam, .BagsOfWordsMatchingBag1,
@@ -208,7 +208,7 @@ Partial Public Class ThDocumentPage
         End If
     End Function
 
-    Function RecognizePageWithTemplateName(libraryName As String, templateName As String, Optional extractData As Boolean = True, Optional ByRef oUseThisImage As Bitmap = Nothing, Optional errMsg As String = "") As Boolean
+    Function RecognizePageWithTemplateName(libraryName As String, templateName As String, Optional extractData As Boolean = True, Optional ByRef oUseThisImage As Bitmap = Nothing, Optional ByRef errMsg As String = "") As Boolean
         Dim bReleaseBmp As Boolean
         Try
             Dim oRecoConfig As ThImgRecognitionConfig = MyBase.DocumentParentGet.BatchParentGet.RecognitionLibraryGet(libraryName)
