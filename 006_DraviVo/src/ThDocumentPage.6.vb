@@ -255,7 +255,7 @@ Partial Public Class ThDocumentPage
     ''' assigned to page-scoped fields that accept its type, pass IsValidValue and, if the field
     ''' has a zone, lie inside that zone.
     ''' </summary>
-    Public Function ExtractDataFromBarcodes(ByVal fieldDefinitions As List(Of ThField), errMsg As String, Optional oUseThisImage As Bitmap = Nothing) As Boolean
+    Public Function ExtractDataFromBarcodes(ByVal fieldDefinitions As List(Of ThField), ByRef errMsg As String, Optional oUseThisImage As Bitmap = Nothing) As Boolean
         Dim oBarcode As New ckBarcode
         Dim oBarcodeConfig As New MelnoRo.ckBarcodeConfig
         Dim imgDispose As Boolean
@@ -338,7 +338,7 @@ Partial Public Class ThDocumentPage
 
                                                 Try
                                                     If PageWidth = 0 OrElse PageHeight = 0 Then
-                                                        ImageDimensionsGet(oUseThisImage)
+                                                        ImageDimensionsGet(imageToUse)
                                                     End If
                                                     Dim X As Long = (oBarcode._ResultBarcodes_Location(i - 1).X * 10000) / PageWidth
                                                     Dim Y As Long = (oBarcode._ResultBarcodes_Location(i - 1).Y * 10000) / PageHeight
