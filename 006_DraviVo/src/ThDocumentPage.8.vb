@@ -286,7 +286,6 @@ Partial Public Class ThDocumentPage
                                     End If
                                     oUseThisImage.Dispose()
                                     oUseThisImage = ThImgOps.ThGdip.ImgOpsGetReadOnlyBitmapFromFile(PagePath, "FromStream")
-                                    oUseThisImage.RotateFlip(PostRotation)
                                 End If
                                 rctZone = ImageZoneDecipherCoordinates(sOcrZone)
                                 ' An empty Rectangle means the zone text could not be turned into
@@ -296,11 +295,16 @@ Partial Public Class ThDocumentPage
                                     Return False
                                 End If
                                 'leyendo en ocr el XImage ya rotado (aplicado PostRotation)
-                                oUseThisImage.RotateFlip(PostRotation)
-                                If Not ReadZoneOcrFromImage(Me, oUseThisImage, rctZone, OcrZoneEnhaceFilter, sOcrLanguage, sOcrPageMode, sOcrConfigFiles,
-                                    OcrFieldCleanUp, OcrFieldCleanUpScripting, "TXT", oResults, 0, errMsg) Then
-                                    Return False
-                                End If
+                                Dim oRotatedImage As Bitmap = CType(oUseThisImage.Clone(), Bitmap)
+                                Try
+                                    oRotatedImage.RotateFlip(PostRotation)
+                                    If Not ReadZoneOcrFromImage(Me, oRotatedImage, rctZone, OcrZoneEnhaceFilter, sOcrLanguage, sOcrPageMode, sOcrConfigFiles,
+                                        OcrFieldCleanUp, OcrFieldCleanUpScripting, "TXT", oResults, 0, errMsg) Then
+                                        Return False
+                                    End If
+                                Finally
+                                    oRotatedImage.Dispose()
+                                End Try
                             End If
 
                             If Not IsNothing(oResults) Then
