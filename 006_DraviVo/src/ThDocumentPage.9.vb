@@ -153,7 +153,7 @@ Partial Public Class ThDocumentPage
 
                 End If
 
-                ckMessageBox(ckLocalizations.ThThumbs_ScriptingError & ": " & sVbScriptingFunctionName & vbCrLf & sError, MessageBoxButtons.OKCancel, "Dralanex Software", 0)
+                If bShowErrMsg = True Then ckMessageBox(ckLocalizations.ThThumbs_ScriptingError & ": " & sVbScriptingFunctionName & vbCrLf & sError, MessageBoxButtons.OKCancel, "Dralanex Software", 0)
                 ' A halt message set by the script itself is kept. Only an empty one is replaced
                 ' with the engine error.
                 If sHaltMsg = "" Then sHaltMsg = sError
@@ -219,9 +219,11 @@ Partial Public Class ThDocumentPage
         Try
             Dim normalize As Boolean = True
 
+            Dim bImageLoadedHere As Boolean = oUseThisImage Is Nothing
             If oPageFingerPrint Is Nothing Then FingerPrintGet(oUseThisImage)
             If PageWidth = 0 Then PageWidth = oUseThisImage.Width
             If PageHeight = 0 Then PageHeight = oUseThisImage.Height
+            If bImageLoadedHere AndAlso oUseThisImage IsNot Nothing Then oUseThisImage.Dispose()
 
             'Why divided by 21? Finger print of an imagen is divided in blocks usually it is 20
             'And finger print goes from 0 to 20 size, so no nedd to add +1 because it goes from 0 to 20, 21 
@@ -333,10 +335,12 @@ nextZoneTry:
             'Blocks saved normaliced 
             If normalize = True Then
                 For Each oImageZone In oImageZones
-                    oImageZone.x = CInt((oImageZone.x / PageWidth) * 10000)
-                    oImageZone.y = CInt((oImageZone.y / PageHeight) * 10000)
-                    oImageZone.Width = CInt((oImageZone.Width / PageWidth) * 10000)
-                    oImageZone.Height = CInt((oImageZone.Height / PageHeight) * 10000)
+                    If oImageZone.Type = "BoldestBlock" Then
+                        oImageZone.x = CInt((oImageZone.x / PageWidth) * 10000)
+                        oImageZone.y = CInt((oImageZone.y / PageHeight) * 10000)
+                        oImageZone.Width = CInt((oImageZone.Width / PageWidth) * 10000)
+                        oImageZone.Height = CInt((oImageZone.Height / PageHeight) * 10000)
+                    End If
                 Next
             End If
             Return True
@@ -484,8 +488,8 @@ nextZoneTry:
                                 ' is returned.
                                 If foundZone.X = 0 AndAlso foundZone.Y = 0 AndAlso foundZone.Height = 0 AndAlso foundZone.Height = 0 Then Return newImageZone
 
-                                newImageZone.X = CInt(newImageZone.X * foundZone.X / searchIn.X)
-                                newImageZone.Y = CInt(newImageZone.Y * foundZone.Y / searchIn.Y)
+                                If searchIn.X <> 0 Then newImageZone.X = CInt(newImageZone.X * foundZone.X / searchIn.X)
+                                If searchIn.Y <> 0 Then newImageZone.Y = CInt(newImageZone.Y * foundZone.Y / searchIn.Y)
 
                                 ' Shifts the zone by the gap between where the anchor was expected
                                 ' (searchIn) and where it was found, in 0..10000 units. Example:
