@@ -119,8 +119,9 @@ Partial Public Class ThDocumentPage
                         OT = 3
                     End If
                 Case 180
-                    ' Only this branch has no wrap back into 0..3.
+                    ' Wraps back into 0..3 like the other branches.
                     OT += 2
+                    If OT > 3 Then OT -= 4
             End Select
 
             PostRotation = OT
@@ -296,6 +297,7 @@ Partial Public Class ThDocumentPage
             End If
 
             ' Determinar el ángulo dominante
+            iRotate = 0
             If angularSums(1) / totalLines > 0.55 Then
                 iRotate = 90
             ElseIf angularSums(2) / totalLines > 0.55 Then
@@ -312,6 +314,7 @@ Partial Public Class ThDocumentPage
                 ' replaces any earlier rotation instead of adding to it.
                 Return PageRotateSet(iRotate, errMsg)
             End If
+            Return True
 
 
         Catch ex As Exception
@@ -372,6 +375,7 @@ Partial Public Class ThDocumentPage
             If bRotatePage Then
                 Return PageRotateSet(iRotate, errMsg)
             End If
+            Return True
 
 
         Catch ex As Exception
