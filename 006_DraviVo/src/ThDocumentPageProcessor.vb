@@ -74,9 +74,9 @@ Public Class ThDocumentPageProcessor
     End Function
     Public Function PagesStartProcessing(ByRef ErrMsg As String) As Boolean
         If Working = False Then
-            ' Caps the thread pool for the whole process and waits a second so the worker can set
-            ' Working. PageProcess also exits at once if one is already running.
-            System.Threading.ThreadPool.SetMaxThreads(1, 1)
+            ' Waits a second so the worker can set Working. PageProcess also exits at once if
+            ' one is already running.
+            _HaltProcessing = False
             System.Threading.ThreadPool.QueueUserWorkItem(AddressOf Me.PageProcess)
             System.Threading.Thread.Sleep(1000)
         End If
