@@ -312,6 +312,7 @@ Public Class ThDocumentViewer
             Else
                 If oThFieldPane.BackgroundImage IsNot Nothing Then
                     oThFieldPane.BackgroundImage.Dispose()
+                    oThFieldPane.BackgroundImage = Nothing
                 End If
                 oThFieldPane.BackColor = Nothing
             End If
@@ -636,7 +637,7 @@ Public Class ThDocumentViewer
             If oThCurrentPage IsNot Nothing Then
                 If PriorizeBrowserDisplay AndAlso File.Exists(oThCurrentPage.PagePDFPath) Then
                     oWebBrowser.Dock = DockStyle.Fill
-                    oWebBrowser.Navigate(Replace(oThCurrentPage.PagePDFPath, "\\", "\"))
+                    oWebBrowser.Navigate(If(oThCurrentPage.PagePDFPath.StartsWith("\\"), "\", "") & Replace(oThCurrentPage.PagePDFPath, "\\", "\"))
                     ResizeSpliter()
                     oWebBrowser.Visible = True
                 Else
@@ -1321,6 +1322,7 @@ Public Class ThDocumentViewer
                 Dim bAlreadyExistsTemplate As Boolean
                 ' Only configs that auto-generate templates take part.
                 If oConfig.AutoGenarateTemplates Then
+                    oFieldValues = ""
                     For Each fldVal As ThFieldValue In oConfig.AutoFields
                         ' The key is built from field tokens, for example AutoFields Customer and
                         ' Type give "[Customer][Type]", and is then resolved against the document.
@@ -1894,6 +1896,7 @@ Public Class ThDocumentViewer
         frm = New frmDocumentNote(oThCurrentDocument)
         ' Modal. The note color refreshes after the dialog closes.
         frm.ShowDialog(Me)
+        frm.Dispose()
         NoteColorRefresh()
 
     End Sub
