@@ -325,7 +325,7 @@ Public Class ThFieldPane
             Dim NewText As String = oComboBox.Text
             Dim objDataSet As DataSet = Nothing
             oComboBox.Items.Clear()
-            SqlGenericConnectAndGetRecordSet(oCurrentBatch.oThBatchReleaseInstructions.ValidateSQLSecFile, "", sqlCommand, objDataSet, errMsg)
+            If Not SqlGenericConnectAndGetRecordSet(oCurrentBatch.oThBatchReleaseInstructions.ValidateSQLSecFile, "", sqlCommand, objDataSet, errMsg) OrElse objDataSet Is Nothing Then Return False
             If objDataSet.Tables.Count > 0 Then
                 For Each dr As Object In objDataSet.Tables(objDataSet.Tables.Count - 1).Rows
                     oComboBox.Items.Add(dr.itemarray(0))
@@ -363,7 +363,7 @@ Public Class ThFieldPane
         Try
             Dim objDataSet As DataSet
             oComboBox.Items.Clear()
-            SqlGenericConnectAndGetRecordSet(oCurrentBatch.oThBatchReleaseInstructions.ValidateSQLSecFile, "", SQLCommand, objDataSet, errMsg)
+            If Not SqlGenericConnectAndGetRecordSet(oCurrentBatch.oThBatchReleaseInstructions.ValidateSQLSecFile, "", SQLCommand, objDataSet, errMsg) OrElse objDataSet Is Nothing Then Return False
             If objDataSet.Tables.Count > 0 Then
                 For Each dr As Object In objDataSet.Tables(objDataSet.Tables.Count - 1).Rows
                     oComboBox.Items.Add(dr.itemarray(0))
@@ -437,11 +437,15 @@ Public Class ThFieldPane
     Public Function FieldsCheckAllFields(ByRef errMsg As String) As Boolean
         Try
             errMsg = ""
+            Dim bFieldsValid As Boolean = True
+            Dim sFieldsErr As String = ""
             For Each oControl In Me.FieldsControls
                 Dim oThField As ThField = oControl.tag
                 If oControl.enabled Then
                     If Not oThField.IsValidValue(oControl.text, oCurrentDocument, oCurrentPage.PageOrder, errMsg) Then
                         errMsg = oThField.FieldName & ": " & errMsg
+                        bFieldsValid = False
+                        sFieldsErr = errMsg
                         oControl.backcolor = Color.LightPink
                     Else
                         oControl.backcolor = Color.White
@@ -450,6 +454,10 @@ Public Class ThFieldPane
             Next
             If Not FieldsCheckSQL(errMsg) Then
                 If errMsg = "" Then errMsg = SQL_NoRecordFound & vbCrLf & errMsg
+                Return False
+            End If
+            If Not bFieldsValid Then
+                errMsg = sFieldsErr
                 Return False
             End If
             Return True
@@ -600,7 +608,7 @@ Public Class ThFieldPane
                 Next
                 Exit While
             End While
-            gbDocsFields.Height = 20
+            gbPageFields.Height = 20
             oComboValueDinamicSQLList.Clear()
             Return True
         Catch ex As Exception
@@ -998,6 +1006,7 @@ Public Class ThFieldPane
 
         Catch ex As Exception
             bIgnoreLostFocus = False
+            ShowMsg("ThFieldPane - Fields_Change: " & ex.Message, logLvl:=1)
         End Try
     End Sub
 
