@@ -232,7 +232,7 @@ Namespace ThImgOps
         Public Shared Function EscapeXmlCharacters(ByRef text As String) As Boolean
             Try
                 If text = "" Then Return True
-                text = Regex.Replace(text, "[^\x09\x0A\x0D\x20-\uD7FF\uE000-\uFFFD\u10000-u10FFFF]", "?", RegexOptions.None, TimeSpan.FromSeconds(5))
+                text = Regex.Replace(text, "[\uD800-\uDBFF](?![\uDC00-\uDFFF])|(?<![\uD800-\uDBFF])[\uDC00-\uDFFF]|[^\x09\x0A\x0D\x20-\uFFFD]", "?", RegexOptions.None, TimeSpan.FromSeconds(5))
                 ' The regex sees only real characters. A form feed that is already written as the
                 ' character reference text "&#xC;" passes it, so that text is removed here.
                 text = Replace(text, "&#xC;", "")  'No sé por qué pero de este carácter no se sale con el regex anterior.
