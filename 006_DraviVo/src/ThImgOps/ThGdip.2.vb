@@ -141,6 +141,8 @@ Saltar:
                         End If
                     Catch ex As Exception
                         Functions.ckConfig.TrackEx(ex, 1, "")
+                        bOlderFile = True
+                        GoTo Continuar
                     End Try
                 Next
 
@@ -184,7 +186,12 @@ Continuar:
 
             ' Open the two files.
             fs1 = System.IO.File.OpenRead(name1)
-            fs2 = System.IO.File.OpenRead(name2)
+            Try
+                fs2 = System.IO.File.OpenRead(name2)
+            Catch
+                fs1.Close()
+                Throw
+            End Try
 
             ' Check the file sizes. If they are not the same, the files
             ' are not the same.
@@ -225,7 +232,7 @@ Continuar:
         Public Shared Function FileIsLocked(ByVal filename As String) As Boolean
             'Try opening the file
             Try
-                Using fs As FileStream = File.Open(filename, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+                Using fs As FileStream = File.Open(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
                 End Using
             Catch e As Exception
                 Return True
