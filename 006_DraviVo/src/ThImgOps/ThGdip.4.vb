@@ -44,13 +44,15 @@ Partial Public Class ThGdip
                 ' RootPathGet is joined with no separator, so it must end with a backslash.
                 Dim configNamePath As String = ckConfig.RootPathGet & "Customize\" & configName & ".XML"
                 If File.Exists(configNamePath) Then
+                    Dim createdHere As Boolean = oThDralanexConfig Is Nothing
                     If oThDralanexConfig Is Nothing Then oThDralanexConfig = New ThDralanexConfigVisualTemplate
                     If ImgOpsCreateObjectFromXml(configNamePath, oThDralanexConfig, errMsg) Then
                         Return True
                     End If
+                    If createdHere Then oThDralanexConfig = Nothing
                 End If
                 ' Reached when the file is missing or the XML load fails. A template the caller
-                ' passed in, or the one created above, is kept as it is, so the default below is
+                ' passed in is kept as it is, so the default below is
                 ' built only when the caller passed Nothing.
                 If oThDralanexConfig IsNot Nothing Then Return True
             End If
@@ -235,7 +237,7 @@ DralanexVCFS_DoesNothing:
                         configID As String,
                         ByRef oContainerObject As Object,
                         oTemplateConfig As ThDralanexConfigVisualTemplate,
-                        errMsg As String
+                        ByRef errMsg As String
                                 ) As Boolean
 
         Try
