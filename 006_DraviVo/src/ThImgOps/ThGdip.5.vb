@@ -33,8 +33,8 @@ Namespace ThImgOps
             If (pPixel = 0 And biImage.biBitCount <= 8) Then
                 pPixel = Int(1 * (2 ^ biImage.biBitCount))
             End If
-            pPixel = (pPixel * 4 + biImage.biSize) + pbmp.ToInt32
-            Return New IntPtr(pPixel)
+            pPixel = (pPixel * 4 + biImage.biSize)
+            Return IntPtr.Add(pbmp, pPixel)
         End Function
         Public Shared Function ImgOpsSaveEncodersFromFilePath(filePath As String, iResolutionx As Integer, iResolutiony As Integer, sCompressionType As String, rotateImage As Integer, ByRef sNewFileName As String, ByRef errMsg As String) As Boolean
             Try
@@ -89,7 +89,7 @@ Namespace ThImgOps
                 For Each selPage As ThDocumentPage In imgPathList
                     Dim bOriginalRelease As Boolean = True
                     If selPage.PageImagePrepare2Publish(sRenderConfig, 0, iResolutionX, iResolutionY, sCompressionType, iCompressionTolerance, bOriginalRelease, errMsg) = False Then Return False
-                    If Not IO.File.Exists(selPage.PagePath) Then errMsg = "ImgOps_TIFSavePagesInMultiFrame: No prepared image found: " & selPage.PagePath
+                    If Not IO.File.Exists(selPage.PagePath) Then errMsg = "ImgOps_TIFSavePagesInMultiFrame: No prepared image found: " & selPage.PagePath : Return False
                     Dim oPagePath As String = selPage.PagePath
                     ' When preparation reports an original release, the page's
                     ' PhysicalID_ORIGINAL.tif beside it is used. If that file is absent, the page
@@ -177,9 +177,7 @@ Namespace ThImgOps
                             imgPathList(imgSaveProcess).PageConvertImage(iResolutionX, iResolutionY)
                             imgList(imgSaveProcess).Dispose()
                             If IO.File.Exists(imgPathList(imgSaveProcess).PagePath) Then
-                                Dim fs = New System.IO.FileStream(imgPathList(imgSaveProcess).PagePath, IO.FileMode.Open, IO.FileAccess.Read)
-                                imgList(imgSaveProcess) = Image.FromStream(fs)
-                                fs.Close()
+                                imgList(imgSaveProcess) = Image.FromStream(New MemoryStream(IO.File.ReadAllBytes(imgPathList(imgSaveProcess).PagePath)))
                             End If
                             imgList(0).SaveAdd(imgList(imgSaveProcess), iEncoderParams)
                         End Try
@@ -425,7 +423,7 @@ Namespace ThImgOps
                     End If
                 End If
 
-                Dim oFingerprintBitmap As Bitmap = ImgOpsGetThumbnailFromBitmap(False, oBitmap, resizex + 1, resizey + 1)
+                Using oFingerprintBitmap As Bitmap = ImgOpsGetThumbnailFromBitmap(False, oBitmap, resizex + 1, resizey + 1)
                 If oFingerprintBitmap Is Nothing Then
                     Return False
                 End If
@@ -446,14 +444,13 @@ Namespace ThImgOps
                             If ((oTemplateConfig IsNot Nothing AndAlso iTemplateFingerprintsZones(ix, iy) = 1) OrElse oTemplateConfig Is Nothing) Then
                                 iValidScore += 1
                                 If iDarkenedValue = 0 Then iEmptyScore += 1
-                                ' ix never exceeds resizex-1, so ix/resizex stays below 1, and
-                                ' assigning it to an Integer rounds to 0 or 1 using banker's
-                                ' rounding. With resizex 10, columns 1-5 fall in cell 0 and
-                                ' columns 6-9 in cell 1. iy and resizey work the same way. Only
-                                ' the top-left 2x2 cells ever fill, and a
-                                ' colorDistributionDimension below 2 throws here.
-                                iSliceX = (ix / resizex)
-                                iSliceY = (iy / resizey)
+                                ' ix never exceeds resizex-1, so ix*(colorDistributionDimension-1)/resizex
+                                ' rounds to at most colorDistributionDimension-1. With resizex 10 and
+                                ' dimension 5, column 1 falls in cell 0, columns 2-3 in cell 1 and
+                                ' column 9 in cell 4. With dimension 2 the cells stay as stored
+                                ' templates have them. iy and resizey work the same way.
+                                iSliceX = (ix * (colorDistributionDimension - 1) / resizex)
+                                iSliceY = (iy * (colorDistributionDimension - 1) / resizey)
                                 iFingerPrintColorDist(iSliceX, iSliceY) += iDarkenedValue
                                 iTotalScore += iDarkenedValue
                                 iTotalDarkness += iDarkenedValue
@@ -524,6 +521,7 @@ AddLightestNmbr:
                 End If
                 oFingerprintBitmap.Dispose()
                 Return True
+                End Using
             Catch ex As Exception
                 DralanexTrackLog("DRALANEX", "ThGdip.FingerprintErr", 1, 1, ex.Message)
                 Return False
