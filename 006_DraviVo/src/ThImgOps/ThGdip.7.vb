@@ -50,11 +50,11 @@ Namespace ThImgOps
             Dim matchZones2 As Integer = 0
             Dim minValue As Integer
 
-            ' The loops stop one short of each upper bound, so the last row and last column never
+            ' The loops run up to each upper bound, so the last row and last column also
             ' count. minValue stays 0, so only values above zero enter the mean. A template point
             ' is included only when its value is exactly 1.
-            For i As Object = 0 To oImage1.GetUpperBound(0) - 1
-                For j As Object = 0 To oImage1.GetUpperBound(1) - 1
+            For i As Object = 0 To oImage1.GetUpperBound(0)
+                For j As Object = 0 To oImage1.GetUpperBound(1)
                     If oImage1(i, j) > minValue And templateFingerprintsZones(i, j) = 1 Then
                         ' value1 and value2 are ByRef and are added to, not reset, so callers must
                         ' pass them in as 0 for the result to be a plain mean.
@@ -71,8 +71,8 @@ Namespace ThImgOps
             ' gives 2.
             value1 = CInt(value1 / matchZones1)
 
-            For i As Object = 0 To oImage2.GetUpperBound(0) - 1
-                For j As Object = 0 To oImage2.GetUpperBound(1) - 1
+            For i As Object = 0 To oImage2.GetUpperBound(0)
+                For j As Object = 0 To oImage2.GetUpperBound(1)
                     If oImage2(i, j) > minValue And templateFingerprintsZones(i, j) = 1 Then
                         value2 += oImage2(i, j)
                         matchZones2 += 1
@@ -119,8 +119,8 @@ Namespace ThImgOps
                     Dim outerQuadrantLeft As Integer = 0
                     Dim outerQuadrantRight As Integer = 0
                     If ImgOpsCompareRegionDistribution(fingerPrint1, fingerPrint2, templateFingerprintsZones, value1, value2) Then
-                        For i As Object = 0 To fingerPrint1.GetUpperBound(0) - 1
-                            For j As Object = 0 To fingerPrint1.GetUpperBound(1) - 1
+                        For i As Object = 0 To fingerPrint1.GetUpperBound(0)
+                            For j As Object = 0 To fingerPrint1.GetUpperBound(1)
                                 If templateFingerprintsZones(i, j) = 1 Then
 
                                     ' Both images are walked with the first image's bounds, so the
@@ -216,7 +216,7 @@ Namespace ThImgOps
             Try
                 If dataArray Is Nothing Then Return ""
                 Dim text As String = ""
-                ' Bounds are inclusive here, unlike in the comparison loops. Rows end with "|" and
+                ' Bounds are inclusive here, as in the comparison loops. Rows end with "|" and
                 ' values are joined with ",", so {{1,2},{3,4}} gives "1,2|3,4|" before the last
                 ' "|" is cut. An array that is not two-dimensional throws here and yields "".
                 For i As Object = 0 To dataArray.GetUpperBound(0) Step 1
@@ -424,9 +424,9 @@ Namespace ThImgOps
         ''' <param name="errDes">Return erros description</param>
         ''' <returns>Return true or false</returns>
         Public Shared Function OracleConnectAndGetRecordSet(ByVal connectionString As String, ByVal sqlString As String, ByRef oDataSet As DataSet, ByRef errDes As String) As Boolean
+            ' This instance is replaced through the ByRef argument of OracleGetConection.
+            Dim oConnection As New System.Data.OracleClient.OracleConnection
             Try
-                ' This instance is replaced through the ByRef argument of OracleGetConection.
-                Dim oConnection As New System.Data.OracleClient.OracleConnection
                 If OracleGetConection(connectionString, oConnection, errDes) Then
                     If OracleGetRecordSet(oConnection, sqlString, oDataSet, errDes) Then
                         oConnection.Close()
@@ -436,6 +436,8 @@ Namespace ThImgOps
             Catch ex As Exception
                 errDes = "SQL_ConnectAndGetRecordSet: " & ex.Message
                 Return False
+            Finally
+                If oConnection IsNot Nothing Then oConnection.Dispose()
             End Try
         End Function
 
