@@ -64,6 +64,7 @@ Partial Public Class ThGdip
             Select Case connectionType
                 Case "ODBC"
                     If OdbcGetConection(connectionString, oConnection, errDesc) = False Then Return False
+                    If disposeConection Then oConnection.close()
                     Return True
                 Case "ElvenixQuery", "ElvenixExecSp", "ElvenixTray", "ElvenixWFTray"
                     ' oUserCredential is a shared field and must be set before these types are
@@ -104,8 +105,8 @@ Partial Public Class ThGdip
         Finally
             ' Finally runs even after the Return statements above. With disposeConection = True
             ' the caller always gets Nothing back, so a caller that wants to keep the open
-            ' connection must pass False. The ODBC branch is never closed here; only the reference
-            ' is dropped.
+            ' connection must pass False. The ODBC and SQL branches close their connection before
+            ' the reference is dropped.
             If disposeConection = True Then 'Close the connection and lost all references
                 oConnection = Nothing
             End If
@@ -131,7 +132,11 @@ Partial Public Class ThGdip
             Select Case UCase(connectionType)
                 Case "ODBC"
                     If OdbcGetConection(connectionString, oConnectionObject, errDes) = False Then GoTo ConfigError
-                    If OdbcGetRecordSet(oConnectionObject, sqlString, oDataSet, errDes) = False Then GoTo ConfigError
+                    If OdbcGetRecordSet(oConnectionObject, sqlString, oDataSet, errDes) = False Then
+                        oConnectionObject.Close()
+                        GoTo ConfigError
+                    End If
+                    oConnectionObject.Close()
                     Return True
                 Case "THUBANQUERY" 'Build a Elvenix SQL Query based on Class and Parameter definitions
 ' Also entered by GoTo from Case Else. On that path connectionString always starts with
@@ -568,7 +573,7 @@ ConfigError:
         Dim elvenixSecFile As String = "" 'Used only for inconditional errors
         Try
             If elvenixURL <> "" AndAlso elvenixURL.StartsWith("[SecFile]:") Then
-                If elvenixURL.Substring(10) Is Nothing Then
+                If elvenixURL.Substring(10) = "" Then
                     errMsg = "No SecFile name defined!"
                     Return False
                 Else
