@@ -135,9 +135,7 @@ Partial Public Class ThGdip
         For Each objectGroup In oForm.Controls
             Try
 
-                For Each oComponent In objectGroup.Controls
-                    UiCommonTabIndexObject(oComponent)
-                Next
+                UiCommonTabIndexObject(objectGroup)
             Catch excp As Exception
 
             End Try
