@@ -47,7 +47,7 @@ Public Class ThImgRecognitionConfig
             ' ConfigXMLPath is joined to the name with no separator, so it must end with one.
             ' GetDirectoryName in ConfigCheckTemplatesFilePaths relies on the same trailing
             ' separator.
-            ExportXml(ConfigXMLPath & ConfigName & ".xml")
+            If Not ExportXml(ConfigXMLPath & ConfigName & ".xml") Then Return False
             Return True
         Catch ex As Exception
             Return False
@@ -109,8 +109,7 @@ Public Class ThImgRecognitionConfig
 
             ' The cloned templates still point at the source's image files. Saving under the
             ' new name copies them to <newName>_<Template>.tif.
-            oConfigClone.ConfigSave()
-            Return True
+            Return oConfigClone.ConfigSave()
 
         Catch ex As Exception
             Return False
@@ -473,8 +472,8 @@ Public Class ThImgRecognitionConfig
 
         Dim pattern As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Me.ConfigXMLPath), Me.ConfigName & "_" & newName)
         For Each foundFile In System.IO.Directory.GetFiles(System.IO.Path.GetDirectoryName(Me.ConfigXMLPath))
-            ' This removes every file whose full path begins with <ConfigName>_<newName>.
-            If foundFile.StartsWith(pattern) Then
+            ' This removes every file named <ConfigName>_<newName>, whatever its extension.
+            If System.IO.Path.Combine(System.IO.Path.GetDirectoryName(foundFile), System.IO.Path.GetFileNameWithoutExtension(foundFile)) = pattern Then
                 System.IO.File.Delete(foundFile)
             End If
         Next
@@ -502,7 +501,7 @@ Public Class ThImgRecognitionConfig
 
         Dim pattern As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Me.ConfigXMLPath), Me.ConfigName & "_" & oTemplate.TemplateName)
         For Each foundFile In System.IO.Directory.GetFiles(System.IO.Path.GetDirectoryName(Me.ConfigXMLPath))
-            If foundFile.StartsWith(pattern) Then
+            If System.IO.Path.Combine(System.IO.Path.GetDirectoryName(foundFile), System.IO.Path.GetFileNameWithoutExtension(foundFile)) = pattern Then
                 System.IO.File.Delete(foundFile)
             End If
         Next
@@ -510,8 +509,10 @@ Public Class ThImgRecognitionConfig
         oTemplate.TemplateImagePath = filePath
         If pdfFilePath <> "" AndAlso System.IO.File.Exists(pdfFilePath) Then
             oTemplate.TemplatePDFPath = pdfFilePath
+        Else
+            oTemplate.TemplatePDFPath = ""
         End If
-        Me.ConfigCheckTemplatesFilePaths(oTemplate)
+        Return Me.ConfigCheckTemplatesFilePaths(oTemplate)
     End Function
 
     Public Function TemplateAddFromObj(template As ThImgRecognitionTemplate)
@@ -584,7 +585,7 @@ Public Class ThImgRecognitionConfig
                 End If
 
                 'Set finger for template Images
-                Dim objBmp = ThGdip.ImgOpsGetReadOnlyBitmapFromFile(newImagePath, "FromStream")
+                Using objBmp = ThGdip.ImgOpsGetReadOnlyBitmapFromFile(newImagePath, "FromStream")
                 ThGdip.ImgOpsGetImageFingerPrint(objBmp, Me.FingerDimensionX, Me.FingerDimensionY, objFingerprint)
                 Dim strFingerprint As String = ThGdip.ImgOpsArrayToString(objFingerprint)
 
@@ -603,6 +604,7 @@ Public Class ThImgRecognitionConfig
                 oTemplate.TemplateFingerprintsZones = strFingerprintZone
                 oTemplate.GlobalBytesMatchingParameter = Math.Round(FileIO.FileSystem.GetFileInfo(newImagePath).Length / 1024, 1)
                 oTemplate.GlobalSizeMatchingParameter = Math.Round(CDec(objBmp.Width)) & "," & Math.Round(CDec(objBmp.Height))
+                End Using
                 Return True
 
             End If
@@ -732,6 +734,7 @@ Public Class ThImgRecognitionConfig
             Else
                 IO.File.Move(tempFileName, pathFileName)
             End If
+            Return True
 
         Catch ex As Exception
             Functions.ckConfig.UiShowMsg("Error intentando escribir archivo " & pathFileName & vbCrLf & "Error: " & ex.Message, MessageBoxButtons.OK, "Dralanex Software", 1)

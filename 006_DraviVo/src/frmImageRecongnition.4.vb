@@ -409,7 +409,7 @@ Partial Public Class frmImageRecongnition
                 Return False
             End If
 
-            If CurrentConfig.TemplateUpdateImage(Me.cmbTemplatesList.Text, imageFilePath, pdfFilePath, sErr) Then
+            If Not CurrentConfig.TemplateUpdateImage(Me.cmbTemplatesList.Text, imageFilePath, pdfFilePath, sErr) Then
                 ShowMsg(sErr)
             Else
                 CurrentTemplate = Nothing
