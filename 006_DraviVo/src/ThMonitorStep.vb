@@ -12,6 +12,7 @@ Partial Public Class ThMonitorStep
     Dim trdAsyncMonitor As System.Threading.Thread
     Dim bAsyncStopThread As Boolean
     Public bIsUpdating As Boolean = False
+    Private bIsRebuilding As Boolean = False
     Public ReadOnly Property sDataColumns As List(Of String)
         Get
             Dim colHeader As ColumnHeader
@@ -30,8 +31,9 @@ Partial Public Class ThMonitorStep
             ' An empty or missing file name clears the background. The previous image is disposed
             ' before it is replaced.
             If sNewBackground <> "" AndAlso File.Exists(ckConfig.RootPathGet & "\Workbenches\" & sNewBackground) Then
+                Dim oNewImage As Image = ImgOpsGetReadOnlyBitmapFromFile(ckConfig.RootPathGet & "\Workbenches\" & sNewBackground, "FromStream")
                 If oListView.BackgroundImage IsNot Nothing Then oListView.BackgroundImage.Dispose()
-                oListView.BackgroundImage = ImgOpsGetReadOnlyBitmapFromFile(ckConfig.RootPathGet & "\Workbenches\" & sNewBackground, "FromStream")
+                oListView.BackgroundImage = oNewImage
                 oListView.BackgroundImageLayout = ImageLayout.Stretch
             Else
                 If oListView.BackgroundImage IsNot Nothing Then oListView.BackgroundImage.Dispose()
@@ -150,6 +152,8 @@ Partial Public Class ThMonitorStep
     ''' ResumeLayout, and it does so on the early Exit Sub too.
     ''' </summary>
     Public Sub UIUpdateInterface(oDataSet As DataSet)
+        If bIsRebuilding Then Exit Sub
+        bIsRebuilding = True
         Try
             Me.Visible = False
             Me.SuspendLayout()
@@ -188,6 +192,7 @@ Partial Public Class ThMonitorStep
         Finally
             Me.Visible = True
             Me.ResumeLayout()
+            bIsRebuilding = False
         End Try
     End Sub
 
@@ -235,10 +240,10 @@ Partial Public Class ThMonitorStep
     End Function
     Public Function MonitorExec(Optional ByRef errMsg As String = "") As Boolean
         Dim odtSource As DataSet
+        ' Returns False without querying while bIsUpdating is set.
+        If bIsUpdating Then Return False
         Try
 
-            ' Returns False without querying while bIsUpdating is set.
-            If bIsUpdating Then Return False
             bIsUpdating = True
             ' odtSource starts as Nothing and is used only after the query reports success.
             If MonitorExec(odtSource, errMsg) Then
