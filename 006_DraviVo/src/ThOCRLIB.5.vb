@@ -141,10 +141,10 @@ Partial Public Class ThOCRLib
             Dim oDict As Dictionary(Of String, String) = New Dictionary(Of String, String)
             If sCulture = "es" Then
                 oDict.Add("dd/MM/yyyy", "\d\d/\d\d/\d\d\d\d")
-                oDict.Add("dd/MM/yy", "\d\d/\d\d/\d\d")
-                oDict.Add("d/M/yy", "\d/\d/\d\d")
+                oDict.Add("dd/MM/yy", "\d\d/\d\d/\d\d(?!\d)")
+                oDict.Add("d/M/yy", "\d/\d/\d\d(?!\d)")
                 oDict.Add("dd-MM-yyyy", "\d\d-\d\d-\d\d\d\d")
-                oDict.Add("dd-MM-yy", "\d\d-\d\d-\d\d")
+                oDict.Add("dd-MM-yy", "\d\d-\d\d-\d\d(?!\d)")
                 oDict.Add("dd MMM yyyy", "\d\d\s(ENE|FEB|MAR|ABR|MAY|JUN|JUL|AGO|SEP|OCT|NOV|DIC)\s\d\d\d\d")
                 oDict.Add("dd/MMM/yyyy", "\d\d/(ENE|FEB|MAR|ABR|MAY|JUN|JUL|AGO|SEP|OCT|NOV|DIC)/\d\d\d\d")
                 oDict.Add("dd MMMMM yyyy", "\d\d\s(ENERO|FEBRERO|MARZO|ABRIL|MAYO|JUNIO|JULIO|AGOSTO|SEPTIEMBRE|OCTUBRE|NOVIEMBRE|DICIEMBRE)\s\d\d\d\d")
@@ -154,20 +154,20 @@ Partial Public Class ThOCRLib
                 oDict.Add("MMM yyyy", "(ENE|FEB|MAR|ABR|MAY|JUN|JUL|AGO|SEP|OCT|NOV|DIC)\s\d\d\d\d")
                 textStream = UCase(textStream)
                 textStream = Replace(textStream, "  ", " ")
-                ' Replace here follows Option Compare Text, so it is case-insensitive.
+                ' The text is already uppercase here, and full month names are left as they are.
                 ' Abbreviations are expanded to full month names before matching.
-                textStream = Replace(textStream, "ENE", "ENERO")
-                textStream = Replace(textStream, "FEB", "FEBRERO")
-                textStream = Replace(textStream, "MAR", "MARZO")
-                textStream = Replace(textStream, "ABR", "ABRIL")
-                textStream = Replace(textStream, "MAY", "MAYO")
-                textStream = Replace(textStream, "JUN", "JUNIO")
-                textStream = Replace(textStream, "JUL", "JULIO")
-                textStream = Replace(textStream, "AGO", "AGOSTO")
-                textStream = Replace(textStream, "SEP", "SEPTIEMBRE")
-                textStream = Replace(textStream, "OCT", "OCTUBRE")
-                textStream = Replace(textStream, "NOV", "NOVIEMBRE")
-                textStream = Replace(textStream, "DIC", "DICIEMBRE")
+                textStream = Regex.Replace(textStream, "ENE(?!RO)", "ENERO", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "FEB(?!RERO)", "FEBRERO", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "MAR(?!ZO)", "MARZO", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "ABR(?!IL)", "ABRIL", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "MAY(?!O)", "MAYO", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "JUN(?!IO)", "JUNIO", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "JUL(?!IO)", "JULIO", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "AGO(?!STO)", "AGOSTO", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "SEP(?!TIEMBRE)", "SEPTIEMBRE", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "OCT(?!UBRE)", "OCTUBRE", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "NOV(?!IEMBRE)", "NOVIEMBRE", RegexOptions.None, TimeSpan.FromSeconds(5))
+                textStream = Regex.Replace(textStream, "DIC(?!IEMBRE)", "DICIEMBRE", RegexOptions.None, TimeSpan.FromSeconds(5))
             Else
                 'us
                 oDict.Add("MM/dd/yyyy", "\d\d/\d\d/\d\d\d\d")
@@ -360,11 +360,11 @@ Partial Public Class ThOCRLib
                             Continue For
                         End If
                         ' Matches are merged by position: the earliest existing extraction
-                        ' starting at or after this match is replaced only when the new solved
+                        ' starting within this match is replaced only when the new solved
                         ' value is longer. Otherwise a new extraction is added. For example, a
                         ' later pattern matching at the same index with a shorter result leaves
                         ' the first one untouched.
-                        Dim oExtract = oExtractionList.Where(Function(aa) aa.Start >= oItem.index).OrderBy(Function(bb) bb.Start).FirstOrDefault
+                        Dim oExtract = oExtractionList.Where(Function(aa) aa.Start >= oItem.index AndAlso aa.Start < oItem.index + oItem.Length).OrderBy(Function(bb) bb.Start).FirstOrDefault
                         If Not oExtract Is Nothing Then
                             If Len(oExtract.TextSolved) < Len(rut) Then
                                 oExtract.TextOriginal = oItem.value
