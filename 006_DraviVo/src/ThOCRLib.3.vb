@@ -590,8 +590,8 @@ Partial Public Class ThOCRLib
 
                             ' Line breaks become spaces, so a spelled-out verifier on the next
                             ' line can be read after the number.
-                            textStream = Replace(textStream, vbLf, " ")
                             textStream = Replace(textStream, vbCrLf, " ")
+                            textStream = Replace(textStream, vbLf, " ")
 
                             Dim newResults As New List(Of ExtractionResult)
                             Dim results As List(Of ExtractionResult) = ExtractionEngine.ExtractData("es", textStream, "number", errMsg)
@@ -626,7 +626,7 @@ Partial Public Class ThOCRLib
                                                 ElseIf alternatives.Count > 2 AndAlso (UCase(alternatives(0)) = "GUION" OrElse UCase(alternatives(0)) = "GUIÓN") Then
                                                     posible = alternatives(2)
                                                 Else
-                                                    posible = alternatives(1)
+                                                    posible = alternatives(0)
                                                 End If
 
                                                 ' Commas are dropped and spelled digits become
@@ -826,7 +826,7 @@ Partial Public Class ThOCRLib
                             ' The stream is kept from just after its last letter, so "Total 123"
                             ' gives " 123". Letters outside the listed set, such as accented
                             ' vowels, do not count.
-                            For BucleFor As Integer = textStream.Length To 0 Step -1
+                            For BucleFor As Integer = textStream.Length To 1 Step -1
                                 If txtKeeps.Contains(Mid(textStream, BucleFor, 1)) Then
                                     b = True
                                     textStream = Mid(textStream, BucleFor + 1)
@@ -1411,15 +1411,15 @@ Processing:
                                 Next
                             Next
                         Next
-                        Dim hArray(strArea.Count) As Integer
-                        Dim vArray(strArea.Count) As Integer
-                        Dim aWidth(strArea.Count) As Integer
-                        Dim aHeitght(strArea.Count) As Integer
-                        Dim aArea(strArea.Count) As String
+                        Dim hArray(strArea.Count - 1) As Integer
+                        Dim vArray(strArea.Count - 1) As Integer
+                        Dim aWidth(strArea.Count - 1) As Integer
+                        Dim aHeitght(strArea.Count - 1) As Integer
+                        Dim aArea(strArea.Count - 1) As String
 
                         For BucketFor As Integer = 0 To strArea.Count - 1
-                            hArray(BucketFor) = strArea(BucketFor).Top
-                            vArray(BucketFor) = strArea(BucketFor).Left
+                            hArray(BucketFor) = strArea(BucketFor).Left
+                            vArray(BucketFor) = strArea(BucketFor).Top
                             aWidth(BucketFor) = strArea(BucketFor).Width
                             aHeitght(BucketFor) = strArea(BucketFor).Height
                             aArea(BucketFor) = strArea(BucketFor).Top & "," & strArea(BucketFor).Left & "," & strArea(BucketFor).Width & "," & strArea(BucketFor).Height
@@ -1471,7 +1471,9 @@ Processing:
 
                         ' When the winner has at least half the votes it is used alone, so 6
                         ' identical offsets out of 10 are enough.
-                        If bestOffset.Count >= strArea.Count / 2 Then
+                        If bestOffset Is Nothing Then
+                            ' Without a matching word the zone keeps its position.
+                        ElseIf bestOffset.Count >= strArea.Count / 2 Then
                             newX = bestOffset.Rectangle.X
                             newY = bestOffset.Rectangle.Y
                             newH = bestOffset.Rectangle.Width
