@@ -245,6 +245,9 @@ Partial Public Class ThOCRLib
                 wordInProgress = actChar & wordInProgress
             End If
         Next
+        If wordInProgress <> "" AndAlso (maxWords <= 0 OrElse backTrackBuffer.Count < maxWords) Then
+            backTrackBuffer.Add(wordInProgress)
+        End If
         wordsText = ""
         For i As Integer = backTrackBuffer.Count - 1 To 0 Step -1
             words.Add(backTrackBuffer(i))
@@ -318,7 +321,7 @@ Partial Public Class ThOCRLib
                 Dim fields() As String = Split(expression, "|")
                 For Each item As String In fields
                     If item Like "CampoPaginaRecuperar(*" Then
-                        Dim fieldToReplace As String = Mid(item, 1, InStr(expression, ")") + 1)
+                        Dim fieldToReplace As String = Mid(item, 1, InStr(item, ")") + 1)
                         Dim fieldValue As String = ""
                         If Not CalculateExpression(item, textStream, docPage, fieldValue, errMsgDebug) Then
                             Return False
@@ -350,8 +353,8 @@ Partial Public Class ThOCRLib
             Dim i, j As String
             ' Page field references are resolved first, so their values become part of the regex
             ' as pattern text.
-            ReplacePageFieldReferences(startPattern, textStream, docPage)
-            ReplacePageFieldReferences(endPattern, textStream, docPage)
+            If Not ReplacePageFieldReferences(startPattern, textStream, docPage) Then Return False
+            If Not ReplacePageFieldReferences(endPattern, textStream, docPage) Then Return False
 
             ' One pair of wrapping brackets is stripped. An empty pattern throws here and ends in
             ' the Catch.
