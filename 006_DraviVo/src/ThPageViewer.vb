@@ -69,13 +69,13 @@ Public Class ThPageViewer
             ' all divide by it, so zero or a negative value would break them.
             If Value < 0.01 Then Value = 0.01
 
-            ' UpdateNavigation runs before the field is stored, so the labels it writes still show
-            ' the previous scale until the next paint or scroll.
+            ' The field is stored before UpdateNavigation runs, so the labels it writes show the
+            ' new scale.
             If Value <> _ImageZoomScale Then
                 oThPictureBox.ZoomValue = Value
                 oThPictureBox.Refresh()
-                Me.UpdateNavigation()
                 _ImageZoomScale = Value
+                Me.UpdateNavigation()
             End If
         End Set
 
@@ -101,6 +101,7 @@ Public Class ThPageViewer
                         Me.ImageFitWidth()
                     Case ZoomType.ZoomReal
                         Me.ImageZoomScale = 1
+                        _ZoomType = value
                 End Select
             End If
         End Set
@@ -128,8 +129,7 @@ Public Class ThPageViewer
         Try
             Me.SuspendLayout()
             Dim pagePath As String = oThPage.PagePath
-            Dim errorMsg As String = ""
-            If LoadImageFromFilePath(pagePath, errorMsg) Then
+            If LoadImageFromFilePath(pagePath, errMsg) Then
                 ' The rotation is applied to the displayed bitmap after loading, not to the file.
                 If oThPage.PostRotation <> 0 Then
                     oThPictureBox.Image.RotateFlip(oThPage.PostRotation)
@@ -183,11 +183,13 @@ Public Class ThPageViewer
 
             If oThPictureBox.Image IsNot Nothing Then oThPictureBox.Image.Dispose()
             oThPictureBox.Image = oImage
-            ' ZoomFitHeight is not listed here, so it falls to Case Else and is refitted as a
-            ' whole page, which switches ZoomType to ZoomFit.
+            ' A type not listed here falls to Case Else and is refitted as a whole page, which
+            ' switches ZoomType to ZoomFit.
             Select Case Me.ZoomType
                 Case ZoomType.ZoomReal
                     Me.ImageFitRealSize()
+                Case ZoomType.ZoomFitHeight
+                    Me.ImageFitHeight()
                 Case ZoomType.ZoomFit
                     Me.ImageFit()
                 Case ZoomType.ZoomFitWidth
@@ -212,6 +214,7 @@ Public Class ThPageViewer
             oImageFilter.ApplyFiltersList(applyFilterList, errMsg)
             Me.Refresh()
         Catch ex As Exception
+            errMsg = "ThPageViewer-ImageApplyFilterList: " & ex.Message
         End Try
     End Sub
 
@@ -317,7 +320,7 @@ Public Class ThPageViewer
                 ' ScrollProperties.Value throws outside Minimum..Maximum. Any throw here ends the
                 ' method through the empty Catch and skips the lines after it.
                 If oPanel.VerticalScroll.Value * 1.1 <= oPanel.VerticalScroll.Maximum Then oPanel.VerticalScroll.Value *= 1.1
-                oPanel.HorizontalScroll.Value *= 1.1
+                If oPanel.HorizontalScroll.Value * 1.1 <= oPanel.HorizontalScroll.Maximum Then oPanel.HorizontalScroll.Value *= 1.1
                 ' Once ZoomCustom is stored, Resize stops refitting and the scale is kept.
                 Me.ZoomType = ZoomType.ZoomCustom
                 Me.UpdateNavigation()
@@ -567,10 +570,11 @@ Public Class ThPageViewer
 
             ' The copy is made at image resolution, independent of the current zoom.
             Dim bm As New Bitmap(im_width, im_height)
-            Dim g As Graphics = Graphics.FromImage(bm)
-            g.DrawImage(oThPictureBox.Image,
-                        New Rectangle(0, 0, im_width, im_height), selectionCoords,
-                        GraphicsUnit.Pixel)
+            Using g As Graphics = Graphics.FromImage(bm)
+                g.DrawImage(oThPictureBox.Image,
+                            New Rectangle(0, 0, im_width, im_height), selectionCoords,
+                            GraphicsUnit.Pixel)
+            End Using
 
             Return bm
 
@@ -627,7 +631,9 @@ Public Class ThPageViewer
                 End If
 
                 'Perform OCR
+                startJob = Now.Ticks
                 Me.ThPage.ExtractData("Fix," & zoomTo.X & "," & zoomTo.Y & "," & zoomTo.Width & "," & zoomTo.Height, tesseractLanguage, tesseractPageMode, tesseractConfigFiles, enhanceImageFilters, cleanUpRules, cleanUpRulesScripting, ocrResult, ocrResultRaw, "", Nothing, errMsg, "", Nothing)
+                startJob = Math.Round((Now.Ticks - startJob) / TimeSpan.TicksPerSecond)
 
                 ' An empty result still returns True, with errMsg set. Callers must check
                 ' ocrResult, not the return value.
@@ -637,8 +643,8 @@ Public Class ThPageViewer
                 Else
                     If detectLines Then
                         ' Earlier line labels are removed before new ones are drawn. Label
-                        ' positions are in image pixels, shifted by the zone origin, and no zoom
-                        ' factor is applied.
+                        ' positions are in image pixels, shifted by the zone origin, and scaled
+                        ' by the current zoom.
                         OCRLinesClear()
                         OCRLinesDraw(ocrResult, zoomTo.X, zoomTo.Y)
                     ElseIf showResultInMsgbox Then
@@ -682,8 +688,8 @@ Public Class ThPageViewer
                     End Try
                 Next
 
-                ' Four numbers are expected after "bbox ": x0 y0 x1 y1. For "10 20 110 45" the
-                ' label is placed at 10,20 and sized 100 by 25.
+                ' Four numbers are expected after "bbox ": x0 y0 x1 y1. For "10 20 110 45" at
+                ' zoom 1 the label is placed at 10,20 and sized 100 by 25.
                 coord = Split(Mid(lines(i), InStr(lines(i), "bbox ") + 5).Remove(InStr(Mid(lines(i), InStr(lines(i), "bbox ") + 5), ">") - 2), " ")
                 Dim lbl As New Label
                 OCRZones.Add(lbl)
@@ -694,10 +700,10 @@ Public Class ThPageViewer
                 lbl.Parent = oThPictureBox
                 lbl.BackColor = Color.Transparent
                 lbl.BorderStyle = BorderStyle.FixedSingle
-                lbl.Left = coord(0) + wAdjust
-                lbl.Top = coord(1) + hAdjust
-                lbl.Width = coord(2) - coord(0)
-                lbl.Height = coord(3) - coord(1)
+                lbl.Left = (coord(0) + wAdjust) * _ImageZoomScale
+                lbl.Top = (coord(1) + hAdjust) * _ImageZoomScale
+                lbl.Width = (coord(2) - coord(0)) * _ImageZoomScale
+                lbl.Height = (coord(3) - coord(1)) * _ImageZoomScale
                 lbl.Text = text
 
                 AddHandler lbl.MouseUp, AddressOf OcrClick
@@ -881,8 +887,8 @@ Public Class ThPageViewer
                             oPanel.HorizontalScroll.Value += (oPanel.HorizontalScroll.SmallChange * boostH)
                         End If
 
-                    Else
-                        ' A zero offset takes these Else branches and scrolls one step back.
+                    ElseIf currentMousePoint.X < 0 Then
+                        ' A negative offset scrolls one step back.
                         If oPanel.HorizontalScroll.Value - (oPanel.HorizontalScroll.SmallChange * boostH) > oPanel.HorizontalScroll.Minimum Then
                             oPanel.HorizontalScroll.Value -= (oPanel.HorizontalScroll.SmallChange * boostH)
                         End If
@@ -894,7 +900,7 @@ Public Class ThPageViewer
                         End If
 
 
-                    Else
+                    ElseIf currentMousePoint.Y < 0 Then
                         If oPanel.VerticalScroll.Value - (oPanel.VerticalScroll.SmallChange * boostV) > oPanel.VerticalScroll.Minimum Then
                             oPanel.VerticalScroll.Value -= (oPanel.VerticalScroll.SmallChange * boostV)
                         End If
@@ -938,7 +944,7 @@ Public Class ThPageViewer
 
                             If Not SelectingPostDestObj Is Nothing Then
                                 'SELECTED ZONE OCR 
-                                SelectingOCRTesseractLanguage = ThOCRLib.TesseractDefaultLibrary
+                                If SelectingOCRTesseractLanguage = "" Then SelectingOCRTesseractLanguage = ThOCRLib.TesseractDefaultLibrary
                                 ' The message box is shown only for OCR_TO_MSG. txtMsg receives
                                 ' the cleaned result.
                                 ocrReadSelectedZone(SelectingOCRTesseractLanguage, SelectingOCRTessarctPageMode, SelectingOCRConfigFiles, SelectingOCREnhanceImageFilters, SelectingOCRCleanUpRules, SelectingOCRCleanUpScripting, False, IIf(SelectingPostAction = "OCR_TO_MSG", True, False), txtMsg)
@@ -977,6 +983,7 @@ Public Class ThPageViewer
                                 ' For Y=100 and H=40 the line runs at y=120 and covers rows 100 to
                                 ' 140.
                                 g.DrawLine(whitePen, New Point(rcX, rcY + rcH / 2), New Point(rcX + rcW, rcY + rcH / 2))
+                                whitePen.Dispose()
                             End Using
 
                             oThPictureBox.Image.Dispose()
