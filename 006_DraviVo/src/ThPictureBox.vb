@@ -85,6 +85,8 @@ Public Class ThPictureBox
                 Dim Pen As New Pen(Me.SelectionBoxObj.BorderLineColor, Me.SelectionBoxObj.BorderLineWidth)
                 Pen.DashStyle = Me.SelectionBoxObj.BorderLineType
                 e.Graphics.DrawRectangle(Pen, RectangleF.X, RectangleF.Y, RectangleF.Width, RectangleF.Height)
+                Pen.Dispose()
+                Brush.Dispose()
             End If
         Catch ex As Exception
         End Try
@@ -106,7 +108,8 @@ Public Class ThPictureBox
             'define object brush
             Dim Brush As Brush = New System.Drawing.Drawing2D.LinearGradientBrush(RectangleF, rectangleColor, rectangleColor, LinearGradientMode.Vertical)
             'paint rectangle background
-            Me.CreateGraphics().FillRectangle(Brush, RectangleF)
+            Dim G As Graphics = Me.CreateGraphics()
+            G.FillRectangle(Brush, RectangleF)
             'define pen
             Dim Pen As New Pen(rectangleColor, 2)
             ' The dash style comes from the selection box, while the color and the 2 px width come
@@ -114,7 +117,10 @@ Public Class ThPictureBox
             Pen.DashStyle = Me.SelectionBoxObj.BorderLineType
             ' Drawn through CreateGraphics instead of Paint, so it is not kept. The next repaint,
             ' such as after a zoom change, removes it.
-            Me.CreateGraphics().DrawRectangle(Pen, RectangleF.X, RectangleF.Y, RectangleF.Width, RectangleF.Height)
+            G.DrawRectangle(Pen, RectangleF.X, RectangleF.Y, RectangleF.Width, RectangleF.Height)
+            G.Dispose()
+            Pen.Dispose()
+            Brush.Dispose()
         End If
 
     End Function
@@ -211,7 +217,7 @@ Public Class ThPictureBox
         Me.DralanexPageShowLines = showLines
         Me.DralanexPageShowWords = showWords
 
-        Call Me.pageObjectsRefresh()
+        Return CBool(Me.pageObjectsRefresh())
 
     End Function
     Private Sub labelobject_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
