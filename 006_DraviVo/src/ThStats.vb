@@ -110,6 +110,8 @@ Public Class ThStats
     End Function
     Public Function StatsSave(Optional saveUserPreferences As Boolean = False) As Boolean
         Try
+            ' Nothing is saved until LoadStats has set a stats folder.
+            If String.IsNullOrEmpty(WorkingPath) Then Return True
             Dim FilePathAndName As String = WorkingPath & UserName & "_" & oStatRecord.Day.ToFileTimeUtc & ".json"
             System.IO.File.WriteAllText(FilePathAndName, JsonConvert.SerializeObject(oStatRecord, Formatting.Indented))
             ' An empty list leaves any existing preferences file as it is.
