@@ -105,11 +105,11 @@ Partial Public Class ThThumbs
                 ' Str puts a leading space before a positive number, so 45 becomes " 45", the two
                 ' digits "45" are taken and divided by 100 to give 0.45. A three-digit value keeps
                 ' only its first two digits: 150 gives 0.15, which the clamp below raises to 0.2.
-                ' A single digit such as 5 makes Substring throw, the error is swallowed, and 5 is
-                ' clamped to 0.8.
+                ' A single digit such as 5 makes Substring throw, so it is divided by 100 in the
+                ' catch and then clamped to 0.2.
                 If value > 1 Then value = Str(value).Substring(1, 2) / 100
             Catch ex As Exception
-
+                value = value / 100
             End Try
             ' This check runs before clamping, so 0.1 against a stored 0.2 gets past it and still
             ' saves 0.2 and redraws.
