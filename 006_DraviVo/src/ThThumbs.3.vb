@@ -174,8 +174,11 @@ Partial Public Class ThThumbs
                 DocumentList.Items.Add(oTSBtn.Name)
             Next
 
-        Catch ex As Exception
+            RefreshToolbars = True
 
+        Catch ex As Exception
+            TrackEx(ex, 4, "")
+            RefreshToolbars = False
         End Try
 
     End Function
@@ -184,7 +187,7 @@ Partial Public Class ThThumbs
     Public Function VisualCustomization(Optional oDralanexConfigVisualTemplate As ThDralanexConfigVisualTemplate = Nothing, _
                                         Optional HideThumbsButtons As List(Of String) = Nothing, _
                                         Optional HideDocumentViewerButtons As List(Of String) = Nothing, _
-                                        Optional errMsg As String = "") As Boolean
+                                        Optional ByRef errMsg As String = "") As Boolean
 
         '' Customizes toolbars and font based on data from ckConfg.
 
@@ -311,8 +314,12 @@ Partial Public Class ThThumbs
 
             oCfg = Nothing
 
-        Catch ex As Exception
+            VisualCustomization = True
 
+        Catch ex As Exception
+            errMsg = ex.Message
+            TrackEx(ex, 4, "")
+            VisualCustomization = False
         End Try
 
     End Function
@@ -325,9 +332,9 @@ Partial Public Class ThThumbs
             If oThStats Is Nothing OrElse Not bAllowThumbsViewChange Then
                 Select Case ThumbsDocumentView
                     Case ThumbsDocumentView.ShowDocumentRight, ThumbsDocumentView.ShowDocumentLeft
-                        ThumbsSplitterDistance = (Me.Width / 2)
+                        ThumbsSplitterDistance = 0.5
                     Case ThumbsDocumentView.ShowDocumentDown, ThumbsDocumentView.ShowDocumentUp
-                        ThumbsSplitterDistance = (Me.Height / 2)
+                        ThumbsSplitterDistance = 0.5
                 End Select
             Else
                 ' A stored view applies only when the preference is non-empty.
