@@ -36,7 +36,7 @@ Partial Public Class ThThumbs
             ' detect where a new document starts.
             If FrameNumber > 0 Then
                 RefPage = MyFrames(FrameNumber - 1).Tag
-                theLabelPre = CurrentDoc.FieldDecipherString(UIFrameLabelName, RefPage.PageOrder)
+                theLabelPre = RefPage.DocumentParentGet().FieldDecipherString(UIFrameLabelName, RefPage.PageOrder)
             End If
             If UIFrameLabelName <> "" Then
                 theLabelPost = CurrentDoc.FieldDecipherString(UIFrameLabelName, CurrentPage.PageOrder)
