@@ -39,6 +39,7 @@ Partial Public Class ThThumbs
 
     'DRALANEX EVENT: Click en el Botón de Display Bytes/Px
     Private Sub btnShowPixesPerBytes_Click(sender As Object, e As System.EventArgs) Handles btnShowPixesPerBytes.Click
+        If GetSelectedPage() Is Nothing Then Return
         ShowMsg(GetSelectedPage().PageBytesPerPixel & " bytes per pixel", MsgBoxStyle.Information, "Dralanex Software", 0)
     End Sub
 
@@ -186,6 +187,7 @@ Partial Public Class ThThumbs
                     Return True
                 Else
                     ShowNothing()
+                    Return True
                 End If
             End If
 
@@ -323,7 +325,7 @@ ShowList:
             If GetSelectedPagesCount = 0 AndAlso ListOfPagesToShow.Count > 0 Then
                 Dim oThDocumentPage As ThDocumentPage
                 If EndingOnPage > 0 Then
-                    oThDocumentPage = ListOfPagesToShow.Last
+                    oThDocumentPage = If(bAlreadyScanned, ListOfPagesToShow.Last, ListOfPagesToShow.First)
                 Else
                     oThDocumentPage = ListOfPagesToShow.First
                 End If
@@ -353,7 +355,7 @@ ShowList:
             ' Same document, same first page and no forced refresh means the display is already
             ' current. Finally still clears bShowingPages.
             If oThDocumentPage IsNot Nothing AndAlso iDocNo = oThDocumentPage.DocumentParentGet.DocumentOrder AndAlso StartingOnPage = oThDocumentPage.PageOrder AndAlso ForceRefresh = False Then
-                Exit Function
+                Return True
             End If
             CurrentDocument = iDocNo
             oThCurrentDocument = oThBatch.DocumentGet(CurrentDocument)
@@ -383,6 +385,7 @@ ShowList:
             If oThCurrentDocument.Pages.Count = 0 Then
                 DocumentViewerShow(oThCurrentDocument.DocumentOrder, 0, "", "", False, "")
             End If
+            Return True
         Catch ex As Exception
             ShowMsg("ThThumbs-ShowDoc: " & ex.Message, MessageBoxButtons.OKCancel, "Dralanex Software", 1)
         Finally
