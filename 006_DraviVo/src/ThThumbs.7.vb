@@ -284,7 +284,7 @@ Partial Public Class ThThumbs
                                   ByRef errMsg As String) As Boolean
 
 
-        Dim i As Integer = 0, b As Boolean, cancellationToken_ As New System.Threading.CancellationTokenSource
+        Dim i As Integer = 0, b As Boolean
 
         Try
 
@@ -328,8 +328,8 @@ Partial Public Class ThThumbs
                        MsgBoxResult.Yes Then
                                 Return False
                             End If
-                            i += 1
                         End If
+                        i += 1
 
                         If Not oThBatch.DocumentsCount() = 0 Then
                             If iImpDocNo <> oThBatch.DocumentsCount() Then ' Checks whether the image was imported or not. 
@@ -369,6 +369,7 @@ Partial Public Class ThThumbs
 
             If bInputEnableNested Then
                 For Each sInnerFol In Directory.GetDirectories(sDirectory)
+                    If cancellationToken IsNot Nothing AndAlso cancellationToken.IsCancellationRequested Then Exit For
                     ' Each nested call runs its own Finally, so the batch is saved, the container
                     ' re-enabled and bReceivingPages cleared when each subfolder ends, while this
                     ' call goes on.
@@ -381,7 +382,7 @@ Partial Public Class ThThumbs
                               sSetFieldwithFileOwner,
                               DeleteWhenImported,
                               CutEachDocument, AcceptedFiles,
-                              cancellationToken_, bInputFSCriteriaAccess, iInputFSCriteriaSize, iInputFSCriteriaAging, sInputFSCriteriaFlag, errMsg) = False Then
+                              cancellationToken, bInputFSCriteriaAccess, iInputFSCriteriaSize, iInputFSCriteriaAging, sInputFSCriteriaFlag, errMsg) = False Then
                         Return False
                     End If
                 Next
@@ -686,6 +687,7 @@ Partial Public Class ThThumbs
                 Else
                 End If
             End If
+            Return b
         Else
             Return True
         End If
