@@ -55,9 +55,10 @@ Partial Public Class ThThumbs
 
                         '############ GARANTIZAR EXISTENCIA DE ARCHIVOS
                         If Not oThBatch.BatchDocumentsControlSize(oThBatch.oThBatchReleaseInstructions.ExportKbLimitPerFile, FromImgIdx, errMsg) Then
-                            ' A failed size check only opens the viewer on the offending image. It
-                            ' does not stop the release; execution goes on to the script.
+                            ' A failed size check opens the viewer on the offending image and
+                            ' stops the release before the script.
                             If FromImgIdx > 0 Then DocumentViewerShow(FromImgIdx, ToImgIdx, errMsg, FromDoc, True, "")
+                            Return False
                         End If
 
 
