@@ -252,6 +252,7 @@ Partial Public Class ThThumbs
             For Each c As ThDocumentPage In Me.oThCurrentDocument.Pages
                 c.PageRotate(Degrees, "")
             Next
+            Return True
 
         Catch ex As Exception
             ShowMsg("ThThumbs.PagesRotateAll " + ex.Message, MsgBoxStyle.Information, "Dralanex Software", 1)
@@ -304,7 +305,7 @@ Partial Public Class ThThumbs
             For Each CP As ThDocumentPage In Me.Selection
                 If CP Is frame.Tag Then b = True
             Next
-            If Not b Then Me.Selection.Add(frame.Tag)
+            If Not b AndAlso frame.Tag IsNot Nothing Then Me.Selection.Add(frame.Tag)
 
             Dim oCP As ThDocumentPage = frame.Tag
             If oCP Is Nothing Then Return True
@@ -336,11 +337,13 @@ Partial Public Class ThThumbs
     End Function
 
     Public Function FrameGetSelected() As Integer
+        Dim found As Boolean = False
         For i As Integer = 0 To Me.MyFrames.Count - 1
             If Me.MyFrames(i).BackColor = Me.UIFrameSelected Then
-                ' For an Integer, Nothing is 0, so this test cannot tell "not yet set" from frame
-                ' 0. A result of 0 is also what comes back when no frame is selected.
-                If FrameGetSelected = Nothing Then
+                ' For an Integer, Nothing is 0, so more than one selected frame gives 0. A result
+                ' of 0 is also what comes back when no frame is selected.
+                If Not found Then
+                    found = True
                     FrameGetSelected = i
                 Else
                     FrameGetSelected = Nothing
@@ -471,7 +474,7 @@ Partial Public Class ThThumbs
 
     Public Function FrameSelectLeft() As Boolean
         If GetSelectedPagesCount() = 0 Then
-            If Val(Me.MyFrames(0).Tag.PageOrder) > 0 Then FrameSelect(0)
+            If Me.MyFrames(0).Tag IsNot Nothing AndAlso Val(Me.MyFrames(0).Tag.PageOrder) > 0 Then FrameSelect(0)
         Else
             Dim v As Integer = FrameGetSelected()
             ' At frame 0 the previous set is loaded instead of moving left.
