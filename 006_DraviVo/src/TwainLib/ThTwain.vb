@@ -225,6 +225,8 @@ Partial Public Class ThTwain
             Dim oFrm As New Form
             oFormHandle = oFrm
             hwnd = oFrm.Handle
+            hwndp = hwnd
+            Return True
         Catch ex As Exception
             ThGdip.DralanexTrackLog("DRALANEX", "CkTwain.CreateFormHandle", 1, 1, ex.Message)
         End Try
@@ -295,6 +297,7 @@ Partial Public Class ThTwain
             ErrMsg = ckLocalizations.ThTwain_CapXferCountFailed
             Return False
         End If
+        Return True
     End Function
 
     ''' <summary>
@@ -561,9 +564,9 @@ errhand:
             ' Every other path returns False, so the message still reaches its window.
             If srcds.Id = IntPtr.Zero Then Return True
             Dim mpos As Integer = GetMessagePos()
-            ' x receives the whole packed cursor position and y its upper 16 bits. For 0x00C80064,
-            ' y is 200.
-            Marshal.StructureToPtr(New WINMSG With {.hwnd = m.HWnd, .message = m.Msg, .wParam = m.WParam, .lParam = m.LParam, .time = GetMessageTime(), .x = mpos, .y = mpos >> 16}, evtmsg.EventPtr, False)
+            ' x receives the low 16 bits of the packed cursor position and y its upper 16 bits.
+            ' For 0x00C80064, x is 100 and y is 200.
+            Marshal.StructureToPtr(New WINMSG With {.hwnd = m.HWnd, .message = m.Msg, .wParam = m.WParam, .lParam = m.LParam, .time = GetMessageTime(), .x = mpos And &HFFFF, .y = mpos >> 16}, evtmsg.EventPtr, False)
             ' Cleared so a value left from an earlier call is not read as this event.
             evtmsg.Message = 0
             Dim rc As TwRC = DsmEntryApp(appid, srcds, TwDG.Control, TwDAT.Event, TwMSG.ProcessEvent, evtmsg)
