@@ -70,19 +70,19 @@ Public Class frmCoordinatesConfig
                         nupCoordinateWidth.Value = skValue(3)
                         nupCoordinateHeight.Value = skValue(4)
 
-                        ' Zone names are read from slots 5, 7, 9 and 11, each only when the list
-                        ' extends past that slot.
-                        If skValue.Count() > 6 Then
+                        ' Zone names are read from slots 5, 6, 7 and 8, each only when the list
+                        ' reaches that slot.
+                        If skValue.Count() > 5 Then
                             cmbZoneRelative1.Text = skValue(5)
                         End If
+                        If skValue.Count() > 6 Then
+                            cmbZoneRelative2.Text = skValue(6)
+                        End If
+                        If skValue.Count() > 7 Then
+                            cmbZoneRelative3.Text = skValue(7)
+                        End If
                         If skValue.Count() > 8 Then
-                            cmbZoneRelative2.Text = skValue(7)
-                        End If
-                        If skValue.Count() > 10 Then
-                            cmbZoneRelative3.Text = skValue(9)
-                        End If
-                        If skValue.Count() > 12 Then
-                            cmbZoneRelative4.Text = skValue(11)
+                            cmbZoneRelative4.Text = skValue(8)
                         End If
                 End Select
             End If
