@@ -139,13 +139,14 @@ Partial Public Class frmImageRecongnition
             Dim ErrorMessage As String = ""
             If Not oPictureBoxTestImageTh.ThPage Is Nothing Then
 
-                ' Unlike the template test, this call's return value is not checked before result
+                ' As in the template test, this call's return value is checked before result
                 ' is read.
-                oPictureBoxTestImageTh.ThPage.ScriptingExecute(rtRecognizePerScripting.Text, "TemplateRecognize", True, Nothing, CurrentTemplate, rtRecognizePerScripting, result, ErrorMessage)
-                If result = True Then
-                    ShowMsg("Scripting NO match!" + vbCrLf + "Detail: " + ErrorMessage, MsgBoxStyle.OkCancel, "Dralanex Software", 0)
-                Else
-                    ShowMsg("Scripting MATCH!" + vbCrLf + "Detail: " + ErrorMessage, MsgBoxStyle.OkCancel, "Dralanex Software", 0)
+                If oPictureBoxTestImageTh.ThPage.ScriptingExecute(rtRecognizePerScripting.Text, "TemplateRecognize", True, Nothing, CurrentTemplate, rtRecognizePerScripting, result, ErrorMessage) = True Then
+                    If result = True Then
+                        ShowMsg("Scripting NO match!" + vbCrLf + "Detail: " + ErrorMessage, MsgBoxStyle.OkCancel, "Dralanex Software", 0)
+                    Else
+                        ShowMsg("Scripting MATCH!" + vbCrLf + "Detail: " + ErrorMessage, MsgBoxStyle.OkCancel, "Dralanex Software", 0)
+                    End If
                 End If
             End If
         Catch ex As Exception
@@ -210,12 +211,12 @@ Partial Public Class frmImageRecongnition
             If Not oPictureBoxTestImageTh.ThPage Is Nothing Then
                 If cmbTestSimilarityExtractMode.Text = "" Then cmbTestSimilarityExtractMode.Text = "PDFSmartLayerSorted+OCR"
                 If cmbTestSimilarityExtractLang.Text = "" Then cmbTestSimilarityExtractLang.Text = "eng"
-                If oPictureBoxTestImageTh.ThPage.ExtractData("", "eng", "PDFSmartLayerSorted+OCR", "", Nothing, Nothing, "", OCRText, OCRText_XY, "", Nothing, ErrorDescription, "", Nothing) = False Then
+                If oPictureBoxTestImageTh.ThPage.ExtractData("", cmbTestSimilarityExtractLang.Text, "PDFSmartLayerSorted+OCR", "", Nothing, Nothing, "", OCRText, OCRText_XY, "", Nothing, ErrorDescription, "", Nothing) = False Then
                     ShowMsg(ErrorDescription, MsgBoxStyle.OkCancel, "Dralanex Software", 0)
 
                 End If
                 If ThImgOps.ThGdip.EscapeXmlCharacters(OCRText) Then
-                    rtTextSimilarityBase.Text = OCRText_XY
+                    rtTextSimilarityBase.Text = OCRText
                 End If
                 TemplatesUpdate()
             End If
@@ -410,6 +411,7 @@ Partial Public Class frmImageRecongnition
             End If
 
         End If
+        oCoordinateSelect.Dispose()
 
     End Sub
 
@@ -480,7 +482,9 @@ Partial Public Class frmImageRecongnition
             End If
             ' Only the text is painted. The item background and focus rectangle are left as they
             ' are.
-            e.Graphics.DrawString(sCmbItemText, cmbFieldList.Font, New SolidBrush(BackColorItem), e.Bounds)
+            Using ItemBrush As New SolidBrush(BackColorItem)
+                e.Graphics.DrawString(sCmbItemText, cmbFieldList.Font, ItemBrush, e.Bounds)
+            End Using
         End If
     End Sub
 
