@@ -410,7 +410,7 @@ Partial Public Class frmImageRecongnition
                 Else
                     ' On a failed load the configuration tab is disabled and the template lists
                     ' are emptied before the error is shown.
-                    CurrentConfig = Nothing
+                    CurrentConfig = New ThImgRecognitionConfig
                     oTabConfig.Enabled = False
 
                     cmbTemplatesList.Items.Clear()
