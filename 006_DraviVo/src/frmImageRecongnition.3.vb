@@ -280,6 +280,7 @@ Partial Public Class frmImageRecongnition
             End If
             Return True
         Catch ex As Exception
+            errMsg = ex.Message
             Return False
         Finally
             Me.Enabled = True
@@ -489,6 +490,8 @@ Partial Public Class frmImageRecongnition
             Dim stRecognitionRulesOCR_FieldValue As String
 
             If Not bUpdatingFieldsExtraction Then            'Solo actualiza los parámetros de configuración si no se están actualizando los campos disponibles
+                ' A configuration without templates leaves CurrentTemplate Nothing: no rules to store.
+                If CurrentTemplate Is Nothing Then Return
                 If CurrentTemplate.TemplateName <> "" AndAlso cmbFieldList.Text <> "" Then
                     ' The mode comes from the page-mode combo: literal Spanish and English
                     ' captions plus the localized constants, compared case-insensitively under
@@ -520,9 +523,8 @@ Partial Public Class frmImageRecongnition
 
                             If lvFieldOCRCleanUp.Items.Count > 0 Then
                                 For j As Integer = 0 To lvFieldOCRCleanUp.Items.Count - 1
-                                    extractionOCRCleanups.Add(lvFieldOCRCleanUp.Items(j).Tag.ToString)
-
                                     If lvFieldOCRCleanUp.Items(j).Tag IsNot Nothing Then
+                                        extractionOCRCleanups.Add(lvFieldOCRCleanUp.Items(j).Tag.ToString)
                                         Dim nTwoLvLength As Integer = lvFieldOCRCleanUp.Items(j).Text.Length
                                         Dim nOcrOneLength As Integer = lvFieldOCRCleanUp.Items(j).Tag.ToString.Length
                                     End If
@@ -558,6 +560,7 @@ Partial Public Class frmImageRecongnition
             End If
 
         Catch ex As Exception
+            ShowMsg("FieldExtractionUpdate: " & ex.Message, vbOKCancel, "Dralanex Software", 0)
         End Try
 
     End Sub
