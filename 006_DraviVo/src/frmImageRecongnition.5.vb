@@ -72,8 +72,8 @@ Partial Public Class frmImageRecongnition
                 Return False
             End If
         Catch ex As Exception
-            ' Any exception returns False with no message, so callers cannot tell a failed load
-            ' from a missing file.
+            ' Any exception is logged and returns False.
+            ThImgOps.ThGdip.DralanexTrackLog("DRALANEX", "frmReco.LoadTestImageFromCkPage.Er", 3, 3, "LoadTestImageFromCkPage: " & ex.Message)
             Return False
         End Try
     End Function
@@ -122,7 +122,11 @@ Partial Public Class frmImageRecongnition
                 Return False
             End If
 
-            Return Me.ImageLoadTestImageFromCkPage(oBatch.DocumentGet(1).PageGet(1))
+            If Not Me.ImageLoadTestImageFromCkPage(oBatch.DocumentGet(1).PageGet(1)) Then
+                errMsg = "frmReco.LoadImageFromFile: Image could not be loaded: " & filePath
+                Return False
+            End If
+            Return True
 
         Catch ex As Exception
             errMsg = "frmReco.LoadImageFromFile: Err " & ex.Message
@@ -166,7 +170,7 @@ Partial Public Class frmImageRecongnition
             ' A page without a physical ID gets one from its path root. Its image is copied to
             ' <id>_ORIGINAL.tif in the same folder, overwriting any existing file.
             If ckDocumentPage.PagePhysicalID = "" Then
-                If ckDocumentPage.PagePath.EndsWith("_ORIGINAL.TIF") Then
+                If ckDocumentPage.PagePath.EndsWith("_ORIGINAL.TIF", StringComparison.OrdinalIgnoreCase) Then
                     ckDocumentPage.PagePhysicalID = ckDocumentPage.PathGetRoot(ckDocumentPage.PagePath)
                 Else
 
@@ -180,7 +184,7 @@ Partial Public Class frmImageRecongnition
                     End If
                 End If
                 ' The PDF companion is renamed the same way, and only when a PDF path is set.
-                If ckDocumentPage.PagePDFPath <> "" AndAlso Not ckDocumentPage.PagePDFPath.EndsWith("_ORIGINAL.PDF") Then
+                If ckDocumentPage.PagePDFPath <> "" AndAlso Not ckDocumentPage.PagePDFPath.EndsWith("_ORIGINAL.PDF", StringComparison.OrdinalIgnoreCase) Then
                     Dim NewPagePDFPath As String = Path.Combine(Path.GetDirectoryName(ckDocumentPage.PagePDFPath), ckDocumentPage.PagePhysicalID & "_ORIGINAL.pdf")
                     If File.Exists(ckDocumentPage.PagePDFPath) Then
                         File.Copy(ckDocumentPage.PagePDFPath, NewPagePDFPath, True)
@@ -199,7 +203,7 @@ Partial Public Class frmImageRecongnition
             ckDocumentPage.ImageDimensionsGet(Nothing)
             ckDocumentPage.FingerPrintGet()
             If File.Exists(ckDocumentPage.PagePath) Then
-                oTestPage.PageSize = CInt(New System.IO.FileInfo(ckDocumentPage.PagePath).Length)
+                ckDocumentPage.PageSize = CInt(New System.IO.FileInfo(ckDocumentPage.PagePath).Length)
             End If
 
             Return True
@@ -209,6 +213,12 @@ Partial Public Class frmImageRecongnition
             Return False
         End Try
     End Function
+
+    Private ReadOnly FingerprintLabelFont As New Font("Arial", 6)
+
+    Private Sub frmImageRecongnition_DisposeFingerprintLabelFont(sender As Object, e As EventArgs) Handles MyBase.Disposed
+        FingerprintLabelFont.Dispose()
+    End Sub
 
     Public Sub ImagesTemplateShowOriginal()
         If oPictureBoxTemplateImageTh.Visible Then
@@ -258,7 +268,7 @@ Partial Public Class frmImageRecongnition
                         FingerprintTxt(FingerprintTxt.Count - 1).Top = zoneHeight * j
 
                         FingerprintTxt(FingerprintTxt.Count - 1).Text = TemplateFingerPrint(i, j)
-                        FingerprintTxt(FingerprintTxt.Count - 1).Font = New Font("Arial", 6)
+                        FingerprintTxt(FingerprintTxt.Count - 1).Font = FingerprintLabelFont
                         FingerprintTxt(FingerprintTxt.Count - 1).BringToFront()
 
                         ' ImgFingerprintZones is indexed like the fingerprint. Different bounds
@@ -290,7 +300,7 @@ Partial Public Class frmImageRecongnition
                             FingerprintTxt(FingerprintTxt.Count - 1).Top = zoneHeight * j
 
                             FingerprintTxt(FingerprintTxt.Count - 1).Text = TestFingerPrint(i, j)
-                            FingerprintTxt(FingerprintTxt.Count - 1).Font = New Font("Arial", 6)
+                            FingerprintTxt(FingerprintTxt.Count - 1).Font = FingerprintLabelFont
                             FingerprintTxt(FingerprintTxt.Count - 1).BringToFront()
                         End If
 
@@ -385,7 +395,12 @@ Partial Public Class frmImageRecongnition
     Public Sub ImagesTestImgResetTestImage()
         oTestPage = Nothing
         ' With no thumbnail, RefreshUI hides the compare and zoom buttons.
+        If oPictureBoxTestFinger.Image IsNot Nothing Then
+            oPictureBoxTestFinger.Image.Dispose()
+        End If
         oPictureBoxTestFinger.Image = Nothing
+        oPictureBoxTestFinger.Tag = Nothing
+        ImagesTestImgRefreshUI()
     End Sub
     Public Sub ImagesTestImgRefreshUI()
         Dim viewsAvailable As Boolean = True
