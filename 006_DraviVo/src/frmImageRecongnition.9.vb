@@ -62,6 +62,8 @@ Partial Public Class frmImageRecongnition
             Index = Con
                 If Con <> "" Then
                     Continuar = True
+                Else
+                    Continuar = False
                 End If
         End If
 
@@ -353,6 +355,7 @@ Partial Public Class frmImageRecongnition
             ' The "Barcode:" prefix keeps barcode rows apart from block names. It also lets the
             ' test page's barcodes find their template row by text.
             Dim errString As String
+            If oPictureBoxTemplateImageTh.ThPage IsNot Nothing Then
             With oPictureBoxTemplateImageTh.ThPage
                 .ExtractDataFromBarcodes(oThubanFields, errString, Nothing)
                 For Each oFV As ThFieldValue In .Fields
@@ -362,6 +365,7 @@ Partial Public Class frmImageRecongnition
                     End If
                 Next
             End With
+            End If
 
             Dim Notfound As Boolean = True
             With oPictureBoxTestImageTh.ThPage
