@@ -88,7 +88,7 @@ Public Class FrmLicenseUpdate
         Return True
     End Function
     Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
-        Start("http:\www.vendor.example")
+        Start("http://www.vendor.example")
     End Sub
 
     Private Sub FrmLicenseUpdate_Load(sender As Object, e As EventArgs) Handles MyBase.Load
