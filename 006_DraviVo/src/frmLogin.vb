@@ -39,8 +39,8 @@ Public Class frmLogin
 
     Private Sub frmLogin_KeyUp(sender As System.Object, e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
 
-        ' Every key release, not only Enter, tries to sign in.
-        btnOK_Click(Nothing, Nothing)
+        ' Releasing Enter tries to sign in.
+        If e.KeyCode = System.Windows.Forms.Keys.Enter Then btnOK_Click(Nothing, Nothing)
 
     End Sub
 
