@@ -114,12 +114,12 @@ Public Class frmRuleEdit
 
     Private Sub frmRuleEdit_Resize(sender As Object, e As EventArgs) Handles MyBase.Resize
         Try
-            ' Abs keeps the sizes non-negative. For example, panel 300 and strip 120 give left 180
+            ' Max keeps the sizes non-negative. For example, panel 300 and strip 120 give left 180
             ' and combo width 180.
-            Me.ToolStrip_RuleEdit.Left = Math.Abs(Me.Panel5.Width - Me.ToolStrip_RuleEdit.Width)
-            Me.cmbRulePicketer.Width = Math.Abs(Me.Panel5.Width - Me.ToolStrip_RuleEdit.Width)
+            Me.ToolStrip_RuleEdit.Left = Math.Max(0, Me.Panel5.Width - Me.ToolStrip_RuleEdit.Width)
+            Me.cmbRulePicketer.Width = Math.Max(0, Me.Panel5.Width - Me.ToolStrip_RuleEdit.Width)
             Me.rtRuleDefinition.Width = Me.Panel5.Width
-            Me.rtRuleDefinition.Height = Math.Abs(Me.Panel5.Height - Me.rtRuleDefinition.Top)
+            Me.rtRuleDefinition.Height = Math.Max(0, Me.Panel5.Height - Me.rtRuleDefinition.Top)
         Catch ex As Exception
 
         End Try
