@@ -32,6 +32,30 @@ Public Class ConfigAppTests
     End Sub
 
     <Fact>
+    Public Sub Synced_file_list_checks_only_the_template_folder_that_holds_the_file()
+        Dim engine = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin", "tesseract-ocr-5.50")) & "/"
+        Desk.Run(Sub(d)
+                     Dim checkedNodes As String() = Nothing
+                     d.OnDialog = Function(f)
+                                      If f.GetType().Name <> "frmConfigApp" Then Return False
+                                      f.BeginInvoke(New Action(Sub()
+                                                                   CObj(f).ConfigTreeCheck(New List(Of String) From {Path.Combine(d.Root, "ImageTemplates", "AB", "x.xml")})
+                                                                   Dim tree = Desk.AllControls(f).OfType(Of TreeView).First(Function(t) t.Name = "tvConfigEngineThubanComponents")
+                                                                   checkedNodes = tree.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).Where(Function(n) n.Checked).Select(Function(n) n.Text).ToArray()
+                                                                   f.Close()
+                                                               End Sub))
+                                      Return True
+                                  End Function
+                     d.Click("btnConfigApp")
+                     Assert.Equal({"AB"}, checkedNodes)
+                 End Sub, Sub(d)
+                              ckConfig.oDralanexConfig.OCREngine = engine
+                              Directory.CreateDirectory(d.Root & "ImageTemplates/A")
+                              Directory.CreateDirectory(d.Root & "ImageTemplates/AB")
+                          End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Apply_keeps_the_root_folder_and_the_main_window_its_worksets()
         Dim engine = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin", "tesseract-ocr-5.50")) & "/"
         Desk.Run(Sub(d)
@@ -48,6 +72,31 @@ Public Class ConfigAppTests
                  End Sub, Sub(d)
                               ckConfig.oDralanexConfig.OCREngine = engine
                               d.Batch("B1", "111-AA")
+                          End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Logo_reset_clicked_twice_keeps_the_main_window_statistics_image()
+        Desk.Run(Sub(d)
+                     d.OnDialog = Function(f)
+                                      If f.GetType().Name <> "frmConfigApp" Then Return False
+                                      f.BeginInvoke(New Action(Sub()
+                                                                   Try
+                                                                       Dim reset = Desk.AllControls(f).OfType(Of Button).First(Function(b) b.Name = "cmbVisualCustomizationLogoClear")
+                                                                       Dim onClick = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                                                                       onClick.Invoke(reset, {EventArgs.Empty})
+                                                                       onClick.Invoke(reset, {EventArgs.Empty})
+                                                                   Finally
+                                                                       f.Close()
+                                                                   End Try
+                                                               End Sub))
+                                      Return True
+                                  End Function
+                     d.Click("btnConfigApp")
+                     Assert.True(d.Main.oThStats.BackgroundImage.Width > 0)   ' a disposed image throws here
+                 End Sub, Sub(d)
+                              ckConfig.oDralanexConfig.GeneralStartupConfigs = "|TabVisualCustomization|"
+                              ckConfig.oDralanexConfig.VisualCustomizationTemplate = "T1"   ' no file: the logo preview shows the statistics image
                           End Sub)
     End Sub
 End Class

@@ -169,6 +169,24 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub Background_release_stops_at_a_document_over_the_size_limit()
+        Desk.Run(Sub(d)
+                     Dim err = ""
+                     d.Member("chk_OutputKbLimitPerFile").Checked = True   ' the workset's size limit per file: 1 KB
+                     d.Member("txt_OutputKbLimitPerFile").Value = 1
+                     d.Main.oThThumbs.oThBatch.oThBatchReleaseInstructions = d.Main.WorksetConfigurationGetReleaseInstructions()
+                     Assert.False(d.Main.oThThumbs.BatchPublish(True, err))
+                     Assert.Contains("/1", err)   ' the size check's message: KB of the document / limit
+                     Assert.Equal(0, d.Main.oThThumbs.oThBatchReleaser.Batches.Count)
+                     Assert.Equal("B1", d.Main.oThThumbs.BatchName)
+                 End Sub, Sub(d)
+                              File.WriteAllText(d.Root & "Batches/WS1.xml", File.ReadAllText(d.Root & "Batches/WS1.xml").
+                                  Replace("<rb_SaveAsPDF>True</rb_SaveAsPDF>", "<rb_SaveAsTIF>True</rb_SaveAsTIF><chk_ExportAsync>True</chk_ExportAsync>"))
+                              d.Batch("B1", "111-AA")
+                          End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Rotating_a_24_bit_page_in_the_viewer_turns_it_there_and_in_its_thumbnail()
         Desk.Run(Sub(d)
                      Dim err = "", thumbs = d.Main.oThThumbs
@@ -207,6 +225,23 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub Document_search_lists_a_page_field_match_with_that_page_value()
+        Desk.Run(Sub(d)
+                     Dim doc = d.Main.oThThumbs.oThBatch.DocumentGet(1)
+                     doc.FieldSetValue("Zone", "Z-1", 1, False, "", "")
+                     doc.FieldSetValue("Zone", "Z-2", 2, False, "", "")
+                     d.Member("txtDocSearchCriteria").Text = "Z-2"
+                     Dim found As ListView = d.Member("lvDocSearchResult")
+                     Assert.Equal({"Doc: 1 Page: 2 [Zone=Z-2]"}, found.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToArray())
+                 End Sub, Sub(d)
+                              File.WriteAllText(d.Root & "Batches/WS1.xml", File.ReadAllText(d.Root & "Batches/WS1.xml").Replace("</WorkSetFields>",
+                                  "<Zone txt_FieldName=""Zone"" cmb_FieldScope=""Page"" cmb_FieldType=""Text"" cmb_FieldAccess=""Optional"" txt_FieldMask="""" txt_FieldMinSize=""0"" txt_FieldMaxSize=""0"" txt_FieldValueList="""" /></WorkSetFields>"))
+                              d.PagesPerDocument = 2
+                              d.Batch("B1", "111-AA")
+                          End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Delete_batch_asks_and_removes_its_folder()
         Desk.Run(Sub(d)
                      d.Click("btnBatchDelete")
@@ -214,6 +249,37 @@ Public Class MainWindowTests
                      Assert.False(Directory.Exists(d.Root & "Batches/WS1/B1"))
                      Assert.Equal("", d.Member("cmbBatches").Text)
                  End Sub, Sub(d) d.Batch("B1", "111-AA"))
+    End Sub
+
+    <Fact>
+    Public Sub Delete_of_a_typed_batch_not_loaded_asks_first_and_keeps_it_on_No()
+        Desk.Run(Sub(d)
+                     d.Main.oThThumbs.BatchName = ""          ' the name stays in the box, no batch is loaded
+                     d.OnDialog = Function(f)
+                                      If f.GetType().Name <> "MessageBoxForm" Then Return False
+                                      Desk.AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "No").PerformClick()
+                                      Return True
+                                  End Function
+                     d.Click("btnBatchDelete")
+                     Assert.True(Directory.Exists(d.Root & "Batches/WS1/B1"))
+                     d.OnDialog = Function(f) False
+                     d.Click("btnBatchDelete")
+                     Assert.False(Directory.Exists(d.Root & "Batches/WS1/B1"))
+                     Assert.Single(d.Messages.Where(Function(m) m.Contains("?")))
+                 End Sub, Sub(d) d.Batch("B1", "111-AA"))
+    End Sub
+
+    <Fact>
+    Public Sub Field_edit_refused_by_the_size_check_keeps_the_stored_row()
+        Desk.Run(Sub(d)
+                     d.Click("btnConfigWorkset")
+                     d.Member("TabConfigWorksetConfig").SelectedTab = d.Member("WorkSetFields")
+                     Dim fields As ListView = d.Member("lv_DataFields")
+                     d.Member("txt_FieldName").Text = "Invoice"          ' the stored field's name: its row is edited
+                     d.Member("txt_FieldMinSize").Value = 150           ' past the check's limit of 100
+                     d.Click("btnFieldAdd")
+                     Assert.Equal({"Invoice", "", "Document"}, fields.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem).Take(3).Select(Function(s) s.Text))
+                 End Sub)
     End Sub
 
     <Fact>

@@ -66,6 +66,20 @@ Public Class DestinationTests
         Assert.Equal("123-AB", b.DocumentGet(1).FieldGetValue("Invoice", 0))
     End Sub
 
+    <Fact>
+    Public Sub A_ready_batch_folder_is_opened_in_the_target_folder_it_was_copied_to()
+        Dim src = NewBatch(root, "")
+        AddDocument(src, PageFile(root & "p1.png"), "123-AB")
+        Assert.True(src.BatchSave(True))
+        ckConfig.DirectoryCopy(src.WorkingPath, root & "in/Scan7")
+        System.IO.File.WriteAllText(root & "in/Scan7/Ready.ok", "")
+        Dim b As New ThBatch()
+        Dim err = ""
+        Assert.True(b.BatchStartup("WS1", "", "B2", err), err)
+        Assert.True(b.CaptureBatchFromFileSystem(root & "in/", root & "custom/", "", err), err)
+        Assert.Equal("123-AB", b.DocumentGet(1).FieldGetValue("Invoice", 0))
+    End Sub
+
     <Theory>
     <InlineData("FTP")>
     <InlineData("SFTP")>

@@ -70,6 +70,17 @@ Public Class BatchTests
     End Sub
 
     <Fact>
+    Public Sub A_file_without_extension_is_accepted_by_its_PDF_content()
+        Dim b = NewBatch()
+        Dim f = root & "scan7"
+        IO.File.WriteAllText(f, "%PDF-1.4" & vbLf & "%%EOF")
+        Dim ext = "", err = ""
+        Assert.True(b.AddFileCheckExtension(f, New List(Of String), ext, err), err)
+        Assert.True(b.AddFileCheckExtension(f, New List(Of String) From {".PDF"}, ext, err), err)
+        Assert.Equal(".PDF", ext)
+    End Sub
+
+    <Fact>
     Public Sub Pages_from_files_are_stored_in_the_batch_folder()
         Dim b = NewBatch()
         Dim doc As ThDocument = Nothing
@@ -202,5 +213,74 @@ Public Class BatchTests
         doc2.FieldSetValue("Invoice", "123-AB", 0, False, "", "")
         Assert.True(doc2.DocumentPublish(b.oThBatchReleaseInstructions.Clone(), err), err)
         Assert.True(IO.File.Exists(root & "out/INV-123-AB_0001.PDF"))
+    End Sub
+
+    <Fact>
+    Public Sub Export_to_objects_takes_a_document_whose_pages_are_all_hidden()
+        Dim b = NewBatch()
+        Dim doc As ThDocument = Nothing, err = ""
+        Assert.True(b.DocumentAdd(doc, err), err)
+        AddPage(b, doc, PageFile("p1"))
+        doc.Pages(0).PageHidden = True
+        doc.DocumentFilePath = PageFile("assembled")
+        Dim docs As List(Of prireVia.Common.CkDocumentBase64) = Nothing
+        Assert.True(b.BatchPublish2CkObjects(docs, err), err)
+        Assert.Single(docs)
+    End Sub
+
+    <Fact>
+    Public Sub Pages_inserted_or_pasted_in_the_middle_of_a_document_keep_the_page_order()
+        Dim b = NewBatch()
+        Dim doc As ThDocument = Nothing
+        Dim err = ""
+        Assert.True(b.DocumentAdd(doc, err), err)
+        For i = 1 To 3
+            AddPage(b, doc, PageFile("p" & i))
+        Next
+        Dim p1 = doc.PageGet(1), p2 = doc.PageGet(2), p3 = doc.PageGet(3)
+        Assert.True(doc.PagesInsertFromImages(New List(Of Bitmap) From {New Bitmap(PageFile("n"))}, 2, err, True), err)   ' the scan insert
+        Dim n = doc.PageGet(2)
+        Assert.True(doc.PagesAdd(New List(Of ThDocumentPage) From {p3}, 1, err), err)                                   ' a copied page pasted
+        Dim c = doc.PageGet(1)
+        Assert.Equal({c, p1, n, p2, p3}, Enumerable.Range(1, 5).Select(Function(i) doc.PageGet(i)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Release_size_limit_counts_pages_without_field_values()
+        Dim b = NewBatch()
+        Dim doc As ThDocument = Nothing
+        Dim err = "", errDoc As Long
+        Assert.True(b.DocumentAdd(doc, err), err)
+        AddPage(b, doc, PageFile("p1"))
+        AddPage(b, doc, PageFile("p2"))
+        doc.Pages.ForEach(Sub(p) p.PageSize = 600 * 1024)                ' two scans of 600 KB, no field values yet
+        Assert.False(b.BatchDocumentsControlSize(1000, errDoc, err))
+        Assert.Equal(1L, errDoc)
+        Assert.True(b.BatchDocumentsControlSize(2000, errDoc, err), err)
+    End Sub
+
+    <Fact>
+    Public Sub A_corrupt_archive_is_not_reported_as_imported()
+        Dim b = NewBatch()
+        Dim zip = root & "in.zip"
+        IO.File.WriteAllText(zip, "not an archive")
+        Dim err = ""
+        Assert.False(b.AddImagesFromZIP(zip, 0, 0, 0, "", False, "", "", "", New List(Of String), False, "", True, False, New List(Of String) From {".ZIP"}, False, 0, 0, "", err))
+        Assert.NotEqual("", err)
+    End Sub
+
+    <Fact>
+    Public Sub BatchSave_keeps_the_image_zones_and_fingerprints_of_the_pages()
+        Dim b = NewBatch()
+        Dim doc As ThDocument = Nothing
+        Dim err = ""
+        Assert.True(b.DocumentAdd(doc, err), err)
+        AddPage(b, doc, PageFile("p1"))
+        Dim page = doc.PageGet(1)
+        page.oPageFingerPrint = New Integer(1, 1) {}
+        Assert.NotNull(page.oImageZones)
+        Assert.True(b.BatchSave(True))
+        Assert.NotNull(page.oImageZones)
+        Assert.NotNull(page.oPageFingerPrint)
     End Sub
 End Class

@@ -52,4 +52,10 @@ Public Class CleanUpRuleTests
         Assert.False(Run(text, err, {"If(Nada=Value(abc))", "Capitalize", "IfEnd"}))
         Assert.Contains("invalida", err)
     End Sub
+
+    <Fact>
+    Public Sub Spanish_date_capture_reads_the_full_year_and_written_month_names()
+        Assert.Equal("2024-03-12", Clean("Vence 12/03/2024, pago 15-04-2024", "CaptureDate(es,RegexDate,Min)"))
+        Assert.Equal("2024-01-05", Clean("Santiago, 05 de enero de 2024", "CaptureDate(es,RegexDate)"))
+    End Sub
 End Class

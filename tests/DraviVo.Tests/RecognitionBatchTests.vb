@@ -286,4 +286,18 @@ Public Class RecognitionBatchTests
         Assert.False(b.DocumentGet(1).PageGet(1).ExtractDataFromBarcodes(engine, "", "", result, err))
         Assert.Equal("Dll not found", err)
     End Sub
+
+    ''' <summary>Renaming a template and updating its image touch only its own files, not those of a template whose name it prefixes.</summary>
+    <Fact>
+    Public Sub Template_rename_and_image_update_keep_the_files_of_a_longer_named_template()
+        root = NewRoot()
+        Dim cfg = SaveConfig("Lib", "", {"Invoice", "Delivery"})
+        Dim invoiceImage = cfg.TemplateGetByName("Invoice").TemplateImagePath
+        Assert.True(IO.File.Exists(invoiceImage))
+        Dim err = ""
+        Assert.True(cfg.TemplateRename("Delivery", "Inv", err), err)
+        Assert.True(cfg.TemplateUpdateImage("Inv", DeliveryPage("new-delivery"), "", err), err)
+        Assert.True(IO.File.Exists(invoiceImage))
+        Assert.True(IO.File.Exists(cfg.TemplateGetByName("Inv").TemplateImagePath))
+    End Sub
 End Class

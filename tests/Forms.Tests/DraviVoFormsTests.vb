@@ -91,4 +91,17 @@ Public Class DraviVoFormsTests
         End If
         OpenAndCheck(name, Opener(name), isTarget, output)
     End Sub
+
+    ''' <summary>The Elvenix sign-in (frmLogin) signs in when Enter is released, not on each other key of a password.</summary>
+    <Fact>
+    Public Sub ElvenixLoginSignsInOnEnterOnly()
+        Using f As New frmLogin
+            Dim keyUp = GetType(Control).GetMethod("OnKeyUp", BindingFlags.Instance Or BindingFlags.NonPublic)
+            Dim status As Label = f.GetType().GetProperty("lblStatus", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)
+            keyUp.Invoke(f, {New KeyEventArgs(Keys.A)})
+            Assert.Equal("", status.Text)
+            keyUp.Invoke(f, {New KeyEventArgs(Keys.Enter)})   ' no user given: the sign-in asks for one
+            Assert.NotEqual("", status.Text)
+        End Using
+    End Sub
 End Class

@@ -218,4 +218,29 @@ Public Class RecognitionEditorTests
         Assert.True(ThOCRLib.StringCleanUp(text, "", "", rule.OCR_FieldCleanUp, "", New ThBatch(), err), err)
         Assert.Equal("12", text)
     End Sub
+
+    ''' <summary>A configuration file that cannot be read, then a new configuration: it is made, loaded and gets its template.</summary>
+    <Fact>
+    Public Sub NewConfigurationAfterOneThatFailsToLoad()
+        Dim folder = Library("EditorUnreadable")
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(folder & "Broken.xml", "not a configuration")
+        Dim templates As List(Of String) = Nothing
+        Edit(folder, {"Invoices", "First"},
+             Sub(f)
+                 Ctl(f, "cmbConfigurationList").Text = "Broken"
+                 Click(f, "btnConfigNew")
+                 templates = Items(f, "cmbTemplatesList")
+             End Sub, page:=TestPage())
+        Assert.Equal({"First"}, templates)
+    End Sub
+
+    ''' <summary>A zone relative to other zones (Zon), as frmCoordinatesConfig saves it, opens there again with its zone names.</summary>
+    <Fact>
+    Public Sub ZoneRelativeToZonesReopensWithItsZones()
+        Using d As New frmCoordinatesConfig
+            Assert.True(d.Startup(New TextBox With {.Text = "Zon,10,20,300,40,Total,Date"}, TestPage(), Fields))
+            Assert.Equal({"Total", "Date"}, {Ctl(d, "cmbZoneRelative1").Text, Ctl(d, "cmbZoneRelative2").Text})
+        End Using
+    End Sub
 End Class
