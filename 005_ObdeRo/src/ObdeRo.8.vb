@@ -304,7 +304,7 @@ Partial Public Class ObdeRo
             ' user can see it. Each Tag carries the ThBatch that RecoverBatchClick reads.
             If Not ToolStripMenuItem_RecoverBatch.Visible Then
                 ToolStripMenuItem_RecoverBatch.DropDownItems.Clear()
-                For Each oBatch In oThThumbs.oThBatchReleaser.Batches.ToArray()
+                For Each oBatch In oThThumbs.oThBatchReleaser.BatchesSnapshot()
                     xSecMenuItem = ToolStripMenuItem_RecoverBatch.DropDownItems.Add("[" & oBatch.WorksetName & "]: " & oBatch.BatchName, My.Resources.Resources.Boton_nuevo_lote)
                     xSecMenuItem.Tag = oBatch
                     AddHandler xSecMenuItem.Click, AddressOf RecoverBatchClick

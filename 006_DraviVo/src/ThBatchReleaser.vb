@@ -12,7 +12,7 @@ End Class
 Public Class ThBatchReleaser
     Public SleepTimeIfError As Integer = 10000
     Public Batches As New List(Of ThBatch)
-    Private Function BatchesSnapshot() As ThBatch()
+    Public Function BatchesSnapshot() As ThBatch()
         SyncLock Me.Batches
             Return Me.Batches.ToArray()
         End SyncLock
