@@ -22,7 +22,7 @@ public class ScanWorkerTests
 
     static int Finish(Process p)
     {
-        Assert.True(p.WaitForExit(60000), "worker did not end");
+        if (!p.WaitForExit(60000)) { p.Kill(); Assert.Fail("worker did not end"); }
         return p.ExitCode;
     }
 

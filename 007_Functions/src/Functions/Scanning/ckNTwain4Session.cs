@@ -16,6 +16,9 @@ namespace Functions.Scanning
     {
         private SynchronizationContext _uiContext;
         private bool _useInternalMessagePump;
+        private readonly object _pumpLock = new object();
+        private bool _pumping;
+        private bool _closedDuringPump;
 
         public bool ScanStart(
             IntPtr windowHandle,
@@ -53,8 +56,14 @@ namespace Functions.Scanning
         protected override void RaiseTwainScannerClosed()
         {
             SynchronizationContext ctx = _uiContext;
-            if (ctx == null || ctx == SynchronizationContext.Current) base.RaiseTwainScannerClosed();
-            else ctx.Send(_ => base.RaiseTwainScannerClosed(), null);
+            if (ctx == null || ctx == SynchronizationContext.Current) { base.RaiseTwainScannerClosed(); return; }
+            // While the stop request pumps the messages, the close is raised after the pump: a form closed inside
+            // Application.DoEvents loses its quit message on Mono, and Application.Run never returns.
+            lock (_pumpLock)
+            {
+                if (_pumping) { _closedDuringPump = true; return; }
+            }
+            ctx.Send(_ => base.RaiseTwainScannerClosed(), null);
         }
 
         /// <summary>
@@ -67,10 +76,18 @@ namespace Functions.Scanning
             Task<bool> stop = Task.Run(() => base.RequestStopScanning(stopWaitMs, stopWaitMs));
             bool pump = _useInternalMessagePump && _uiContext != null && SynchronizationContext.Current == _uiContext;
 
+            lock (_pumpLock) _pumping = pump;
             for (int i = 0; i < Math.Max(1, maxLoops) && !stop.Wait(pump ? 5 : stopWaitMs); i++)
             {
                 if (pump) Application.DoEvents();
             }
+            bool closed;
+            lock (_pumpLock)
+            {
+                closed = _closedDuringPump;
+                _pumping = _closedDuringPump = false;
+            }
+            if (closed) base.RaiseTwainScannerClosed();
             return stop.IsCompleted && stop.Result;
         }
     }
