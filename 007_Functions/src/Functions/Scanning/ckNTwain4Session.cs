@@ -69,7 +69,7 @@ namespace Functions.Scanning
         /// <summary>
         /// Requests the stop and waits up to <paramref name="stopWaitMs"/> for the scan to end. On the UI thread with the
         /// message pump on, it waits in at most <paramref name="maxLoops"/> short rounds that each pump the messages, so
-        /// the pages and the close event still on their way reach the form.
+        /// the pages still on their way reach the form; a close event that comes meanwhile is raised once the wait ends.
         /// </summary>
         public new bool RequestStopScanning(int maxLoops = 3000, int stopWaitMs = 10000)
         {
