@@ -346,6 +346,16 @@ namespace Recognition.Tests
             Assert.True(lvl > 80 && lvl > other + 30, $"{lvl} vs {other}");
         }
 
+        [Fact]
+        public void A_page_with_dark_text_on_white_is_not_blank_and_an_empty_white_page_is()
+        {
+            using var text = TestEnv.TextImage("Invoice 2024-117 Total 99.50");
+            using var empty = new Bitmap(900, 200, PixelFormat.Format24bppRgb);
+            using (var g = Graphics.FromImage(empty)) g.Clear(Color.White);
+            Assert.False(ckImageProcess.IsPageBlank(text, 0.003m));
+            Assert.True(ckImageProcess.IsPageBlank(empty, 0.003m));
+        }
+
         [Theory]
         [InlineData("")]
         [InlineData("|TesseractUseCmd|")]

@@ -678,17 +678,16 @@ namespace Functions
                     // Check if any RGB component is above the threshold
                     if (pixelColor.R > threshold || pixelColor.G > threshold || pixelColor.B > threshold)
                     {
-                        iNotPureWhiteCounter++;
+                        iPureWhiteCounter++;
                     }
                     else
-                        iPureWhiteCounter++;
+                        iNotPureWhiteCounter++;
 
                 }
             }
-            // In this method a pixel with any channel above 50 counts toward the first counter.
-            // The result is true when that share is above contentCriteria, which is the opposite
-            // comparison to IsPageBlankFast.
-            if ((Convert.ToDecimal(iNotPureWhiteCounter ) / Convert.ToDecimal(iPureWhiteCounter + iNotPureWhiteCounter)) > Convert.ToDecimal(contentCriteria))
+            // In this method a pixel with every channel at or below 50 counts as content. As in
+            // IsPageBlankFast, the page is blank when the content share is below contentCriteria.
+            if ((Convert.ToDecimal(iNotPureWhiteCounter ) / Convert.ToDecimal(iPureWhiteCounter + iNotPureWhiteCounter)) < Convert.ToDecimal(contentCriteria))
                 return true;
            return false;
         }
