@@ -262,6 +262,23 @@ namespace Cloud.Tests
         }
 
         [Fact]
+        public void Graph_reply_draft_gets_the_reply_body_and_the_original_mail_keeps_its_own()
+        {
+            string token = Token(), resp = "", err = "";
+            Assert.True(ckAzure.MailSend(token, "client@example.test", "Order 7", "<p>order</p>", "orders@example.test", "", "", "", "HTML", ref resp, ref err), err);
+            var folders = new Dictionary<string, string>();
+            Assert.True(ckAzure.MailGetFolders(token, "orders@example.test", folders, ref resp, ref err), err);
+            string inbox = folders.Single(f => f.Value == "Inbox").Key;
+            var ids = new List<string>();
+            Assert.True(ckAzure.MailGetUnread(token, "orders@example.test", inbox, 10, ids, ref resp, ref err), err);
+            Assert.True(ckAzure.MailReplyDraft(token, "orders@example.test", inbox, ids[0], "<p>received</p>", ref resp, ref err), err);
+
+            JObject Get(string path) { using var wc = new WebClient(); wc.Headers[HttpRequestHeader.Authorization] = "Bearer " + token; return JObject.Parse(wc.DownloadString(env.Url + "/v1.0/users/orders@example.test" + path)); }
+            Assert.Equal("<p>received</p>", (string)Get("/mailFolders/drafts/messages")["value"].Single().SelectToken("body.Content"));
+            Assert.Equal("<p>order</p>", (string)Get("/messages/" + ids[0]).SelectToken("body.content"));
+        }
+
+        [Fact]
         public void Graph_mail_with_an_Azure_SecFile_signs_in_through_MSAL()
         {
             string resp = "", err = "";

@@ -596,18 +596,17 @@ namespace Functions
         {
             try
             {
-                ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}/createReply", "", token, "POST", null, "", "", 0, ref responseStr, ref errMsg);
-                // A reply draft counts as created only when the response is "Created". The body is
-                // then patched with HTML content whose text is JSON-escaped by
-                // JsonConvert.ToString.
-                if (responseStr == "Created")
+                // A reply draft counts as created by the call's own result: Graph answers 201 Created with the
+                // new draft message. The draft's body (in Drafts) is then patched with HTML content whose
+                // text is JSON-escaped by JsonConvert.ToString.
+                if (ckServices.ServiceManager.RestEngineExecute(GraphUrl + $@"/v1.0/users/{mailboxName}/mailFolders/{mailFolderID}/messages/{messageID}/createReply", "", token, "POST", null, "", "", 0, ref responseStr, ref errMsg))
                 {
                     Dictionary<string, string> jsonProperties = new Dictionary<string, string>();
                     jsonProperties.Add("body", "{\"ContentType\": \"Html\",\"Content\": " + Newtonsoft.Json.JsonConvert.ToString(replyBody) + "}");
 
                     // The result of the body update is ignored, so true is returned even when the
                     // patch fails. errMsg may still carry its message.
-                    MailUpdate(token, mailboxName, mailFolderID, messageID, jsonProperties, ref responseStr, ref errMsg);
+                    MailUpdate(token, mailboxName, "drafts", (string)Newtonsoft.Json.Linq.JObject.Parse(responseStr)["id"], jsonProperties, ref responseStr, ref errMsg);
 
                     return true;
                 }
