@@ -797,21 +797,21 @@ StartsIteration:
                         GoTo ZoneKeepCopy
                     End If
                 Case "IMAGESJPG"
-                    SourceExtractedImage = sTmpPath & Path.GetFileNameWithoutExtension(InputPDFPath) & "-1.JPG"
+                    SourceExtractedImage = sTmpPath & Path.GetFileNameWithoutExtension(InputPDFPath) & "-1.jpg"
                 Case "IMAGESSOFT"
                     Dim ckBC As New ckBarcode
                     SourceExtractedImage = sTmpPath & Path.GetFileNameWithoutExtension(InputPDFPath) & ".TIF"
                     ckBC.BarcodeSoftekPdf2Tif(sTmpPath & Path.GetFileNameWithoutExtension(InputPDFPath) & ".PDF", SourceExtractedImage, "ONEIMAGE")
-                    ' The image is read from <name>1.TIF, not from the path passed to the
+                    ' The image is read from <name>1.tif, not from the path passed to the
                     ' converter.
-                    SourceExtractedImage = sTmpPath & Path.GetFileNameWithoutExtension(InputPDFPath) & "1.TIF"
+                    SourceExtractedImage = sTmpPath & Path.GetFileNameWithoutExtension(InputPDFPath) & "1.tif"
                     GoTo ZoneKeepCopy
             End Select
 
             ' PNG and TIF settings only change -dpi and -color, and PDFToImage writes JPG by
-            ' default. The first page is therefore read from <name>1.JPG. The Windows file system
-            ' matches it case-insensitively.
-            SourceExtractedImage = sTmpPath & Path.GetFileNameWithoutExtension(InputPDFPath) & "1.JPG"
+            ' default. The first page is therefore read from <name>1.jpg, spelled as the tools
+            ' write it, since a file system may match names case-sensitively.
+            SourceExtractedImage = sTmpPath & Path.GetFileNameWithoutExtension(InputPDFPath) & "1.jpg"
 ZoneKeepCopy:
             If Not ThImgOps.ThGdip.FileCheckAvailability(SourceExtractedImage, True, 1, 0, "") Then
                 If Not File.Exists(SourceExtractedImage) Then
