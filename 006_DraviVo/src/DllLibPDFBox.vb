@@ -290,8 +290,10 @@ Public Class DllLibPDFBox
                 sRes = Mid(thumbsQuality, 4, 3)
                 ' The resolution is scaled to a timeout multiplier. "300"/200 = 1.5, which CInt
                 ' rounds to 2, and PNG doubles it, so PNG300 waits 4 × iWaitTime. "150"/200 = 0.75
-                ' rounds to 1. CInt uses banker's rounding, so 500/200 = 2.5 gives 2.
-                iCountResolution = CInt(sRes / 200)
+                ' rounds to 1. CInt uses banker's rounding, so 500/200 = 2.5 gives 2. Text that is
+                ' not a number, such as "GES" from IMAGESSOFT, counts as 0, so the multiplier is 1
+                ' and the Case Else below renders at 150.
+                iCountResolution = CInt(Val(sRes) / 200)
                 If iCountResolution < 1 Then iCountResolution = 1
                 sImagingCapabilities = Mid(thumbsQuality, 1, 3)
                 Select Case sImagingCapabilities
@@ -390,7 +392,7 @@ Public Class DllLibPDFBox
             End If
 
             sRes = Mid(thumbsQuality, 4, 3)
-            iCountResolution = CInt(sRes / 200)
+            iCountResolution = CInt(Val(sRes) / 200)
             If iCountResolution < 1 Then iCountResolution = 1
             sImagingCapabilities = Mid(thumbsQuality, 1, 3)
             Select Case sImagingCapabilities

@@ -76,6 +76,18 @@ Public Class PdfBoxTests
         Assert.Contains("availabilityCheck", err)
     End Sub
 
+    ''' <summary>The PDF import with the setting IMAGESSOFT, one the setting check accepts: the pages still get their images.</summary>
+    <Fact>
+    Public Sub PDF_import_with_the_IMAGESSOFT_setting_gives_each_page_an_image()
+        If RanInProgramFolder("DraviVo.Tests.PdfBoxTests.PDF_import_with_the_IMAGESSOFT_setting_gives_each_page_an_image", "pdfbox-app-Latest.jar") Then Return
+        Dim root = NewRootWithJava()
+        Dim dir = root & "Temp" & Path.DirectorySeparatorChar & "ImportPFD1" & Path.DirectorySeparatorChar
+        Dim result As PDFExtractionResult = Nothing, err = ""
+        Assert.True(DllLibPDFBox.ExtractAllPagesAndThumbsFromPDF(TextPdf(root & "in.pdf", "PAGE ONE", "PAGE TWO"), dir, "IMAGESSOFT", result, err), err)
+        Assert.Equal(2, result.PDFPages.Count)
+        Assert.All(result.PDFPages, Sub(page) Assert.True(IO.File.Exists(page.ImagePath), page.ImagePath))
+    End Sub
+
     ''' <summary>No PDFBox jar beside the program (the test runner's folder holds none): the code's own failure.</summary>
     <Fact>
     Public Sub Without_a_jar_beside_the_program_text_extraction_fails()
