@@ -421,7 +421,10 @@ Partial Public Class ThDocumentPage
                 renderizedImgPath = PagePath
             End If
 
-            Return ExtractData(sOcrZone, sOcrLanguage, sOcrPageMode, sOcrConfigFiles, OcrZoneEnhaceFilter, OcrFieldCleanUp, OcrFieldCleanUpScripting, sFieldOcrCleanedValue, sFieldOcrRawValue, setToThisFieldName, Nothing, errMsg, sCandidateList, Nothing)
+            ' The zone is read from the rendered image, which is disposed when the read ends.
+            Using renderizedImg As Bitmap = ThImgOps.ThGdip.ImgOpsGetReadOnlyBitmapFromFile(renderizedImgPath, "FromStream")
+                Return ExtractData(sOcrZone, sOcrLanguage, sOcrPageMode, sOcrConfigFiles, OcrZoneEnhaceFilter, OcrFieldCleanUp, OcrFieldCleanUpScripting, sFieldOcrCleanedValue, sFieldOcrRawValue, setToThisFieldName, renderizedImg, errMsg, sCandidateList, Nothing)
+            End Using
 
         Catch ex As Exception
             ckConfig.TrackEx(ex)

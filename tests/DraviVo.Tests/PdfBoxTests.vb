@@ -88,6 +88,25 @@ Public Class PdfBoxTests
         Assert.All(result.PDFPages, Sub(page) Assert.True(IO.File.Exists(page.ImagePath), page.ImagePath))
     End Sub
 
+    ''' <summary>
+    ''' A zone read from a fresh rendering of the page's PDF (ThDocumentPage.ExtractDataFromRenderized, zonal OCR through
+    ''' tesseract): the text comes from the rendering, not from the page's current image (here a blank one of the same size,
+    ''' the page file a batch keeps, <PhysicalID>_ORIGINAL.TIF).
+    ''' </summary>
+    <Fact>
+    Public Sub A_zone_is_read_from_the_rendering_of_the_pages_PDF()
+        If RanInProgramFolder("DraviVo.Tests.PdfBoxTests.A_zone_is_read_from_the_rendering_of_the_pages_PDF", "pdfbox-app-Latest.jar", "tesseract-ocr-5.50") Then Return
+        Dim root = NewRootWithJava()
+        Using blank As New Drawing.Bitmap(1275, 1650)   ' 8.5 x 11 in at 150 dpi
+            Using g = Drawing.Graphics.FromImage(blank) : g.Clear(Drawing.Color.White) : End Using
+            blank.Save(root & "P1_ORIGINAL.TIF", Drawing.Imaging.ImageFormat.Tiff)
+        End Using
+        Dim page As New ThDocumentPage With {.PagePhysicalID = "P1", .PagePath = root & "P1_ORIGINAL.TIF", .PagePDFPath = TextPdf(root & "p1.pdf", "INVOICE 4711")}
+        Dim text = "", raw = "", err = ""
+        Assert.True(page.ExtractDataFromRenderized("PNG150", "Per,0,0,10000,2000", "eng", "7", sFieldOcrCleanedValue:=text, sFieldOcrRawValue:=raw, errMsg:=err), err)
+        Assert.Equal("INVOICE 4711", text)
+    End Sub
+
     ''' <summary>No PDFBox jar beside the program (the test runner's folder holds none): the code's own failure.</summary>
     <Fact>
     Public Sub Without_a_jar_beside_the_program_text_extraction_fails()
