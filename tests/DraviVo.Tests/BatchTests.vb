@@ -283,4 +283,18 @@ Public Class BatchTests
         Assert.NotNull(page.oImageZones)
         Assert.NotNull(page.oPageFingerPrint)
     End Sub
+
+    ''' <summary>The workset fields as the desktop reads them from its field list (ObdeRo's lv_DataFields, columns tagged as there).</summary>
+    <Fact>
+    Public Sub Fields_read_from_the_field_list_keep_every_row_once()
+        Dim lv As New Windows.Forms.ListView()
+        lv.Columns.Add(New Windows.Forms.ColumnHeader With {.Tag = "txt_FieldName"})
+        lv.Columns.Add(New Windows.Forms.ColumnHeader With {.Tag = "txt_FieldDesc"})
+        For Each name In {"Invoice", "Date", "Date", "Invoice", "Total"}
+            lv.Items.Add(New Windows.Forms.ListViewItem({name, name & " text"}))
+        Next
+        Dim fields As List(Of ThField) = Nothing, err = ""
+        Assert.True(ThGdip.DralanexGetFieldsListFromListview(lv, fields, err), err)
+        Assert.Equal({"Invoice", "Date", "Total"}, fields.Select(Function(f) f.FieldName).ToArray())
+    End Sub
 End Class

@@ -439,8 +439,8 @@ Namespace ThImgOps
                 For Each oLvItem As ListViewItem In oListview.Items()
                     Try
 
-                        Dim this_field As ThField
-                        Dim bFound As Boolean
+                        Dim this_field As ThField = Nothing
+                        Dim bFound As Boolean = False
                         Dim this_fieldBarcodeList As New List(Of String)
 
                         For Each oLvCol As ColumnHeader In oListview.Columns
@@ -535,7 +535,7 @@ Namespace ThImgOps
                             End Select
                         Next 'Columns
 
-                        For i As Integer = 1 To oThFields.Count - 1
+                        For i As Integer = 0 To oThFields.Count - 1
                             If oThFields(i).FieldName = FieldName Then
                                 this_field = oThFields(i)
                                 bFound = True
