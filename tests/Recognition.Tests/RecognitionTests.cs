@@ -294,6 +294,19 @@ namespace Recognition.Tests
             Assert.Contains("Required Page No: 2", detail);
         }
 
+        /// <summary>An image fingerprint (the recognition editor's) wider than tall: its right columns are filled too.</summary>
+        [Fact]
+        public void An_image_fingerprint_wider_than_tall_fills_its_right_columns()
+        {
+            object fingerprint = null;
+            using (var bmp = new Bitmap(300, 100))
+            {
+                using (var g = Graphics.FromImage(bmp)) g.Clear(Color.Black);
+                ThGdip.ImgOpsGetImageFingerPrint(bmp, 30, 10, ref fingerprint);
+            }
+            Assert.Equal(255, ((int[,])fingerprint)[29, 5]);
+        }
+
         [Fact]
         public void ckImageFingerprint_tells_a_similar_page_from_a_different_one()
         {

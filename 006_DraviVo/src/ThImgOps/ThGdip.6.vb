@@ -175,7 +175,7 @@ Namespace ThImgOps
                     ' white gives 0.
                     intTempValue = CInt((nColor.R * 0.3) + (nColor.G * 0.59) + (nColor.B * 0.11))
                     ' Pixels in row 0 and column 0 stay 0 in the grid.
-                    If (j > 0 AndAlso j < objTemplateImage.Height - 1 AndAlso i > 0 AndAlso i < objTemplateImage.Height - 1) Then
+                    If (j > 0 AndAlso j < objTemplateImage.Width - 1 AndAlso i > 0 AndAlso i < objTemplateImage.Height - 1) Then
                         intTemplate(j, i) = Math.Abs(255 - intTempValue)
                     End If
                 Next j
