@@ -294,6 +294,19 @@ namespace Recognition.Tests
             Assert.Contains("Required Page No: 2", detail);
         }
 
+        /// <summary>The zonal check on the zones the template has light: a page blank where the template is light grey does not match.</summary>
+        [Fact]
+        public void A_page_blank_where_the_template_is_light_grey_is_not_recognized_by_fingerprint()
+        {
+            Action<Graphics> band = g => g.FillRectangle(Brushes.Black, 20, 20, 360, 70);
+            var template = Template(Page("grey", g => { band(g); using (var grey = new SolidBrush(Color.FromArgb(200, 200, 200))) g.FillRectangle(grey, 20, 160, 360, 380); }));
+            template.ColorDistributionToleranceLevel = 0;   // the zonal check alone
+            string detail = "";
+            Bitmap none = null;
+            Assert.False(new ThDocumentPage { PagePath = Page("blank", band) }.RecognizePageWithTemplate(template, ref detail, ref none), detail);
+            Assert.Contains("Invalid Zones FAILED", detail);
+        }
+
         /// <summary>An image fingerprint (the recognition editor's) wider than tall: its right columns are filled too.</summary>
         [Fact]
         public void An_image_fingerprint_wider_than_tall_fills_its_right_columns()
