@@ -1388,6 +1388,10 @@ Processing:
                             hocrStream = FileIO.FileSystem.ReadAllText(hocrFile)
                             Call recoTEMPLATE.LoadFromTextPer(hocrStream, tPage.PageWidth, tPage.PageHeight, errMsg)
 
+                        Else
+                            ' A saved .ckpage (CkRecoPage.SavePage) already holds the lines in
+                            ' ten-thousandths, so no page size is needed.
+                            Call recoTEMPLATE.LoadFromTextPer(FileIO.FileSystem.ReadAllText(ckPageTemplateReco), 0, 0, errMsg)
                         End If
 
                         Dim aArea2AreaKeyValue As Dictionary(Of CkRecoLine, CkRecoLine)

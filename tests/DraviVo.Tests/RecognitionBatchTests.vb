@@ -300,4 +300,26 @@ Public Class RecognitionBatchTests
         Assert.True(IO.File.Exists(invoiceImage))
         Assert.True(IO.File.Exists(cfg.TemplateGetByName("Inv").TemplateImagePath))
     End Sub
+
+    ''' <summary>
+    ''' The clean-up rule AreaRelocateWithTemplate(folder,sample,page) with the template page saved as a .ckpage
+    ''' (CkRecoPage.SavePage) in ImageTemplates: the zone drawn on the template follows the lines the page shares
+    ''' with it (here 100 px lower) and reads the page's text there.
+    ''' </summary>
+    <Fact>
+    Public Sub A_zone_relocated_with_a_saved_template_page_reads_the_moved_text()
+        root = NewRoot()
+        Dim hocr = Function(top As Integer) String.Concat({"INVOICE 4711", "TOTAL 99.50"}.Select(Function(line, i) _
+            "<span class='ocr_line' title='bbox 100 " & (top + i * 300) & " 650 " & (top + i * 300 + 40) & "; baseline 0 0'>" &
+            String.Concat(line.Split(" "c).Select(Function(w, j) "<span class='ocrx_word' title='bbox " & (100 + j * 300) & " " & (top + i * 300) & " " &
+                                                               (350 + j * 300) & " " & (top + i * 300 + 40) & "; x_wconf 95'>" & w & "</span> ")) & "</span>"))
+        Dim template As New CkRecoPage, err = ""
+        Assert.True(template.LoadFromTextPer(hocr(200), 1000, 1000, err), err)
+        Directory.CreateDirectory(root & "ImageTemplates/Forms")
+        Assert.True(template.SavePage(root & "ImageTemplates/Forms/S1_1.ckpage", "", False, err), err)
+        Dim text = ""
+        Assert.True(ThOCRLib.StringCleanUp(text, hocr(300), "0,4900,10000,600", New List(Of String) From {"AreaRelocateWithTemplate(Forms,S1,1)"}, "",
+                                           New ThDocumentPage With {.PageWidth = 1000, .PageHeight = 1000}, err), err)
+        Assert.Equal("TOTAL 99.50", text.Trim())
+    End Sub
 End Class
