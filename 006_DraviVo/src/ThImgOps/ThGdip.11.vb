@@ -70,10 +70,14 @@ RetryRequest:
                 '' Initiate stream object and stream reader object
                 '' Get the SOAP Respond into XMLResult
                 Dim strXMLResult As String
-                Dim SoapResponse As HttpWebResponse = SoapRequest.GetResponse()
-                Dim point_output As IO.Stream = SoapResponse.GetResponseStream()
-                Dim readStream As New StreamReader(point_output)
-                strXMLResult = readStream.ReadToEnd
+                ' The reader, its stream and the response are closed once the reply is read, so the
+                ' connection goes back to the pool.
+                Using SoapResponse As HttpWebResponse = SoapRequest.GetResponse()
+                    Dim point_output As IO.Stream = SoapResponse.GetResponseStream()
+                    Using readStream As New StreamReader(point_output)
+                        strXMLResult = readStream.ReadToEnd
+                    End Using
+                End Using
                 ' Under Option Compare Text this is True for any non-empty reply.
                 If strXMLResult > "" Then
 
