@@ -128,9 +128,11 @@ Partial Public Class ObdeRo
             ' Stays set for the whole apply and is cleared only in the Finally.
             oThStats.bUserPreferencesHaltUpdate = True
             ' An open batch is saved before the document is closed and the settings are replaced.
+            ' Without a batch object, a new one is started for the workset.
             If Not Me.oThThumbs.oThBatch Is Nothing Then
                 oThThumbs.oThBatch.BatchSave(True)
             Else
+                oThThumbs.oThBatch = New ThBatch
                 oThThumbs.oThBatch.BatchStartup(cmbWorkSet.Text, "", "", "")
             End If
             oThThumbs.oThDocumentViewer.DocumentClose(errMsg)

@@ -347,4 +347,14 @@ Public Class MainWindowTests
                      Assert.Contains("<GeneralStartupConfigs>|Capture.TXT|</GeneralStartupConfigs>", File.ReadAllText(d.Root & "Dralanex.cfg"))
                  End Sub)
     End Sub
+
+    <Fact>
+    Public Sub Workset_apply_with_no_batch_object_starts_one_for_the_workset()
+        Desk.Run(Sub(d)
+                     d.Main.oThThumbs.oThBatch = Nothing
+                     Dim err = ""
+                     Assert.True(d.Main.WorksetConfigurationApply(err), err)
+                     Assert.NotNull(d.Main.oThThumbs.oThBatch)
+                 End Sub)
+    End Sub
 End Class
