@@ -153,8 +153,8 @@ Partial Public Class frmConfigApp
         Separator = "|"
         groupsTextBox.Clear()
         For i As Integer = 0 To chkList.Items.Count - 1
-            ' si estoy marcando la opción, tomo las otras opciones marcadas
-            If ((chkList.GetItemChecked(i)) And i <> e.Index) And e.NewValue <> 0 Then
+            ' tomo las otras opciones marcadas, tanto al marcar como al desmarcar
+            If (chkList.GetItemChecked(i)) And i <> e.Index Then
                 groupsTextBox.Text = groupsTextBox.Text + Separator + chkList.Items.Item(i).ToString
             ElseIf i = e.Index And e.NewValue = 1 Then
                 ' si estoy modificando el item, le tengo que sumar este a la lista de seleccionados

@@ -99,4 +99,31 @@ Public Class ConfigAppTests
                               ckConfig.oDralanexConfig.VisualCustomizationTemplate = "T1"   ' no file: the logo preview shows the statistics image
                           End Sub)
     End Sub
+
+    <Fact>
+    Public Sub Unchecking_a_domain_group_keeps_the_other_checked_groups()
+        Desk.Run(Sub(d)
+                     Dim groups As String = Nothing
+                     d.OnDialog = Function(f)
+                                      If f.GetType().Name <> "frmConfigApp" Then Return False
+                                      f.BeginInvoke(New Action(Sub()
+                                                                   Try
+                                                                       Dim list = Desk.AllControls(f).OfType(Of CheckedListBox).First(Function(c) c.Name = "clbAuthenticateDomainUserGroups")
+                                                                       list.Items.Clear()
+                                                                       list.Items.AddRange({"Scanners", "Clerks", "Auditors"})   ' as the domain refresh lists them
+                                                                       list.SetItemChecked(0, True)
+                                                                       list.SetItemChecked(1, True)
+                                                                       list.SetItemChecked(0, False)
+                                                                       groups = Desk.AllControls(f).OfType(Of TextBox).First(Function(t) t.Name = "txtAuthenticateDomainUserGroups").Text
+                                                                   Finally
+                                                                       f.Close()
+                                                                   End Try
+                                                               End Sub))
+                                      Return True
+                                  End Function
+                     d.Click("btnConfigApp")
+                     Assert.Equal("|Clerks|", groups)
+                 End Sub)
+    End Sub
+
 End Class
