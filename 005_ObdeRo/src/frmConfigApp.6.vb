@@ -187,10 +187,6 @@ Partial Public Class frmConfigApp
                 If String.Equals(item.Text.Trim(), txtAuthenticateInternalUserID.Text.Trim(), StringComparison.OrdinalIgnoreCase) Then
                     bExists = True
                     oNewItem = item
-                    ' Subitems are cleared here and added again at the end, so column 1 stays the
-                    ' name and column 2 the admin flag.
-                    oNewItem.SubItems.Clear()
-                    oNewItem.Text = txtAuthenticateInternalUserID.Text.Trim()
                     Exit For
                 End If
             Next
@@ -218,6 +214,11 @@ Partial Public Class frmConfigApp
                 Exit Sub
             End If
 
+            ' Subitems are cleared only once the password is accepted and added again here, so
+            ' column 1 stays the name and column 2 the admin flag, and a refused edit leaves the
+            ' row as it was.
+            oNewItem.SubItems.Clear()
+            oNewItem.Text = txtAuthenticateInternalUserID.Text.Trim()
             oNewItem.SubItems.Add(txtAuthenticateInternalUserName.Text)
             ' Saved as "True" or "False" and read back with CBool when the row is selected.
             oNewItem.SubItems.Add(chkAuthenticateInternalUserAdmin.Checked.ToString())

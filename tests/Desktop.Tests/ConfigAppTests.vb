@@ -126,4 +126,35 @@ Public Class ConfigAppTests
                  End Sub)
     End Sub
 
+    <Fact>
+    Public Sub Internal_user_edit_with_a_refused_password_keeps_the_row_name_and_admin_flag()
+        Desk.Run(Sub(d)
+                     Dim row As String() = Nothing
+                     d.OnDialog = Function(f)
+                                      If f.GetType().Name <> "frmConfigApp" Then Return False
+                                      f.BeginInvoke(New Action(Sub()
+                                                                   Try
+                                                                       Dim all = Desk.AllControls(f).ToList()
+                                                                       Dim onClick = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                                                                       Dim add = all.OfType(Of Button).First(Function(b) b.Name = "btnAuthenticateInternalUserAdd")
+                                                                       all.First(Function(c) c.Name = "txtAuthenticateInternalUserID").Text = "ana"
+                                                                       all.First(Function(c) c.Name = "txtAuthenticateInternalUserName").Text = "Ana Perez"
+                                                                       all.First(Function(c) c.Name = "txtAuthenticateInternalUserPassword").Text = "a-good-password"
+                                                                       all.OfType(Of CheckBox).First(Function(c) c.Name = "chkAuthenticateInternalUserAdmin").Checked = True
+                                                                       onClick.Invoke(add, {EventArgs.Empty})
+                                                                       all.First(Function(c) c.Name = "txtAuthenticateInternalUserID").Text = "ana"
+                                                                       all.First(Function(c) c.Name = "txtAuthenticateInternalUserPassword").Text = "short"   ' refused: under 8 characters
+                                                                       onClick.Invoke(add, {EventArgs.Empty})
+                                                                       Dim users = all.OfType(Of ListView).First(Function(l) l.Name = "lvAuthenticateInternalUsersList")
+                                                                       row = users.Items.Cast(Of ListViewItem).Single(Function(i) i.Text = "ana").SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text).ToArray()
+                                                                   Finally
+                                                                       f.Close()
+                                                                   End Try
+                                                               End Sub))
+                                      Return True
+                                  End Function
+                     d.Click("btnConfigApp")
+                     Assert.Equal({"ana", "Ana Perez", "True"}, row)
+                 End Sub)
+    End Sub
 End Class
