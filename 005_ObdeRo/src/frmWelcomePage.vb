@@ -51,9 +51,9 @@ Public Class frmWelcomePage
                 Return
             End If
 
-            ' Resolved at run time, so Parent must expose WorkSetRefreshList. Runs only after a
-            ' successful sync.
-            CObj(Me.Parent).WorkSetRefreshList()
+            ' Resolved at run time, so Owner (the main window, as for the demo buttons) must expose
+            ' WorkSetRefreshList. Runs only after a successful sync.
+            CObj(Me.Owner).WorkSetRefreshList()
         Catch ex As Exception
 
         Finally
