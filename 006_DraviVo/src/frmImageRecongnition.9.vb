@@ -235,9 +235,9 @@ Partial Public Class frmImageRecongnition
     Private Sub chkAlertIfNotFirstPage_CheckedChanged(sender As Object, e As EventArgs) Handles chkAlertIfNotFirstPage.CheckedChanged
 
         If chkAlertIfNotFirstPage.Checked Then
-            CurrentConfig.PageHiddenSeparator = True
+            CurrentConfig.AlertIfNotFirstPage = True
         Else
-            CurrentConfig.PageHiddenSeparator = False
+            CurrentConfig.AlertIfNotFirstPage = False
         End If
 
     End Sub

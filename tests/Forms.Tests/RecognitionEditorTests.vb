@@ -219,6 +219,21 @@ Public Class RecognitionEditorTests
         Assert.Equal("12", text)
     End Sub
 
+    ''' <summary>The alert-if-not-first-page switch of a configuration is saved as that option; the hidden-separator one stays off.</summary>
+    <Fact>
+    Public Sub AlertIfNotFirstPageIsSavedApartFromTheHiddenSeparator()
+        Dim folder = Library("EditorAlert")
+        Edit(folder, {"Alerts", "T"},
+             Sub(f)
+                 Click(f, "btnConfigNew")
+                 Ctl(f, "chkAlertIfNotFirstPage").Checked = True
+                 Click(f, "btnConfigSave")
+             End Sub, page:=TestPage())
+        Dim config = Saved(folder, "Alerts")
+        Assert.True(config.AlertIfNotFirstPage)
+        Assert.False(config.PageHiddenSeparator)
+    End Sub
+
     ''' <summary>A configuration file that cannot be read, then a new configuration: it is made, loaded and gets its template.</summary>
     <Fact>
     Public Sub NewConfigurationAfterOneThatFailsToLoad()
