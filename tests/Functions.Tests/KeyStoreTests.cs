@@ -41,6 +41,33 @@ namespace Functions.Tests
         }
 
         [Fact]
+        public void A_redirect_file_that_cannot_be_read_stops_the_key_path_instead_of_falling_back_to_the_default()
+        {
+            var store = typeof(Secrets).Assembly.GetType("App.ConcurrencyDemo.KeyStore");
+            var resolved = store.GetField("_resolvedPath", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static);
+            object keptPath = resolved.GetValue(null);
+            string keptEnv = Environment.GetEnvironmentVariable("DRALANEX_MASTERKEY_PATH");
+            string pointer = Path.Combine(AppContext.BaseDirectory, "Dralanex.masterkeypath");
+            File.WriteAllText(pointer, Path.Combine(TestEnv.Root, "key", "master.dpapi"));
+            try
+            {
+                resolved.SetValue(null, null);
+                Environment.SetEnvironmentVariable("DRALANEX_MASTERKEY_PATH", null);
+                using (new FileStream(pointer, FileMode.Open, FileAccess.Read, FileShare.None))   // held open by another program
+                {
+                    var ex = Assert.ThrowsAny<Exception>(() => store.GetProperty("KeyFilePath", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).GetValue(null));
+                    Assert.IsType<IOException>(ex.InnerException);
+                }
+            }
+            finally
+            {
+                File.Delete(pointer);
+                Environment.SetEnvironmentVariable("DRALANEX_MASTERKEY_PATH", keptEnv);
+                resolved.SetValue(null, keptPath);
+            }
+        }
+
+        [Fact]
         public void Migration_protects_plain_values_once_keeps_a_backup_and_leaves_unreadable_ones()
         {
             WriteCfg("Internal", "mig-plain", new { Value = "plain-secret" });

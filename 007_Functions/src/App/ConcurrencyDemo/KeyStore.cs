@@ -64,7 +64,8 @@ namespace App.ConcurrencyDemo
             catch (Exception ex)
             {
                 SecurityLog.LogWarn(ContextLabel, "No se pudo evaluar el desvío de ruta de la clave maestra: " + ex.Message +
-                    ". Se usa la ubicación por defecto.");
+                    ". NO se usa la ubicación por defecto: allí podría generarse una clave nueva que dejaría ilegibles los secretos ya protegidos.");
+                throw;
             }
 
             if (!string.IsNullOrWhiteSpace(envTarget))
