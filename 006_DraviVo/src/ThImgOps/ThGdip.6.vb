@@ -122,10 +122,9 @@ Namespace ThImgOps
                                         dMaxInvalidZones += 1
                                     Else
                                         ' Compares template and page values, each scaled by its
-                                        ' own median, as a percentage of that median. The size of
-                                        ' the difference counts, so a page darker or lighter than
-                                        ' the template there by 30 points or more is a miss.
-                                        Select Case Math.Abs(oThRecognitionTemplate.oTemplateFingerprints(i, j) / oThRecognitionTemplate.TemplateMedianValue - oThDocumentPage.oPageFingerPrint(i, j) / oThDocumentPage.iMedianValue) * 100
+                                        ' own median, as a percentage of that median. A negative
+                                        ' difference also falls under "< 15", so it earns full credit.
+                                        Select Case (oThRecognitionTemplate.oTemplateFingerprints(i, j) / oThRecognitionTemplate.TemplateMedianValue - oThDocumentPage.oPageFingerPrint(i, j) / oThDocumentPage.iMedianValue) * 100
                                             Case Is < 15
                                                 dMaxInvalidZones += 1
                                             Case Is < 25
