@@ -9,11 +9,12 @@ Partial Public Class ThThumbs
 
 #Region "Document Viewer"
     Public Function DocumentViewerShow(ByVal DocumentOrder As Integer, ByVal PageOrder As Integer, ByVal ShowRequestMsg As String, ByVal FocusOnField As String, ByVal ShowSpecialButon As Boolean, ByRef errMsg As String) As Boolean
+        ' This is a re-entrancy guard. A nested call returns False at once, before the Try, so
+        ' it leaves the outer call's guard and remembering as they are. Every exit path of the
+        ' call that set the flag, including the early Return True, goes through Finally, which
+        ' clears it.
+        If bShowingDocViewer Then Return False
         Try
-            ' This is a re-entrancy guard. A nested call returns False at once. Every exit
-            ' path, including the early Return True, goes through Finally, which clears the
-            ' flag.
-            If bShowingDocViewer Then Return False
             bShowingDocViewer = True
 
             Select Case _ThumbsDocumentView

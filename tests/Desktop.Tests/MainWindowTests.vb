@@ -58,6 +58,21 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub A_show_nested_in_the_viewers_load_event_leaves_the_outer_shows_guard_set()
+        Desk.Run(Sub(d)
+                     Dim err = "", thumbs = d.Main.oThThumbs, nestedShown As Boolean? = Nothing, guardAfterNested = False
+                     AddHandler thumbs.oThDocumentViewer.DocumentLoaded, Sub(doc)
+                                                                            nestedShown = thumbs.DocumentViewerShow(2, 1, "", "", False, "")
+                                                                            guardAfterNested = thumbs.bShowingDocViewer
+                                                                        End Sub
+                     Assert.True(thumbs.DocumentViewerShow(1, 1, "", "", False, err), err)
+                     Assert.Equal(False, nestedShown)      ' the nested show is refused
+                     Assert.True(guardAfterNested)         ' and the outer show still holds its guard
+                     Assert.False(thumbs.bShowingDocViewer)
+                 End Sub, Sub(d) d.Batch("B1", "111-AA", "222-BB"))
+    End Sub
+
+    <Fact>
     Public Sub Double_click_on_a_page_not_clicked_before_opens_it_in_the_viewer()
         Desk.Run(Sub(d)
                      Dim frame = d.Main.oThThumbs.FramesGet()(0)
