@@ -90,7 +90,7 @@ Partial Public Class ThBatch
             End If
 
             If sSpecificPath = "JobsApi" Then
-                sSpecificPath = ckConfig.RootPathGet & "JobsApi\"
+                sSpecificPath = ckConfig.RootPathGet & "JobsAPI\"
             End If
 
             If sSpecificPath = "" Then

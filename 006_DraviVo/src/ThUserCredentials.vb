@@ -2705,8 +2705,8 @@ CheckWorkingArray:
                 Directory.CreateDirectory(RootPathGet() & "JobsAPI\")
             End If
 
-            'Preparar el directorio
-            If Not File.Exists(inputFilePath) Then
+            'Preparar el directorio (sin archivo de entrada, el trabajo se crea sin documento: el llamador lo agrega)
+            If inputFilePath <> "" AndAlso Not File.Exists(inputFilePath) Then
                 errMsg = "Job input file can not be accessed " & inputFilePath
                 Return False
             Else
@@ -2728,7 +2728,7 @@ CheckWorkingArray:
                 oCapBatch.BatchSave(False)
 
                 'Agregar el documento
-                File.Copy(inputFilePath, oCapBatch.WorkingPath & Path.GetFileName(inputFilePath))
+                If inputFilePath <> "" Then File.Copy(inputFilePath, oCapBatch.WorkingPath & Path.GetFileName(inputFilePath))
 
             End If
             Return True
@@ -2749,7 +2749,7 @@ CheckWorkingArray:
         Try
             Dim sPath As String = ""
             Dim jobId As String = ""
-            If Not WorksetCreateNewJob(sPath, jobId, errMsg) Then
+            If Not WorksetCreateNewJob("", sWorksetName, sPath, jobId, errMsg) Then
                 Return False
             Else
                 'Crear el archivo base64
@@ -2834,7 +2834,7 @@ CheckWorkingArray:
             Dim sPath As String = ""
             Dim jobId As String = ""
 
-            If Not WorksetCreateNewJob(sPath, jobId, errMsg) Then Return False
+            If Not WorksetCreateNewJob(filePath, sWorksetName, sPath, jobId, errMsg) Then Return False
 
             Dim document As String = jobId & "\base64image." & fileExtension
             If Not File.Exists(filePath) Then

@@ -179,6 +179,18 @@ Public Class BatchTests
     End Sub
 
     <Fact>
+    Public Sub A_base64_image_job_writes_the_image_and_hands_it_to_the_capture()
+        NewBatch()
+        Dim err = ""
+        Dim image = Convert.ToBase64String(IO.File.ReadAllBytes(PageFile("p1")))
+        Assert.False(New ThUserCredentials().WorksetProcessBase64(image, "WS1", "", err))
+        ' the capture adds the file behind the licence check, which refuses it here: the file goes to the error folder with its reason
+        Dim errFile = Directory.GetFiles(root & "Error", "base64image.err", SearchOption.AllDirectories).Single()
+        Assert.Contains("availabilityCheck", IO.File.ReadAllText(errFile))
+        Assert.Equal(IO.File.ReadAllBytes(root & "p1.png"), IO.File.ReadAllBytes(Path.ChangeExtension(errFile, ".jpg")))
+    End Sub
+
+    <Fact>
     Public Sub BatchPublish_fails_when_the_release_folder_is_unreachable()
         Dim b = NewBatch()
         Dim doc As ThDocument = Nothing
