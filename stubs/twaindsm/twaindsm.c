@@ -6,7 +6,8 @@
  * The manager holds one source, "Dralanex Stand-in Scanner", whose feeder holds TWAINDSM_STANDIN_SHEETS generated pages
  * (environment, default 5). Enabled, it answers the next MSG_PROCESSEVENT with MSG_XFERREADY, hands each page out as a
  * native transfer (a packed DIB: 24-bit RGB, 8-bit gray or 1-bit by ICAP_PIXELTYPE), and once the feeder is empty
- * answers the next event with MSG_CLOSEDSREQ. CAP_XFERCOUNT limits the pages of one enable. No user interface. */
+ * answers the next event with MSG_CLOSEDSREQ. CAP_XFERCOUNT limits the pages of one enable; CAP_SUPPORTEDCAPS lists the
+ * capabilities it knows. No user interface. */
 #include <stdint.h>
 #include <stdlib.h>
 #include <string.h>
@@ -24,6 +25,7 @@ typedef struct { uint16_t ConditionCode, Data; } TW_STATUS;
 typedef struct { uint16_t ShowUI, ModalUI; void *hParent; } TW_USERINTERFACE;
 typedef struct { uint16_t Cap, ConType; void *hContainer; } TW_CAPABILITY;
 typedef struct { uint16_t ItemType; uint32_t Item; } TW_ONEVALUE;
+typedef struct { uint16_t ItemType; uint32_t NumItems; uint16_t ItemList[4]; } TW_ARRAY;
 typedef struct {
     TW_FIX32 XResolution, YResolution; int32_t ImageWidth, ImageLength; int16_t SamplesPerPixel, BitsPerSample[8];
     int16_t BitsPerPixel; uint16_t Planar; int16_t PixelType; uint16_t Compression;
@@ -42,8 +44,8 @@ enum { MSG_GET = 1, MSG_GETCURRENT = 2, MSG_GETDEFAULT = 3, MSG_GETFIRST = 4, MS
        MSG_XFERREADY = 0x101, MSG_CLOSEDSREQ = 0x102, MSG_OPENDSM = 0x301, MSG_CLOSEDSM = 0x302, MSG_OPENDS = 0x401,
        MSG_CLOSEDS = 0x402, MSG_USERSELECT = 0x403, MSG_DISABLEDS = 0x501, MSG_ENABLEDS = 0x502, MSG_PROCESSEVENT = 0x601,
        MSG_ENDXFER = 0x701, MSG_STOPFEEDER = 0x702 };
-enum { CAP_XFERCOUNT = 1, ICAP_PIXELTYPE = 0x101, ICAP_XRESOLUTION = 0x1118 };
-enum { TWON_ONEVALUE = 5, TWTY_INT16 = 1, TWTY_UINT16 = 4, TWTY_BOOL = 6, TWTY_FIX32 = 7 };
+enum { CAP_XFERCOUNT = 1, CAP_SUPPORTEDCAPS = 0x1005, ICAP_PIXELTYPE = 0x101, ICAP_XRESOLUTION = 0x1118 };
+enum { TWON_ARRAY = 3, TWON_ONEVALUE = 5, TWTY_INT16 = 1, TWTY_UINT16 = 4, TWTY_BOOL = 6, TWTY_FIX32 = 7 };
 
 /* TWAIN states: 1 nothing, 3 manager open, 4 source open, 5 enabled, 6 transfer ready, 7 transferring. */
 static int state = 1, dsm_opened_by = 0, sheets_left, xfer_left, page_no, pixel_type = 2, dpi = 100, xfer_count = -1;
@@ -105,6 +107,13 @@ static uint16_t capability(uint16_t msg, TW_CAPABILITY *cap)
         else if (cap->Cap == ICAP_PIXELTYPE) { if (v < 0 || v > 2) return fail(CC_BADVALUE); pixel_type = v; }
         else if (cap->Cap == ICAP_XRESOLUTION) { if (v < 50 || v > 600) return fail(CC_BADVALUE); dpi = v; }
         return RC_SUCCESS; /* other capabilities are accepted as they come */
+    }
+    if (msg == MSG_GET && cap->Cap == CAP_SUPPORTEDCAPS) {   /* the ids of the capabilities this source knows */
+        TW_ARRAY *arr = malloc(sizeof *arr);
+        arr->ItemType = TWTY_UINT16; arr->NumItems = 4;
+        arr->ItemList[0] = CAP_XFERCOUNT; arr->ItemList[1] = ICAP_PIXELTYPE; arr->ItemList[2] = ICAP_XRESOLUTION; arr->ItemList[3] = CAP_SUPPORTEDCAPS;
+        cap->ConType = TWON_ARRAY; cap->hContainer = arr;
+        return RC_SUCCESS;
     }
     if (msg == MSG_GET || msg == MSG_GETCURRENT || msg == MSG_GETDEFAULT) {
         int v;

@@ -149,6 +149,19 @@ Public Class ScanEngineTests
     End Sub
 
     <Fact>
+    Public Sub ThTwain_capability_list_holds_the_ids_the_open_source_reports()
+        Dim twain As New TwainLib.ThTwain()
+        Dim list As List(Of String) = Nothing
+        Assert.True(twain.InitByName("Dralanex Stand-in Scanner", IntPtr.Zero))
+        Try
+            Assert.True(twain.ScannersGetCapabilities(list))
+            Assert.Equal({"1", "257", "4376", "4101"}, list.ToArray())   ' the capability ids the source reports
+        Finally
+            twain.CloseScanner()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ckNTwainSession_files_the_pages_of_the_NTwain_source()
         ' |ScanNTwain| in 005 (default engine): ckNTwainSession, pages through the scan queue.
         ScanWithQueue(Sub(f, queue, ended)

@@ -268,13 +268,16 @@ Partial Public Class ThTwain
     Public Function ScannersGetCapabilities(ByRef sCapabilityList As List(Of String)) As Boolean
         Try
             sCapabilityList = New List(Of String)
-            Dim cap As New TwCapability(TwCap.XferCount, CShort(-1))
+            ' CAP_SUPPORTEDCAPS (4101): the open source answers with an array (item type, count, ids)
+            ' of its capability ids, listed as decimal text, the keys Acquire's Capabilities take.
+            Dim cap As New TwCapability(CType(CType(4101, Short), TwCap))
             Dim rc As TwRC = DsmEntryApp(appid, srcds, TwDG.Control, TwDAT.Capability, TwMSG.Get, cap)
             If ((rc = TwRC.Success)) Then
-                While ((rc = TwRC.Success))
-                    sCapabilityList.Add(srcds.ProductName)
-                    rc = DsmEntryApp(appid, IntPtr.Zero, TwDG.Control, TwDAT.Identity, TwMSG.GetNext, srcds)
-                End While
+                Dim pv As IntPtr = GlobalLock(cap.Handle)
+                For i As Integer = 0 To Marshal.ReadInt32(pv, 2) - 1
+                    sCapabilityList.Add(CStr(Marshal.ReadInt16(pv, 6 + 2 * i)))
+                Next
+                GlobalUnlock(cap.Handle)
             End If
             Return True
         Catch ex As Exception
