@@ -1,5 +1,6 @@
 // Stand-in for NTwain 3 (the .NET TWAIN client library), which no package registry serves here; a TWAIN scanner is a
-// device. The data source manager of this stand-in holds one source, "Dralanex Stand-in Scanner", whose feeder holds
+// device. The data source manager of this stand-in holds one source, "Dralanex Stand-in Scanner" (a second one, not the
+// default, with NTWAIN_STANDIN_SOURCES=2), whose feeder holds
 // StandInScanner.Sheets generated pages (environment NTWAIN_STANDIN_SHEETS, default 5). Enabling the source feeds them
 // one by one like a scanner: TransferReady, then DataTransferred with a native DIB in global memory, then SourceDisabled.
 // Only the members the program calls are here.
@@ -38,7 +39,12 @@ namespace NTwain
     public class TwainSession : IEnumerable<DataSource>
     {
         private readonly List<DataSource> _sources = new List<DataSource>();
-        public TwainSession(DataGroups supportedGroups) { _sources.Add(new DataSource(this, StandInScanner.SourceName)); }
+        public TwainSession(DataGroups supportedGroups)
+        {
+            _sources.Add(new DataSource(this, StandInScanner.SourceName));
+            // NTWAIN_STANDIN_SOURCES=2: a second scanner, not the default, "Dralanex Stand-in Scanner 2", with the same feeder.
+            if (Environment.GetEnvironmentVariable("NTWAIN_STANDIN_SOURCES") == "2") _sources.Add(new DataSource(this, StandInScanner.SourceName + " 2"));
+        }
 
         public event EventHandler<TransferReadyEventArgs> TransferReady;
         public event EventHandler<TransferErrorEventArgs> TransferError;

@@ -188,6 +188,26 @@ Public Class ScanEngineTests
     End Sub
 
     <Fact>
+    Public Sub oNTwain_files_the_pages_of_a_source_other_than_the_default()
+        Environment.SetEnvironmentVariable("NTWAIN_STANDIN_SOURCES", "2")
+        Try
+            Dim scanned = ""
+            ScanWithQueue(Sub(f, queue, ended)
+                              Dim session As New TwainLib.oNTwain()
+                              AddHandler session.TwainPageScanned, AddressOf queue.ReceivePage
+                              AddHandler session.TwainScannerClosed, Sub() ended()
+                              Dim err = ""
+                              Assert.True(session.ScanStart(f.Handle, False, "Dralanex Stand-in Scanner 2", 0, False, 0, 0, 2, Nothing, 3, err), err)
+                              scanned = session.oNTDataSource.Name
+                          End Sub)
+            Assert.Equal("Dralanex Stand-in Scanner 2", scanned)
+            Assert.Equal(3, PagesInBatchFolder())
+        Finally
+            Environment.SetEnvironmentVariable("NTWAIN_STANDIN_SOURCES", Nothing)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ckNTwainNAPS2_files_the_pages_of_the_NAPS2_source()
         ' |ScanNaps2| in 005.
         ScanWithQueue(Sub(f, queue, ended)

@@ -173,17 +173,20 @@ Public Class oNTwain
                 oNTwainSession.ShowSourceSelector()
             ElseIf SourceName <> "" AndAlso SourceName <> oNTwainSession.DefaultSource.Name Then
                 oRC = oNTwainSession.OpenSource(SourceName)
-                ErrMsg = "NTwainSession.ScanStart: Source " & SourceName & " could not be opened "
-                ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
-                oNTwainSession.Close()
-                Return False
+                If oRC <> ReturnCode.Success Then
+                    ErrMsg = "NTwainSession.ScanStart: Source " & SourceName & " could not be opened "
+                    ThGdip.DralanexTrackLog("NTWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
+                    oNTwainSession.Close()
+                    Return False
+                End If
             End If
 
 
-            ' Whichever branch ran above, the scan always uses DefaultSource.
-            oNTDataSource = oNTwainSession.DefaultSource
+            ' The source opened above by its name is scanned from, already open; otherwise (also
+            ' after the selector) the scan uses DefaultSource, opened here.
+            oNTDataSource = If(oNTwainSession.CurrentSource, oNTwainSession.DefaultSource)
 
-            oRC = oNTDataSource.Open()
+            oRC = If(oNTDataSource.IsOpen, ReturnCode.Success, oNTDataSource.Open())
             If oRC <> ReturnCode.Success Then
                 ErrMsg = "DataSourceOpen Failed: " & oNTDataSource.Name
                 ThGdip.DralanexTrackLog("TWAIN", "NTwainSession.ScanStart", 1, 1, ErrMsg)
