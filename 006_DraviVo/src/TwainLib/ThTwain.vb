@@ -268,9 +268,9 @@ Partial Public Class ThTwain
     Public Function ScannersGetCapabilities(ByRef sCapabilityList As List(Of String)) As Boolean
         Try
             sCapabilityList = New List(Of String)
-            ' CAP_SUPPORTEDCAPS (4101): the open source answers with an array (item type, count, ids)
+            ' CAP_SUPPORTEDCAPS: the open source answers with an array (item type, count, ids)
             ' of its capability ids, listed as decimal text, the keys Acquire's Capabilities take.
-            Dim cap As New TwCapability(CType(CType(4101, Short), TwCap))
+            Dim cap As New TwCapability(TwCap.SupportedCaps)
             Dim rc As TwRC = DsmEntryApp(appid, srcds, TwDG.Control, TwDAT.Capability, TwMSG.Get, cap)
             If ((rc = TwRC.Success)) Then
                 Dim pv As IntPtr = GlobalLock(cap.Handle)

@@ -101,6 +101,7 @@ Namespace TwainLib
         ICapPixelType = &H101
         ICapUnits = &H102
         ICapXferMech = &H103
+        SupportedCaps = &H1005
     End Enum
 
     ''' <summary>What a window message meant for the TWAIN session (ThTwain.PreFilterMessage).</summary>
