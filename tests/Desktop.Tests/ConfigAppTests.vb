@@ -78,21 +78,12 @@ Public Class ConfigAppTests
     <Fact>
     Public Sub Logo_reset_clicked_twice_keeps_the_main_window_statistics_image()
         Desk.Run(Sub(d)
-                     d.OnDialog = Function(f)
-                                      If f.GetType().Name <> "frmConfigApp" Then Return False
-                                      f.BeginInvoke(New Action(Sub()
-                                                                   Try
-                                                                       Dim reset = Desk.AllControls(f).OfType(Of Button).First(Function(b) b.Name = "cmbVisualCustomizationLogoClear")
-                                                                       Dim onClick = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                                                                       onClick.Invoke(reset, {EventArgs.Empty})
-                                                                       onClick.Invoke(reset, {EventArgs.Empty})
-                                                                   Finally
-                                                                       f.Close()
-                                                                   End Try
-                                                               End Sub))
-                                      Return True
-                                  End Function
-                     d.Click("btnConfigApp")
+                     InConfigDialog(d, Sub(f)
+                                           Dim reset = Desk.AllControls(f).OfType(Of Button).First(Function(b) b.Name = "cmbVisualCustomizationLogoClear")
+                                           Dim onClick = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                                           onClick.Invoke(reset, {EventArgs.Empty})
+                                           onClick.Invoke(reset, {EventArgs.Empty})
+                                       End Sub)
                      Assert.True(d.Main.oThStats.BackgroundImage.Width > 0)   ' a disposed image throws here
                  End Sub, Sub(d)
                               ckConfig.oDralanexConfig.GeneralStartupConfigs = "|TabVisualCustomization|"
@@ -104,24 +95,15 @@ Public Class ConfigAppTests
     Public Sub Unchecking_a_domain_group_keeps_the_other_checked_groups()
         Desk.Run(Sub(d)
                      Dim groups As String = Nothing
-                     d.OnDialog = Function(f)
-                                      If f.GetType().Name <> "frmConfigApp" Then Return False
-                                      f.BeginInvoke(New Action(Sub()
-                                                                   Try
-                                                                       Dim list = Desk.AllControls(f).OfType(Of CheckedListBox).First(Function(c) c.Name = "clbAuthenticateDomainUserGroups")
-                                                                       list.Items.Clear()
-                                                                       list.Items.AddRange({"Scanners", "Clerks", "Auditors"})   ' as the domain refresh lists them
-                                                                       list.SetItemChecked(0, True)
-                                                                       list.SetItemChecked(1, True)
-                                                                       list.SetItemChecked(0, False)
-                                                                       groups = Desk.AllControls(f).OfType(Of TextBox).First(Function(t) t.Name = "txtAuthenticateDomainUserGroups").Text
-                                                                   Finally
-                                                                       f.Close()
-                                                                   End Try
-                                                               End Sub))
-                                      Return True
-                                  End Function
-                     d.Click("btnConfigApp")
+                     InConfigDialog(d, Sub(f)
+                                           Dim list = Desk.AllControls(f).OfType(Of CheckedListBox).First(Function(c) c.Name = "clbAuthenticateDomainUserGroups")
+                                           list.Items.Clear()
+                                           list.Items.AddRange({"Scanners", "Clerks", "Auditors"})   ' as the domain refresh lists them
+                                           list.SetItemChecked(0, True)
+                                           list.SetItemChecked(1, True)
+                                           list.SetItemChecked(0, False)
+                                           groups = Desk.AllControls(f).OfType(Of TextBox).First(Function(t) t.Name = "txtAuthenticateDomainUserGroups").Text
+                                       End Sub)
                      Assert.Equal("|Clerks|", groups)
                  End Sub)
     End Sub
@@ -130,31 +112,38 @@ Public Class ConfigAppTests
     Public Sub Internal_user_edit_with_a_refused_password_keeps_the_row_name_and_admin_flag()
         Desk.Run(Sub(d)
                      Dim row As String() = Nothing
-                     d.OnDialog = Function(f)
-                                      If f.GetType().Name <> "frmConfigApp" Then Return False
-                                      f.BeginInvoke(New Action(Sub()
-                                                                   Try
-                                                                       Dim all = Desk.AllControls(f).ToList()
-                                                                       Dim onClick = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                                                                       Dim add = all.OfType(Of Button).First(Function(b) b.Name = "btnAuthenticateInternalUserAdd")
-                                                                       all.First(Function(c) c.Name = "txtAuthenticateInternalUserID").Text = "ana"
-                                                                       all.First(Function(c) c.Name = "txtAuthenticateInternalUserName").Text = "Ana Perez"
-                                                                       all.First(Function(c) c.Name = "txtAuthenticateInternalUserPassword").Text = "a-good-password"
-                                                                       all.OfType(Of CheckBox).First(Function(c) c.Name = "chkAuthenticateInternalUserAdmin").Checked = True
-                                                                       onClick.Invoke(add, {EventArgs.Empty})
-                                                                       all.First(Function(c) c.Name = "txtAuthenticateInternalUserID").Text = "ana"
-                                                                       all.First(Function(c) c.Name = "txtAuthenticateInternalUserPassword").Text = "short"   ' refused: under 8 characters
-                                                                       onClick.Invoke(add, {EventArgs.Empty})
-                                                                       Dim users = all.OfType(Of ListView).First(Function(l) l.Name = "lvAuthenticateInternalUsersList")
-                                                                       row = users.Items.Cast(Of ListViewItem).Single(Function(i) i.Text = "ana").SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text).ToArray()
-                                                                   Finally
-                                                                       f.Close()
-                                                                   End Try
-                                                               End Sub))
-                                      Return True
-                                  End Function
-                     d.Click("btnConfigApp")
+                     InConfigDialog(d, Sub(f)
+                                           Dim all = Desk.AllControls(f).ToList()
+                                           Dim onClick = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                                           Dim add = all.OfType(Of Button).First(Function(b) b.Name = "btnAuthenticateInternalUserAdd")
+                                           all.First(Function(c) c.Name = "txtAuthenticateInternalUserID").Text = "ana"
+                                           all.First(Function(c) c.Name = "txtAuthenticateInternalUserName").Text = "Ana Perez"
+                                           all.First(Function(c) c.Name = "txtAuthenticateInternalUserPassword").Text = "a-good-password"
+                                           all.OfType(Of CheckBox).First(Function(c) c.Name = "chkAuthenticateInternalUserAdmin").Checked = True
+                                           onClick.Invoke(add, {EventArgs.Empty})
+                                           all.First(Function(c) c.Name = "txtAuthenticateInternalUserID").Text = "ana"
+                                           all.First(Function(c) c.Name = "txtAuthenticateInternalUserPassword").Text = "short"   ' refused: under 8 characters
+                                           onClick.Invoke(add, {EventArgs.Empty})
+                                           Dim users = all.OfType(Of ListView).First(Function(l) l.Name = "lvAuthenticateInternalUsersList")
+                                           row = users.Items.Cast(Of ListViewItem).Single(Function(i) i.Text = "ana").SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text).ToArray()
+                                       End Sub)
                      Assert.Equal({"ana", "Ana Perez", "True"}, row)
                  End Sub)
+    End Sub
+
+    ''' <summary>Opens frmConfigApp from the main window (btnConfigApp), runs work on it on its UI thread, then closes it.</summary>
+    Private Shared Sub InConfigDialog(d As Desk, work As Action(Of Form))
+        d.OnDialog = Function(f)
+                         If f.GetType().Name <> "frmConfigApp" Then Return False
+                         f.BeginInvoke(New Action(Sub()
+                                                      Try
+                                                          work(f)
+                                                      Finally
+                                                          f.Close()
+                                                      End Try
+                                                  End Sub))
+                         Return True
+                     End Function
+        d.Click("btnConfigApp")
     End Sub
 End Class
