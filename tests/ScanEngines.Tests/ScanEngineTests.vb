@@ -208,6 +208,18 @@ Public Class ScanEngineTests
     End Sub
 
     <Fact>
+    Public Sub oNTwain_files_the_pages_with_custom_capabilities_and_no_capability_list()
+        ScanWithQueue(Sub(f, queue, ended)
+                          Dim session As New TwainLib.oNTwain()
+                          AddHandler session.TwainPageScanned, AddressOf queue.ReceivePage
+                          AddHandler session.TwainScannerClosed, Sub() ended()
+                          Dim err = ""
+                          Assert.True(session.ScanStart(f.Handle, False, "", 0, True, 0, 0, 2, Nothing, 3, err), err)
+                      End Sub)
+        Assert.Equal(3, PagesInBatchFolder())
+    End Sub
+
+    <Fact>
     Public Sub ckNTwainNAPS2_files_the_pages_of_the_NAPS2_source()
         ' |ScanNaps2| in 005.
         ScanWithQueue(Sub(f, queue, ended)

@@ -221,7 +221,7 @@ Public Class oNTwain
                 End If
 
                 ' Asignar custom capabilities
-                For Each kvCap As KeyValuePair(Of String, String) In Capabilities
+                For Each kvCap As KeyValuePair(Of String, String) In If(Capabilities, New Dictionary(Of String, String))
                     Dim oVal As New NTwain.Data.TWOneValue
                     oVal.Item = kvCap.Value
                     ' Every custom capability is sent as a single UInt16 value, keyed by the
