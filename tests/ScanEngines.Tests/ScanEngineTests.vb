@@ -220,6 +220,15 @@ Public Class ScanEngineTests
     End Sub
 
     <Fact>
+    Public Sub oNTwain_lists_the_sources_and_names_the_default_one()
+        Dim list As List(Of String) = Nothing
+        Dim def = "", err = ""
+        Assert.True(New TwainLib.oNTwain().ScannersGetList(list, def, err), err)
+        Assert.Equal({"Dralanex Stand-in Scanner"}, list.ToArray())
+        Assert.Equal("Dralanex Stand-in Scanner", def)
+    End Sub
+
+    <Fact>
     Public Sub ckNTwainNAPS2_files_the_pages_of_the_NAPS2_source()
         ' |ScanNaps2| in 005.
         ScanWithQueue(Sub(f, queue, ended)

@@ -105,7 +105,7 @@ Public Class oNTwain
 
 #End Region
 
-    Public Function ScannersGetList(ByRef oScannerList As List(Of String), sDefaultScanner As String, ByRef errMsg As String) As Boolean
+    Public Function ScannersGetList(ByRef oScannerList As List(Of String), ByRef sDefaultScanner As String, ByRef errMsg As String) As Boolean
         Try
             ' A session whose source is still open is closed before being replaced. If the DSM
             ' also reports open, the call refuses and returns False instead.
