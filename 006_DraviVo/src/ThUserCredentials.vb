@@ -1355,7 +1355,7 @@ Reloop:
 
                     'Lanza el número de threads hasta alcanzar el límite configurado
                     For Each workset In alWorksets
-                        If WorksetProcessingState <> "Stopping" AndAlso dThreads.Count < iWorksetParallelprocess AndAlso
+                        If WorksetProcessingState <> "Stopping" AndAlso WorksetProcessingState <> "Stopped" AndAlso dThreads.Count < iWorksetParallelprocess AndAlso
                            Not dThreads.ContainsKey(workset) AndAlso WorksetVerifyAgenda(workset, workItems, errMsg) Then
                             ' Worksets treatment consumes a lot of resources
                             ' We need to create a real thread for each workset
@@ -1383,7 +1383,7 @@ CheckThreads:
 
                     If threadRemoved Then Thread.Sleep(1000)
 
-                    If WorksetProcessingState = "Stopping" AndAlso dThreads.Count = 0 Then
+                    If (WorksetProcessingState = "Stopping" OrElse WorksetProcessingState = "Stopped") AndAlso dThreads.Count = 0 Then
                         WorksetProcessingStateMsg = "Halted by user"
                         WorksetProcessingState = "Stopped"
                         'Workset processing stoped by user
@@ -1393,7 +1393,7 @@ CheckThreads:
 
                     'Relanza el siguiente workset que tenga trabajo pendiente y un thread disponible
                     For Each workset In alWorksets
-                        If WorksetProcessingState <> "Stopping" AndAlso dThreads.Count <= iWorksetParallelprocess AndAlso
+                        If WorksetProcessingState <> "Stopping" AndAlso WorksetProcessingState <> "Stopped" AndAlso dThreads.Count <= iWorksetParallelprocess AndAlso
                            Not dThreads.ContainsKey(workset) AndAlso
                            WorksetVerifyAgenda(workset, pendingItems, errMsg) Then
                             Thread.Sleep(300)
