@@ -396,7 +396,10 @@ Partial Public Class ObdeRo
 
             ' The batch is resolved before a folder is chosen, so a refused import never opens the
             ' dialog.
-            If Not BatchCheckSelected(sErrMsg) Then Return False
+            If Not BatchCheckSelected(sErrMsg) Then
+                ShowMsg(sErrMsg, MessageBoxButtons.OK, "Captika Software", 0)
+                Return False
+            End If
             If cmbWorkSet.Text = "" Then Return False
             If txtInputFolder.Text <> "" Then
                 oscanDir = txtInputFolder.Text

@@ -110,6 +110,15 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub Import_from_folder_into_a_batch_with_documents_says_why_the_workset_refuses_it()
+        Desk.Run(Sub(d)
+                     d.Member("chkCaptureProtectBatchImport").Checked = True
+                     d.Click("btnBatchImportFromFs")
+                     Assert.Contains(d.Messages, Function(m) m.Contains("no permite importar"))
+                 End Sub, Sub(d) d.Batch("B1", "111-AA"))
+    End Sub
+
+    <Fact>
     Public Sub Recognize_hands_the_batch_to_the_background_processor()
         Desk.Run(Sub(d)
                      d.Click("btnBatchRecognize")
