@@ -126,6 +126,8 @@ Public Class DllLibPDFBox
             If Not Functions.ckConfig.ShellSafeExecute(iTypeExecutor, "", sCommandProgram, TimeOutSec, Nothing, errMsg) Then
                 Return False
             End If
+            ' DeleteImages changes the PDF itself and writes no text file.
+            If sTextParserStrategy = "PDFDeleteImages" Then Return True
             If File.Exists(sTextLayerFilePath) Then
                 ' UTF-8 matches the -encoding UTF-8 option used by the sorted strategies.
                 sTextLayer = File.ReadAllText(sTextLayerFilePath, System.Text.Encoding.UTF8)

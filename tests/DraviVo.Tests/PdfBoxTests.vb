@@ -107,6 +107,19 @@ Public Class PdfBoxTests
         Assert.Equal("INVOICE 4711", text)
     End Sub
 
+    ''' <summary>
+    ''' Deleting a page PDF's images (strategy PDFDeleteImages, a command of the vendor's jar; here java stands in as a
+    ''' program that ends with success): the command writes no text, and the call succeeds.
+    ''' </summary>
+    <Fact>
+    Public Sub Deleting_the_images_of_a_PDF_succeeds_when_its_command_does()
+        If RanInProgramFolder("DraviVo.Tests.PdfBoxTests.Deleting_the_images_of_a_PDF_succeeds_when_its_command_does", "pdfbox-app-Latest.jar") Then Return
+        Dim root = NewRoot()
+        ckConfig.oDralanexConfig.GeneralJavaPath = "/bin/true"
+        Dim text = "", err = ""
+        Assert.True(DllLibPDFBox.TextLayerGet(TextPdf(root & "in.pdf", "X"), "PDFDeleteImages", Nothing, text, err), err)
+    End Sub
+
     ''' <summary>No PDFBox jar beside the program (the test runner's folder holds none): the code's own failure.</summary>
     <Fact>
     Public Sub Without_a_jar_beside_the_program_text_extraction_fails()
