@@ -137,7 +137,7 @@ Partial Public Class ThDocumentPage
         Return False
     End Function
 
-    Public Function PDFSmartLayerSetFromOcr(sOcrLanguage As String, iOcrPageMode As String, errMsg As String) As Boolean
+    Public Function PDFSmartLayerSetFromOcr(sOcrLanguage As String, iOcrPageMode As String, ByRef errMsg As String) As Boolean
         Try
             Dim sOcrResultInfoRaw As String = ""
             Dim sOcrResultInfoCleaned As String = ""
@@ -149,9 +149,8 @@ Partial Public Class ThDocumentPage
             If sOcrLanguage = "" Then ThOCRLib.GetDefaultLanguage(sOcrLanguage)
             ' The zone covers the whole page on the same 0 to 10000 scale.
             sOcrPositions = "Per,0,0,10000,10000"
-            ExtractData(sOcrPositions, sOcrLanguage, iOcrPageMode, "", Nothing, Nothing, "", sOcrResultInfoCleaned, sOcrResultInfoRaw, "", imgResult, errMsg, sCandidateList, cleanUpRuleExecResults)
-            ' The file is written whatever ExtractData returns, and it overwrites any earlier file
-            ' for this page.
+            If Not ExtractData(sOcrPositions, sOcrLanguage, iOcrPageMode, "", Nothing, Nothing, "", sOcrResultInfoCleaned, sOcrResultInfoRaw, "", imgResult, errMsg, sCandidateList, cleanUpRuleExecResults) Then Return False
+            ' The file overwrites any earlier file for this page.
             System.IO.File.WriteAllText(PathGetRoot(PagePDFPath) & "_PDFSmartLayerSorted_.txt", sOcrResultInfoCleaned, System.Text.Encoding.UTF8)
             Return True
         Catch ex As Exception

@@ -120,6 +120,20 @@ Public Class PdfBoxTests
         Assert.True(DllLibPDFBox.TextLayerGet(TextPdf(root & "in.pdf", "X"), "PDFDeleteImages", Nothing, text, err), err)
     End Sub
 
+    ''' <summary>The PDF text layer from OCR with no OCR engine beside the program (the test runner's folder holds none): it fails and writes no layer.</summary>
+    <Fact>
+    Public Sub A_PDF_layer_from_OCR_fails_when_the_OCR_fails()
+        Dim root = NewRoot()
+        Using blank As New Drawing.Bitmap(200, 100)
+            blank.Save(root & "P1.png", Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim page As New ThDocumentPage With {.PagePath = root & "P1.png", .PagePDFPath = TextPdf(root & "p1.pdf", "X")}
+        Dim err = ""
+        Assert.False(page.PDFSmartLayerSetFromOcr("eng", "3", err))
+        Assert.NotEqual("", err)
+        Assert.False(IO.File.Exists(root & "p1_PDFSmartLayerSorted_.txt"))
+    End Sub
+
     ''' <summary>No PDFBox jar beside the program (the test runner's folder holds none): the code's own failure.</summary>
     <Fact>
     Public Sub Without_a_jar_beside_the_program_text_extraction_fails()
