@@ -804,9 +804,10 @@ Public Class ThPageViewer
         ImageZoomToRectangle(New Rectangle(oThPictureBox.SelectionBoxObj.X, oThPictureBox.SelectionBoxObj.Y, oThPictureBox.SelectionBoxObj.Width, oThPictureBox.SelectionBoxObj.Height))
     End Sub
     Private Sub btnOCR_Click(sender As Object, e As EventArgs) Handles btnSelectionOCR.Click
-        ' A Nothing language fails the = "" test as empty and becomes the default library. Neither
-        ' line drawing nor the message box is requested, so text appears only on failure.
-        ocrReadSelectedZone(Nothing, False, True, Nothing, Nothing, "", False, False)
+        ' A Nothing language fails the = "" test as empty and becomes the default library. The
+        ' zone is read in page mode 11, as the viewer's OCR-to-field selection reads it, and the
+        ' result is shown in a message box.
+        ocrReadSelectedZone(Nothing, "11", "", Nothing, Nothing, "", False, True)
     End Sub
 #End Region
 

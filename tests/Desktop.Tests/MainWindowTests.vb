@@ -229,6 +229,29 @@ Public Class MainWindowTests
                           End Sub)
     End Sub
 
+    ''' <summary>The viewer's OCR button on a zone selected around the text of the page in view: the text read is shown.</summary>
+    <Fact>
+    Public Sub Viewer_OCR_button_shows_the_text_of_the_selected_zone()
+        Desk.Run(Sub(d)
+                     Dim err = "", viewer = d.Main.oThThumbs.oThDocumentViewer.oThPageViewer
+                     Assert.True(d.Main.oThThumbs.DocumentViewerShow(1, 1, "", "", False, err), err)
+                     Dim bmp = New Drawing.Bitmap(New MemoryStream(File.ReadAllBytes(viewer.ThPage.PagePath)))
+                     Using g = Drawing.Graphics.FromImage(bmp), font As New Drawing.Font("DejaVu Sans", 28)
+                         g.DrawString("4711", font, Drawing.Brushes.Black, 30, 150)
+                     End Using
+                     bmp.Save(viewer.ThPage.PagePath) : bmp.Dispose()
+                     With viewer.oThPictureBox.SelectionBoxObj : .X = 10 : .Y = 130 : .Width = 180 : .Height = 90 : End With
+                     Dim button = Desk.AllControls(viewer).Single(Function(c) c.Name = "btnSelectionOCR")
+                     GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(button, {EventArgs.Empty})
+                     Application.DoEvents()
+                     Assert.Contains(d.Messages, Function(m) m.Contains("4711"))
+                 End Sub, Sub(d)
+                              ckConfig.oDralanexConfig.OCREngine = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "bin", "tesseract-ocr-5.50")) & "/"
+                              d.PageFormat = Drawing.Imaging.PixelFormat.Format24bppRgb
+                              d.Batch("B1", "111-AA")
+                          End Sub)
+    End Sub
+
     <Fact>
     Public Sub Scroll_bar_spans_the_screens_of_pages_and_its_down_arrow_shows_the_next_screen()
         Desk.Run(Sub(d)
