@@ -297,6 +297,7 @@ Partial Public Class frmImageRecongnition
 
                 TemplateRefreshList()
                 Me.cmbTemplatesList.Text = sName
+                Return True
             Else
                 ShowMsg(sErr)
             End If
@@ -392,6 +393,9 @@ Partial Public Class frmImageRecongnition
             If CurrentConfig.TemplateRename(cmbTemplatesList.Text, sTemplateNewName, sMsg) Then
                 TemplateRefreshList()
                 cmbTemplatesList.Text = sTemplateNewName
+                Return True
+            Else
+                ShowMsg(sMsg)
             End If
         Catch ex As Exception
             ShowMsg(ex.Message, MsgBoxStyle.OkCancel, "Dralanex Software")

@@ -81,6 +81,10 @@ Public Class RecognitionEditorTests
                                 fields.Single(Function(x) x.Name = "_rtRaw").GetValue(d).AppendText(vbLf & "Trim")
                                 Dim all As Func(Of Control, IEnumerable(Of Control)) = Function(c) c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(all(x)))
                                 all(d).OfType(Of Button)().Single(Function(x) x.Text = "Guardar").PerformClick()
+                            ElseIf d.GetType().Name = "DialogForm" Then   ' the editor's open-file dialog (Mono's): the test page's image file
+                                Dim part = Function(n As String) GetType(FileDialog).GetField(n, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Ctl(f, "OpenFileDialog1"))
+                                part("fileNameComboBox").Text = TestPage().PagePath
+                                part("openSaveButton").PerformClick()
                             ElseIf d.AcceptButton IsNot Nothing AndAlso d.Controls.OfType(Of TextBox)().Any() Then   ' ckConfig.UiShowPrompt
                                 Dim name = If(answers.Count > 0, answers.Dequeue(), Nothing)
                                 If name Is Nothing Then d.CancelButton.PerformClick() : Continue For
@@ -148,6 +152,22 @@ Public Class RecognitionEditorTests
         Edit(folder, {}, Sub(f) found = Items(f, "cmbTemplatesList"), "Invoices", "Second")
         Assert.Equal({"First", "Second"}, found)
         Assert.True(File.Exists(Saved(folder, "Invoices").TemplateList(1).TemplateImagePath))
+    End Sub
+
+    ''' <summary>A template made from an image file, then renamed: each step reports its success.</summary>
+    <Fact>
+    Public Sub TemplateFromFileAndRenameReportSuccess()
+        Dim folder = Library("EditorFromFile")
+        Dim created, renamed As Boolean
+        Edit(folder, {"Forms", "A", "B", "C"},
+             Sub(f)
+                 Click(f, "btnConfigNew")
+                 created = CType(f, frmImageRecongnition).TemplateCreateFromImage()   ' B, from the file picked
+                 renamed = CType(f, frmImageRecongnition).TemplateRename()            ' B -> C
+                 Assert.Equal({"A", "C"}, Items(f, "cmbTemplatesList"))
+             End Sub, page:=TestPage())
+        Assert.True(created)
+        Assert.True(renamed)
     End Sub
 
     ''' <summary>Template clone, rename and delete; configuration clone, rename and delete.</summary>
