@@ -169,6 +169,37 @@ Public Class TestConnectionTests
     End Sub
 
     <Fact>
+    Public Sub SOAP_check_posts_accented_text_of_the_envelope_as_UTF8()
+        Dim port = FreePort(), received = ""
+        Dim http As New HttpListener()
+        http.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        http.Start()
+        Dim service As New Threading.Thread(Sub()                ' the bytes of the one envelope it gets, read as UTF-8
+                                                Dim c = http.GetContext()
+                                                Using ms As New MemoryStream()
+                                                    c.Request.InputStream.CopyTo(ms)
+                                                    received = Text.Encoding.UTF8.GetString(ms.ToArray())
+                                                End Using
+                                                Dim body = Text.Encoding.UTF8.GetBytes("<PingResponse>pong</PingResponse>")
+                                                c.Response.ContentType = "text/xml"
+                                                c.Response.OutputStream.Write(body, 0, body.Length)
+                                                c.Response.Close()
+                                            End Sub) With {.IsBackground = True}
+        service.Start()
+        Try
+            Desk.Run(Sub(d)
+                         d.Member("txtWebServiceEndpoint").Text = "http://127.0.0.1:" & port & "/soap"
+                         d.Member("txtWebServiceSOAPAction").Text = "urn:Ping"
+                         d.Member("txtWebServiceSOAPEnvelope").Text = "<Ping>Peña, año 2024</Ping>"
+                         ClickOn(d, "btnWebServiceSOAPCheck")
+                         Assert.Equal("<Ping>Peña, año 2024</Ping>", received)
+                     End Sub)
+        Finally
+            http.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Mail_check_lists_the_folders_of_the_mailbox()
         ' the cloud stand-in (stubs/CloudStandIn: Azure sign-in over TLS and Graph mail); Mono trusts its certificate, as Cloud.Tests does
         Dim port = FreePort(), tls = FreePort(), config = Path.Combine(Path.GetTempPath(), "desktop-cloud-" & Guid.NewGuid().ToString("N"))

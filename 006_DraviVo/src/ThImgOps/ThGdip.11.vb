@@ -36,7 +36,7 @@ RetryRequest:
                 Dim byteEnvolope As Byte()
                 Dim SoapRequest As HttpWebRequest
                 Dim point_input As IO.Stream
-                Dim myASCIIEncoding As New ASCIIEncoding()
+                Dim myUTF8Encoding As New UTF8Encoding()
 
                 ' This sets a process-wide callback, not one for this request alone.
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
@@ -49,7 +49,7 @@ RetryRequest:
                     strEnvelope = oThDocument.FieldDecipherString(strEnvelope, iDocPageNum)
                 End If
 
-                byteEnvolope = myASCIIEncoding.GetBytes(strEnvelope)
+                byteEnvolope = myUTF8Encoding.GetBytes(strEnvelope)
                 SoapRequest = HttpWebRequest.Create(sWebServiceEndPoint)
                 SoapRequest.ContentType = "text/xml; charset=UTF-8"
                 SoapRequest.Headers.Add("SOAPACTION", sWebServiceSOAPAction)
