@@ -74,6 +74,18 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub A_stored_procedure_parameter_with_accents_reaches_the_SOAP_service_as_it_is()
+        Using server As New StandIn()
+            NewRoot(server)
+            SaveSecFile("ELXOLD", server.Url & "/http-services")
+            Dim ds As DataSet = Nothing
+            Dim err = ""
+            Assert.True(ThGdip.SqlGenericConnectAndGetRecordSet("ThubanExecSP", "[SecFile]:ELXOLD", "StoredProcedureName=(ISP_CK_CREATE_RIGHT) StoredProcedureParams=(RIGHT_NAME_PARAM,string,FACTURAS|RIGHT_DESC_PARAM,string,Facturación del año)", ds, err), err)
+            Assert.Equal("FACTURAS|Facturación del año", File.ReadAllText(Path.Combine(server.Data, "rights.txt")).Trim())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Trays_list_only_those_with_content_and_a_tray_reads_into_a_DataSet()
         Using server As New StandIn(trays:="PENDING=INVOICES|STATUS=NEW" & vbLf & "EMPTY=INVOICES|STATUS=NONE")
             NewRoot(server)

@@ -280,9 +280,9 @@ RetryRequest:
                 '' Initiate HTTPWebRequest and WebResponse objects
                 Dim byteEnvolope As Byte()
                 Dim HttpRequest As HttpWebRequest
-                Dim myASCIIEncoding As New ASCIIEncoding()
+                Dim myUTF8Encoding As New UTF8Encoding()
 
-                byteEnvolope = myASCIIEncoding.GetBytes(strEnvolope)
+                byteEnvolope = myUTF8Encoding.GetBytes(strEnvolope)
                 HttpRequest = HttpWebRequest.Create(sEndPointPath)
                 HttpRequest.ContentType = "text/xml; charset=UTF-8"
                 HttpRequest.AllowWriteStreamBuffering = False
