@@ -319,11 +319,15 @@ RetryRequest:
                 point_input.Write(byteEnvolope, 0, byteEnvolope.Length)
                 point_input.Close()
 
-                Dim HttpResponse As HttpWebResponse = HttpRequest.GetResponse()
-                Dim point_output As IO.Stream = HttpResponse.GetResponseStream()
-                Dim readStream As New StreamReader(point_output)
                 Dim strXMLResult As String
-                strXMLResult = readStream.ReadToEnd : HttpResponse.Close()
+                ' The reader, its stream and the response are closed also when the read fails, so the
+                ' connection goes back to the pool.
+                Using HttpResponse As HttpWebResponse = HttpRequest.GetResponse()
+                    Dim point_output As IO.Stream = HttpResponse.GetResponseStream()
+                    Using readStream As New StreamReader(point_output)
+                        strXMLResult = readStream.ReadToEnd
+                    End Using
+                End Using
 
                 If strXMLResult > "" Then
                     oXMLResult = New System.Xml.XmlDocument()
