@@ -97,6 +97,34 @@ Public Class PublishTests
         End Using
     End Sub
 
+    ''' <summary>The item name and the fields go in the query of the older HTTP services: +, # and % in them reach the server as they are.</summary>
+    <Fact>
+    Public Sub BatchPublish_through_the_older_HTTP_services_keeps_the_signs_of_the_name_and_fields()
+        Using server As New StandIn()
+            Dim b = NewBatch(server)
+            SaveSecFile("ELX", server.Url & "/http-services")
+            AddDocument(b, "A+B #1 5%")
+            Dim err = ""
+            Assert.True(b.BatchPublish(root & "Temp", 0, 0, "", err), err)
+            Dim id = server.DocIds().Single()
+            Assert.Equal("INV-A+B #1 5%", CStr(server.Doc(id)("name")))
+            Assert.Equal("A+B #1 5%", server.FieldOf(id, "Invoice"))
+            Assert.Equal("PUBLISHED", server.FieldOf(id, "STATUS"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub An_item_update_through_the_older_HTTP_services_keeps_the_signs_of_the_fields()
+        Using server As New StandIn()
+            NewRoot(server)
+            Dim id = server.Seed("{""tokenAuthentication"": ""[TOKEN]"", ""documentClass"": ""INVOICES"", ""fields"": [{""key"": ""Invoice"", ""value"": ""111-AA""}]}")
+            Dim err = ""
+            Assert.True(ThGdip.ThubanHttpWebItemUpdate("", "", server.Url & "/http-services", "alice", "s3cret", id, "Invoice=A+B #1 5%|STATUS=DONE", "", "", 1, err), err)
+            Assert.Equal("A+B #1 5%", server.FieldOf(id, "Invoice"))
+            Assert.Equal("DONE", server.FieldOf(id, "STATUS"))
+        End Using
+    End Sub
+
     ''' <summary>"[Integrated]": the session of the desktop's Elvenix login; with and without an update criterion.</summary>
     <Theory>
     <InlineData("")>

@@ -405,6 +405,8 @@ itemNotFoundCreateItem:
 
         ThubanRemoveBlankFields(itemFields)
 
+        ' %, &, # and + are escaped so that the field values reach the service as they are.
+        itemFields = Replace(Replace(Replace(Replace(itemFields, "%", "%25"), "&", "%26"), "#", "%23"), "+", "%2B")
         itemFields = Trim(Replace(itemFields, "|", "%7C"))
 
         ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
@@ -521,6 +523,9 @@ itemNotFoundCreateItem:
 
         ThubanRemoveBlankFields(thubanItemFields)
 
+        ' %, &, # and + are escaped so that the name and the field values reach the service as they are.
+        thubanItemName = Replace(Replace(Replace(Replace(thubanItemName, "%", "%25"), "&", "%26"), "#", "%23"), "+", "%2B")
+        thubanItemFields = Replace(Replace(Replace(Replace(thubanItemFields, "%", "%25"), "&", "%26"), "#", "%23"), "+", "%2B")
         thubanItemFields = Replace(thubanItemFields, "|", "%7C")
 
         ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
