@@ -125,6 +125,21 @@ Public Class PublishTests
         End Using
     End Sub
 
+    ''' <summary>A file with THUBAN_COVERCREATE_IDU among other fields goes to that cover (prescanService), not into a new item.</summary>
+    <Fact>
+    Public Sub An_item_with_a_cover_id_among_its_fields_goes_to_that_cover_through_the_older_HTTP_services()
+        Using server As New StandIn()
+            Dim file = NewRoot(server) & "cover.pdf"
+            IO.File.WriteAllText(file, "%PDF-1.4")
+            Dim id = server.Seed("{""tokenAuthentication"": ""[TOKEN]"", ""documentClass"": ""INVOICES"", ""fields"": [{""key"": ""Invoice"", ""value"": ""111-AA""}]}")
+            Dim err = ""
+            Assert.True(ThGdip.ThubanHttpWebItemCreate("", "", server.Url & "/http-services", "alice", "s3cret", "INVOICES", "INV-111-AA", "STATUS=SCANNED|THUBAN_COVERCREATE_IDU=" & id, file, "PDF", 1, err), err)
+            Assert.Equal({id}, server.DocIds())
+            Assert.Equal("SCANNED", server.FieldOf(id, "STATUS"))
+            Assert.Equal("PDF", CStr(server.Doc(id)("extension")))
+        End Using
+    End Sub
+
     ''' <summary>"[Integrated]": the session of the desktop's Elvenix login; with and without an update criterion.</summary>
     <Theory>
     <InlineData("")>

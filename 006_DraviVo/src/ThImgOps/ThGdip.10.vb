@@ -561,7 +561,8 @@ itemNotFoundCreateItem:
                     fileData = System.IO.File.ReadAllBytes(filePath)
 
                     Dim tmpCoverID As String
-                    tmpCoverID = ThubanGetFieldFromList(thubanItemFields, "THUBAN_COVERCREATE_IDU")
+                    ' The cover ID is looked up with the "|" separators that were turned into %7C above.
+                    tmpCoverID = ThubanGetFieldFromList(Replace(thubanItemFields, "%7C", "|"), "THUBAN_COVERCREATE_IDU")
 
                     If tmpCoverID <> "" Then
                         sUrl = sWebServiceEndPoint & "?service=prescanService" & "&coverID=" & tmpCoverID & "&fields=" & thubanItemFields & "&extension=" & thubanItemExtension
