@@ -182,6 +182,39 @@ Public Class ConfigSyncTests
         Assert.Empty(Directory.GetFiles(root & "Batches"))
     End Sub
 
+    <Fact>
+    Public Sub Elvenix_config_download_that_fails_keeps_the_previous_configuration()
+        Dim root = NewRoot()
+        Put(root & "ImageTemplates/WS1/Invoice.xml", "<t/>")
+        ckConfig.oDralanexConfig.ConfigurationEngineDelPreviousTemplates = True
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start() : Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        Dim srv As New Net.HttpListener()                                       ' answers the configuration query, then is unavailable
+        srv.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        srv.Start()
+        Threading.Tasks.Task.Run(Sub()
+                                     Dim ctx = srv.GetContext()
+                                     Dim reply = Text.Encoding.UTF8.GetBytes("<searchResults><item id=""7"" class=""SD_CAPTIKA_CONFIGS"" name=""cfg""><field name=""C_HASH"" value=""abc""/></item></searchResults>")
+                                     ctx.Response.KeepAlive = False
+                                     ctx.Response.OutputStream.Write(reply, 0, reply.Length)
+                                     ctx.Response.Close()
+                                     Do
+                                         ctx = srv.GetContext()
+                                         ctx.Response.StatusCode = 503
+                                         ctx.Response.Close()
+                                     Loop
+                                 End Sub)
+        Try
+            ThGdip.oUserCredential = New ThUserCredentials() With {.ElvenixHttpEndPoint = "http://127.0.0.1:" & port & "/elvenix/http-services", .ElvenixHttpUser = "alice"}
+            Dim err = ""
+            Assert.False(ThGdip.DralanexConfigSyncronizeDralanexCloud("ElvenixIntegrated", "OFFICE", "", False, err))
+            Assert.True(err.StartsWith("Failed getting file"), err)
+            Assert.Equal("<t/>", IO.File.ReadAllText(root & "ImageTemplates/WS1/Invoice.xml"))
+        Finally
+            srv.Close()
+        End Try
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Environment.GetEnvironmentVariable("DRAVIVO_SYNC_CHILD") <> "" OrElse Not Directory.Exists(tmp) Then Return
         ' A process of this test still running (an updater that did not end): stopped by its own id.

@@ -119,8 +119,6 @@ Namespace ThImgOps
                         End If
                     End If
 
-                    'Clear previous
-                    DralanexConfigSyncronizeClearPrevious(ckConfig.oDralanexConfig, errMsg)
                     'Get Web config
                     If Not ThubanHttpWebItemGet(ThubanProxy, ThubanURLBase, ThubanEndPoint, ThubanHTTPUser, ThubanHTTPPass, ThubanItemId, zipConfigPath, 3, errMsg) Then
                         ' This prefixes the download error so the caller can tell it apart from
@@ -129,6 +127,8 @@ Namespace ThImgOps
                         Return False
 
                     End If
+                    'Clear previous, once the new configuration is downloaded
+                    DralanexConfigSyncronizeClearPrevious(ckConfig.oDralanexConfig, errMsg)
 
                     ' The unpack target is the root path, not the Config folder. Entries carry
                     ' their own folder names.
