@@ -1,6 +1,6 @@
 ' The Elvenix server calls (and the SecFile connection test) besides capture and publish: stored procedures (JSON executeStoredProcedure
-' and the SOAP adminService of the older HTTP services), workflow trays, the test of the integrated connection, the older
-' HTTP login, and the renewal of an expired token.
+' and the SOAP adminService of the older HTTP services), a class query of the older HTTP services,
+' workflow trays, the test of the integrated connection, the older HTTP login, and the renewal of an expired token.
 Public Class ServiceTests
 
     Private Const ProfileSP = "StoredProcedureName=(ISP_CK_GETUSERPROFILE) StoredProcedureParams=(IDUSER,string,alice)"
@@ -71,6 +71,24 @@ Public Class ServiceTests
             Assert.False(ThGdip.SqlGenericConnectAndGetRecordSet("ThubanExecSP", "[SecFile]:ELXOLD", "StoredProcedureName=(NOPE) StoredProcedureParams=(A,string,1)", ds, err))
             Assert.Contains("Stored procedure NOPE not found", err)
         End Using
+    End Sub
+
+    ''' <summary>A class query (SQL connection type ThubanQuery) through the older HTTP services: the Invoice of the item found.</summary>
+    Private Function QueriedInvoice(invoice As String) As Object
+        Using server As New StandIn()
+            NewRoot(server)
+            SaveSecFile("ELXOLD", server.Url & "/http-services")
+            server.Seed("{""tokenAuthentication"": ""[TOKEN]"", ""documentClass"": ""INVOICES"", ""fields"": [{""key"": ""Invoice"", ""value"": """ & invoice & """}, {""key"": ""STATUS"", ""value"": ""NEW""}]}")
+            Dim ds As DataSet = Nothing
+            Dim err = ""
+            Assert.True(ThGdip.SqlGenericConnectAndGetRecordSet("ThubanQuery", "[SecFile]:ELXOLD", "ElvenixClass=(INVOICES) FieldsToQuery=(Invoice) FieldsCriteria=(STATUS=NEW)", ds, err), err)
+            Return ds.Tables(0).Rows(0)("Invoice")
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub A_class_query_through_the_older_HTTP_services_brings_the_field_values()
+        Assert.Equal("A-1", QueriedInvoice("A-1"))
     End Sub
 
     <Fact>

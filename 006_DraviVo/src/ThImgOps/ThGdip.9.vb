@@ -274,7 +274,7 @@ Namespace ThImgOps
                                 End If
                             Next
                             If fBefore = False Then
-                                Dim newField As New ThField With {.FieldName = fieldName, .FieldType = "Text"}
+                                Dim newField As New ThField With {.FieldName = fieldName, .FieldType = "Text", .FieldScope = "Document"}
                                 oBatch.FieldsDefinition.Add(newField)
                             End If
 
