@@ -104,6 +104,11 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub A_class_query_through_the_older_HTTP_services_undoes_the_XML_escapes_of_a_value()
+        Assert.Equal("A&B ""1"" <2>", QueriedInvoice("A&B \""1\"" <2>"))
+    End Sub
+
+    <Fact>
     Public Sub Trays_list_only_those_with_content_and_a_tray_reads_into_a_DataSet()
         Using server As New StandIn(trays:="PENDING=INVOICES|STATUS=NEW" & vbLf & "EMPTY=INVOICES|STATUS=NONE")
             NewRoot(server)

@@ -262,6 +262,7 @@ Namespace ThImgOps
                             If InStr(fieldLine, "value=""", CompareMethod.Text) > 0 Then
                                 fieldValue = Mid(fieldLine, InStr(fieldLine, "value=""", CompareMethod.Text) + Len("value="""))
                                 fieldValue = Left(fieldValue, InStr(fieldValue, """", CompareMethod.Text) - 1)
+                                fieldValue = System.Net.WebUtility.HtmlDecode(fieldValue) ' the XML text keeps its escapes (&amp; &quot; &lt; &gt;)
                             Else
                                 fieldValue = ""
                             End If
@@ -449,6 +450,7 @@ Namespace ThImgOps
                             If InStr(fieldLine, "value=""", CompareMethod.Text) > 0 Then
                                 fieldValue = Mid(fieldLine, InStr(fieldLine, "value=""", CompareMethod.Text) + Len("value="""))
                                 fieldValue = Left(fieldValue, InStr(fieldValue, """", CompareMethod.Text) - 1)
+                                fieldValue = System.Net.WebUtility.HtmlDecode(fieldValue) ' the XML text keeps its escapes (&amp; &quot; &lt; &gt;)
                             Else
                                 fieldValue = ""
                             End If
