@@ -516,7 +516,7 @@ Public Class ThubanJsonServices
                         If Mid(sFieldMultivalue, 1, 7) = "VALUES:" Then
                             oNewField.FieldValueList = Replace(Mid(sFieldMultivalue, 8, Len(sFieldMultivalue)), "|", ",")
                         ElseIf Mid(sFieldMultivalue, 1, 4) = "SQL:" Then
-                            Dim sValueList As List(Of String)
+                            Dim sValueList As New List(Of String)
                             If thubanFieldGetValueList(sProxyServer, sPrevAuthentication, ThubanURL, ThubanUser, ThubanPassword, "", documentClass, oNewField.FieldName, False, "", sValueList, 3, ErrMsg) = False Then
                                 If ErrMsg <> "10-MSG" Then
                                     ThGdip.DralanexTrackLog("DRALANEX", "ThubanUserGetClassFieldsDralanexFormat.SQL", 4, 4, ErrMsg)

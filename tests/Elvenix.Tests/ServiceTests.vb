@@ -1,5 +1,5 @@
 ' The Elvenix server calls (and the SecFile connection test) besides capture and publish: stored procedures (JSON executeStoredProcedure
-' and the SOAP adminService of the older HTTP services), a class query of the older HTTP services,
+' and the SOAP adminService of the older HTTP services), a class query of the older HTTP services, the fields of a class,
 ' workflow trays, the test of the integrated connection, the older HTTP login, and the renewal of an expired token.
 Public Class ServiceTests
 
@@ -106,6 +106,18 @@ Public Class ServiceTests
     <Fact>
     Public Sub A_class_query_through_the_older_HTTP_services_undoes_the_XML_escapes_of_a_value()
         Assert.Equal("A&B ""1"" <2>", QueriedInvoice("A&B \""1\"" <2>"))
+    End Sub
+
+    <Fact>
+    Public Sub Class_fields_load_when_the_value_list_of_an_SQL_field_has_no_values()
+        Using server As New StandIn(classes:="INVOICES=Invoice:string,Branch:string:SQL:SELECT NAME FROM BRANCHES")
+            NewRoot(server)
+            SaveSecFile("ELX", server.Url & "/jsonServices")
+            Dim fields As List(Of ThField) = Nothing
+            Dim err = ""
+            Assert.True(ThubanJsonServices.ThubanUserGetClassFieldsDralanexFormat("", "", "[SecFile]:ELX", "", "", "INVOICES", "alice", fields, 3, err), err)
+            Assert.Equal({"Invoice", "Branch"}, fields.Select(Function(f) f.FieldName).ToArray())
+        End Using
     End Sub
 
     <Fact>
