@@ -1216,7 +1216,7 @@ Public Class ThubanJsonServices
 
                 ' After the file is added, the fields go to the last document in the batch.
                 oDocument = oBatch.DocumentGet(oBatch.DocumentsCount())
-            Else
+            ElseIf iInsertIntoDoc = 0 OrElse iInsertIntoDoc > oBatch.DocumentsCount Then
                 oDocument = New ThDocument
                 oDocument.BatchParentSet(oBatch)
                 If oBatch.DocumentAdd(oDocument, errMsg) = False Then

@@ -40,6 +40,21 @@ Public Class CaptureTests
     End Sub
 
     <Fact>
+    Public Sub An_item_without_a_file_loads_its_fields_into_the_document_asked_for()
+        Using server As New StandIn()
+            Dim id = server.Seed("{""tokenAuthentication"": ""[TOKEN]"", ""documentClass"": ""INVOICES"", ""fields"": [{""key"": ""Invoice"", ""value"": ""A-1""}]}")
+            Dim b = NewBatch(server)
+            Dim doc As ThDocument = Nothing
+            Dim err = ""
+            Assert.True(b.DocumentAdd(doc, err), err)
+            Assert.True(b.AddDocumentFromThubanByIdu("INVOICES", id, "", "ELX_ID", "", "", "[SecFile]:ELX", "", "", 1, 1, err), err)
+            Assert.Equal(1, b.DocumentsCount)                           ' into document 1, no new document
+            Assert.Equal("A-1", doc.FieldGetValue("Invoice", 0))
+            Assert.Equal(id, doc.FieldGetValue("ELX_ID", 0))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Capture_of_an_item_with_a_file_stops_at_the_licence_check_and_writes_the_error_back_to_the_item()
         Using server As New StandIn()
             Dim png As Byte()
