@@ -74,14 +74,14 @@ Public Class ServiceTests
     End Sub
 
     ''' <summary>A class query (SQL connection type ThubanQuery) through the older HTTP services: the Invoice of the item found.</summary>
-    Private Function QueriedInvoice(invoice As String) As Object
+    Private Function QueriedInvoice(invoice As String, Optional criteria As String = "STATUS=NEW") As Object
         Using server As New StandIn()
             NewRoot(server)
             SaveSecFile("ELXOLD", server.Url & "/http-services")
             server.Seed("{""tokenAuthentication"": ""[TOKEN]"", ""documentClass"": ""INVOICES"", ""fields"": [{""key"": ""Invoice"", ""value"": """ & invoice & """}, {""key"": ""STATUS"", ""value"": ""NEW""}]}")
             Dim ds As DataSet = Nothing
             Dim err = ""
-            Assert.True(ThGdip.SqlGenericConnectAndGetRecordSet("ThubanQuery", "[SecFile]:ELXOLD", "ElvenixClass=(INVOICES) FieldsToQuery=(Invoice) FieldsCriteria=(STATUS=NEW)", ds, err), err)
+            Assert.True(ThGdip.SqlGenericConnectAndGetRecordSet("ThubanQuery", "[SecFile]:ELXOLD", "ElvenixClass=(INVOICES) FieldsToQuery=(Invoice) FieldsCriteria=(" & criteria & ")", ds, err), err)
             Return ds.Tables(0).Rows(0)("Invoice")
         End Using
     End Function
@@ -106,6 +106,11 @@ Public Class ServiceTests
     <Fact>
     Public Sub A_class_query_through_the_older_HTTP_services_undoes_the_XML_escapes_of_a_value()
         Assert.Equal("A&B ""1"" <2>", QueriedInvoice("A&B \""1\"" <2>"))
+    End Sub
+
+    <Fact>
+    Public Sub A_class_query_through_the_older_HTTP_services_finds_a_value_with_signs_in_its_criterion()
+        Assert.Equal("A+B #1 5%", QueriedInvoice("A+B #1 5%", "Invoice=A+B #1 5%"))
     End Sub
 
     <Fact>

@@ -147,6 +147,8 @@ Namespace ThImgOps
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
 
                 queryShowFields = Trim(Replace(Replace(queryShowFields, "|", "%26"), "&", "%26"))
+                ' %, # and + are escaped so that the criteria values reach the service as they are.
+                queryCriteria = Replace(Replace(Replace(queryCriteria, "%", "%25"), "#", "%23"), "+", "%2B")
                 queryCriteria = Trim(Replace(Replace(queryCriteria, "|", "%26"), "&", "%26"))
 
                 sUrl = sWebServiceEndPoint & "?service=searchService&clase=" & queryClass & "&showFields=" & queryShowFields & "&includeResources=false&criterias=" & queryCriteria
