@@ -48,6 +48,15 @@ public class ScriptingTests
     }
 
     [Theory]
+    [InlineData("vb", "bHalt = True : sHaltMsg = \"halted\" : lHaltOnDoc = 3")]
+    [InlineData("c#", "bHalt = true; sHaltMsg = \"halted\"; lHaltOnDoc = 3;")]
+    public void HaltDocumentSetByTheScriptReachesTheCaller(string language, string statement)
+    {
+        Assert.False(Fire(ScriptWith(language, statement), "Batch_DocumentValidate", out _, out var haltOnDocument));
+        Assert.Equal(3, haltOnDocument);
+    }
+
+    [Theory]
     [InlineData("vb")]
     [InlineData("c#")]
     public void HookAbsentFromTheScriptIsSkipped(string language)

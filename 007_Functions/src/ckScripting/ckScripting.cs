@@ -32,7 +32,7 @@ namespace ckScripting
         private static Dictionary<string, string> scriptingDictionary = new Dictionary<string, string>();
         public static bool ExecuteScript(String scriptCode, String scriptFunction,
                                          List<string> InputObjectName, List<object> InputObject, 
-                                         ref bool bHalt, ref string sHaltMsg, long lHaltOnDoc, ref long lHaltOnPage, ref string sHaltOnField,
+                                         ref bool bHalt, ref string sHaltMsg, ref long lHaltOnDoc, ref long lHaltOnPage, ref string sHaltOnField,
                                          ref string errMsg, ref int iErrLineNumber)
 
         {
@@ -420,8 +420,6 @@ namespace ckScripting
                         sHaltMsg = (string)field.GetValue(typeInstance);
 
                         field = type.GetField("lHaltOnDoc");
-                        // lHaltOnDoc is passed by value, so this assignment is not seen by the
-                        // caller.
                         if (field != null) lHaltOnDoc = (long)field.GetValue(typeInstance);
                         field = type.GetField("lHaltOnPage");
                         if (field != null) lHaltOnPage = (long)field.GetValue(typeInstance);
@@ -592,7 +590,7 @@ namespace ckScripting
                     if (scriptingModule.Replace(" ", "").ToUpper().IndexOf(functionName.ToUpper() + "(") < 0) return true;
                 }
 
-                return ExecuteScript(scriptingModule, functionName, inputObjectName, inputObject, ref bHalt, ref sHaltMsg, lHaltOnDoc, ref lHaltOnPage, ref sHaltOnField, ref errMsg, ref iErrLineNumber);
+                return ExecuteScript(scriptingModule, functionName, inputObjectName, inputObject, ref bHalt, ref sHaltMsg, ref lHaltOnDoc, ref lHaltOnPage, ref sHaltOnField, ref errMsg, ref iErrLineNumber);
             }
             catch (Exception ex)
             {
