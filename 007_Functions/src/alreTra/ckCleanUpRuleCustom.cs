@@ -2451,7 +2451,7 @@ namespace alreTra
             // A throwaway batch in the same workset extracts the given file with Textract, so its
             // layout can be compared with the current page.
             ThBatch tmpBatch = new ThBatch();
-            tmpBatch.BatchStartup(rulesContext.ckPage.DocumentParentGet().BatchParentGet().WorksetName, "", "", ref errMsg);
+            if (!tmpBatch.BatchStartup(rulesContext.ckPage.DocumentParentGet().BatchParentGet().WorksetName, "", "", ref errMsg)) return false;
             if (!tmpBatch.AddFile(parameters[0], ref errMsg)) return false;
             string stdOutMask = "";
             string candidateList = "";
@@ -2459,7 +2459,7 @@ namespace alreTra
             List<ckRuleExecResult>? cleanUpRuleResults = new List<ckRuleExecResult>();
             Bitmap? bitmap = null;
             // The first page of the first document is assumed to exist after AddFile succeeds.
-            tmpBatch.Documents[0].Pages[0].ExtractData("",
+            if (!tmpBatch.Documents[0].Pages[0].ExtractData("",
                                                         "",
                                                         "AmazonTextract",
                                                         "",
@@ -2472,14 +2472,13 @@ namespace alreTra
                                                         ref bitmap,
                                                         ref errMsg,
                                                         ref candidateList,
-                                                        ref cleanUpRuleResults);
+                                                        ref cleanUpRuleResults)) return false;
             CkRecoPage tmpPagePrev = new CkRecoPage();
             tmpPagePrev.LoadFromTextPer(stdOutMask,
                                         tmpBatch.Documents[0].Pages[0].PageWidth,
                                         tmpBatch.Documents[0].Pages[0].PageHeight,
                                         ref errMsg);
-            // The current page's recognized words are aligned to the lines read from the file;
-            // ExtractData's result is not checked.
+            // The current page's recognized words are aligned to the lines read from the file.
             WordAligner.AlignLines(tmpPagePrev, rulesContext.ckRecoPage);
             return true;
         }
