@@ -223,6 +223,21 @@ namespace Functions.Tests
         }
     }
 
+    public class OpenXmlTests
+    {
+        public OpenXmlTests() => TestEnv.Init();
+
+        [Fact]
+        public void A_Word_placeholder_takes_a_value_with_an_ampersand_and_angle_brackets_as_text()
+        {
+            string docx = Path.Combine(TestEnv.Root, "letter.docx"), err = "", text = "";
+            Assert.True(ckOpenXML.WordCreateDocument(docx, "NAME", ref err), err);
+            Assert.True(ckOpenXML.WordTextReplace(docx, docx, new Dictionary<string, string> { ["NAME"] = "Smith & <Sons>" }, ref err), err);
+            Assert.True(ckOpenXML.WordTextGet(docx, ref text, ref err), err);
+            Assert.Equal("Smith & <Sons>", text);
+        }
+    }
+
     public class CleanUpRuleTests
     {
         [Fact]

@@ -140,9 +140,7 @@ namespace Functions
                 using (WordprocessingDocument doc = WordprocessingDocument.Open(newFilePath, true))
                 {
                     // The whole document XML is edited as a string and written back through
-                    // InnerXml. A replacement value with '<' or '&' in it is therefore parsed as
-                    // markup. If that markup is not well formed, the assignment throws and the
-                    // method returns false.
+                    // InnerXml. Replacement values are escaped, so they go in as text.
                     string docText = doc.MainDocumentPart.Document.InnerXml;
 
                     foreach (KeyValuePair<string, string> item in replaceList)
@@ -155,7 +153,7 @@ namespace Functions
                             // attribute values and tag names are left alone. A placeholder that
                             // Word has split across several runs is never matched and stays as it
                             // is.
-                            docText = docText.Replace(separatorStart+item.Key+separatorEnd, separatorStart+item.Value+separatorEnd);
+                            docText = docText.Replace(separatorStart+item.Key+separatorEnd, separatorStart+System.Security.SecurityElement.Escape(item.Value)+separatorEnd);
                         }
                     }
 
