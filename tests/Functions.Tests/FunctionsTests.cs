@@ -268,6 +268,14 @@ namespace Functions.Tests
         }
 
         [Fact]
+        public void Extraction_engine_finds_ages()
+        {
+            string err = "";
+            var found = alreTra.ExtractionEngine.ExtractData("en", "The tenant is 30 years old and pays 20% more", "age", ref err);
+            Assert.Equal("30 years old", Assert.Single(found).TextOriginal);
+        }
+
+        [Fact]
         public void The_rules_file_selection_takes_the_original_pdf_whatever_the_case_of_its_extension()
         {
             TestEnv.Init();

@@ -7,6 +7,7 @@ using System.Text.RegularExpressions;
 using Microsoft.Recognizers.Text;
 using Microsoft.Recognizers.Text.DateTime;
 using Microsoft.Recognizers.Text.Number;
+using Microsoft.Recognizers.Text.NumberWithUnit;
 using Microsoft.Recognizers.Text.Sequence;
 using DocumentFormat.OpenXml;
 using DraviVo;
@@ -119,8 +120,7 @@ namespace alreTra
                             modelResultsList = NumberRecognizer.RecognizeOrdinal(Text, culture, NumberOptions.None, true);
                             break;
                         case "age":
-                            // "age" runs the percentage recognizer.
-                            modelResultsList = NumberRecognizer.RecognizePercentage(Text, culture, NumberOptions.None, true);
+                            modelResultsList = NumberWithUnitRecognizer.RecognizeAge(Text, culture, NumberWithUnitOptions.None, true);
                             break;
                         case "email":
                             modelResultsList = SequenceRecognizer.RecognizeEmail(Text, culture, SequenceOptions.None, true);
