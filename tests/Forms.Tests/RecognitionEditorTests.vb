@@ -71,9 +71,9 @@ Public Class RecognitionEditorTests
                                 Dim texts = d.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).Where(Function(x) x.FieldType Is GetType(String)).Select(Function(x) CStr(x.GetValue(d)))
                                 messages.Add(String.Join(" / ", texts.Where(Function(s) Not String.IsNullOrEmpty(s))))
                                 d.DialogResult = If(buttons.Any(Function(b) b.Text.Replace("&", "") = "Yes"), DialogResult.Yes, DialogResult.OK)
-                            ElseIf TypeOf d Is frmCoordinatesConfig Then   ' the zone: 30 further right, as relative (Per) coordinates
+                            ElseIf TypeOf d Is frmCoordinatesConfig Then   ' the zone: 30 further right (X 10 to 40), as relative (Per) coordinates
                                 Ctl(d, "rbCordinateSizeRelative").Checked = True
-                                Ctl(d, "nupCoordinateX").Value += 30
+                                Ctl(d, "nupCoordinateX").Value = 40   ' set, not added: a tick that comes again before the dialog closes moves it no further
                                 Ctl(d, "btn_ConfigZoneBarcode").PerformClick()
                             ElseIf d.GetType().Name = "CkRuleEditorForm" Then   ' the rule editor: in its text view a second rule, then Guardar
                                 Dim fields = d.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic)
