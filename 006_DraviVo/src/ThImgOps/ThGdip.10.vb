@@ -42,6 +42,11 @@ Partial Public Class ThGdip
         ThubanHttpCleanUrl = sUrl
     End Function
 
+    ' %, &, # and + are escaped so that a name or value in the query reaches the service as it is.
+    Public Shared Function ThubanHttpEscapeSigns(sValue As String) As String
+        Return Replace(Replace(Replace(Replace(sValue, "%", "%25"), "&", "%26"), "#", "%23"), "+", "%2B")
+    End Function
+
     Public Shared Sub ThubanRemoveBlankFields(ByRef fieldList As String)
 
         Dim tmpFields As String = ""
@@ -405,8 +410,7 @@ itemNotFoundCreateItem:
 
         ThubanRemoveBlankFields(itemFields)
 
-        ' %, &, # and + are escaped so that the field values reach the service as they are.
-        itemFields = Replace(Replace(Replace(Replace(itemFields, "%", "%25"), "&", "%26"), "#", "%23"), "+", "%2B")
+        itemFields = ThubanHttpEscapeSigns(itemFields)
         itemFields = Trim(Replace(itemFields, "|", "%7C"))
 
         ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
@@ -523,9 +527,8 @@ itemNotFoundCreateItem:
 
         ThubanRemoveBlankFields(thubanItemFields)
 
-        ' %, &, # and + are escaped so that the name and the field values reach the service as they are.
-        thubanItemName = Replace(Replace(Replace(Replace(thubanItemName, "%", "%25"), "&", "%26"), "#", "%23"), "+", "%2B")
-        thubanItemFields = Replace(Replace(Replace(Replace(thubanItemFields, "%", "%25"), "&", "%26"), "#", "%23"), "+", "%2B")
+        thubanItemName = ThubanHttpEscapeSigns(thubanItemName)
+        thubanItemFields = ThubanHttpEscapeSigns(thubanItemFields)
         thubanItemFields = Replace(thubanItemFields, "|", "%7C")
 
         ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)

@@ -137,6 +137,9 @@ Namespace ThImgOps
             Dim sReply As String
             Dim sCookie As String
 
+            ' Escaped once, before the retries: the criteria values reach the service as they are.
+            queryCriteria = ThubanHttpEscapeSigns(queryCriteria)
+
             Do While True
 
                 ' REDIRECTION
@@ -147,8 +150,6 @@ Namespace ThImgOps
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
 
                 queryShowFields = Trim(Replace(Replace(queryShowFields, "|", "%26"), "&", "%26"))
-                ' %, # and + are escaped so that the criteria values reach the service as they are.
-                queryCriteria = Replace(Replace(Replace(queryCriteria, "%", "%25"), "#", "%23"), "+", "%2B")
                 queryCriteria = Trim(Replace(Replace(queryCriteria, "|", "%26"), "&", "%26"))
 
                 sUrl = sWebServiceEndPoint & "?service=searchService&clase=" & queryClass & "&showFields=" & queryShowFields & "&includeResources=false&criterias=" & queryCriteria
