@@ -174,15 +174,17 @@ Public Class ScanEngineTests
         Assert.Equal(5, PagesInBatchFolder())
     End Sub
 
-    <Fact>
-    Public Sub oNTwain_files_the_pages_of_the_NTwain_source()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>   ' custom capabilities on with no capability list: none is set, and the scan goes ahead
+    Public Sub oNTwain_files_the_pages_of_the_NTwain_source(customCapabilities As Boolean)
         ' |ScanNTwain| with |ScanNTwainUseLegacy|: DraviVo's oNTwain.
         ScanWithQueue(Sub(f, queue, ended)
                           Dim session As New TwainLib.oNTwain()
                           AddHandler session.TwainPageScanned, AddressOf queue.ReceivePage
                           AddHandler session.TwainScannerClosed, Sub() ended()
                           Dim err = ""
-                          Assert.True(session.ScanStart(f.Handle, False, "", 0, False, 0, 0, 2, Nothing, 3, err), err)
+                          Assert.True(session.ScanStart(f.Handle, False, "", 0, customCapabilities, 0, 0, 2, Nothing, 3, err), err)
                       End Sub)
         Assert.Equal(3, PagesInBatchFolder())
     End Sub
@@ -205,18 +207,6 @@ Public Class ScanEngineTests
         Finally
             Environment.SetEnvironmentVariable("NTWAIN_STANDIN_SOURCES", Nothing)
         End Try
-    End Sub
-
-    <Fact>
-    Public Sub oNTwain_files_the_pages_with_custom_capabilities_and_no_capability_list()
-        ScanWithQueue(Sub(f, queue, ended)
-                          Dim session As New TwainLib.oNTwain()
-                          AddHandler session.TwainPageScanned, AddressOf queue.ReceivePage
-                          AddHandler session.TwainScannerClosed, Sub() ended()
-                          Dim err = ""
-                          Assert.True(session.ScanStart(f.Handle, False, "", 0, True, 0, 0, 2, Nothing, 3, err), err)
-                      End Sub)
-        Assert.Equal(3, PagesInBatchFolder())
     End Sub
 
     <Fact>
