@@ -476,7 +476,7 @@ Partial Public Class ThDocumentPage
         End Try
     End Function
     Public Function RecognizePageSetRecognizedTemplate(ByRef recognizedConfig As ThImgRecognitionConfig, ByRef recognizedTemplate As ThImgRecognitionTemplate, extractData As Boolean,
-                                                        Optional ByRef oUseThisImage As Drawing.Bitmap = Nothing, Optional ByVal errMsg As String = "") As Boolean
+                                                        Optional ByRef oUseThisImage As Drawing.Bitmap = Nothing, Optional ByRef errMsg As String = "") As Boolean
         ' Names are stored before extraction, so they stay set even if extraction fails.
         PageRecognizedConfig = recognizedConfig.ConfigName
         PageRecognizedTemplate = recognizedTemplate.TemplateName

@@ -12,7 +12,7 @@ Partial Public Class ThDocumentPage
                                              ByRef detailedRecognitionInfo As String, _
                                              ByVal extractData As Boolean, _
                                              Optional ByRef oUseThisImage As System.Drawing.Bitmap = Nothing, _
-                                             Optional ByVal errMsg As String = "") As Boolean
+                                             Optional ByRef errMsg As String = "") As Boolean
         Dim startTime As Date = Now
         Dim partialStartTime As Date = Now
         Dim timeConsumed As Long

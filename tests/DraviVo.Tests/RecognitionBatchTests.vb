@@ -249,6 +249,31 @@ Public Class RecognitionBatchTests
     End Sub
 
     ''' <summary>
+    ''' A document's own pass (RecognizePages, as the envelope import runs it) recognizes each page from its own image at
+    ''' the stage asked for; a page that fails, here under a halt a rule left on the document, fails it with its error.
+    ''' </summary>
+    <Fact>
+    Public Sub A_documents_pages_are_recognized_at_the_stage_asked_for_and_a_failing_page_fails_the_pass()
+        If RanInProgramFolder("DraviVo.Tests.RecognitionBatchTests.A_documents_pages_are_recognized_at_the_stage_asked_for_and_a_failing_page_fails_the_pass", "tesseract-ocr-5.50") Then Return
+        root = NewRoot()
+        SaveConfig("Later", "OnPublish", {"Invoice", "Delivery"}, Sub(cfg) Rule(cfg, "Delivery", "Note", "ZONALOCR", zone:="Per,2000,1385,7500,769", pageMode:="7"))
+        Dim b = NewBatch("DocType", "Note")
+        Dim doc As ThDocument = Nothing, err = ""
+        Assert.True(b.DocumentAdd(doc, err), err)
+        Dim imgs As New List(Of Bitmap) From {New Bitmap(InvoicePage("scan1")), New Bitmap(DeliveryPage("scan2"))}
+        Assert.True(doc.PagesInsertFromImages(imgs, 1, err, True), err)
+        imgs.ForEach(Sub(i) i.Dispose())
+
+        Assert.True(doc.RecognizePages("OnPublish", err), err)
+        Assert.Equal({"Invoice", "Delivery"}, doc.Pages.OrderBy(Function(p) p.PageOrder).Select(Function(p) p.PageRecognizedTemplate))
+        Assert.Equal("DELIVERY NOTE 88", doc.FieldGetValue("Note", 2))
+        doc.RecoHalt = True
+        doc.RecoHaltMsg = "Total missing"
+        Assert.False(doc.RecognizePages("OnPublish", err))
+        Assert.Equal("Total missing", err)
+    End Sub
+
+    ''' <summary>
     ''' Field voting in a template's rules: three sources propose a Total (FieldsProposeFromJson), the vote
     ''' (FieldsResolveVotes, majority) sets the value two of them agree on, though the third is more confident.
     ''' </summary>

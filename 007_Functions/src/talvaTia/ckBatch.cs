@@ -421,9 +421,10 @@ namespace talvaTia
                         DraviVo.ThImgRecognitionConfig? recognizedImageUsed = null;
                         DraviVo.ThImgRecognitionTemplate? recognizedTemplateUsed = null;
                         string recognizedTemplateError = "";
+                        string recognitionErrMsg = "";
                         // Recognition gets incomingImg by reference, so it may swap in another
                         // bitmap; request.Image stays the one disposed at the end.
-                        nPageAdd.RecognizePageWithLibrary(this.oImageRecognitionLibrary, "OnCapture", ref recognizedImageUsed, ref recognizedTemplateUsed, ref recognizedTemplateError, true, ref incomingImg, "");
+                        nPageAdd.RecognizePageWithLibrary(this.oImageRecognitionLibrary, "OnCapture", ref recognizedImageUsed, ref recognizedTemplateUsed, ref recognizedTemplateError, true, ref incomingImg, ref recognitionErrMsg);
                     }
                 }
 

@@ -918,14 +918,22 @@ namespace talvaTia
             Bitmap oImgPage = null;
             string recognizedTemplate = "";
 
+            bool bResult = true;
             foreach (var oPage in this.Pages)
             {
-                // Every page is recognized at the "OnCapture" stage whatever stage is passed in,
-                // and this method always returns true.
-                oPage.RecognizePageWithLibrary(((ckBatch)BatchParentGet()).oImageRecognitionLibrary, "OnCapture", ref oThImgRecognitionConfig, ref oThImgRecognitionTemplate, ref recognizedTemplate,true,ref oImgPage, errMsg);
+                // Every page is recognized at the stage passed in, each from its own image. A page
+                // that is not recognized makes this method return false with the first such page's
+                // error (empty when no template matched it); the later pages are still recognized.
+                string pageErrMsg = "";
+                oImgPage = null;
+                if (!oPage.RecognizePageWithLibrary(((ckBatch)BatchParentGet()).oImageRecognitionLibrary, stage, ref oThImgRecognitionConfig, ref oThImgRecognitionTemplate, ref recognizedTemplate,true,ref oImgPage, ref pageErrMsg) && bResult)
+                {
+                    bResult = false;
+                    errMsg = pageErrMsg;
+                }
             }
 
-            return true;
+            return bResult;
         }
 
         /// <summary>
