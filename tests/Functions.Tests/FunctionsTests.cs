@@ -236,6 +236,21 @@ namespace Functions.Tests
             Assert.True(ckOpenXML.WordTextGet(docx, ref text, ref err), err);
             Assert.Equal("Smith & <Sons>", text);
         }
+
+        [Fact]
+        public void A_spreadsheet_cell_holding_a_field_name_takes_the_documents_value_with_the_default_separators()
+        {
+            string xlsx = Path.Combine(TestEnv.Root, "sheet.xlsx"), err = "", value = "";
+            Assert.True(ckOpenXML.ExcelCreateDocument(xlsx, ref err), err);
+            Assert.True(ckOpenXML.ExcelSetCellValue(xlsx, "Sheet1", "B2", "string", "Customer", ref err), err);
+            var batch = new ThBatch { FieldsDefinition = new List<ThField> { new ThField { FieldName = "Customer", FieldScope = "Document" } } };
+            var doc = new ThDocument { DocumentOriginalFilePath = xlsx };
+            doc.BatchParentSet(batch);
+            doc.FieldSetValue("Customer", "Smith");
+            Assert.True(doc.ExcelReplaceFields(ref err), err);
+            Assert.True(ckOpenXML.ExcelGetCellValue(xlsx, "Sheet1", "B2", "string", ref value, ref err), err);
+            Assert.Equal("Smith", value);
+        }
     }
 
     public class CleanUpRuleTests

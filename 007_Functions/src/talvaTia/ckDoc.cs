@@ -1488,13 +1488,14 @@ namespace talvaTia
             }
 
         }
-        public bool ExcelReplaceFields(ref string errMsg, int pageOrder = 1, string separatorStart = "<w:t>", string separatorEnd = "</w:t>")
+        public bool ExcelReplaceFields(ref string errMsg, int pageOrder = 1, string separatorStart = "", string separatorEnd = "")
         {
             Dictionary<string, string> lista = new Dictionary<string, string>();
 
             foreach (var oDefField in ((ckBatch)BatchParentGet()).oThBatchReleaseInstructions.FieldsList)
             {
-                // Here the separators are part of each search key, unlike the Word version. The
+                // Here the separators are part of each search key, unlike the Word version, and by
+                // default they are empty, so cell text is searched for the bare field name. The
                 // file is not checked first.
                 lista.Add(separatorStart + oDefField.FieldName+ separatorEnd, FieldGetValue(oDefField.FieldName, pageOrder));
             }
