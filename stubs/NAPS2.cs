@@ -55,6 +55,7 @@ namespace NAPS2.Scan
         public Driver Driver { get; set; }
         public ScanDevice Device { get; set; }
         public bool UseNativeUI { get; set; }
+        public IntPtr DialogParent { get; set; }
         public bool MaxQuality { get; set; }
         public TwainOptions TwainOptions { get; } = new TwainOptions();
     }

@@ -125,6 +125,7 @@ namespace Functions.Scanning
                         try
                         {
                             await ScanWorkerAsync(
+                                windowHandle,
                                 showSourceSelector,
                                 sourceName,
                                 showGUI,
@@ -155,6 +156,7 @@ namespace Functions.Scanning
         }
 
         private async Task ScanWorkerAsync(
+            IntPtr windowHandle,
             bool showSourceSelector,
             string sourceName,
             bool showGUI,
@@ -255,6 +257,9 @@ namespace Functions.Scanning
 
                     UseNativeUI =
                         showGUI,
+
+                    DialogParent =
+                        windowHandle,
 
                     MaxQuality =
                         false,
