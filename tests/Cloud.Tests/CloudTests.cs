@@ -293,6 +293,16 @@ namespace Cloud.Tests
         }
 
         [Fact]
+        public void Graph_mail_with_an_Azure_SecFile_signs_in_again_once_the_cached_token_has_expired()
+        {
+            string resp = "", err = "";
+            Assert.True(new SecFileAzure().saveConfig("azure2", "AcquireTokenForClient", "tenant1", "app-1", "app-secret", "", "", "", ref err), err);
+            var expired = DateTimeOffset.UtcNow.AddSeconds(-30);     // Graph refuses it, as it refuses any token past its expiry
+            ckAzure.TokenAdd(new Microsoft.Identity.Client.AuthenticationResult("standin.expired", false, "", expired, expired, "tenant1", null, "", new[] { "https://graph.microsoft.com/.default" }, Guid.NewGuid()), "azure2");
+            Assert.True(ckAzure.MailSendWithSecFile("azure2", "robot@example.test", "Signed in again", "hello", "desk2@example.test", "", "", "", "Text", ref resp, ref err), err);
+        }
+
+        [Fact]
         public void Rest_call_takes_url_headers_and_stored_body_from_the_API_SecFile()
         {
             string resp = "", err = "";

@@ -43,11 +43,11 @@ namespace Functions
                     // by the caller makes this return true even when no entry matches.
                     foreach (var entry in listOftokens)
                     {
-                        // An entry is dropped only once its expiry lies more than two minutes in
-                        // the past, so a token that expired up to two minutes ago can still be
-                        // returned. The scan runs over every entry, and when several match secFile
-                        // the last one in enumeration order is returned.
-                        if (entry.Key.ExpiresOn < DateTime.UtcNow.AddMinutes(-2))
+                        // An entry is dropped once its expiry lies less than two minutes ahead,
+                        // so a token that has expired or is about to expire is never returned.
+                        // The scan runs over every entry, and when several match secFile the last
+                        // one in enumeration order is returned.
+                        if (entry.Key.ExpiresOn < DateTime.UtcNow.AddMinutes(2))
                         {
                             removeExpiredEntries.Add(entry.Key);
                         }
