@@ -196,6 +196,7 @@ Public Class SharePointMailTests
     <Theory>
     <InlineData("markRead", """displayName"":""Inbox"",""totalItemCount"":1,""unreadItemCount"":0")>
     <InlineData("delete", """displayName"":""Inbox"",""totalItemCount"":0,""unreadItemCount"":0")>
+    <InlineData("replyDraft", """displayName"":""Inbox"",""totalItemCount"":1,""unreadItemCount"":0")>
     Public Sub Mail_import_through_Graph_marks_the_mail_read_or_deletes_it_and_stops_at_the_licence_check(action As String, inbox As String)
         Dim resp = "", err = ""
         Assert.True(ckAzure.MailSend(cloud.Token(), "ana@example.test", "123-AB", "Invoice attached", box, "", "", PageFile(root & "scan.png"), "Text", resp, err), err)

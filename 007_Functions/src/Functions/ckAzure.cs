@@ -1045,9 +1045,9 @@ namespace Functions
                         break;
 
                     case "replyDraft":
-                        // replyDraft leaves the mail untouched here; the draft is created after
-                        // the batch is published.
-                        break;//Done somewhere else
+                        // replyDraft marks the mail read as markRead does, so that it is not
+                        // downloaded again; the draft is created after the batch is published.
+                        goto case "markRead";
 
                     default:                       
                         errMsg = "AzureMailProc Err: Invalid action on mail";
