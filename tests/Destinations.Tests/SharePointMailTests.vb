@@ -188,7 +188,8 @@ Public Class SharePointMailTests
 
     Private Function MailCapture(folder As String, Optional action As String = "markRead") As ThBatch
         Directory.CreateDirectory(root & "mail")
-        Return NewBatch(root, "<chkEmailInput>True</chkEmailInput><cmbEmailInputSecFile>azure</cmbEmailInputSecFile><txtEmailInputMailboxName>" & box & "</txtEmailInputMailboxName>" &
+        Directory.CreateDirectory(root & "out")                                    ' a published batch is released to this folder
+        Return NewBatch(root, "<cb_ReleaseFileSystem>True</cb_ReleaseFileSystem><txt_RealeasePath>" & root & "out</txt_RealeasePath><chkEmailInput>True</chkEmailInput><cmbEmailInputSecFile>azure</cmbEmailInputSecFile><txtEmailInputMailboxName>" & box & "</txtEmailInputMailboxName>" &
                         "<cmbEmailInputFolderName>" & folder & "</cmbEmailInputFolderName><txtEmailInputDownloadPath>" & root & "mail</txtEmailInputDownloadPath>" &
                         "<txtInputFSErrorDir>" & root & "Error</txtInputFSErrorDir><cmbEmailInputAction>" & action & "</cmbEmailInputAction><rtEmailInputAcceptedFormats>PNG</rtEmailInputAcceptedFormats><rtEmailInputFields>Invoice=[MAIL_SUBJECT]</rtEmailInputFields>")
     End Function
@@ -208,6 +209,18 @@ Public Class SharePointMailTests
         Dim kept = Directory.GetFiles(root & "Error", "*.eml").Single()          ' the mail is moved to the workset's error folder
         Assert.Contains("scan.png", System.IO.File.ReadAllText(kept))
         Assert.Empty(Directory.GetFiles(root & "mail"))
+    End Sub
+
+    <Fact>
+    Public Sub Mail_import_with_reply_draft_drafts_the_reply_body_to_the_mail_once_the_batch_is_published()
+        Dim resp = "", err = ""
+        Assert.True(ckAzure.MailSend(cloud.Token(), "ana@example.test", "123-AB", "Invoice follows", box, "", "", "", "Text", resp, err), err)
+        Dim b = MailCapture("Inbox", "replyDraft")
+        b.FieldSetValue("MAIL_REPLY_BODY", "Received, thank you")
+        Assert.True(b.CaptureFromMail(err, False, 5, True), err)                 ' as the background workset processing calls it
+        Dim drafts = cloud.GraphGet(box & "/mailFolders/drafts/messages")
+        Assert.Contains("""subject"":""RE: 123-AB""", drafts)
+        Assert.Contains("""Content"":""Received, thank you""", drafts)
     End Sub
 
     <Fact>
