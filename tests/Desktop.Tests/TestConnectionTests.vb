@@ -169,7 +169,7 @@ Public Class TestConnectionTests
     End Sub
 
     <Fact>
-    Public Sub SOAP_check_posts_accented_text_of_the_envelope_as_UTF8()
+    Public Sub SOAP_check_posts_accented_text_and_the_credentials_of_the_envelope_as_UTF8_XML()
         Dim port = FreePort(), received = ""
         Dim http As New HttpListener()
         http.Prefixes.Add("http://127.0.0.1:" & port & "/")
@@ -190,9 +190,12 @@ Public Class TestConnectionTests
             Desk.Run(Sub(d)
                          d.Member("txtWebServiceEndpoint").Text = "http://127.0.0.1:" & port & "/soap"
                          d.Member("txtWebServiceSOAPAction").Text = "urn:Ping"
-                         d.Member("txtWebServiceSOAPEnvelope").Text = "<Ping>Peña, año 2024</Ping>"
+                         d.Member("txtWebServiceUser").Text = "ana<1>"
+                         d.Member("txtWebServicePass").Text = "p&ss"
+                         d.Member("txtWebServiceSOAPEnvelope").Text = "<Ping><u>[UserName]</u><p>[UserPass]</p>Peña, año 2024</Ping>"
                          ClickOn(d, "btnWebServiceSOAPCheck")
-                         Assert.Equal("<Ping>Peña, año 2024</Ping>", received)
+                         Dim ping = Xml.Linq.XElement.Parse(received)             ' the envelope as the service reads it
+                         Assert.Equal("ana<1>|p&ss|Peña, año 2024", ping.Element("u").Value & "|" & ping.Element("p").Value & "|" & ping.LastNode.ToString())
                      End Sub)
         Finally
             http.Stop()

@@ -42,9 +42,10 @@ RetryRequest:
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
 
                 ' Start 1 with count -1 replaces every occurrence, and vbTextCompare also matches
-                ' "[username]".
-                strEnvelope = Replace(strEnvelope, "[UserName]", sUserName, 1, -1, vbTextCompare)
-                strEnvelope = Replace(strEnvelope, "[UserPass]", sUserPass, 1, -1, vbTextCompare)
+                ' "[username]". The user name and password go in XML-escaped, so &, < and > in them
+                ' cannot break the envelope.
+                strEnvelope = Replace(strEnvelope, "[UserName]", System.Security.SecurityElement.Escape(sUserName), 1, -1, vbTextCompare)
+                strEnvelope = Replace(strEnvelope, "[UserPass]", System.Security.SecurityElement.Escape(sUserPass), 1, -1, vbTextCompare)
                 If Not oThDocument Is Nothing Then
                     strEnvelope = oThDocument.FieldDecipherString(strEnvelope, iDocPageNum)
                 End If
