@@ -204,14 +204,14 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub Elvenix_login_through_a_sign_in_page_uses_its_session_cookie()
-        Using server As New StandIn()
+        Using server As New StandIn(users:="alice:s3&c+r%et:DRALANEX_ADM,WS1")
             NewRoot(server, "/http-services")
             ckConfig.oDralanexConfig.AuthenticationElvenixPreviousURL = server.Url & "/pkmslogin.form"
             Dim user As New ThUserCredentials()
             Dim err = ""
             Assert.False(user.Login("alice", "wrong", "", err))
             Assert.Contains("no Cookie created", err)
-            Assert.True(user.Login("alice", "s3cret", "", err), err)
+            Assert.True(user.Login("alice", "s3&c+r%et", "", err), err)   ' the form's fields URL-encoded
             Assert.True(user.bIsAdmin)                                  ' the profile came with the cookie of a new sign-in
         End Using
     End Sub

@@ -506,9 +506,9 @@ RetryRequest:
                 Dim HttpRequest As HttpWebRequest = HttpWebRequest.Create(sPreviousUrl)
 
                 HttpRequest.Method = "POST"
-                HttpRequest.ContentType = "text/xml; charset=UTF-8"
+                HttpRequest.ContentType = "application/x-www-form-urlencoded"
                 Dim data As Byte() = _
-                        New ASCIIEncoding().GetBytes("username=" & sUser & "&password=" & sPass & "&login-form-type=pwd")
+                        New ASCIIEncoding().GetBytes("username=" & Uri.EscapeDataString(sUser) & "&password=" & Uri.EscapeDataString(sPass) & "&login-form-type=pwd")
                 Dim oUserPass As Stream = HttpRequest.GetRequestStream()
                 oUserPass.Write(data, 0, data.Length)
                 oUserPass.Close()
