@@ -781,8 +781,7 @@ Public Class ThubanJsonServices
              "}"
 
             ' THUBAN MULTI INDEXED 
-            ElseIf FieldList.Contains("|THUBAN_MULTI-INDEX=TRUE|") _
-               OrElse FieldList.StartsWith("THUBAN_MULTI-INDEX=TRUE|") Then
+            ElseIf ("|" & FieldList & "|").Contains("|THUBAN_MULTI-INDEX=TRUE|") Then
 
                 thubanJSon = "{""tokenAuthentication"": """ & tokenAuthentication & """, " &
              """documentClass"": """ & documentClass & """, " &

@@ -57,6 +57,21 @@ Public Class PublishTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub BatchPublish_creates_a_multi_indexed_item_when_the_flag_ends_the_field_list()
+        Using server As New StandIn()
+            Dim b = NewBatch(server)
+            IO.File.WriteAllText(root & "Batches/WSP.xml", IO.File.ReadAllText(root & "Batches/WSP.xml").Replace("STATUS=PUBLISHED<", "STATUS=PUBLISHED|THUBAN_MULTI-INDEX=TRUE<"))
+            Dim err = ""
+            Assert.True(b.BatchStartup("WSP", "", "B2", err), err)
+            AddDocument(b, "111-AA")
+            Assert.True(b.BatchPublish(root & "Temp", 0, 0, "", err), err)
+            Dim id = server.DocIds().Single()
+            Assert.True(CBool(server.Doc(id)("isMultiIndexed")))
+            Assert.Equal("111-AA", server.FieldOf(id, "Invoice"))
+        End Using
+    End Sub
+
     ''' <summary>Through the JSON services (searchDocuments, updateDocument) and the older HTTP services (searchService, resourceService).</summary>
     <Theory>
     <InlineData("/jsonServices")>
