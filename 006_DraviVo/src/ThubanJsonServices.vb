@@ -1272,7 +1272,7 @@ Public Class ThubanJsonServices
             Dim thubanEndPoint As String = "lockDocument"
             Dim thPostMethod = "POST"
             Dim responseToken As String = ""
-            Dim thubanJSon As String = "{""tokenAuthentication"": """ & tokenAuthentication & """, ""documentID"": """ & itemID & """}"
+            Dim thubanJSon As String = "{""tokenAuthentication"": """ & tokenAuthentication & """, ""documentID"": """ & itemID & """, ""lock"": " & lock & "}"
 
             If ThubanJSonEngine(sProxyServer, sPrevAuthentication, ThubanURL, ThubanUser, ThubanPassword, thubanEndPoint, thubanJSon, thPostMethod, responseToken, NoOfRetries, ErrMsg) Then
                 Dim oJSon = Newtonsoft.Json.JsonConvert.DeserializeObject(responseToken)

@@ -3,7 +3,7 @@
 // It answers the calls the program makes, with the reply shapes the program parses:
 //   <any path>/jsonServices/<method>  JSON POST (token in "tokenAuthentication"): thubanLogin, getUserDocumentClasses,
 //       getDocumentClassFields, getMultivaluedFieldValues, createDocument(ByCover), updateDocument, getDocument, getResource,
-//       lockDocument, getUserTrays, executeTray, searchDocuments, executeStoredProcedure.
+//       lockDocument ("lock" False unlocks), getUserTrays, executeTray, searchDocuments, executeStoredProcedure.
 //   <any path>/http-services?service=...  the older HTTP services with Basic auth (or the cookie of the login page
 //       <any path>/pkmslogin.form): resourceService (get/update/delete resource), searchService, documentService,
 //       prescanService, adminService&method=executeSP (SOAP stored-procedure envelope).
@@ -283,7 +283,8 @@ namespace ElvenixServer
                         var doc = LoadDoc((string)q["documentID"]);
                         if (doc == null) return Fail("01", "Document not found: " + q["documentID"]);
                         if ((bool?)doc["locked"] == true && (string)doc["lockedBy"] != who) return Fail("01", "Document locked by " + doc["lockedBy"]);
-                        doc["locked"] = true; doc["lockedBy"] = who; SaveDoc(doc);
+                        bool lk = (bool?)q["lock"] ?? true;
+                        doc["locked"] = lk; doc["lockedBy"] = lk ? who : null; SaveDoc(doc);
                         return Ok();
                     }
                 case "getUserTrays":

@@ -190,6 +190,20 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub A_document_locked_through_the_JSON_services_is_unlocked_again()
+        Using server As New StandIn()
+            NewRoot(server)
+            SaveSecFile("ELX", server.Url & "/jsonServices")
+            Dim id = server.Seed("{""tokenAuthentication"": ""[TOKEN]"", ""documentClass"": ""INVOICES"", ""fields"": [{""key"": ""Invoice"", ""value"": ""111-AA""}]}")
+            Dim err = ""
+            Assert.True(ThubanJsonServices.ThubanDocumentBlock("", "", "[SecFile]:ELX", "", "", id, True, 3, err), err)
+            Assert.True(CBool(server.Doc(id)("locked")))
+            Assert.True(ThubanJsonServices.ThubanDocumentBlock("", "", "[SecFile]:ELX", "", "", id, False, 3, err), err)
+            Assert.False(CBool(server.Doc(id)("locked")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Elvenix_login_through_the_older_HTTP_services_uses_basic_authentication()
         Using server As New StandIn()
             NewRoot(server, "/http-services")
