@@ -376,10 +376,15 @@ Public Class ThImgRecognitionConfig
         oTemplate.GlobalBytesMatchingLvl = globalBytesMatchingLvl
         oTemplate.GlobalSizeMatchingParameter = globalSizeMatchingParameter
         oTemplate.GlobalSizeMatchingLvl = globalSizeMatchingLvl
+        oTemplate.GlobalOCRMatchingLvl = globalOCRMatchingLvl
+        oTemplate.PageNumberMatching = pageNumberMatching
+        oTemplate.BarcodeMatchingFieldName = barcodeMatchingFieldName
+        oTemplate.BarcodeMatchingFieldValues = barcodeMatchingFieldValues
 
         If fieldExtractionRules IsNot Nothing Then
             oTemplate.FieldExtractionRules = fieldExtractionRules
         End If
+        Return True
     End Function
 
     ''' <summary>

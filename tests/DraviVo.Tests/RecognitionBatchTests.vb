@@ -326,6 +326,20 @@ Public Class RecognitionBatchTests
         Assert.True(IO.File.Exists(cfg.TemplateGetByName("Inv").TemplateImagePath))
     End Sub
 
+    ''' <summary>TemplateAdd keeps the OCR level, page number and barcode matching it is given, also when it updates a template, and reports success.</summary>
+    <Fact>
+    Public Sub TemplateAdd_keeps_the_OCR_page_and_barcode_matching_and_reports_success()
+        Dim cfg As New ThImgRecognitionConfig
+        Assert.True(cfg.TemplateAdd("Invoice", "", "", "", globalZonalMatchingLvl:=80))
+        Assert.True(cfg.TemplateAdd("Invoice", "", "", "", globalOCRMatchingLvl:=70, pageNumberMatching:=2,
+                                    barcodeMatchingFieldName:="Code", barcodeMatchingFieldValues:="DRV-12345"))
+        Dim t = cfg.TemplateList.Single()
+        Assert.Equal(70D, t.GlobalOCRMatchingLvl)
+        Assert.Equal(2, t.PageNumberMatching)
+        Assert.Equal("Code", t.BarcodeMatchingFieldName)
+        Assert.Equal("DRV-12345", t.BarcodeMatchingFieldValues)
+    End Sub
+
     ''' <summary>
     ''' The clean-up rule AreaRelocateWithTemplate(folder,sample,page) with the template page saved as a .ckpage
     ''' (CkRecoPage.SavePage) in ImageTemplates: the zone drawn on the template follows the lines the page shares
