@@ -281,7 +281,7 @@ Partial Public Class ThDocumentPage
             'select input file type
             awsImgPath = "PNG150"
             If PageCompression = "Format1bppIndexed" Then useBilevel = True
-            If useBilevel Then
+            If useBilevel AndAlso PagePDFPath <> "" Then
                 'because of tif requires to be under 1000x1000. Convert to larger DPI. 
                 If Not RenderizePageFromPdf(awsImgPath, False, pageInputImage, errMsg) Then Return False
             End If

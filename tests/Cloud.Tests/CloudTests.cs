@@ -142,6 +142,19 @@ namespace Cloud.Tests
             Assert.NotEmpty(results);
         }
 
+        /// <summary>A black-and-white page kept without a PDF, read with the field mode AmazonRekognitionLabels: its own image is sent.</summary>
+        [Fact]
+        public void Rekognition_labels_a_1bpp_page_without_a_PDF_from_its_image()
+        {
+            string image = Path.Combine(env.Work, "BW1_ORIGINAL.TIF");
+            File.Copy(env.Page("Hello World"), image, true);
+            ckConfig.oDralanexConfig.AmazonDefaultSecFile = "aws";
+            var page = new ThDocumentPage { PagePhysicalID = "BW1", PagePath = image, PageCompression = "Format1bppIndexed" };
+            string cleaned = "", raw = "", err = "";
+            Assert.True(page.ExtractData("AmazonRekognitionLabels", "", "", ref cleaned, ref raw, ref err), err);
+            Assert.Contains("Text", raw);
+        }
+
         [Fact]
         public void Comprehend_and_SageMaker_classify_the_text()
         {
