@@ -1121,11 +1121,12 @@ namespace Functions
                                         if (!string.IsNullOrEmpty(replyBody))
                                         {
                                             // The mail is answered in the folder the settings name,
-                                            // found by its display name as the download finds it.
-                                            // The message id is taken from the .eml file name,
-                                            // which only matches for files not renamed to a GUID.
+                                            // found by its display name as the download finds it,
+                                            // once for all the mails of this run. The message id
+                                            // is taken from the .eml file name, which only
+                                            // matches for files not renamed to a GUID.
                                             Dictionary<string, string> folderList = new Dictionary<string, string>();
-                                            if (MailGetFolders(azureToken, config.MailboxName, folderList, ref responseStr, ref errMsg))
+                                            if (MAIL_FOLDER_ID == "" && MailGetFolders(azureToken, config.MailboxName, folderList, ref responseStr, ref errMsg))
                                                 MAIL_FOLDER_ID = folderList.FirstOrDefault(f => f.Value == config.FolderName).Key ?? "";
                                             if (!MailReplyDraft(azureToken, config.MailboxName, MAIL_FOLDER_ID, Path.GetFileNameWithoutExtension(mailPath), replyBody, ref responseStr, ref errMsg))
                                             {
